@@ -1,0 +1,47 @@
+using System.Text;
+using FenroNor.PlantToolsCommon;
+
+namespace FenroNor.Swp
+{
+	/// <summary>
+	/// Invoke ConfirmLicenseRequest.
+	/// </summary>
+	public class ConfirmLicensePLSRequest : PLSRequest
+	{
+		#region Constants.
+		
+		/// <summary>
+		/// This request uses '-' as its separator, not '#'.
+		/// </summary>
+		const char SERIALIZATION_SEPARATOR = '-';
+		
+		#endregion
+		
+		#region Properies.
+
+		public override PLSRequestType RequestType
+		{
+			get { return PLSRequestType.ConfirmLicense;}
+		}
+		
+		public string ProductName { get; private set;}
+		
+		public string License { get; private set;}
+		
+		#endregion
+		
+		#region Methods.
+		
+		public override string GetAsString()
+		{
+			// Written as product-license. A product name that contains '-' cannot be split back
+			// apart unambiguously.
+			StringBuilder request = new StringBuilder().Append(ProductName);
+			request.Append(SERIALIZATION_SEPARATOR);
+			request.Append(License);
+			return request.ToString();
+		}
+
+		#endregion
+	}
+}

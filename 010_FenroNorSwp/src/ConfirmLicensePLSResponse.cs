@@ -1,0 +1,21 @@
+using System.Text;
+
+namespace FenroNor.Swp
+{
+    public class ConfirmLicensePLSResponse : PLSResponse
+    {
+        public string MasterNetworkLicense { get; private set; }
+        public string License { get; private set; }
+
+        public override string GetAsString()
+        {
+            var builder = new StringBuilder();
+            builder.Append(License);
+            builder.Append(Separator);
+            builder.Append(MasterNetworkLicense);
+            var res = builder.ToString();
+
+            return res;
+        }
+    }
+}

@@ -1,0 +1,20 @@
+using System;
+
+namespace FenroNor.Swp
+{
+    public class DownloadServerResponse : ServerResponse
+    {
+        private readonly string m_fileName;
+
+        public string FileName
+        {
+            get { return m_fileName; }
+        }
+
+
+        public override string GetAsString()
+        {
+            throw new NotSupportedException();
+        }
+    }
+}

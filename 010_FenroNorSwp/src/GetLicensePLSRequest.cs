@@ -1,0 +1,29 @@
+namespace FenroNor.Swp
+{
+	/// <summary>
+	/// Returns one network license.
+	/// </summary>
+	public class GetLicensePLSRequest : PLSRequest
+	{
+		#region Properties.
+		
+		public override PLSRequestType RequestType
+		{
+			get { return PLSRequestType.GetLicense;}
+		}
+
+		public string ProductName { get; private set;}
+		
+		#endregion
+		
+		#region Methods.
+		
+		public override string GetAsString()
+		{
+			// The whole request is just the product name, with no separator.
+			return ProductName;
+		}
+
+		#endregion
+	}
+}

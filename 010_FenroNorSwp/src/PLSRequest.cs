@@ -1,0 +1,9 @@
+namespace FenroNor.Swp
+{
+    public abstract class PLSRequest
+    {
+        public abstract PLSRequestType RequestType { get; }
+
+        public abstract string GetAsString();
+    }
+}

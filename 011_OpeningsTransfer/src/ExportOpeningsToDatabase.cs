@@ -1,0 +1,94 @@
+using System;
+using System.IO;
+
+using System.Reflection;
+using Autodesk.Revit.UI;
+using Autodesk.Revit.DB;
+using System.Diagnostics;
+using System.Linq;
+using System.Collections.Generic;
+using Autodesk.Revit.Attributes;
+using DalroMex;
+
+namespace OpeningsTransfer
+{
+    //
+    // Provides implementation of ExternalCommand for exporting openings
+    //
+    [Transaction(TransactionMode.Manual)]
+    public class ExportOpeningsToDatabase : IExternalCommand
+    {
+        public Result Execute(ExternalCommandData commandData, ref string message,
+            ElementSet elements)
+        {
+            // Loads the log4net configuration from the XML file next to the add-in on every run of
+            // this command.
+            log4net.Config.XmlConfigurator.Configure(
+                new FileInfo(Path.Combine(Path.GetDirectoryName(
+                    Assembly.GetExecutingAssembly().Location),
+                      "VelvaTro.log4net.xml")));
+
+            UIApplication uiApp = commandData.Application;
+            UIDocument uiDoc = uiApp.ActiveUIDocument;
+            Document dBdata = uiDoc.Document;
+
+            Dictionary<string, double> projectLevels = new Dictionary<string, double>();
+            try
+            {
+                // Returns Cancelled without opening any window when the license check fails.
+                if (!Manager.Instance.IsValidLicense(false))
+                    return Result.Cancelled;
+
+                //Read project levels
+                using (FilteredElementCollector levelCollector = new FilteredElementCollector(dBdata))
+                {
+                    using (ElementClassFilter levelFilter = new ElementClassFilter(typeof(Level)))
+                    {
+                        // Levels are added in order of rising elevation. Two levels with the same
+                        // name make Add throw, which the catch below only traces.
+                        foreach (Level lvl in
+                            levelCollector.WherePasses(levelFilter).Cast<Level>().OrderBy(
+                            e => e.Elevation))
+                        {
+                            projectLevels.Add(lvl.Name, lvl.Elevation);
+                        }
+                    }
+                }
+
+                App.OpeningsList = OpeningsTransferHelper.ReadElementParameters(dBdata);
+                // Any open read window is closed before the write window is shown.
+                if (App.ThisApp.MyOTReadForm != null) App.ThisApp.MyOTReadForm.Close();
+                App.ThisApp.ShowOTWriteForm(commandData.Application, 
+                    App.OpeningsList.Values.ToList(), projectLevels);
+            }
+            catch (Exception ex)
+            {
+                Trace.WriteLine($"[{DateTime.Now}]:{ex.Message}");
+                Trace.Indent();
+                Trace.WriteLine(ex.StackTrace);
+                Trace.Unindent();
+                Trace.Flush();
+            }
+            finally
+            {
+                // The finally block runs even after a failed license check or an exception. It
+                // deletes the "<model name>_Families" folder next to FileName, e.g. for House.rvt
+                // that is ...\House_Families.
+                if (App.ThisApp.FileName != null)
+                {
+                    string tmpD = Path.GetDirectoryName(App.ThisApp.FileName);
+                    string fName = Path.GetFileNameWithoutExtension(dBdata.PathName);
+                    tmpD = Path.Combine(tmpD, fName);
+                    tmpD += "_Families";
+                    if (Directory.Exists(tmpD))
+                    {
+                        Directory.Delete(tmpD, true);
+                    }
+                }
+            }
+
+            // Returns Succeeded even when the body threw; the error only reaches the trace output.
+            return Result.Succeeded;
+        }
+    }
+}

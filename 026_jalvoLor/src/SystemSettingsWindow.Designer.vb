@@ -1,0 +1,61 @@
+Partial Public Class SystemSettingsWindow
+    Inherits System.Windows.Window
+
+    Friend WithEvents grbTabSettingsSystem5 As System.Windows.Controls.TextBlock
+    Friend WithEvents chkSystemShow5 As System.Windows.Controls.CheckBox
+    Friend WithEvents lblFamilyGroupSystem5 As System.Windows.Controls.TextBlock
+    Friend WithEvents cboSystemName5 As System.Windows.Controls.ComboBox
+    Friend WithEvents lblSystemText5 As System.Windows.Controls.TextBlock
+    Friend WithEvents txtSystemText5 As System.Windows.Controls.TextBox
+    Friend WithEvents TabSystem As System.Windows.Controls.TabItem
+    Friend WithEvents cmdSystem1 As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents imgSystem1 As System.Windows.Controls.Image
+    Friend WithEvents lblSystem1 As System.Windows.Controls.TextBlock
+    Friend WithEvents cmdSystem2 As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents imgSystem2 As System.Windows.Controls.Image
+    Friend WithEvents lblSystem2 As System.Windows.Controls.TextBlock
+    Friend WithEvents cmdSystem3 As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents imgSystem3 As System.Windows.Controls.Image
+    Friend WithEvents lblSystem3 As System.Windows.Controls.TextBlock
+    Friend WithEvents cmdSystem4 As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents imgSystem4 As System.Windows.Controls.Image
+    Friend WithEvents lblSystem4 As System.Windows.Controls.TextBlock
+    Friend WithEvents cmdSystem5 As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents imgSystem5 As System.Windows.Controls.Image
+    Friend WithEvents lblSystem5 As System.Windows.Controls.TextBlock
+    Friend WithEvents cmdSGIDSync As System.Windows.Controls.Button
+    Friend WithEvents lblSGIDSync As System.Windows.Controls.TextBlock
+    Friend WithEvents grbTabSystem As System.Windows.Controls.TextBlock
+    Friend WithEvents stkSystem As System.Windows.Controls.StackPanel
+    Friend WithEvents lblSystemSearch As System.Windows.Controls.TextBlock
+    Friend WithEvents cboSystemSearch As System.Windows.Controls.ComboBox
+    Friend WithEvents cmdSystemSearchDel As System.Windows.Controls.Button
+    Friend WithEvents cmdSystemCopy As System.Windows.Controls.Button
+    Friend WithEvents lblSystemCopy As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSystemOffsetGround As System.Windows.Controls.TextBlock
+    Friend WithEvents txtSystemOffsetGround As System.Windows.Controls.TextBox
+    Friend WithEvents lblSystemFrame As System.Windows.Controls.TextBlock
+    Friend WithEvents stkSystemFrame As System.Windows.Controls.StackPanel
+    Friend WithEvents tabSystemOffset As System.Windows.Controls.TabControl
+    Friend WithEvents tabSystemOffset01 As System.Windows.Controls.TabItem
+    Friend WithEvents txtSystemOffset01 As System.Windows.Controls.TextBox
+    Friend WithEvents scrSystemOffset01 As System.Windows.Controls.ScrollViewer
+    Friend WithEvents lblSystemRaster01 As System.Windows.Controls.TextBlock
+    Friend WithEvents txtSystemYRaster01 As System.Windows.Controls.TextBox
+    Friend WithEvents cmdSystemOffset1Copy As System.Windows.Controls.Button
+    Friend WithEvents lblSystemOffset1Copy As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSystemOffset01H As System.Windows.Controls.TextBlock
+    Friend WithEvents cboSystemOffset01H As System.Windows.Controls.ComboBox
+    Friend WithEvents lblSystemOffset01B As System.Windows.Controls.TextBlock
+    Friend WithEvents cboSystemOffset01B As System.Windows.Controls.ComboBox
+    Friend WithEvents gridSystemOffset01 As System.Windows.Controls.Grid
+    Friend WithEvents tabSystemOffset02 As System.Windows.Controls.TabItem
+    Friend WithEvents txtSystemOffset02 As System.Windows.Controls.TextBox
+    Friend WithEvents scrSystemOffset02 As System.Windows.Controls.ScrollViewer
+    Friend WithEvents lblSystemRaster02 As System.Windows.Controls.TextBlock
+    Friend WithEvents txtSystemYRaster02 As System.Windows.Controls.TextBox
+    Friend WithEvents cmdSystemOffset2Copy As System.Windows.Controls.Button
+    Friend WithEvents lblSystemOffset2Copy As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSystemOffset02H As System.Windows.Controls.TextBlock
+
+End Class
