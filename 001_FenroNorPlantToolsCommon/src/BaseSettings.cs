@@ -142,7 +142,7 @@ namespace FenroNor.PlantToolsCommon
 			// An empty name is rejected before any file access.
 			if (string.IsNullOrEmpty(fileName))
 			{
-				throw new ArgumentException(PlantToolsCommon.Resources.PlantToolsCommon.NullOrEmptyParameter, "fileName");
+				throw new ArgumentException(Resources.PlantToolsCommon.NullOrEmptyParameter, "fileName");
 			}
 			try
 			{
@@ -160,17 +160,17 @@ namespace FenroNor.PlantToolsCommon
 			}
 			catch (System.IO.IOException ex)
 			{
-				throw new SettingsException(string.Format(PlantToolsCommon.Resources.PlantToolsCommon.Msg_SetupFileNotFound,
+				throw new SettingsException(string.Format(Resources.PlantToolsCommon.Msg_SetupFileNotFound,
 					fileName), ex);
 			}
 			catch (System.Security.SecurityException ex)
 			{
-				throw new SettingsException(string.Format(PlantToolsCommon.Resources.PlantToolsCommon.Msg_OpenPermissionRequired,
+				throw new SettingsException(string.Format(Resources.PlantToolsCommon.Msg_OpenPermissionRequired,
 					fileName), ex);
 			}
 			catch (System.InvalidOperationException ex)
 			{
-				throw new SettingsException(string.Format(PlantToolsCommon.Resources.PlantToolsCommon.Msg_InvalidSetupFile,
+				throw new SettingsException(string.Format(Resources.PlantToolsCommon.Msg_InvalidSetupFile,
 					fileName), ex);
 			}
 		}
@@ -215,19 +215,19 @@ namespace FenroNor.PlantToolsCommon
 			}
 			catch (System.Security.SecurityException ex)
 			{
-				throw new SettingsException(PlantToolsCommon.Resources.PlantToolsCommon.Msg_SavePermissionRequired, ex);
+				throw new SettingsException(Resources.PlantToolsCommon.Msg_SavePermissionRequired, ex);
 			}
 			catch (System.InvalidOperationException ex)
 			{
-				throw new SettingsException(PlantToolsCommon.Resources.PlantToolsCommon.Msg_ErrorDuringFileSaving, ex);
+				throw new SettingsException(Resources.PlantToolsCommon.Msg_ErrorDuringFileSaving, ex);
 			}
 			catch (System.IO.IOException ex)
 			{
-				throw new SettingsException(PlantToolsCommon.Resources.PlantToolsCommon.Msg_ErrorDuringFileSaving, ex);
+				throw new SettingsException(Resources.PlantToolsCommon.Msg_ErrorDuringFileSaving, ex);
 			}
 			catch (UnauthorizedAccessException ex)
 			{
-				throw new SettingsException(PlantToolsCommon.Resources.PlantToolsCommon.Msg_SavePermissionRequired, ex);
+				throw new SettingsException(Resources.PlantToolsCommon.Msg_SavePermissionRequired, ex);
 			}
 			catch (PathHelperException ex)
 			{

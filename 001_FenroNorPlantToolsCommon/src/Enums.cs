@@ -233,6 +233,10 @@ namespace FenroNor.UIElements
         /// </summary>
         Document,
         /// <summary>
+        /// The name NodeSorter uses for a document node.
+        /// </summary>
+        File = Document,
+        /// <summary>
         /// Explorer node that stands for a folder.
         /// </summary>
         Folder

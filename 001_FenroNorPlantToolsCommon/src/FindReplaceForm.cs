@@ -54,26 +54,26 @@ namespace FenroNor.PlantToolsCommon
 
       public void Localize()
       {
-         Text = PlantToolsCommon.Resources.PlantToolsCommon.FindAndReplaceText;
-         m_findTabPage.Text = PlantToolsCommon.Resources.PlantToolsCommon.FindText;
-         m_findLbl.Text = PlantToolsCommon.Resources.PlantToolsCommon.FindWhatText;
-         m_findOptionsLbl.Text = PlantToolsCommon.Resources.PlantToolsCommon.FindOptionsText;
-         m_matchCaseCheckBox.Text = PlantToolsCommon.Resources.PlantToolsCommon.MatchCaseText;
-         m_usingWildcardsCheckBox.Text = PlantToolsCommon.Resources.PlantToolsCommon.UsingWildcardsText;
-         m_searchAllFieldsCheckBox.Text = PlantToolsCommon.Resources.PlantToolsCommon.SearchAllFieldsText;
-         m_findNextBtn.Text = PlantToolsCommon.Resources.PlantToolsCommon.FindNextText;
-         m_cancelBtn.Text = PlantToolsCommon.Resources.PlantToolsCommon.Cancel;
-         m_replaceTabPage.Text = PlantToolsCommon.Resources.PlantToolsCommon.ReplaceText;
-         m_replaceFindLbl.Text = PlantToolsCommon.Resources.PlantToolsCommon.FindWhatText;
-         m_replaceWithLbl.Text = PlantToolsCommon.Resources.PlantToolsCommon.ReplaceWithText;
-         m_replaceFindOptionsLbl.Text = PlantToolsCommon.Resources.PlantToolsCommon.FindOptionsText;
-         m_replaceMatchCaseCheckBox.Text = PlantToolsCommon.Resources.PlantToolsCommon.MatchCaseText;
-         m_replaceUsingWildcardsCheckBox.Text = PlantToolsCommon.Resources.PlantToolsCommon.UsingWildcardsText;
-         m_replaceSearchAllFieldsCheckBox.Text = PlantToolsCommon.Resources.PlantToolsCommon.SearchAllFieldsText;
-         m_replaceBtn.Text = PlantToolsCommon.Resources.PlantToolsCommon.ReplaceText;
-         m_replaceAllBtn.Text = PlantToolsCommon.Resources.PlantToolsCommon.ReplaceAllText;
-         m_replaceFindNextBtn.Text = PlantToolsCommon.Resources.PlantToolsCommon.FindNextText;
-         m_replaceCancelBtn.Text = PlantToolsCommon.Resources.PlantToolsCommon.Cancel;
+         Text = Resources.PlantToolsCommon.FindAndReplaceText;
+         m_findTabPage.Text = Resources.PlantToolsCommon.FindText;
+         m_findLbl.Text = Resources.PlantToolsCommon.FindWhatText;
+         m_findOptionsLbl.Text = Resources.PlantToolsCommon.FindOptionsText;
+         m_matchCaseCheckBox.Text = Resources.PlantToolsCommon.MatchCaseText;
+         m_usingWildcardsCheckBox.Text = Resources.PlantToolsCommon.UsingWildcardsText;
+         m_searchAllFieldsCheckBox.Text = Resources.PlantToolsCommon.SearchAllFieldsText;
+         m_findNextBtn.Text = Resources.PlantToolsCommon.FindNextText;
+         m_cancelBtn.Text = Resources.PlantToolsCommon.Cancel;
+         m_replaceTabPage.Text = Resources.PlantToolsCommon.ReplaceText;
+         m_replaceFindLbl.Text = Resources.PlantToolsCommon.FindWhatText;
+         m_replaceWithLbl.Text = Resources.PlantToolsCommon.ReplaceWithText;
+         m_replaceFindOptionsLbl.Text = Resources.PlantToolsCommon.FindOptionsText;
+         m_replaceMatchCaseCheckBox.Text = Resources.PlantToolsCommon.MatchCaseText;
+         m_replaceUsingWildcardsCheckBox.Text = Resources.PlantToolsCommon.UsingWildcardsText;
+         m_replaceSearchAllFieldsCheckBox.Text = Resources.PlantToolsCommon.SearchAllFieldsText;
+         m_replaceBtn.Text = Resources.PlantToolsCommon.ReplaceText;
+         m_replaceAllBtn.Text = Resources.PlantToolsCommon.ReplaceAllText;
+         m_replaceFindNextBtn.Text = Resources.PlantToolsCommon.FindNextText;
+         m_replaceCancelBtn.Text = Resources.PlantToolsCommon.Cancel;
       }
    
       /// <summary>
