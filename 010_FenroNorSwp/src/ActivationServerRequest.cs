@@ -11,6 +11,11 @@ namespace FenroNor.Swp
 		protected double? m_customerUtcTimezoneOffset;
 		protected string p_pcName;
 
+		public ActivationServerRequest(RequestCode requestCode)
+		{
+			m_requestCode = requestCode;
+		}
+
 		public RequestCode RequestCode
 		{
 			get { return m_requestCode; }

@@ -56,6 +56,33 @@ namespace FenroNor.Swp
 		
 		#endregion
 		
+		#region Constructors.
+		
+		/// <summary>
+		/// Creates object from the server's string: activation code, then the optional fields.
+		/// </summary>
+		public ActivationServerResponse(string response)
+		{
+			if (string.IsNullOrEmpty(response)) {
+				throw new ArgumentException(Resources.Swp.Msg_NullOrEmptyParameter, "response");
+			}
+			string[] fields = response.Split(Separator);
+			m_activationCode = new ActivationCode(fields[0]);
+			// The expiration date is the one field without a code.
+			for (int i = 1; i < fields.Length; i++) {
+				string f = fields[i];
+				if (f.StartsWith(RentalStartDateCode)) m_rentalStartDate = RentalStartDateFromString(f);
+				else if (f.StartsWith(RentalEndDateCode)) m_rentalEndDate = RentalEndDateFromString(f);
+				else if (f.StartsWith(LowestVersionDescriptionCode)) m_lowestVersionDescription = CodedValue(f, LowestVersionDescriptionCode);
+				else if (f.StartsWith(HighestVersionDescriptionCode)) m_highestVersionDescription = CodedValue(f, HighestVersionDescriptionCode);
+				else if (f.StartsWith(LowestVersionCode)) m_lowestVersion = CodedValue(f, LowestVersionCode);
+				else if (f.StartsWith(HighestVersionCode)) m_highestVersion = CodedValue(f, HighestVersionCode);
+				else if (f.Length > 0) m_expirationDate = DateFromString(f);
+			}
+		}
+		
+		#endregion
+		
 		#region Properties.
 		
 		/// <summary>

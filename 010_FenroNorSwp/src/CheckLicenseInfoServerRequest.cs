@@ -12,6 +12,12 @@ namespace FenroNor.Swp
 		private readonly string m_serialNoProtected;
 		private readonly string m_productProtected;
 
+		public CheckLicenseInfoServerRequest(string serialNumber, string productName)
+		{
+			m_serialNoProtected = serialNumber;
+			m_productProtected = productName;
+		}
+
 		public override RequestType RequestType
 		{
 			get

@@ -28,7 +28,7 @@ namespace FenroNor.Swp
                 lock (m_httpRequestLocker)
                 {
                     if (Canceled)
-                        throw new SwpException(Swp.CheckUpdateCanceled);
+                        throw new SwpException(Resources.Swp.CheckUpdateCanceled);
 
                     m_httpRequest = HttpRequestHelper.PrepareHttpRequest(
                         m_serverURL, serverRequest, m_connSettings);
@@ -47,23 +47,23 @@ namespace FenroNor.Swp
                             var responseContent = responseReader.ReadToEnd();
 
                             if (string.IsNullOrEmpty(responseContent))
-                                throw new SwpException(Swp.CheckUpdateError);
+                                throw new SwpException(Resources.Swp.CheckUpdateError);
 
                             return new CheckUpdateServerResponse(responseContent);
                         }
 
                     case 210:
                     case 213:
-                        throw new SwpException(Swp.Msg_LicenseDisabled);
+                        throw new SwpException(Resources.Swp.Msg_LicenseDisabled);
 
                     case 211:
-                        throw new SwpException(Swp.Msg_InvalidVersion);
+                        throw new SwpException(Resources.Swp.Msg_InvalidVersion);
 
                     default:
                         string errStatusCode = response.StatusCode.ToString();
                         if (!string.IsNullOrEmpty(response.StatusDescription))
                             errStatusCode += " " + response.StatusDescription;
-                        throw new SwpException(String.Format(Swp.CheckUpdateErrorWithDetails, errStatusCode));
+                        throw new SwpException(String.Format(Resources.Swp.CheckUpdateErrorWithDetails, errStatusCode));
                 }
             }
             catch (WebException e)
@@ -71,7 +71,7 @@ namespace FenroNor.Swp
                 log.Error("[CheckUpdateOperation] -  exception", e);
 
                 if (e.Status == WebExceptionStatus.ConnectFailure)
-                    throw new SwpException(Swp.Msg_ServerNotAvailable, e);
+                    throw new SwpException(Resources.Swp.Msg_ServerNotAvailable, e);
 
                 if (e.Response != null)
                 {
@@ -79,11 +79,11 @@ namespace FenroNor.Swp
                     if (httpResponse != null)
                     {
                         if (httpResponse.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
-                            throw new SwpException(Swp.Msg_ProxyAuthenticationRequired, e);
+                            throw new SwpException(Resources.Swp.Msg_ProxyAuthenticationRequired, e);
                     }
                 }
 
-                throw new SwpException(Swp.CheckUpdateError, e);
+                throw new SwpException(Resources.Swp.CheckUpdateError, e);
             }
             catch (SwpException e)
             {
@@ -93,7 +93,7 @@ namespace FenroNor.Swp
             catch (Exception e)
             {
                 log.Error("[CheckUpdateOperation] -  exception", e);
-                throw new SwpException(Swp.CheckUpdateError, e);
+                throw new SwpException(Resources.Swp.CheckUpdateError, e);
             }
             finally
             {

@@ -10,6 +10,13 @@ namespace FenroNor.Swp
         readonly string m_ProductName;
         readonly Version m_CurrentVersion;
 
+        public CheckUpdateServerRequest(string serialNumber, string productName, Version currentVersion)
+        {
+            m_SerialNumber = serialNumber;
+            m_ProductName = productName;
+            m_CurrentVersion = currentVersion;
+        }
+
         public override RequestType RequestType { get { return RequestType.CheckUpdate; } }
 
         public string SerialNumber { get { return m_SerialNumber; } }

@@ -9,6 +9,22 @@ namespace FenroNor.Swp
         private readonly Version m_lastVersionWithLicenseSupport;
         private readonly Version m_lastVersion;
 
+        public CheckUpdateServerResponse(string response)
+        {
+            // status[#last version with license support]#last version
+            string[] fields = response.Split('#');
+            m_responseStatus = (CheckUpdateResponseStatus)int.Parse(fields[0]);
+            if (m_responseStatus == CheckUpdateResponseStatus.NewVersionLicenseSupport)
+            {
+                m_lastVersionWithLicenseSupport = new Version(fields[1]);
+                m_lastVersion = new Version(fields[2]);
+            }
+            else if (m_responseStatus == CheckUpdateResponseStatus.NewVersionNoLicenseSupport)
+            {
+                m_lastVersion = new Version(fields[1]);
+            }
+        }
+
         public CheckUpdateResponseStatus ResponseStatus
         {
             get { return m_responseStatus; }

@@ -17,6 +17,28 @@ namespace FenroNor.Swp
 		
 		#endregion
 		
+		#region Constructors.
+		
+		public ConfirmLicensePLSRequest(string productName, string license)
+		{
+			ProductName = productName;
+			License = license;
+		}
+		
+		/// <summary>
+		/// Server side: reads product-license, split at the first '-'.
+		/// </summary>
+		public ConfirmLicensePLSRequest(string request)
+		{
+			if (string.IsNullOrEmpty(request))
+				throw new System.ArgumentNullException("request");
+			int delimIndex = request.IndexOf(SERIALIZATION_SEPARATOR);
+			ProductName = request.Substring(0, delimIndex);
+			License = request.Substring(delimIndex + 1);
+		}
+		
+		#endregion
+		
 		#region Properies.
 
 		public override PLSRequestType RequestType

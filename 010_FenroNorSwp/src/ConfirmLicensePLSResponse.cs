@@ -4,6 +4,12 @@ namespace FenroNor.Swp
 {
     public class ConfirmLicensePLSResponse : PLSResponse
     {
+        public ConfirmLicensePLSResponse(string license, string masterNetworkLicense)
+        {
+            License = license;
+            MasterNetworkLicense = masterNetworkLicense;
+        }
+
         public string MasterNetworkLicense { get; private set; }
         public string License { get; private set; }
 

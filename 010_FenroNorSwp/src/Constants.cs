@@ -3,7 +3,7 @@ using Microsoft.Win32;
 
 namespace FenroNor.Swp
 {
-    internal static class Constants
+    internal static class SymmetricKeys
     {
         /// <summary>
         /// Gets the initialization vector for the registry encryption.

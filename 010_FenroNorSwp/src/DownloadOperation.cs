@@ -42,7 +42,7 @@ namespace FenroNor.Swp
                 lock (m_httpRequestLocker)
                 {
                     if (Canceled)
-                        throw new SwpException(Swp.DownloadCanceled);
+                        throw new SwpException(Resources.Swp.DownloadCanceled);
 
                     m_httpRequest = HttpRequestHelper.PrepareHttpRequest(
                         m_serverURL, serverRequest, m_connSettings);
@@ -67,13 +67,13 @@ namespace FenroNor.Swp
 
                             case 210:
                             case 213:
-                                throw new SwpException(Swp.Msg_LicenseDisabled);
+                                throw new SwpException(Resources.Swp.Msg_LicenseDisabled);
 
                             case 211:
-                                throw new SwpException(Swp.Msg_InvalidVersion);
+                                throw new SwpException(Resources.Swp.Msg_InvalidVersion);
 
                             default:
-                                throw new SwpException(String.Format(Swp.DownloadErrorCode, response.StatusCode));
+                                throw new SwpException(String.Format(Resources.Swp.DownloadErrorCode, response.StatusCode));
                         }
                     }
                 }
@@ -95,19 +95,19 @@ namespace FenroNor.Swp
                                     downloadURL = responseReader.ReadToEnd();
                                     
                                     if (string.IsNullOrEmpty(downloadURL))
-                                        throw new SwpException(Swp.DownloadError);
+                                        throw new SwpException(Resources.Swp.DownloadError);
                                 }
                                 break;
 
                             case 210:
                             case 213:
-                                throw new SwpException(Swp.Msg_InvalidSerialNumber);
+                                throw new SwpException(Resources.Swp.Msg_InvalidSerialNumber);
 
                             case 211:
-                                throw new SwpException(Swp.Msg_InvalidVersion);
+                                throw new SwpException(Resources.Swp.Msg_InvalidVersion);
 
                             default:
-                                throw new SwpException(String.Format(Swp.DownloadErrorCode, response.StatusCode));
+                                throw new SwpException(String.Format(Resources.Swp.DownloadErrorCode, response.StatusCode));
                         }
 
                         response.Close();
@@ -116,7 +116,7 @@ namespace FenroNor.Swp
                         lock (m_httpRequestLocker)
                         {
                             if (Canceled)
-                                throw new SwpException(Swp.DownloadCanceled);
+                                throw new SwpException(Resources.Swp.DownloadCanceled);
 
                             m_httpRequest = HttpRequestHelper.PrepareHttpRequest(
                                 downloadURL, null, m_connSettings);
@@ -133,7 +133,7 @@ namespace FenroNor.Swp
                                 return new DownloadServerResponse(destinationFile);
 
                             default:
-                                throw new SwpException(String.Format(Swp.DownloadErrorCode, response.StatusCode));
+                                throw new SwpException(String.Format(Resources.Swp.DownloadErrorCode, response.StatusCode));
                         }
                     }
                     finally
@@ -154,7 +154,7 @@ namespace FenroNor.Swp
                 log.Error("[DownloadOperation] - web exception", e);
 
                 if (e.Status == WebExceptionStatus.ConnectFailure)
-                    throw new SwpException(Swp.Msg_ServerNotAvailable, e);
+                    throw new SwpException(Resources.Swp.Msg_ServerNotAvailable, e);
 
                 if (e.Response != null)
                 {
@@ -162,11 +162,11 @@ namespace FenroNor.Swp
                     if (httpResponse != null)
                     {
                         if (httpResponse.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
-                            throw new SwpException(Swp.Msg_ProxyAuthenticationRequired, e);
+                            throw new SwpException(Resources.Swp.Msg_ProxyAuthenticationRequired, e);
                     }
                 }
 
-                throw new SwpException(Swp.DownloadError, e);
+                throw new SwpException(Resources.Swp.DownloadError, e);
             }
             catch (SwpException e)
             {
@@ -176,7 +176,7 @@ namespace FenroNor.Swp
             catch (Exception e)
             {
                 log.Error("[DownloadOperation] -  exception", e);
-                throw new SwpException(Swp.DownloadError, e);
+                throw new SwpException(Resources.Swp.DownloadError, e);
             }
             finally
             {
@@ -267,7 +267,7 @@ namespace FenroNor.Swp
                     }
 
                     log.Error("[HandleBinaryStreamHttpResponse] - receivedBytes != length");
-                    throw new SwpException(Swp.DownloadError);
+                    throw new SwpException(Resources.Swp.DownloadError);
                 }
             }
         }

@@ -15,7 +15,16 @@ namespace FenroNor.Swp
         /// <summary>
         /// The same payload is sent for both request types; only the RequestType differs.
         /// </summary>
-        public override RequestType RequestType { get { return m_RequestUrl ? RequestType.UrlDownload : RequestType.Download; } }
+        public DownloadServerRequest(string serialNumber, string productName, Version currentVersion, Version updateVersion, bool requestUrl)
+        {
+            m_SerialNumber = serialNumber;
+            m_ProductName = productName;
+            m_CurrentVersion = currentVersion;
+            m_UpdateVersion = updateVersion;
+            m_RequestUrl = requestUrl;
+        }
+
+        public override RequestType RequestType { get { return m_RequestUrl ? RequestType.DownloadURL : RequestType.Download; } }
 
         public string SerialNumber { get { return m_SerialNumber; } }
         public string ProductName { get { return m_ProductName; } }

@@ -6,6 +6,11 @@ namespace FenroNor.Swp
     {
         private readonly string m_fileName;
 
+        public DownloadServerResponse(string fileName)
+        {
+            m_fileName = fileName;
+        }
+
         public string FileName
         {
             get { return m_fileName; }

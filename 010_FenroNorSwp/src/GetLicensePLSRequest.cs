@@ -5,6 +5,18 @@ namespace FenroNor.Swp
 	/// </summary>
 	public class GetLicensePLSRequest : PLSRequest
 	{
+		#region Constructors.
+		
+		/// <summary>
+		/// Client and server side alike: the request is the product name.
+		/// </summary>
+		public GetLicensePLSRequest(string productName)
+		{
+			ProductName = productName;
+		}
+		
+		#endregion
+		
 		#region Properties.
 		
 		public override PLSRequestType RequestType

@@ -7,6 +7,24 @@ namespace FenroNor.Swp
 	/// </summary>
 	public class GetLicensePLSResponse : PLSResponse
 	{
+		public GetLicensePLSResponse(string license, string masterNetworkLicense)
+		{
+			License = license;
+			MasterNetworkLicense = masterNetworkLicense;
+		}
+		
+		/// <summary>
+		/// Reads license|master license.
+		/// </summary>
+		public GetLicensePLSResponse(string response)
+		{
+			if (string.IsNullOrEmpty(response))
+				throw new System.ArgumentNullException("response");
+			string[] fields = response.Split(Separator);
+			License = fields[0];
+			MasterNetworkLicense = fields.Length > 1 ? fields[1] : null;
+		}
+		
 		public string MasterNetworkLicense { get; private set;}
 		
 		public string License { get; private set;}

@@ -25,6 +25,51 @@ namespace FenroNor.Swp
         MasterNwLicenseStatus m_MasterNetworkLiceseStatus;
         List<NetworkLicenseProductInfo> m_ProductsLicensesInfo;
 
+        public GetProductsLicensesStatusPLSResponse(PLSRequestVersion clientVersion, string masterNetworkLicense,
+            MasterNwLicenseStatus status, List<NetworkLicenseProductInfo> productsLicensesInfo)
+        {
+            m_PLSClientVersion = clientVersion;
+            m_MasterNetworkLicese = masterNetworkLicense;
+            m_MasterNetworkLiceseStatus = status;
+            m_ProductsLicensesInfo = productsLicensesInfo;
+        }
+
+        /// <summary>
+        /// Reads what GetAsString writes; records of either borrowed-licence layout are read.
+        /// </summary>
+        public GetProductsLicensesStatusPLSResponse(string response)
+        {
+            m_PLSClientVersion = PLSRequestVersion.CurrentVersion;
+            string[] parts = response.Split(Separator);
+            m_MasterNetworkLicese = parts[0];
+            m_MasterNetworkLiceseStatus = (MasterNwLicenseStatus)int.Parse(parts[1]);
+            m_ProductsLicensesInfo = new List<NetworkLicenseProductInfo>();
+            if (parts.Length < 3 || parts[2].Length == 0)
+                return;
+
+            foreach (string record in parts[2].Split(';'))
+            {
+                string[] fields = record.Split(',');
+                var subsets = new List<LicenseSubset>();
+                var acquired = new List<AcquiredLicense>();
+                var borrowed = new List<BorrowedLicense>();
+                for (int i = 4; i < fields.Length; i++)
+                {
+                    LicenseSubset subset = HalfXStr2LicenseSubset(fields[i]);
+                    AcquiredLicense acqLic = subset == null ? HalfXStr2AcqLic(fields[i]) : null;
+                    BorrowedLicense borLic = subset == null && acqLic == null ? HalfXStr2BorLic(fields[i]) : null;
+                    if (subset != null) subsets.Add(subset);
+                    if (acqLic != null) acquired.Add(acqLic);
+                    if (borLic != null) borrowed.Add(borLic);
+                }
+
+                // Counts are written as total, borrowed, acquired; the constructor takes acquired before borrowed.
+                var info = new NetworkLicenseProductInfo(fields[0], int.Parse(fields[1]), int.Parse(fields[3]), int.Parse(fields[2]), subsets, borrowed);
+                info.AcquiredLicenses.AddRange(acquired);
+                m_ProductsLicensesInfo.Add(info);
+            }
+        }
+
         public string MasterNetworkLicese {
             get { return m_MasterNetworkLicese; }
             private set { m_MasterNetworkLicese = value; }

@@ -99,19 +99,26 @@ namespace FenroNor.Swp
         /// <returns>The unique hardware(vendor) id or null if retrieving fails.</returns>
         private static string GetHardwareVendorId()
         {
-            SelectQuery query = new SelectQuery(WMI_CLASS_DISK_DRIVE);
-            using (ManagementObjectSearcher searcher = new ManagementObjectSearcher(query))
+            try
             {
-                ManagementObjectCollection queryCollection = searcher.Get();
-                ManagementObjectCollection.ManagementObjectEnumerator enumerator = queryCollection.GetEnumerator();
-                if (enumerator.MoveNext())
+                SelectQuery query = new SelectQuery(WMI_CLASS_DISK_DRIVE);
+                using (ManagementObjectSearcher searcher = new ManagementObjectSearcher(query))
                 {
-                    object data = enumerator.Current.GetPropertyValue(PROPERTY_NAME_PNP_DEVICE_ID);
-                    if (data != null)
+                    ManagementObjectCollection queryCollection = searcher.Get();
+                    ManagementObjectCollection.ManagementObjectEnumerator enumerator = queryCollection.GetEnumerator();
+                    if (enumerator.MoveNext())
                     {
-                        return GetProductIdFromPnpDeviceId(data.ToString());
+                        object data = enumerator.Current.GetPropertyValue(PROPERTY_NAME_PNP_DEVICE_ID);
+                        if (data != null)
+                        {
+                            return GetProductIdFromPnpDeviceId(data.ToString());
+                        }
                     }
                 }
+            }
+            catch (Exception)
+            {
+                return null;
             }
             return null;
         }

@@ -39,10 +39,10 @@ namespace FenroNor.Swp
             }
             
             // check the proxy settings                    
-            if ((connSettings != null) && (connSettings.ProxySettingsType != ProxySettingsType.NoProxy))
+            if ((connSettings != null) && (connSettings.ProxySettingsType != ProxySettingsType.None))
             {
                 var webProxy = httpRequest.Proxy; // the default proxy
-                if (connSettings.ProxySettingsType == ProxySettingsType.CustomProxy)
+                if (connSettings.ProxySettingsType == ProxySettingsType.Custom)
                 {
                     // create a custom proxy
                     webProxy = new WebProxy(connSettings.ProxyServerName, connSettings.ProxyServerPort);

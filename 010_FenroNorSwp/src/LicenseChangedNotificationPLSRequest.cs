@@ -1,4 +1,3 @@
-using FenroNor.Types;
 
 namespace FenroNor.Swp
 {

@@ -515,6 +515,19 @@ namespace FenroNor.Swp
 
         public event EventHandler NetworkLicenseLost;
 
+        public LicenseManager()
+        {
+        }
+
+        /// <summary>
+        /// Creates and initializes the license (see <see cref="Init"/>).
+        /// </summary>
+        public LicenseManager(string serverUrl, string productName, string productVersion, string licenseFile,
+                              IConnectionSettings connectionSettings, string hklmRegistryKeyPath = null)
+        {
+            Init(serverUrl, productName, productVersion, licenseFile, connectionSettings, hklmRegistryKeyPath);
+        }
+
         public void Dispose()
         {
             ReleaseNetworkLicenseInternal();
@@ -655,12 +668,9 @@ namespace FenroNor.Swp
                             if (!silent)
                                 Cursor.Current = Cursors.Default;
                         }
-
-                        if (!silent)
-                            ShowActivationForm();
                     }
 
-                    if (!IsUsingBorrowedLicense)
+                    if (!IsUsingBorrowedLicense && !IsNetworkLicenseAcquired)
                     {
                         if (!silent)
                             ShowActivationForm();
@@ -971,7 +981,7 @@ namespace FenroNor.Swp
                                 throw new SwpException(Resources.Swp.Msg_NoMasterNwLicense);
                             case 241:
                                 throw new SwpException(Resources.Swp.Msg_ProductHasNoLicensesToBorrow);
-                            case 243:
+                            case 242:
                                 throw new SwpException(string.Format(Resources.Swp.Msg_ProductVersionNotLicensed, productVersion));
                             default:
                                 throw new SwpException(string.Format(Resources.Swp.Msg_FailedToBorrowLicenseWithDetails, httpResponse.StatusCode));
@@ -1794,6 +1804,14 @@ namespace FenroNor.Swp
             {
                 bool ret = license != null && license.BorrowedLicense != null && supportedVersion;
                 return ret;
+            }
+        }
+
+        internal string HighestSupportedVersion
+        {
+            get
+            {
+                return IsUsingBorrowedLicense ? license.BorrowedLicense.HighestVersion : license.HighestVersion;
             }
         }
 

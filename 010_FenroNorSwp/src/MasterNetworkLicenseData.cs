@@ -134,7 +134,7 @@ namespace FenroNor.Swp
             try
             {
                 // encrypt and serialize this license information into the specified file
-                CryptoHelper.SymEncrypt(fileName, this, Constants.FileSymKey, Constants.FileSymIV);
+                CryptoHelper.SymEncrypt(fileName, this, SymmetricKeys.FileSymKey, SymmetricKeys.FileSymIV);
 
                 var sid = new SecurityIdentifier(WellKnownSidType.WorldSid, null);
                 var fSecurity = new FileSecurity();
@@ -158,7 +158,7 @@ namespace FenroNor.Swp
             {
                 // decrypt, check signature and deserialize the license information from the given file
                 var license = (MasterNetworkLicenseData) CryptoHelper.SymDecrypt(fileName, typeof(MasterNetworkLicenseData),
-                    Constants.FileSymKey, Constants.FileSymIV);
+                    SymmetricKeys.FileSymKey, SymmetricKeys.FileSymIV);
 
                 if ((license.ObsoleteLicensedProducts != null) && (license.ObsoleteLicensedProducts.Count > 0))
                 {

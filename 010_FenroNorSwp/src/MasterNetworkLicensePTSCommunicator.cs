@@ -85,7 +85,7 @@ namespace FenroNor.Swp
 			try
 			{
 				packagedData = (MasterNetworkLicenseData)CryptoHelper.SymDecrypt(importPath, typeof(MasterNetworkLicenseData),
-					FenroNor.Swp.License.ExportImportSymKey, FenroNor.Swp.License.ExportImportSymIV);
+					SymmetricKeys.ExportImportSymKey, SymmetricKeys.ExportImportSymIV);
 			}
 			catch (Exception e)
 			{
@@ -95,7 +95,7 @@ namespace FenroNor.Swp
 
 			if (!LicensePattern.IsValidSerialNumberFormat(packagedData.SerialNumber))
 			{
-				throw new Exception(Swp.Resources.Swp.Msg_InvalidSerialNumber);
+				throw new Exception(Resources.Swp.Msg_InvalidSerialNumber);
 			}
 
 			try
@@ -135,7 +135,7 @@ namespace FenroNor.Swp
 							catch (Exception e)
 							{
 								Logger.Warn("[ImportAndActivate] - exception when creating server response", e);
-								throw new SwpException(Swp.Resources.Swp.Msg_FailedToImportLicense, e);
+								throw new SwpException(Resources.Swp.Msg_FailedToImportLicense, e);
 							}
                             
 							m_licenseData.ActivationCode = serverResponse.ActivationCode.GetAsString();
@@ -154,10 +154,10 @@ namespace FenroNor.Swp
 							break;                            
 						case 210:
 						case 213:
-							throw new SwpException(Swp.Resources.Swp.Msg_InvalidSerialNumber);
+							throw new SwpException(Resources.Swp.Msg_InvalidSerialNumber);
 						case 214:
 						case 215:
-							throw new SwpException(Swp.Resources.Swp.Msg_LicenseActivatedForAnotherHwd);
+							throw new SwpException(Resources.Swp.Msg_LicenseActivatedForAnotherHwd);
 						default:
 							var message = string.IsNullOrEmpty(response.StatusDescription) ? response.StatusCode.ToString() : string.Format("{0}:{1}", response.StatusCode, response.StatusDescription);
 							throw new SwpException(message);
@@ -170,7 +170,7 @@ namespace FenroNor.Swp
 
 				if (e.Status == WebExceptionStatus.ConnectFailure)
 				{
-					throw new SwpException(Swp.Resources.Swp.Msg_ServerNotAvailable, e);
+					throw new SwpException(Resources.Swp.Msg_ServerNotAvailable, e);
 				}
 
 				if(e.Response != null)
@@ -181,12 +181,12 @@ namespace FenroNor.Swp
 					{
 						if(resp.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
 						{
-							throw new SwpException(Swp.Resources.Swp.Msg_ProxyAuthenticationRequired, e);
+							throw new SwpException(Resources.Swp.Msg_ProxyAuthenticationRequired, e);
 						}
 					}	
 				}
 				
-				throw new SwpException(Swp.Resources.Swp.Msg_FailedToImportLicense, e);
+				throw new SwpException(Resources.Swp.Msg_FailedToImportLicense, e);
 			}
 			catch (SwpException e)
 			{
@@ -196,7 +196,7 @@ namespace FenroNor.Swp
 			catch (Exception e)
 			{
 				Logger.Error("[ImportAndActivate] - exception", e);
-				throw new SwpException(Swp.Resources.Swp.Msg_FailedToImportLicense, e);
+				throw new SwpException(Resources.Swp.Msg_FailedToImportLicense, e);
 			}
 		}
 
@@ -209,13 +209,13 @@ namespace FenroNor.Swp
 
 			if (m_licenseData.BorrowedLicenses != null && m_licenseData.BorrowedLicenses.Count > 0)
 			{
-				throw new Exception(Swp.Resources.Swp.Msg_ExportWithBorrowedLicensesNotAllowed);
+				throw new Exception(Resources.Swp.Msg_ExportWithBorrowedLicensesNotAllowed);
 			}
 
 			try
 			{
-				CryptoHelper.SymEncrypt(exportFile, m_licenseData, FenroNor.Swp.License.ExportImportSymKey,
-					FenroNor.Swp.License.ExportImportSymIV);
+				CryptoHelper.SymEncrypt(exportFile, m_licenseData, SymmetricKeys.ExportImportSymKey,
+					SymmetricKeys.ExportImportSymIV);
 
 				m_licenseData.Status = MasterNwLicenseStatus.Swapped;
 				m_licenseData.Products = new List<ProductData>();
@@ -225,7 +225,7 @@ namespace FenroNor.Swp
 			catch (Exception e)
 			{
 				Logger.Error("[Export] - exception", e);				
-				throw new SwpException(Swp.Resources.Swp.Msg_FailedToExportLicense, e);
+				throw new SwpException(Resources.Swp.Msg_FailedToExportLicense, e);
 			}
 		}
 
@@ -233,13 +233,13 @@ namespace FenroNor.Swp
 		{
 			if (!LicensePattern.IsValidSerialNumberFormat(serialNumber))
 			{
-				throw new SwpException(Swp.Resources.Swp.Msg_InvalidSerialNumber);
+				throw new SwpException(Resources.Swp.Msg_InvalidSerialNumber);
 			}
 
 			if (m_licenseData.Status == MasterNwLicenseStatus.Swapped &&
 				m_licenseData.SerialNumber == serialNumber)
 			{
-				throw new SwpException(Swp.Resources.Swp.Msg_SNAlreadyExported);
+				throw new SwpException(Resources.Swp.Msg_SNAlreadyExported);
 			}
 
 			try
@@ -279,7 +279,7 @@ namespace FenroNor.Swp
 							catch (Exception e)
 							{
 								Logger.Error("[Activate] - invalid server response", e);
-								throw new SwpException(Swp.Resources.Swp.Msg_ActivationProblem, e);
+								throw new SwpException(Resources.Swp.Msg_ActivationProblem, e);
 							}
                             
 							m_licenseData.SerialNumber = serverRequest.RequestCode.SerialNumber;
@@ -298,10 +298,10 @@ namespace FenroNor.Swp
 							break;                            
 						case 210:
 						case 213:
-							throw new SwpException(Swp.Resources.Swp.Msg_InvalidSerialNumber);
+							throw new SwpException(Resources.Swp.Msg_InvalidSerialNumber);
 						case 214:
 						case 215:
-							throw new SwpException(Swp.Resources.Swp.Msg_LicenseActivatedForAnotherHwd);
+							throw new SwpException(Resources.Swp.Msg_LicenseActivatedForAnotherHwd);
 						default:
 							var message = string.IsNullOrEmpty(response.StatusDescription) ? response.StatusCode.ToString() : string.Format("{0}:{1}", response.StatusCode, response.StatusDescription);
 							throw new SwpException(message);
@@ -314,7 +314,7 @@ namespace FenroNor.Swp
 
 				if (e.Status == WebExceptionStatus.ConnectFailure)
 				{
-					throw new SwpException(Swp.Resources.Swp.Msg_ServerNotAvailable, e);
+					throw new SwpException(Resources.Swp.Msg_ServerNotAvailable, e);
 				}
 
 				if (e.Response != null)
@@ -325,12 +325,12 @@ namespace FenroNor.Swp
 					{
 						if (resp.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
 						{
-							throw new SwpException(Swp.Resources.Swp.Msg_ProxyAuthenticationRequired, e);
+							throw new SwpException(Resources.Swp.Msg_ProxyAuthenticationRequired, e);
 						}
 					}
 				}
 				
-				throw new SwpException(Swp.Resources.Swp.Msg_ActivationProblem, e);
+				throw new SwpException(Resources.Swp.Msg_ActivationProblem, e);
 			}
 			catch (SwpException e)
 			{
@@ -340,7 +340,7 @@ namespace FenroNor.Swp
 			catch (Exception e)
 			{
 				Logger.Error("[Activate] - exception", e);
-				throw new SwpException(Swp.Resources.Swp.Msg_ActivationProblem, e);
+				throw new SwpException(Resources.Swp.Msg_ActivationProblem, e);
 			}
 		}
 
@@ -388,7 +388,7 @@ namespace FenroNor.Swp
 							catch (Exception e)
 							{
 								Logger.Error("[LicenseCheck] - invalid server response", e);
-								throw new SwpException(Swp.Resources.Swp.Msg_LicenseUpdateProblem, e);
+								throw new SwpException(Resources.Swp.Msg_LicenseUpdateProblem, e);
 							}
 	                        
 							m_licenseData.Products.Clear();
@@ -405,11 +405,11 @@ namespace FenroNor.Swp
 						case 213:
 							m_licenseData.Products.Clear();
 							m_licenseData.Status = MasterNwLicenseStatus.Disabled;
-							throw new SwpException(Swp.Resources.Swp.Msg_InvalidSerialNumber);
+							throw new SwpException(Resources.Swp.Msg_InvalidSerialNumber);
 						case 214:
-							throw new SwpException(Swp.Resources.Swp.Msg_LicenseCheckInvalidHwdId);
+							throw new SwpException(Resources.Swp.Msg_LicenseCheckInvalidHwdId);
 						case 217:
-							throw new SwpException(Swp.Resources.Swp.Msg_NwLicenseNotActivated);
+							throw new SwpException(Resources.Swp.Msg_NwLicenseNotActivated);
 						default:
 							var message = string.IsNullOrEmpty(response.StatusDescription) ? response.StatusCode.ToString() : string.Format("{0}:{1}", response.StatusCode, response.StatusDescription);
 							throw new SwpException(message);
@@ -422,7 +422,7 @@ namespace FenroNor.Swp
 
 				if (e.Status == WebExceptionStatus.ConnectFailure)
 				{
-					throw new SwpException(Swp.Resources.Swp.Msg_ServerNotAvailable, e);
+					throw new SwpException(Resources.Swp.Msg_ServerNotAvailable, e);
 				}
 
 				if (e.Response != null)
@@ -433,12 +433,12 @@ namespace FenroNor.Swp
 					{
 						if (resp.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
 						{
-							throw new SwpException(Swp.Resources.Swp.Msg_ProxyAuthenticationRequired, e);
+							throw new SwpException(Resources.Swp.Msg_ProxyAuthenticationRequired, e);
 						}
 					}
 				}
 
-				throw new SwpException(Swp.Resources.Swp.Msg_LicenseUpdateProblem, e);
+				throw new SwpException(Resources.Swp.Msg_LicenseUpdateProblem, e);
 			}
 			catch (SwpException e)
 			{
@@ -448,7 +448,7 @@ namespace FenroNor.Swp
 			catch (Exception e)
 			{
 				Logger.Error("[LicenseCheck] - exception", e);
-				throw new SwpException(Swp.Resources.Swp.Msg_LicenseUpdateProblem, e);
+				throw new SwpException(Resources.Swp.Msg_LicenseUpdateProblem, e);
 			}
 		}
 

@@ -11,6 +11,19 @@ namespace FenroNor.Swp
 		protected ActivationCode m_activationCode;
 		protected readonly List<ProductData> m_licensedProducts;
 
+		public NetworkActivationServerResponse(string response)
+		{
+			if (string.IsNullOrEmpty(response))
+				throw new ArgumentException(Resources.Swp.Msg_NullOrEmptyParameter, "response");
+
+			// activation code#product,count[,coded fields]#...
+			string[] fields = response.Split('#');
+			m_activationCode = new ActivationCode(fields[0]);
+			m_licensedProducts = new List<ProductData>();
+			for (int i = 1; i < fields.Length; i++)
+				m_licensedProducts.Add(ProductDataFromString(fields[i]));
+		}
+
 		public ActivationCode ActivationCode
 		{
 			get { return m_activationCode; }

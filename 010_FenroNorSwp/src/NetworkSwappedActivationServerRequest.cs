@@ -4,6 +4,11 @@ namespace FenroNor.Swp
 {
 	public class NetworkSwappedActivationServerRequest : SwappedActivationServerRequest
 	{
+		public NetworkSwappedActivationServerRequest(RequestCode requestCode, RequestCode oldRequestCode, ActivationCode oldActivationCode)
+			: base(requestCode, oldRequestCode, oldActivationCode)
+		{
+		}
+
 		public override RequestType RequestType
 		{
 			get { return RequestType.NetworkSwappedActivation; }

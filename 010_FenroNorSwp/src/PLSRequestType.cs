@@ -69,6 +69,11 @@ namespace FenroNor.Swp
     /// <summary>
     /// Current request version
     /// </summary>
-    CurrentVersion = PLSRequestVersion.V2
+    CurrentVersion = PLSRequestVersion.V2,
+
+    /// <summary>
+    /// Request version 1.0, the default of a request without version header (name used by the license server)
+    /// </summary>
+    Request_1_0 = PLSRequestVersion.V1
   }
 }

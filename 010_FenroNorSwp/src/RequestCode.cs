@@ -27,17 +27,17 @@ namespace FenroNor.Swp
 		{
 			if (string.IsNullOrEmpty(serialNumber))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_NullOrEmptyParameter, "serialNumber");
+				throw new ArgumentException(Resources.Swp.Msg_NullOrEmptyParameter, "serialNumber");
 			}
 
 			if (string.IsNullOrEmpty(productName))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_NullOrEmptyParameter, "productName");
+				throw new ArgumentException(Resources.Swp.Msg_NullOrEmptyParameter, "productName");
 			}
 
 			if (string.IsNullOrEmpty(productVersion))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_NullOrEmptyParameter, "productVersion");
+				throw new ArgumentException(Resources.Swp.Msg_NullOrEmptyParameter, "productVersion");
 			}
 
 			m_serialNumber = serialNumber;
@@ -50,7 +50,7 @@ namespace FenroNor.Swp
 		{
 			if (string.IsNullOrEmpty(str))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_NullOrEmptyParameter, "str");
+				throw new ArgumentException(Resources.Swp.Msg_NullOrEmptyParameter, "str");
 			}
 
 			string[] words = str.Split(DELIMITER);
@@ -58,33 +58,33 @@ namespace FenroNor.Swp
 			// number of substrings must match
 			if (words.Length != 4)
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_InvalidArgument, "str");
+				throw new ArgumentException(Resources.Swp.Msg_InvalidArgument, "str");
 			}
 
 			if (string.IsNullOrEmpty(words[0]))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_InvalidArgument, "str");
+				throw new ArgumentException(Resources.Swp.Msg_InvalidArgument, "str");
 			}
 
 			m_serialNumber = words[0];
 
 			if (string.IsNullOrEmpty(words[1]))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_InvalidArgument, "str");
+				throw new ArgumentException(Resources.Swp.Msg_InvalidArgument, "str");
 			}
 
 			m_productName = words[1];
 
 			if (string.IsNullOrEmpty(words[2]))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_InvalidArgument, "str");
+				throw new ArgumentException(Resources.Swp.Msg_InvalidArgument, "str");
 			}
 
 			m_productVersion = words[2];
 
 			if (string.IsNullOrEmpty(words[3]))
 			{
-				throw new ArgumentException(Swp.Resources.Swp.Msg_InvalidArgument, "str");
+				throw new ArgumentException(Resources.Swp.Msg_InvalidArgument, "str");
 			}
 
 			m_hardwareId = words[3];

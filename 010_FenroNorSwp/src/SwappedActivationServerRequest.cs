@@ -24,6 +24,17 @@ namespace FenroNor.Swp
 		
 		#endregion
 		
+		#region Constructors.
+		
+		public SwappedActivationServerRequest(RequestCode requestCode, RequestCode oldRequestCode, ActivationCode oldActivationCode)
+			: base(requestCode)
+		{
+			m_oldRequestCode = oldRequestCode;
+			m_oldActivationCode = oldActivationCode;
+		}
+		
+		#endregion
+		
 		#region Properties.
 		
 		/// <summary>

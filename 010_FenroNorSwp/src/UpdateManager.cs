@@ -74,6 +74,21 @@ namespace FenroNor.Swp
 
     #endregion
 
+    #region Constructors
+
+    /// <summary>
+    /// Creates the manager for one product of the auto-update service at serverUrl.
+    /// </summary>
+    public UpdateManager(string serverUrl, string productName, Version productVersion, bool isPluginUpdater = false)
+    {
+      _serverUrl = serverUrl;
+      _productName = productName;
+      _productVersion = productVersion;
+      _isPluginUpdater = isPluginUpdater;
+    }
+
+    #endregion
+
     #region Properties
 
     /// <summary>

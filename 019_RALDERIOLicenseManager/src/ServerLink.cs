@@ -569,7 +569,7 @@ namespace RALDERIO.LicenseManager
         /// <summary>
         /// Renews on a background thread so the timer thread is not held by a slow vendor call.
         /// Skipped when the service is unreachable or no license file exists; a renewal is
-        /// attempted only when the file's status is Ok.
+        /// attempted only when the file's status is Activated.
         /// </summary>
         private void AutomaticLicenseCheck(ConnectionSettings connectionSettings)
         {
@@ -601,7 +601,7 @@ namespace RALDERIO.LicenseManager
 
                         // Runs outside the lock so polls continue while the vendor call is
                         // pending.
-                        if (communicator.Status == MasterNwLicenseStatus.Ok)
+                        if (communicator.Status == MasterNwLicenseStatus.Activated)
                         {
                             communicator.LicenseCheck();
                         }

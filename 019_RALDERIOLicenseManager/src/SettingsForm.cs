@@ -3,6 +3,7 @@ using System.Windows.Forms;
 using FenroNor.PlantToolsCommon;
 using FenroNor.PlantToolsCommon.Resources;
 using RALDERIO.LicenseManager.Resources;
+using PlantToolsCommon = FenroNor.PlantToolsCommon.Resources.PlantToolsCommon;
 
 namespace RALDERIO.LicenseManager
 {
@@ -46,15 +47,15 @@ namespace RALDERIO.LicenseManager
         {
             // Any state other than German checked maps to English, including neither button
             // checked.
-            return (m_germanRadioBtn.Checked == true) ? FenroNor.PlantToolsCommon.Language.DE : FenroNor.PlantToolsCommon.Language.EN;
+            return (m_germanRadioBtn.Checked == true) ? FenroNor.PlantToolsCommon.Language.German : FenroNor.PlantToolsCommon.Language.English;
         }
 
         private void OnLoad(object sender, EventArgs e)
         {
-            // If the stored language is neither EN nor DE, both buttons stay unchecked and OK then
+            // If the stored language is neither English nor German, both buttons stay unchecked and OK then
             // picks English.
-            m_englishRadioBtn.Checked = (m_settings.Language == FenroNor.PlantToolsCommon.Language.EN);
-            m_germanRadioBtn.Checked = (m_settings.Language == FenroNor.PlantToolsCommon.Language.DE);
+            m_englishRadioBtn.Checked = (m_settings.Language == FenroNor.PlantToolsCommon.Language.English);
+            m_germanRadioBtn.Checked = (m_settings.Language == FenroNor.PlantToolsCommon.Language.German);
             m_serverAddressTxtBox.Text = m_settings.ServerAddress;
             m_automaticUpdateChkBox.Checked = m_settings.AutomaticUpdateCheck;
         }

@@ -193,7 +193,7 @@ namespace RALDERIO.LicenseServer
                 }
 
                 LicenseAvailability availability = GetLicense(clientEndPoint, applicationName, version, userName, machineName, out response);
-                if (availability == LicenseAvailability.Ok)
+                if (availability == LicenseAvailability.Available)
                 {
                     Log.Debug("[ConfirmLicense] - new license generated");
                     return LicenseAvailability.NewAvailable;
@@ -220,7 +220,7 @@ namespace RALDERIO.LicenseServer
 
                 ClientLicense client;
                 LicenseAvailability result = license.GetLicense(clientEndPoint.Address, clientEndPoint, version, userName, machineName, out client);
-                if (result == LicenseAvailability.Ok)
+                if (result == LicenseAvailability.Available)
                 {
                     response = client.ToString();
                 }
@@ -247,7 +247,7 @@ namespace RALDERIO.LicenseServer
                 }
 
                 LicenseAvailability la = license.BorrowLicense(version, machineName, userName, out borrowedLicense);
-                if (la == LicenseAvailability.Ok)
+                if (la == LicenseAvailability.Available)
                 {
                     if (borrowedLicense == null)
                     {
@@ -276,7 +276,7 @@ namespace RALDERIO.LicenseServer
                 // Calls LicenseUpdate while already holding the lock; this works because C# locks
                 // are re-entrant on the same thread.
                 LicenseUpdate(_networkLicenseHandler.NetworkLicensedProducts, _networkLicenseHandler.BorrowedLicenses);
-                return removed ? BorrowedLicenseStatus.Ok : BorrowedLicenseStatus.Failed;
+                return removed ? BorrowedLicenseStatus.Ok : BorrowedLicenseStatus.InvalidSN;
             }
         }
 

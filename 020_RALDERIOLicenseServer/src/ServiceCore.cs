@@ -170,7 +170,7 @@ namespace RALDERIO.LicenseServer
                 m_networkLicenseHandler.LicenseChanged += OnLicenseUpdated;
 
                 m_licenseDispatcher = new LicenseDispatcher(m_networkLicenseHandler);
-                if (m_networkLicenseHandler.Status == MasterNwLicenseStatus.Ok)
+                if (m_networkLicenseHandler.Status == MasterNwLicenseStatus.Activated)
                 {
                     m_licenseDispatcher.LicenseUpdate(m_networkLicenseHandler.NetworkLicensedProducts, 
                                                       m_networkLicenseHandler.BorrowedLicenses);

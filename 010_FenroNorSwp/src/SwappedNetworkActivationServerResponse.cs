@@ -1,0 +1,13 @@
+namespace FenroNor.Swp
+{
+	/// <summary>
+	/// Response to NetworkSwappedActivationServerRequest; it has the form of NetworkActivationServerResponse.
+	/// </summary>
+	public class SwappedNetworkActivationServerResponse : NetworkActivationServerResponse
+	{
+		public SwappedNetworkActivationServerResponse(string response)
+			: base(response)
+		{
+		}
+	}
+}
