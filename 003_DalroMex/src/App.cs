@@ -52,8 +52,9 @@ namespace DalroMex
         {
             try
             {
-                Language language = Language.Italian;
+                Language language = Language.German;
                 LanguageType lgtype = application.ControlledApplication.Language;
+                LgType = lgtype;
                 System.Diagnostics.Trace.WriteLine("LgType: " + lgtype.ToString());
                 if (lgtype == LanguageType.English_USA || lgtype == LanguageType.English_GB)
                 {
@@ -61,7 +62,7 @@ namespace DalroMex
                 }
                 else
                 {
-                    language = Language.Italian;
+                    language = Language.German;
                 }
 
                 Swp.SetResourcesLanguage(language);
@@ -160,7 +161,19 @@ namespace DalroMex
                         double val = 0;
                         if (reg.GetValue("doorsFamilyName") != null)
                         {
-                            Data.ChooseDoorFamilySymbol(reg.GetValue("doorsFamilyName").ToString());
+                            Data.DoorsFamilyName = reg.GetValue("doorsFamilyName").ToString();
+                        }
+                        if (reg.GetValue("doorsFamilySymbolName") != null)
+                        {
+                            Data.DoorsFamilySymbolName = reg.GetValue("doorsFamilySymbolName").ToString();
+                        }
+                        if (reg.GetValue("windowsFamilyName") != null)
+                        {
+                            Data.WindowsFamilyName = reg.GetValue("windowsFamilyName").ToString();
+                        }
+                        if (reg.GetValue("windowsFamilySymbolName") != null)
+                        {
+                            Data.WindowsFamilySymbolName = reg.GetValue("windowsFamilySymbolName").ToString();
                         }
                         if (reg.GetValue("doorSelectionType") != null)
                         {
@@ -353,19 +366,19 @@ namespace DalroMex
         }
 
         /// <summary>
-        /// Applies the same English-or-Italian rule used in OnStartup; every non-English language
-        /// falls back to Italian resources.
+        /// Applies the same English-or-German rule used in OnStartup; every non-English language
+        /// falls back to German resources.
         /// </summary>
         public static void SetSwpLanguage(LanguageType LgType)
         {
-            Language language = Language.Italian;
+            Language language = Language.German;
             if (LgType == LanguageType.English_USA || LgType == LanguageType.English_GB)
             {
                 language = Language.English;
             }
             else
             {
-                language = Language.Italian;
+                language = Language.German;
             }
 
             Swp.SetResourcesLanguage(language);
@@ -447,8 +460,8 @@ namespace DalroMex
             LicenseManager licenseManager = Manager.Instance.License;
             licenseManager.HideTrialExpiredMessage = true;
 
-            // force: true makes activation run even when a license is already present.
-            licenseManager.Activate(force: true);
+            // Shows the activation form centred on the screen.
+            licenseManager.Activate(true);
         }
 
         /// <summary>

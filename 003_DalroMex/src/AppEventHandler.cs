@@ -163,6 +163,8 @@ namespace DalroMex
                 writableKey.SetValue("wallHeight", Data.WallHeight.ToString());
                 writableKey.SetValue("doorHeight", Data.DoorHeight.ToString());
                 writableKey.SetValue("windowHeight", Data.WindowHeight.ToString());
+                writableKey.SetValue("startLevelName", Data.StartLevelName);
+                writableKey.SetValue("stopLevelName", Data.StopLevelName);
                 // These read the chosen elements' names, not the stored name strings, so whatever
                 // was last chosen is what gets saved.
                 writableKey.SetValue("materialName", Data.Material.Name.ToString());

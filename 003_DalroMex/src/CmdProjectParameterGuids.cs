@@ -13,7 +13,7 @@ namespace DalroMex
     ///  one in the shared parameter file and copies the result to the clipboard.
     ///</summary>
     [Transaction(TransactionMode.Manual)]
-    internal class CmdProjectParameterGuids : IExternalCommand
+    public class CmdProjectParameterGuids : IExternalCommand
     {
         /// <summary>
         /// One row of the report: a family type, one of its parameters and the matching shared
@@ -196,8 +196,8 @@ namespace DalroMex
 
             // The clipboard is replaced even when no mismatches exist, leaving just the header
             // line.
-            System.Windows.Clipboard.Clear();
-            System.Windows.Clipboard.SetText(sb.ToString());
+            System.Windows.Forms.Clipboard.Clear();
+            System.Windows.Forms.Clipboard.SetText(sb.ToString());
 
             using (TaskDialog dialog = new TaskDialog("Ergebnisse sind im Clipboard"))
             {

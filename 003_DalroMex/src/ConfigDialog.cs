@@ -23,10 +23,6 @@ using Autodesk.Revit.DB.Events;
 using Line = Autodesk.Revit.DB.Line;
 
 using Autodesk.Revit.UI.Events;
-using PlantCommon.PlantBaseClass;
-using PlantCommon.PlantForms;
-using PlantCommon.PlantUtilitys;
-using DrawingBasics;
 using System.Diagnostics;
 using VelvaTro_Utils;
 

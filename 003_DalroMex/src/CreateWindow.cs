@@ -53,6 +53,14 @@ namespace DalroMex
                 return Result.Cancelled;
             }
 
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             UIDocument revitUiDoc = commandData.Application.ActiveUIDocument;
             Document revitDoc = revitUiDoc.Document;
             Autodesk.Revit.UI.Selection.Selection selection = revitUiDoc.Selection;

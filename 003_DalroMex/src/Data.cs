@@ -197,10 +197,11 @@ namespace DalroMex
         public static bool ObtainData(Document doc)
         {
 
-            // The default window and door names are looked up here only to confirm that the XML
-            // loads and holds both entries. A missing file, a missing entry or a missing attribute
-            // makes this method return false. The names are not passed on, so the Obtain* calls
-            // below run with their null default.
+            // The default window and door names are looked up in the XML while no family is
+            // chosen yet. A missing file, a missing entry or a missing attribute makes this method
+            // return false. The names are passed on to the Obtain* calls below.
+            string defaultWindowName = null;
+            string defaultDoorName = null;
             if (WindowsFamily == null || DoorsFamily == null)
             {
                 try
@@ -209,13 +210,13 @@ namespace DalroMex
 
                     // Accepts the German, English and French category labels so one XML file
                     // serves any Revit language.
-                    string defaultWindowName = xDoc.Descendants("ArchObject").Where(item =>
+                    defaultWindowName = xDoc.Descendants("ArchObject").Where(item =>
                                       item.Attribute("archName").Value == "Fenster" ||
                                       item.Attribute("archName").Value == "Windows" ||
                                       item.Attribute("archName").Value == "Fenêtres")
                                       .Select(item => item.Attribute("defaultObjName").Value).First();
 
-                    string defaultDoorName = xDoc.Descendants("ArchObject").Where(item =>
+                    defaultDoorName = xDoc.Descendants("ArchObject").Where(item =>
                                       item.Attribute("archName").Value == "Türen" ||
                                       item.Attribute("archName").Value == "Doors" ||
                                       item.Attribute("archName").Value == "Portes")
@@ -268,10 +269,10 @@ namespace DalroMex
                     // would fail.
                     DoorsFamilies.Clear();
                     DoorsFamilyNames.Clear();
-                    if (!ObtainDoorFamilies(doc)) { return false; }
+                    if (!ObtainDoorFamilies(doc, defaultDoorName)) { return false; }
                     WindowsFamilies.Clear();
                     WindowsFamilyNames.Clear();
-                    if (!ObtainWindowFamilies(doc)) { return false; }
+                    if (!ObtainWindowFamilies(doc, defaultWindowName)) { return false; }
                 }
                 catch (System.Exception ex)
                 {
@@ -802,7 +803,7 @@ namespace DalroMex
                     }
                     catch (System.Exception ex)
                     {
-                        System.Windows.MessageBox.Show("Error: " + ex.Source + ex.Message);
+                        System.Windows.Forms.MessageBox.Show("Error: " + ex.Source + ex.Message);
                         log.Error("Error: ", ex);
                     }
                 }
@@ -870,7 +871,7 @@ namespace DalroMex
                             }
                             catch (System.Exception ex)
                             {
-                                System.Windows.MessageBox.Show("Error: " + ex.Source + ex.Message);
+                                System.Windows.Forms.MessageBox.Show("Error: " + ex.Source + ex.Message);
                                 log.Error("Error: ", ex);
                             }
                             finally

@@ -9,6 +9,8 @@ using DalroMex.Resources;
 
 namespace DalroMex
 {
+    using VelvaTro = DalroMex.Resources.VelvaTro;
+
     public class LocationTypeConverter : EnumConverter
     {
         public LocationTypeConverter(Type enumType) : base(enumType)

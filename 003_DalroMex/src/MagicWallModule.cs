@@ -29,10 +29,6 @@ using Autodesk.Revit.DB.Events;
 using Line = Autodesk.Revit.DB.Line;
 
 using Autodesk.Revit.UI.Events;
-using PlantCommon.PlantBaseClass;
-using PlantCommon.PlantForms;
-using PlantCommon.PlantUtilitys;
-using DrawingBasics;
 using System.Diagnostics;
 using VelvaTro_Utils;
 
@@ -127,6 +123,15 @@ namespace DalroMex
                 Util.InfoMsg(Resources.VelvaTro.License, Resources.VelvaTro.LicenseInstructions);
                 return Result.Cancelled;
             }
+
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             log.Debug("Start logging ConfigDialog");
             Document doc = commandData.Application.ActiveUIDocument.Document;
             Data data1 = new Data();
@@ -171,17 +176,13 @@ namespace DalroMex
                 // With no models found, the message reports zero for both counts and the command
                 // still succeeds.
                 Util.InfoMsg(string.Format(
-                  "{0} unnamed reference plane{1} examined, {2} element{3} in total were deleted.",
+                  "{0} energy analysis model{1} examined, {2} element{3} in total were deleted.",
                   count, Util.PluralSuffix(count), deleted, Util.PluralSuffix(deleted)));
                 return Result.Succeeded;
             }
         }
 
-        /// <summary>
-        /// The logger is registered under ConfigDialog, so these entries appear under that logger
-        /// name.
-        /// </summary>
-        private static readonly log4net.ILog log = log4net.LogManager.GetLogger(typeof(ConfigDialog));
+        private static readonly log4net.ILog log = log4net.LogManager.GetLogger(typeof(DeleteEnergyAnalysisDetailModel));
     }
 
 }

@@ -17,6 +17,8 @@ using DalroMex.Resources;
 
 namespace DalroMex
 {
+    using VelvaTro = DalroMex.Resources.VelvaTro;
+
     /// <summary>
     /// User settings persisted as XML; each change-raising setter fires its event only when the
     /// value differs.

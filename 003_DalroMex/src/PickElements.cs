@@ -14,7 +14,7 @@ namespace DalroMex
     /// </summary>
     public class PickElements
     {
-        private static readonly ILog log = LogManager.GetLogger(typeof(ConfigDialog));
+        private static readonly ILog log = LogManager.GetLogger(typeof(PickElements));
 
         public Curve PickOneElement(UIDocument uidoc, string message)
         {

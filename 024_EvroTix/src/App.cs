@@ -92,11 +92,11 @@ namespace EvroTix
         if (lt == Autodesk.Revit.ApplicationServices.LanguageType.English_GB ||
             lt == Autodesk.Revit.ApplicationServices.LanguageType.English_USA)
         {
-          lang = FenroNor.PlantToolsCommon.Language.ENGLISH;
+          lang = FenroNor.PlantToolsCommon.Language.English;
         }
         else
         {
-          lang = FenroNor.PlantToolsCommon.Language.GERMAN;
+          lang = FenroNor.PlantToolsCommon.Language.German;
         }
 
         FenroNor.Swp.Swp.SetResourcesLanguage(lang);
@@ -122,6 +122,8 @@ namespace EvroTix
         //-- end of: language
 
         thisApp = this;
+        // DalroMex (referenced by this add-in) is the companion that the support dialog activates.
+        registerApplication("DalroMex", new DalroMex.App());
         ControlledApp = application.ControlledApplication;
         //--  init static properties
         App.VersionNumber = App.ControlledApp.VersionNumber;

@@ -3,6 +3,7 @@ using Autodesk.Revit.UI;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.Attributes;
 using System.Linq;
+using VelvaTro_Utils;
 
 namespace EvroTix
 {

@@ -11,6 +11,7 @@ using Autodesk.Revit.Exceptions;
 using System.Diagnostics;
 using System.Linq;
 using Autodesk.Revit.DB;
+using VelvaTro_Utils;
 #endregion
 
 namespace EvroTix
@@ -73,12 +74,12 @@ namespace EvroTix
       {
         // Wenn das Application schon geladen ist, Button "freischalten" und "proxy" aktivieren.
 
-        if (App.Applications.ContainsKey("OpeningsTransferReadonly"))
+        if (App.Applications.ContainsKey("SyroRen"))
         {
           m_button_openingsTransfer_freischalten.IsEnabled = true;
           m_button_proxyOpeningsTransfer.IsEnabled = true;
         }
-        if (App.Applications.ContainsKey("ParameterTool"))
+        if (App.Applications.ContainsKey("VelvaTro_ParameterTool"))
         {
           m_button_parametertool_freischalten.IsEnabled = true;
           m_button_proxyParametertool.IsEnabled = true;
@@ -417,7 +418,7 @@ namespace EvroTix
     {
       // The command runs with this dialog's ExternalCommandData and an empty message. Its elements
       // argument is null, and its result is discarded.
-      CmdProjectParameterGuids command = new CmdProjectParameterGuids();
+      DalroMex.CmdProjectParameterGuids command = new DalroMex.CmdProjectParameterGuids();
       string message = string.Empty;
       ElementSet elements = null;
       command.Execute(CommandData, ref message, elements);

@@ -1,0 +1,58 @@
+// Stand-in for Revit's Application (ApplicationServices): the session's documents, language, version, shared parameter file and document events.
+using System;
+using System.Collections.Generic;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.DB.Events;
+
+namespace Autodesk.Revit.ApplicationServices
+{
+    public class Application
+    {
+        internal readonly List<Document> documents = new List<Document>();
+
+        /// <summary>Stand-in only: a session (the host and tests make one).</summary>
+        public Application() { Create = new Autodesk.Revit.Creation.Application(); }
+
+        /// <summary>The session language (settable here: the host takes it from its command line).</summary>
+        public LanguageType Language { get; set; } = LanguageType.English_USA;
+        public string VersionNumber { get; set; } = "2020";
+        public string VersionName { get { return "Autodesk Revit " + VersionNumber; } }
+        public string Username { get; set; } = Environment.UserName;
+        public string SharedParametersFilename { get; set; } = "";
+        public Autodesk.Revit.Creation.Application Create { get; private set; }
+
+        public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
+        public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
+        public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
+
+        /// <summary>Opens a model file; raises DocumentOpened.</summary>
+        public Document OpenDocumentFile(string fileName)
+        {
+            var d = Document.Open(fileName, this);
+            documents.Add(d);
+            if (DocumentOpened != null) DocumentOpened(this, new DocumentOpenedEventArgs(d));
+            return d;
+        }
+
+        /// <summary>A new project from a template model file (an empty one when there is none); raises DocumentCreated.</summary>
+        public Document NewProjectDocument(string templateFileName)
+        {
+            var d = System.IO.File.Exists(templateFileName ?? "") ? Document.Open(templateFileName, this) : Document.FromXml("<RevitModel/>", this);
+            documents.Add(d);
+            if (DocumentCreated != null) DocumentCreated(this, new DocumentCreatedEventArgs(d));
+            return d;
+        }
+
+        public DefinitionFile OpenSharedParameterFile()
+        {
+            if (string.IsNullOrEmpty(SharedParametersFilename) || !System.IO.File.Exists(SharedParametersFilename)) return null;
+            return new DefinitionFile(SharedParametersFilename);
+        }
+
+        internal void Closing(Document d)
+        {
+            if (DocumentClosing != null) DocumentClosing(this, new DocumentClosingEventArgs(d));
+            documents.Remove(d);
+        }
+    }
+}

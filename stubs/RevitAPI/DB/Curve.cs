@@ -1,0 +1,64 @@
+// Stand-in for Revit's Curve: parameterised, bound or unbound, computed for real (feet).
+using System;
+using System.Collections.Generic;
+
+namespace Autodesk.Revit.DB
+{
+    public abstract class Curve : GeometryObject
+    {
+        internal double start, end;
+        internal bool bound = true;
+
+        public bool IsBound { get { return bound; } }
+        public Reference Reference { get; internal set; }
+
+        /// <summary>The point at a raw parameter.</summary>
+        internal abstract XYZ At(double rawParameter);
+        /// <summary>The raw parameter of the point of the (unbound) curve nearest to p.</summary>
+        internal abstract double Nearest(XYZ p);
+
+        public double Length { get { return bound ? LengthBetween(start, end) : double.PositiveInfinity; } }
+        internal virtual double LengthBetween(double s, double e) { return Math.Abs(e - s); }
+
+        public XYZ GetEndPoint(int index)
+        {
+            if (!bound) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The curve is unbound.");
+            return At(index == 0 ? start : end);
+        }
+
+        public double GetEndParameter(int index) { return index == 0 ? start : end; }
+
+        public XYZ Evaluate(double parameter, bool normalized)
+        {
+            return At(normalized ? ComputeRawParameter(parameter) : parameter);
+        }
+
+        public double ComputeNormalizedParameter(double rawParameter) { return (rawParameter - start) / (end - start); }
+        internal double ComputeRawParameter(double normalizedParameter) { return start + normalizedParameter * (end - start); }
+        internal bool IsInside(double parameter) { return !bound || (parameter >= Math.Min(start, end) - 1e-9 && parameter <= Math.Max(start, end) + 1e-9); }
+
+        public IntersectionResult Project(XYZ point)
+        {
+            double t = Nearest(point);
+            if (bound && !IsInside(t))
+            {
+                double ds = At(start).DistanceTo(point), de = At(end).DistanceTo(point);
+                t = ds <= de ? start : end;
+            }
+            XYZ q = At(t);
+            return new IntersectionResult { XYZPoint = q, Parameter = t, Distance = q.DistanceTo(point) };
+        }
+
+        public double Distance(XYZ point) { return Project(point).Distance; }
+
+        internal IList<XYZ> Tessellate()
+        {
+            int n = this is Line ? 1 : 24;
+            var list = new List<XYZ>();
+            for (int i = 0; i <= n; i++) list.Add(At(start + (end - start) * i / n));
+            return list;
+        }
+
+        public Curve CreateTransformed(Transform transform) { return (Curve)Transformed(transform); }
+    }
+}

@@ -1,0 +1,64 @@
+// Stand-in for Revit's FamilyInstance: a placed family symbol, optionally hosted, with hand/facing flips.
+using System.Collections.Generic;
+using System.Xml.Linq;
+using Autodesk.Revit.DB.Structure;
+
+namespace Autodesk.Revit.DB
+{
+    public class FamilyInstance : Instance
+    {
+        internal bool handFlipped, facingFlipped;
+        internal StructuralType structuralType;
+
+        protected internal FamilyInstance() { }
+
+        public FamilySymbol Symbol
+        {
+            get { return doc == null ? null : doc.Lookup(typeId) as FamilySymbol; }
+            set { ChangeTypeId(value.Id); }
+        }
+
+        public Element Host { get { return doc == null ? null : doc.Lookup(hostId); } }
+        public bool HandFlipped { get { return handFlipped; } }
+        public bool FacingFlipped { get { return facingFlipped; } }
+
+        public bool flipHand() { Touch(); handFlipped = !handFlipped; return true; }
+        public bool flipFacing() { Touch(); facingFlipped = !facingFlipped; return true; }
+
+        internal override IEnumerable<Parameter> ComputedParameters()
+        {
+            foreach (var p in base.ComputedParameters()) yield return p;
+            var s = Symbol;
+            if (s != null)
+            {
+                yield return Parameter.Computed(this, BuiltInParameter.ELEM_FAMILY_PARAM, "Family", StorageType.ElementId, new ElementId(s.familyId));
+                yield return Parameter.Computed(this, BuiltInParameter.ELEM_FAMILY_AND_TYPE_PARAM, "Family and Type", StorageType.ElementId, s.Id);
+            }
+        }
+
+        public override GeometryElement get_Geometry(Options options)
+        {
+            var s = Symbol;
+            if (s == null || s.geometry.Count == 0) return base.get_Geometry(options);
+            var list = new List<GeometryObject> { new GeometryInstance(GetTransform(), new GeometryElement(s.geometry)) };
+            list.AddRange(geometry);
+            return new GeometryElement(list);
+        }
+
+        internal override void Save(XElement x)
+        {
+            base.Save(x);
+            if (handFlipped) x.SetAttributeValue("handFlipped", "true");
+            if (facingFlipped) x.SetAttributeValue("facingFlipped", "true");
+            if (structuralType != StructuralType.NonStructural) x.SetAttributeValue("structuralType", structuralType);
+        }
+
+        internal override void Load(XElement x)
+        {
+            base.Load(x);
+            handFlipped = (bool?)x.Attribute("handFlipped") ?? false;
+            facingFlipped = (bool?)x.Attribute("facingFlipped") ?? false;
+            structuralType = x.Attribute("structuralType") == null ? StructuralType.NonStructural : (StructuralType)System.Enum.Parse(typeof(StructuralType), (string)x.Attribute("structuralType"));
+        }
+    }
+}

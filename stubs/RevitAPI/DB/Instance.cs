@@ -1,0 +1,19 @@
+// Stand-in for Revit's Instance: an element placed by a transform.
+namespace Autodesk.Revit.DB
+{
+    public class Instance : Element
+    {
+        protected Instance() { }
+
+        public Transform GetTransform()
+        {
+            var lp = location as LocationPoint;
+            if (lp == null) return Transform.Identity;
+            var t = Transform.CreateRotation(XYZ.BasisZ, lp.Rotation);
+            t.Origin = lp.Point;
+            return t;
+        }
+
+        public Transform GetTotalTransform() { return GetTransform(); }
+    }
+}

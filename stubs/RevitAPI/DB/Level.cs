@@ -1,0 +1,34 @@
+// Stand-in for Revit's Level: a named elevation (feet).
+using System.Collections.Generic;
+using System.Xml.Linq;
+
+namespace Autodesk.Revit.DB
+{
+    public class Level : Element
+    {
+        internal double elevation;
+
+        protected Level() { }
+
+        internal override int DefaultCategory { get { return (int)BuiltInCategory.OST_Levels; } }
+
+        public double Elevation { get { return elevation; } set { Touch(); elevation = value; } }
+
+        internal override IEnumerable<Parameter> ComputedParameters()
+        {
+            yield return Parameter.Computed(this, BuiltInParameter.LEVEL_ELEV, "Elevation", StorageType.Double, elevation);
+        }
+
+        internal override void Save(XElement x)
+        {
+            base.Save(x);
+            x.SetAttributeValue("elevation", ModelXml.Num(elevation));
+        }
+
+        internal override void Load(XElement x)
+        {
+            base.Load(x);
+            elevation = ModelXml.Num(x, "elevation", 0);
+        }
+    }
+}

@@ -1,0 +1,56 @@
+// Stand-in for Revit's Transform: origin and three basis vectors, computed for real.
+using System;
+
+namespace Autodesk.Revit.DB
+{
+    public class Transform
+    {
+        public Transform(Transform source)
+        {
+            Origin = source.Origin; BasisX = source.BasisX; BasisY = source.BasisY; BasisZ = source.BasisZ;
+        }
+
+        private Transform() { Origin = XYZ.Zero; BasisX = XYZ.BasisX; BasisY = XYZ.BasisY; BasisZ = XYZ.BasisZ; }
+
+        public static Transform Identity { get { return new Transform(); } }
+        public static Transform CreateTranslation(XYZ v) { var t = new Transform(); t.Origin = v; return t; }
+
+        public static Transform CreateRotation(XYZ axis, double angle) { return CreateRotationAtPoint(axis, angle, XYZ.Zero); }
+
+        public static Transform CreateRotationAtPoint(XYZ axis, double angle, XYZ point)
+        {
+            XYZ k = axis.Normalize();
+            Func<XYZ, XYZ> rot = v => v.Multiply(Math.Cos(angle)).Add(k.CrossProduct(v).Multiply(Math.Sin(angle)))
+                .Add(k.Multiply(k.DotProduct(v) * (1 - Math.Cos(angle))));
+            var t = new Transform { BasisX = rot(XYZ.BasisX), BasisY = rot(XYZ.BasisY), BasisZ = rot(XYZ.BasisZ) };
+            t.Origin = point.Subtract(t.OfVector(point));
+            return t;
+        }
+
+        public XYZ Origin { get; set; }
+        public XYZ BasisX { get; set; }
+        public XYZ BasisY { get; set; }
+        public XYZ BasisZ { get; set; }
+        public double Scale { get { return BasisX.GetLength(); } }
+        public bool IsIdentity
+        {
+            get { return Origin.IsZeroLength() && BasisX.IsAlmostEqualTo(XYZ.BasisX) && BasisY.IsAlmostEqualTo(XYZ.BasisY) && BasisZ.IsAlmostEqualTo(XYZ.BasisZ); }
+        }
+
+        public XYZ OfVector(XYZ v) { return BasisX.Multiply(v.X).Add(BasisY.Multiply(v.Y)).Add(BasisZ.Multiply(v.Z)); }
+        public XYZ OfPoint(XYZ p) { return Origin.Add(OfVector(p)); }
+
+        public Transform Multiply(Transform right)
+        {
+            return new Transform
+            {
+                Origin = OfPoint(right.Origin),
+                BasisX = OfVector(right.BasisX),
+                BasisY = OfVector(right.BasisY),
+                BasisZ = OfVector(right.BasisZ)
+            };
+        }
+
+        public static Transform operator *(Transform a, Transform b) { return a.Multiply(b); }
+    }
+}

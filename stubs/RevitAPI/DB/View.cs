@@ -1,0 +1,29 @@
+// Stand-in for Revit's View (its level; templates are never active).
+using System.Xml.Linq;
+
+namespace Autodesk.Revit.DB
+{
+    public class View : Element
+    {
+        internal bool isTemplate;
+
+        protected View() { }
+
+        internal override int DefaultCategory { get { return (int)BuiltInCategory.OST_Views; } }
+
+        public bool IsTemplate { get { return isTemplate; } }
+        public Level GenLevel { get { return doc == null ? null : doc.Lookup(levelId) as Level; } }
+
+        internal override void Save(XElement x)
+        {
+            base.Save(x);
+            if (isTemplate) x.SetAttributeValue("template", "true");
+        }
+
+        internal override void Load(XElement x)
+        {
+            base.Load(x);
+            isTemplate = (bool?)x.Attribute("template") ?? false;
+        }
+    }
+}

@@ -1,0 +1,9 @@
+// Stand-in for Revit's Autodesk.Revit.DB.Plumbing.Pipe.
+namespace Autodesk.Revit.DB.Plumbing
+{
+    public class Pipe : MEPCurve
+    {
+        protected Pipe() { }
+        internal override int DefaultCategory { get { return (int)BuiltInCategory.OST_PipeCurves; } }
+    }
+}

@@ -1,0 +1,48 @@
+// Stand-in for Revit's UIApplication: the session as the UI sees it (active document, ribbon, Idling and view events).
+using System;
+using System.Collections.Generic;
+using Autodesk.Revit.ApplicationServices;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.UI.Events;
+
+namespace Autodesk.Revit.UI
+{
+    public class UIApplication
+    {
+        public UIApplication(Application application) { Application = application; }
+
+        public Application Application { get; private set; }
+
+        /// <summary>The active document (settable here: tests and the host activate one).</summary>
+        public UIDocument ActiveUIDocument { get; set; }
+
+        public AddInId ActiveAddInId { get; set; }
+
+        public event EventHandler<IdlingEventArgs> Idling;
+        public event EventHandler<ViewActivatedEventArgs> ViewActivated;
+
+        /// <summary>Opens a model file, makes it active and raises ViewActivated.</summary>
+        public UIDocument OpenAndActivateDocument(string fileName)
+        {
+            var d = Application.OpenDocumentFile(fileName);
+            ActiveUIDocument = new UIDocument(d) { uiapp = this };
+            if (ViewActivated != null) ViewActivated(this, new ViewActivatedEventArgs(d, null, ActiveUIDocument.ActiveView));
+            return ActiveUIDocument;
+        }
+
+        public void CreateRibbonTab(string tabName) { Ribbon.CreateTab(tabName); }
+        public RibbonPanel CreateRibbonPanel(string panelName) { return Ribbon.CreatePanel(Ribbon.AddInsTab, panelName); }
+        public RibbonPanel CreateRibbonPanel(string tabName, string panelName) { return Ribbon.CreatePanel(tabName, panelName); }
+        public List<RibbonPanel> GetRibbonPanels() { return Ribbon.Panels(Ribbon.AddInsTab); }
+        public List<RibbonPanel> GetRibbonPanels(string tabName) { return Ribbon.Panels(tabName); }
+
+        /// <summary>Stand-in only: the host raises Idling after a command; returns the number of handlers.</summary>
+        public int RaiseIdling()
+        {
+            var handlers = Idling;
+            if (handlers == null) return 0;
+            handlers(this, new IdlingEventArgs());
+            return handlers.GetInvocationList().Length;
+        }
+    }
+}
