@@ -668,9 +668,12 @@ namespace FenroNor.Swp
                             if (!silent)
                                 Cursor.Current = Cursors.Default;
                         }
+
+                        if (!silent)
+                            ShowActivationForm();
                     }
 
-                    if (!IsUsingBorrowedLicense && !IsNetworkLicenseAcquired)
+                    if (!IsUsingBorrowedLicense)
                     {
                         if (!silent)
                             ShowActivationForm();
