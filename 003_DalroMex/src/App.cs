@@ -123,14 +123,15 @@ namespace DalroMex
                         reg.SetValue("wallSelectionType", 0, RegistryValueKind.DWord);
                         reg.SetValue("windowSelectionType", 0, RegistryValueKind.DWord);
                         reg.SetValue("doorSelectionType", 1, RegistryValueKind.DWord);
-                        // Lengths are stored in feet with a comma decimal separator; the trailing
-                        // notes give metres, e.g. 2 m / 0.3048 = 6.56167979002625 ft.
-                        reg.SetValue("doorHeadheight", "0,0328083989501312", RegistryValueKind.String); //0.01
-                        reg.SetValue("doorFloorHeight", "0,0", RegistryValueKind.String);
-                        reg.SetValue("windowHeadheight", "2,95275590551181", RegistryValueKind.String); //0.9  
-                        reg.SetValue("wallHeight", "0,0", RegistryValueKind.String);
-                        reg.SetValue("doorHeight", "6,56167979002625", RegistryValueKind.String); //2 
-                        reg.SetValue("windowHeight", "4,13385826771654", RegistryValueKind.String); //1.26
+                        // Lengths are stored in feet in the current culture's number format, as the
+                        // settings are saved and read; the trailing notes give metres,
+                        // e.g. 2 m / 0.3048 = 6.56167979002625 ft.
+                        reg.SetValue("doorHeadheight", 0.0328083989501312.ToString(), RegistryValueKind.String); //0.01
+                        reg.SetValue("doorFloorHeight", 0.0.ToString(), RegistryValueKind.String);
+                        reg.SetValue("windowHeadheight", 2.95275590551181.ToString(), RegistryValueKind.String); //0.9  
+                        reg.SetValue("wallHeight", 0.0.ToString(), RegistryValueKind.String);
+                        reg.SetValue("doorHeight", 6.56167979002625.ToString(), RegistryValueKind.String); //2 
+                        reg.SetValue("windowHeight", 4.13385826771654.ToString(), RegistryValueKind.String); //1.26
                         reg.SetValue("creationLevel", "0", RegistryValueKind.String);
                         reg.SetValue("materialName", "", RegistryValueKind.String);
                         reg.SetValue("windowsFamilyName", "", RegistryValueKind.String);
@@ -185,10 +186,8 @@ namespace DalroMex
                         }
                         if (reg.GetValue("doorHeadheight") != null)
                         {
-                            // double.TryParse uses the current thread culture, which was set from
-                            // the Revit language above, so "0,0328…" parses as intended only under
-                            // a culture whose decimal separator is a comma; otherwise the comma is
-                            // read as a group separator or parsing fails and 0 is stored.
+                            // double.TryParse uses the current thread culture, the one the
+                            // values were written in.
                             double.TryParse(reg.GetValue("doorHeadheight").ToString(), out val);
                             Data.DoorHeadheight = val;
                         }

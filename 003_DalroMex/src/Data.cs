@@ -423,8 +423,20 @@ namespace DalroMex
             return true;
         }
 
+        // The wall material names are the WallMaterials entries of magicWallData.xml.
+        private static void ReadMaterialNames(XDocument xDoc)
+        {
+                IEnumerable<XNode> matNodes = xDoc.Descendants("WallMaterials").Select(item => item);
+                foreach (XNode matNode in matNodes)
+                {
+                    XElement matXElement = matNode as XElement;
+                    if (!MaterialNames.Contains(matXElement.Value)) { MaterialNames.Add(matXElement.Value); }
+                }
+        }
+
         private static bool ObtainMaterials(Document doc)
         {
+            if (MaterialNames.Count == 0) { ReadMaterialNames(XDocument.Load(Path.Combine(AddinDirectory, "magicWallData.xml"))); }
             using (FilteredElementCollector w_collector = new FilteredElementCollector(doc))
             {
                 FilteredElementCollector collector = w_collector.OfClass(typeof(Autodesk.Revit.DB.Material));
@@ -702,12 +714,7 @@ namespace DalroMex
 
 
                 }
-                IEnumerable<XNode> matNodes = xDoc.Descendants("WallMaterials").Select(item => item);
-                foreach (XNode matNode in matNodes)
-                {
-                    XElement matXElement = matNode as XElement;
-                    if (!MaterialNames.Contains(matXElement.Value)) { MaterialNames.Add(matXElement.Value); }
-                }
+                ReadMaterialNames(xDoc);
 
 
 

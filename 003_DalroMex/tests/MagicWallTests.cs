@@ -42,6 +42,7 @@ namespace DalroMex.Tests
             File.Copy(Path.Combine(Dir, "..", "ConfigurationData.db3"), db);
             App.ConfigDBFilePath = db;
             TaskDialog.Shown.Clear();
+            Autodesk.Windows.ComponentManager.Ribbon.Tabs.Clear();
             return new ExternalCommandData(uiapp);
         }
 
@@ -75,6 +76,19 @@ namespace DalroMex.Tests
             Assert.Equal(Result.Cancelled, new CreateWall().Execute(data, ref message, new ElementSet()));
             Assert.Contains(TaskDialog.Shown, s => s.Contains("License Instructions"));
             Assert.Empty(doc.ChangeLog);
+        }
+
+        [Fact]
+        public void Startup_writes_default_lengths_that_read_back_as_written()
+        {
+            ExternalCommandData data = Open();
+            Registry.CurrentUser.DeleteSubKeyTree(@"SOFTWARE\RALDERIO\REVIT\2020\MagicWall", false);
+            System.Globalization.CultureInfo culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.InvariantCulture;
+            try { Assert.Equal(Result.Succeeded, new App().OnStartup(new UIControlledApplication(data.Application))); }
+            finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
+            Assert.Equal(6.56167979002625, Data.DoorHeight, 12);
+            Assert.Equal(2.95275590551181, Data.WindowHeadheight, 12);
         }
 
         [Fact]
@@ -254,13 +268,15 @@ namespace DalroMex.Tests
                 ["DoorHeight"] = 7.0, ["WindowHeight"] = 4.0, ["StartLevelName"] = "EG", ["StopLevelName"] = "OG", ["MaterialName"] = "Beton",
                 ["DoorsFamilyName"] = "Drehflügel 1-flg - Variabel", ["DoorsFamilySymbolName"] = "885 x 2010",
                 ["WindowsFamilyName"] = "Fenster 1-flg - Variabel", ["WindowsFamilySymbolName"] = "1000 x 1250",
-                ["InsideWall"] = true, ["OutsideWall"] = false, ["NoPolylines"] = false,
+                ["InsideWall"] = false, ["OutsideWall"] = false, ["NoPolylines"] = false,
             }, false);
             AppEventHandler.AppEvent_ViewActivated_Handler(null, new ViewActivatedEventArgs(doc, null, doc.ActiveView));
             Assert.Equal(1, Data.WallSelectionType);
             Assert.Equal(2, Data.WindowSelectionType);
             Assert.Equal(7.0, Data.DoorHeight);
             Assert.Equal("Beton", Data.Material.Name);
+            // The row's wall sides are loaded too: the material names come from the XML, not from a command.
+            Assert.False(Data.InsideWall);
 
             string key = @"SOFTWARE\RALDERIO\REVIT\2020\MagicWall\Parameter";
             using (RegistryKey reg = Registry.CurrentUser.CreateSubKey(key))
