@@ -30,5 +30,6 @@ namespace Autodesk.Revit.DB
         PROJECT_NAME = -1900024,
         PROJECT_NUMBER = -1900025,
         HOST_AREA_COMPUTED = -1900026,
+        RBS_PIPE_DIAMETER_PARAM = -1900027,
     }
 }

@@ -46,5 +46,17 @@ namespace Autodesk.Revit.UI.Selection
         public Reference PickObject(ObjectType objectType, string statusPrompt) { return Next(objectType, null, statusPrompt); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) { return Next(objectType, selectionFilter, null); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) { return Next(objectType, selectionFilter, statusPrompt); }
+
+        /// <summary>Several picks: every queued pick that the filter allows, until the queue is empty (the user's Finish); none cancels.</summary>
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt)
+        {
+            var picked = new List<Reference> { Next(objectType, selectionFilter, statusPrompt) };
+            while (Picks.Count > 0)
+            {
+                try { picked.Add(Next(objectType, selectionFilter, statusPrompt)); }
+                catch (Autodesk.Revit.Exceptions.OperationCanceledException) { break; }
+            }
+            return picked;
+        }
     }
 }
