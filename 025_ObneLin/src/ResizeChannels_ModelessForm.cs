@@ -88,6 +88,7 @@ namespace ObneLin {
                 // Raise only queues the request; Revit calls the handler later, when the API may
                 // be used.
                 m_ExEvent.Raise();
+                DozeOff();
             }
         }
 
