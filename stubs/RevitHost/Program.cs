@@ -32,6 +32,7 @@ namespace RevitHost
             bool save = true;
             var picks = new List<string>();
             var answers = new List<string>();
+            var clicks = new List<string>();
             var app = new Application();
             try
             {
@@ -45,6 +46,7 @@ namespace RevitHost
                         case "--pick": picks.Add(next()); break;
                         case "--picks": picks.AddRange(File.ReadAllLines(next()).Select(l => l.Trim()).Where(l => l.Length > 0 && !l.StartsWith("#"))); break;
                         case "--answer": answers.Add(next()); break;
+                        case "--click": clicks.Add(next()); break;
                         case "--shared-parameters": app.SharedParametersFilename = Path.GetFullPath(next()); break;
                         case "--language": app.Language = (LanguageType)Enum.Parse(typeof(LanguageType), next(), true); break;
                         case "--save-as": saveAs = next(); break;
@@ -133,12 +135,14 @@ namespace RevitHost
                 if (after != clipboard) Console.WriteLine("[Clipboard] " + after);
             }
 
-            // 5. external events and Idling, until nothing more is raised
-            for (int round = 0; round < 10; round++)
+            // 5. external events and Idling, until nothing more is raised; then the user's next click on an open form
+            int clicked = 0;
+            for (int round = 0; round < 10 + clicks.Count; round++)
             {
                 int n = ExternalEvent.RunPending(uiapp);
                 int idlers = uiapp.RaiseIdling();
                 if (round == 0 && idlers > 0) Console.WriteLine("[Idling] " + idlers + " handler(s)");
+                if (n == 0 && clicked < clicks.Count) n = Click(clicks[clicked++]);
                 if (n == 0) break;
             }
 
@@ -265,6 +269,20 @@ namespace RevitHost
         {
             try { return System.Windows.Forms.Clipboard.ContainsText() ? System.Windows.Forms.Clipboard.GetText() : ""; }
             catch (Exception) { return null; }
+        }
+
+        /// <summary>The user's click on a control of an open form: "name" presses a button, "name=value" picks the item (or types the text).</summary>
+        private static int Click(string spec)
+        {
+            int eq = spec.IndexOf('=');
+            string name = eq < 0 ? spec : spec.Substring(0, eq);
+            var control = System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>()
+                .SelectMany(f => f.Controls.Find(name, true)).FirstOrDefault();
+            Console.WriteLine("[Click] " + spec + (control == null ? ": no such control on an open form" : ""));
+            if (control is System.Windows.Forms.ComboBox cb && eq >= 0 && cb.FindStringExact(spec.Substring(eq + 1)) >= 0) cb.SelectedIndex = cb.FindStringExact(spec.Substring(eq + 1));
+            else if (control != null && eq >= 0) control.Text = spec.Substring(eq + 1);
+            else if (control is System.Windows.Forms.IButtonControl b) b.PerformClick();
+            return 1;
         }
 
         /// <summary>Answers a WinForms message box that a command shows (the user's click): prints it and presses its default button.</summary>
