@@ -23,5 +23,16 @@ namespace Autodesk.Revit.UI
         }
 
         public View ActiveView { get { return Document.ActiveView; } }
+
+        public void RefreshActiveView() { }
+        public void ShowElements(Element element) { System.Console.WriteLine("[View] shows " + element); }
+
+        /// <summary>The open views: the active one.</summary>
+        public System.Collections.Generic.IList<UIView> GetOpenUIViews()
+        {
+            var list = new System.Collections.Generic.List<UIView>();
+            if (ActiveView != null) list.Add(new UIView(ActiveView.Id));
+            return list;
+        }
     }
 }

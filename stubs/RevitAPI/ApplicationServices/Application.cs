@@ -20,6 +20,14 @@ namespace Autodesk.Revit.ApplicationServices
         public string Username { get; set; } = Environment.UserName;
         public string SharedParametersFilename { get; set; } = "";
         public Autodesk.Revit.Creation.Application Create { get; private set; }
+        public double AngleTolerance { get { return System.Math.PI / 1800; } }
+        public double VertexTolerance { get { return 0.0005233832795; } }
+
+        /// <summary>The open documents, linked models included.</summary>
+        public DocumentSet Documents
+        {
+            get { var set = new DocumentSet(); foreach (var d in documents) set.Insert(d); return set; }
+        }
 
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;

@@ -16,6 +16,15 @@ namespace Autodesk.Revit.Creation
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, Element host, Level level, StructuralType structuralType) { return Place(location, symbol, host, level, structuralType); }
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, XYZ referenceDirection, Element host, StructuralType structuralType) { return Place(location, symbol, host, null, structuralType); }
 
+        /// <summary>Places on the plane of the reference's element (a level), the family's X axis along referenceDirection.</summary>
+        public FamilyInstance NewFamilyInstance(Reference reference, XYZ location, XYZ referenceDirection, FamilySymbol symbol)
+        {
+            var host = doc.GetElement(reference);
+            var fi = Place(location, symbol, host, host as Level, StructuralType.NonStructural);
+            ((LocationPoint)fi.location).Rotate(Line.CreateBound(location, location + XYZ.BasisZ), System.Math.Atan2(referenceDirection.Y, referenceDirection.X));
+            return fi;
+        }
+
         private FamilyInstance Place(XYZ point, FamilySymbol symbol, Element host, Level level, StructuralType structuralType)
         {
             if (symbol == null) throw new Autodesk.Revit.Exceptions.ArgumentNullException("symbol");

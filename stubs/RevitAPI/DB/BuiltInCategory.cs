@@ -28,5 +28,6 @@ namespace Autodesk.Revit.DB
         OST_EnergyAnalysisModel = -2900022,
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
+        OST_RvtLinks = -2902101,
     }
 }

@@ -36,6 +36,7 @@ namespace Autodesk.Revit.DB
         public string Title { get; private set; }
         public string PathName { get; private set; }
         public bool IsFamilyDocument { get; private set; }
+        public bool IsLinked { get; internal set; }
         public bool IsModifiable { get { return transaction != null; } }
         public bool IsModified { get; private set; }
         public Settings Settings { get; private set; }

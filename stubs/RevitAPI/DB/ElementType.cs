@@ -26,5 +26,8 @@ namespace Autodesk.Revit.DB
         }
 
         internal virtual bool SameFamily(Element other) { return true; }
+
+        /// <summary>A blank preview image of the size asked for (the stand-in draws no previews).</summary>
+        public System.Drawing.Bitmap GetPreviewImage(System.Drawing.Size size) { return new System.Drawing.Bitmap(size.Width, size.Height); }
     }
 }

@@ -22,6 +22,21 @@ namespace Autodesk.Revit.DB
         public bool HandFlipped { get { return handFlipped; } }
         public bool FacingFlipped { get { return facingFlipped; } }
 
+        public StructuralType StructuralType { get { return structuralType; } }
+
+        /// <summary>The family's X axis turned by the location's rotation (negated when the hand is flipped).</summary>
+        public XYZ HandOrientation { get { return Axis(XYZ.BasisX, handFlipped); } }
+
+        /// <summary>The family's Y axis turned by the location's rotation (negated when the facing is flipped).</summary>
+        public XYZ FacingOrientation { get { return Axis(XYZ.BasisY, facingFlipped); } }
+
+        private XYZ Axis(XYZ axis, bool flipped)
+        {
+            var lp = location as LocationPoint;
+            var v = lp == null ? axis : Transform.CreateRotation(XYZ.BasisZ, lp.Rotation).OfVector(axis);
+            return flipped ? -v : v;
+        }
+
         public bool flipHand() { Touch(); handFlipped = !handFlipped; return true; }
         public bool flipFacing() { Touch(); facingFlipped = !facingFlipped; return true; }
 

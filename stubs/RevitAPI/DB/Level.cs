@@ -14,6 +14,8 @@ namespace Autodesk.Revit.DB
 
         public double Elevation { get { return elevation; } set { Touch(); elevation = value; } }
 
+        public Reference GetPlaneReference() { return new Reference(this); }
+
         internal override IEnumerable<Parameter> ComputedParameters()
         {
             yield return Parameter.Computed(this, BuiltInParameter.LEVEL_ELEV, "Elevation", StorageType.Double, elevation);

@@ -17,7 +17,7 @@ namespace Autodesk.Revit.DB
         {
             owner.Touch();
             point = Transform.CreateRotationAtPoint(axis.Direction, angle, axis.Origin).OfPoint(point);
-            rotation += angle;
+            rotation += axis.Direction.Z < 0 ? -angle : angle;
             return true;
         }
     }

@@ -11,6 +11,9 @@ namespace Autodesk.Revit.DB
         public ElementId ElementId { get; private set; }
         public XYZ GlobalPoint { get; private set; }
 
+        /// <summary>The element picked inside a linked model (ElementId is then the link instance).</summary>
+        public ElementId LinkedElementId { get; set; } = ElementId.InvalidElementId;
+
         public override string ToString() { return GlobalPoint == null ? ElementId.ToString() : ElementId + "@" + GlobalPoint; }
     }
 }

@@ -27,6 +27,16 @@ namespace Autodesk.Revit.DB
             return t;
         }
 
+        /// <summary>The reflection in the plane: v - 2((v - origin)·n)n.</summary>
+        public static Transform CreateReflection(Plane plane)
+        {
+            XYZ n = plane.Normal.Normalize();
+            Func<XYZ, XYZ> refl = v => v.Subtract(n.Multiply(2 * v.DotProduct(n)));
+            var t = new Transform { BasisX = refl(XYZ.BasisX), BasisY = refl(XYZ.BasisY), BasisZ = refl(XYZ.BasisZ) };
+            t.Origin = n.Multiply(2 * plane.Origin.DotProduct(n));
+            return t;
+        }
+
         public XYZ Origin { get; set; }
         public XYZ BasisX { get; set; }
         public XYZ BasisY { get; set; }

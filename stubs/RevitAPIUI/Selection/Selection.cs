@@ -42,6 +42,37 @@ namespace Autodesk.Revit.UI.Selection
             return b == null ? XYZ.Zero : (b.Min + b.Max) / 2;
         }
 
+        /// <summary>Picks up to the queue's end or a free point (the Finish button); none at all cancels.</summary>
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt)
+        {
+            var list = new List<Reference>();
+            while (Picks.Count > 0 && Picks.Peek().ElementId.IntegerValue != -1) list.Add(Next(objectType, selectionFilter, statusPrompt));
+            if (Picks.Count > 0) Picks.Dequeue();
+            else if (list.Count == 0) throw new Autodesk.Revit.Exceptions.OperationCanceledException();
+            return list;
+        }
+
+        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) { return PickObjects(objectType, null, statusPrompt); }
+
+        /// <summary>The point of the next pick (a free point or a point on an element); none left cancels.</summary>
+        public XYZ PickPoint(ObjectSnapTypes snapSettings, string statusPrompt)
+        {
+            System.Console.WriteLine("[Pick] " + statusPrompt);
+            if (Picks.Count == 0 || Picks.Peek().GlobalPoint == null)
+            {
+                System.Console.WriteLine("[Pick] cancelled (no point)");
+                throw new Autodesk.Revit.Exceptions.OperationCanceledException();
+            }
+            var p = Picks.Dequeue().GlobalPoint;
+            System.Console.WriteLine("[Pick] -> " + p);
+            return p;
+        }
+
+        private List<ElementId> selected = new List<ElementId>();
+
+        public ICollection<ElementId> GetElementIds() { return new List<ElementId>(selected); }
+        public void SetElementIds(ICollection<ElementId> elementIds) { selected = new List<ElementId>(elementIds); }
+
         public Reference PickObject(ObjectType objectType) { return Next(objectType, null, null); }
         public Reference PickObject(ObjectType objectType, string statusPrompt) { return Next(objectType, null, statusPrompt); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) { return Next(objectType, selectionFilter, null); }
