@@ -30,6 +30,14 @@ namespace Referenced_Element_Planer
                 return Result.Cancelled;
             }
 
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check: shows the settings dialog.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             var data = new Data();
             try
             {
@@ -42,12 +50,11 @@ namespace Referenced_Element_Planer
                     form.ShowDialog();
                     form.Dispose();
                 }
-                return Result.Failed;
+                return Result.Succeeded;
             }
             catch (Exception e)
             {
-                // A failure while showing the dialog is only traced, and execution continues to
-                // the final return.
+                // A failure while showing the dialog is only traced, and the command fails.
                 Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, e.Message));
                 Trace.Indent();
                 Trace.WriteLine(e.StackTrace);
@@ -56,7 +63,7 @@ namespace Referenced_Element_Planer
 
             }
 
-            return Result.Succeeded;
+            return Result.Failed;
         }
     }
 }

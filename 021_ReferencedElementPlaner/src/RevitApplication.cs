@@ -21,7 +21,7 @@ namespace Referenced_Element_Planer
         {
             try
             {
-                LgType = LanguageCode(application.ControlledApplication.Language);
+                LgType = LanguageCode(application.ControlledApplication.Language) ?? new CultureInfo("de-DE");
             }
             catch (Exception)
             {
@@ -38,9 +38,8 @@ namespace Referenced_Element_Planer
         Result IExternalApplication.OnShutdown(UIControlledApplication application) => Result.Succeeded;
 
         /// <summary>
-        /// Returns null for any language not listed, which leaves LgType null and the thread
-        /// culture unchanged; only German, French and Italian get their own culture, the rest use
-        /// English.
+        /// Returns null for any language not listed (OnStartup then takes German); only German,
+        /// French and Italian get their own culture, the rest use English.
         /// </summary>
         public static CultureInfo LanguageCode(LanguageType lt)
         {

@@ -44,7 +44,7 @@ namespace Referenced_Element_Planer.ExternalEventHandlers
 
                     // Project elements get a smaller zoom-out factor than other kinds; if no open
                     // view matches the active view, zooming is skipped.
-                    if (cb.ElementType == ElementType.PROJECT)
+                    if (cb.ElementType == SCBElementType.PROJECT)
                         view?.ZoomOut(3);
                     else
                         view?.ZoomOut(7.5);
