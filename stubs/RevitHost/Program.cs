@@ -200,9 +200,12 @@ namespace RevitHost
             return list;
         }
 
-        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point.</summary>
+        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point; "12/34" element 34 in the model linked by 12.</summary>
         private static Reference ParsePick(string spec)
         {
+            int slash = spec.IndexOf('/');
+            if (slash > 0)
+                return new Reference(new ElementId(int.Parse(spec.Substring(0, slash))), null) { LinkedElementId = new ElementId(int.Parse(spec.Substring(slash + 1))) };
             int at = spec.IndexOf('@');
             var id = at == 0 ? ElementId.InvalidElementId : new ElementId(int.Parse(at < 0 ? spec : spec.Substring(0, at)));
             XYZ point = null;

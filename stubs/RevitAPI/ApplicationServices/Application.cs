@@ -38,6 +38,8 @@ namespace Autodesk.Revit.ApplicationServices
         {
             var d = Document.Open(fileName, this);
             documents.Add(d);
+            // its linked models open with it
+            foreach (var link in new FilteredElementCollector(d).OfClass(typeof(RevitLinkInstance))) ((RevitLinkInstance)link).GetLinkDocument();
             if (DocumentOpened != null) DocumentOpened(this, new DocumentOpenedEventArgs(d));
             return d;
         }
