@@ -44,7 +44,7 @@ namespace Referenced_Element_Planer.Tests
         ExternalCommandData Open(params Reference[] picks)
         {
             var app = new Autodesk.Revit.ApplicationServices.Application();
-            doc = Document.FromXml(File.ReadAllText(Path.Combine(Source, "planer.xml")), app);
+            doc = app.OpenDocumentFile(Path.Combine(Source, "planer.xml"));
             uiapp = new UIApplication(app) { ActiveUIDocument = new UIDocument(doc) };
             foreach (Reference r in picks) uiapp.ActiveUIDocument.Selection.Picks.Enqueue(r);
             return new ExternalCommandData(uiapp);
@@ -55,27 +55,27 @@ namespace Referenced_Element_Planer.Tests
 
         T Control<T>(Form form, string name) where T : System.Windows.Forms.Control { return (T)form.Controls.Find(name, true).Single(); }
 
-        /// <summary>The user's click on a button of the planer form, with the picks it asks for; Revit then runs the raised event.</summary>
-        void Click(Form form, string button, params int[] picks)
+        /// <summary>The user's click on a button of the planer form, with the picks it asks for (in the link 301 when asked); Revit then runs the raised event.</summary>
+        void Click(Form form, string button, bool link, params int[] picks)
         {
-            foreach (int id in picks) uiapp.ActiveUIDocument.Selection.Picks.Enqueue(Pick(id));
+            foreach (int id in picks) uiapp.ActiveUIDocument.Selection.Picks.Enqueue(link ? new Reference(new ElementId(301), null) { LinkedElementId = new ElementId(id) } : Pick(id));
             Control<Button>(form, button).PerformClick();
             ExternalEvent.RunPending(uiapp);
         }
 
-        /// <summary>Opens the planer on the model (host elements), picks reference 100, dependent 101 and the targets, then places the copies.</summary>
-        List<FamilyInstance> Place(bool mirror, params int[] targets)
+        /// <summary>Opens the planer on the model, picks reference 100, dependent 101 and the targets (host elements, or the link's), then places the copies.</summary>
+        List<FamilyInstance> Place(bool mirror, bool link, params int[] targets)
         {
             Open();
             ElementPlanerForm form = ElementPlanerForm.Instance(doc);
             form.Show();
-            Control<RadioButton>(form, "rbRefRevit").Checked = true;
-            Control<RadioButton>(form, "rbTarRevit").Checked = true;
-            Click(form, "bSelectReference", 100);
-            Click(form, "bSelectDependents", 101);
-            Click(form, "bSelectTargets", targets);
+            Control<RadioButton>(form, link ? "rbRefLink" : "rbRefRevit").Checked = true;
+            Control<RadioButton>(form, link ? "rbTarLink" : "rbTarRevit").Checked = true;
+            Click(form, "bSelectReference", link, 100);
+            Click(form, "bSelectDependents", false, 101);
+            Click(form, "bSelectTargets", link, targets);
             Control<CheckBox>(form, "cbMirrorPosition").Checked = mirror;
-            Click(form, "bPlaceCopies");
+            Click(form, "bPlaceCopies", false);
             return new FilteredElementCollector(doc).OfClass(typeof(FamilyInstance)).Cast<FamilyInstance>().Where(f => f.Id.IntegerValue >= 1000).ToList();
         }
 
@@ -97,7 +97,7 @@ namespace Referenced_Element_Planer.Tests
         [Fact]
         public void Place_copies_puts_a_copy_of_the_dependent_at_each_target_turned_with_it()
         {
-            List<FamilyInstance> copies = Place(false, 102, 103);
+            List<FamilyInstance> copies = Place(false, false, 102, 103);
             Assert.Equal(2, copies.Count);
             // Target 102 is turned by 90°: the offset (1,-2) and the facing turn with it.
             FamilyInstance turned = copies.Single(c => c.GetLocationPoint().Z == 0);
@@ -114,14 +114,23 @@ namespace Referenced_Element_Planer.Tests
         }
 
         [Fact]
+        public void Reference_and_targets_in_a_linked_model_place_the_copy_in_the_host()
+        {
+            FamilyInstance copy = Place(false, true, 102).Single();
+            // The link stands at 0,100: the dependent's offset from the linked reference is (1,-102), turned by 90°.
+            Near(new XYZ(122, 101, 0), copy.GetLocationPoint());
+            Assert.Same(doc, copy.Document);
+        }
+
+        [Fact]
         public void A_mirrored_target_mirrors_the_position_and_the_offsets_only_when_asked()
         {
-            FamilyInstance copy = Place(true, 104).Single();
+            FamilyInstance copy = Place(true, false, 104).Single();
             Near(new XYZ(39, -2, 0), copy.GetLocationPoint());
             Assert.Equal(-0.5, copy.LookupParameter("Eckversatz").AsDouble());
             ElementPlanerForm.Instance(doc).Close();
 
-            copy = Place(false, 104).Single();
+            copy = Place(false, false, 104).Single();
             Near(new XYZ(41, -2, 0), copy.GetLocationPoint());
             Assert.Equal(0.5, copy.LookupParameter("Eckversatz").AsDouble());
         }
@@ -129,7 +138,7 @@ namespace Referenced_Element_Planer.Tests
         [Fact]
         public void A_target_without_a_level_at_its_height_gets_no_copy()
         {
-            FamilyInstance copy = Place(false, 102, 105).Single();
+            FamilyInstance copy = Place(false, false, 102, 105).Single();
             Near(new XYZ(22, 1, 0), copy.GetLocationPoint());
         }
 
