@@ -136,6 +136,24 @@ namespace Referenced_Element_Planer.Tests
         }
 
         [Fact]
+        public void Automatic_selection_takes_the_instances_of_the_reference_family_on_the_ticked_level()
+        {
+            Open();
+            ElementPlanerForm form = ElementPlanerForm.Instance(doc);
+            form.Show();
+            Control<RadioButton>(form, "rbRefRevit").Checked = true;
+            Control<RadioButton>(form, "rbTarRevit").Checked = true;
+            Click(form, "bSelectReference", false, 100);
+            Control<RadioButton>(form, "rbAutomatic").Checked = true;
+            Control<CheckBox>(form, "cbActivateLevel").Checked = true;
+            var levels = Control<ExtendedControls.ListCheckBoxPanel>(form, "lcbpLevel").Items;
+            Assert.Equal(new[] { "Level 0 (0 m)", "Level 1 (3.048 m)" }, levels.Select(l => l.Text));
+            levels[0].Checked = true;
+            Click(form, "bSelectTargets", false);
+            Assert.Equal(new[] { 102, 104, 105 }, form.TargetElements.Select(t => t.Id.IntegerValue).OrderBy(i => i));
+        }
+
+        [Fact]
         public void A_target_without_a_level_at_its_height_gets_no_copy()
         {
             FamilyInstance copy = Place(false, false, 102, 105).Single();

@@ -64,6 +64,21 @@ namespace Referenced_Element_Planer.ExtendedControls
 
         #region Properties Desinger Dirty (1)
 
+        /// <summary>
+        /// The label of the box: the name of its object (the title of a linked model, a level with its
+        /// elevation in meters).
+        /// </summary>
+        private string Label
+        {
+            get
+            {
+                if (obj is Autodesk.Revit.DB.Document document) return document.Title;
+                if (obj is Autodesk.Revit.DB.Level level) return level.Name + " (" + feetToMeter(level.Elevation) + " m)";
+                if (obj is Autodesk.Revit.DB.Element element) return element.Name;
+                if (obj is Autodesk.Revit.DB.Category category) return category.Name;
+                return string.Empty;
+            }
+        }
 
         #endregion Properties Desinger Dirty
 
@@ -80,6 +95,7 @@ namespace Referenced_Element_Planer.ExtendedControls
             this.AutoSize = false;
             this.Margin = new Padding(3, 0, 3, 0);
             this.Padding = new Padding(0);
+            this.Text = Label;
         }
 
         /// <summary>
