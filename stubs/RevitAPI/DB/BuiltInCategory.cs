@@ -29,5 +29,6 @@ namespace Autodesk.Revit.DB
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
         OST_PipeAccessory = -2900025,
+        OST_RvtLinks = -2902101,
     }
 }
