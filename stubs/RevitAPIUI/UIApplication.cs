@@ -7,14 +7,23 @@ using Autodesk.Revit.UI.Events;
 
 namespace Autodesk.Revit.UI
 {
-    public class UIApplication
+    public class UIApplication : IDisposable
     {
+        private static readonly Dictionary<Application, UIDocument> active = new Dictionary<Application, UIDocument>();
+        private UIDocument activeUIDocument;
+
         public UIApplication(Application application) { Application = application; }
 
         public Application Application { get; private set; }
 
         /// <summary>The active document (settable here: tests and the host activate one).</summary>
-        public UIDocument ActiveUIDocument { get; set; }
+        public UIDocument ActiveUIDocument
+        {
+            get { UIDocument d; return activeUIDocument ?? (Application != null && active.TryGetValue(Application, out d) ? d : null); }
+            set { activeUIDocument = value; if (Application != null && value != null) active[Application] = value; }
+        }
+
+        public void Dispose() { }
 
         public AddInId ActiveAddInId { get; set; }
 

@@ -23,5 +23,21 @@ namespace Autodesk.Revit.UI
         }
 
         public View ActiveView { get { return Document.ActiveView; } }
+
+        /// <summary>The open view windows: the active view's.</summary>
+        public System.Collections.Generic.IList<UIView> GetOpenUIViews()
+        {
+            var list = new System.Collections.Generic.List<UIView>();
+            if (ActiveView != null) list.Add(new UIView(ActiveView));
+            return list;
+        }
+
+        /// <summary>Zooms to the elements: printed here.</summary>
+        public void ShowElements(System.Collections.Generic.ICollection<ElementId> elementIds)
+        {
+            System.Console.WriteLine("[ShowElements] " + string.Join(", ", elementIds));
+        }
+
+        public void RefreshActiveView() { }
     }
 }

@@ -24,6 +24,9 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
+        public event EventHandler<DocumentSavedEventArgs> DocumentSaved;
+        public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs;
+        public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing;
 
         /// <summary>Opens a model file; raises DocumentOpened.</summary>
         public Document OpenDocumentFile(string fileName)
@@ -47,6 +50,20 @@ namespace Autodesk.Revit.ApplicationServices
         {
             if (string.IsNullOrEmpty(SharedParametersFilename) || !System.IO.File.Exists(SharedParametersFilename)) return null;
             return new DefinitionFile(SharedParametersFilename);
+        }
+
+        internal void Saved(Document d, bool savedAs)
+        {
+            if (savedAs) { if (DocumentSavedAs != null) DocumentSavedAs(this, new DocumentSavedAsEventArgs(d)); }
+            else if (DocumentSaved != null) DocumentSaved(this, new DocumentSavedEventArgs(d));
+        }
+
+        /// <summary>Hands the commit's warnings to the FailuresProcessing handlers; what they leave undeleted is printed.</summary>
+        internal void ProcessFailures(List<FailureMessageAccessor> failures)
+        {
+            if (failures.Count == 0) return;
+            if (FailuresProcessing != null) FailuresProcessing(this, new FailuresProcessingEventArgs(new FailuresAccessor(failures)));
+            foreach (var f in failures) Console.WriteLine("[Warning] duplicate instances: " + string.Join(", ", f.GetFailingElementIds()));
         }
 
         internal void Closing(Document d)

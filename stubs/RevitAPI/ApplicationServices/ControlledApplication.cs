@@ -22,5 +22,8 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened { add { app.DocumentOpened += value; } remove { app.DocumentOpened -= value; } }
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated { add { app.DocumentCreated += value; } remove { app.DocumentCreated -= value; } }
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing { add { app.DocumentClosing += value; } remove { app.DocumentClosing -= value; } }
+        public event EventHandler<DocumentSavedEventArgs> DocumentSaved { add { app.DocumentSaved += value; } remove { app.DocumentSaved -= value; } }
+        public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs { add { app.DocumentSavedAs += value; } remove { app.DocumentSavedAs -= value; } }
+        public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing { add { app.FailuresProcessing += value; } remove { app.FailuresProcessing -= value; } }
     }
 }

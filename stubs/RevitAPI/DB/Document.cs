@@ -61,6 +61,7 @@ namespace Autodesk.Revit.DB
         }
 
         public Element GetElement(ElementId id) { return id == null ? null : Lookup(id.IntegerValue); }
+        public Element GetElement(string uniqueId) { return uniqueId == null ? null : elements.Values.FirstOrDefault(e => e.uniqueId == uniqueId); }
         public Element GetElement(Reference reference) { return reference == null ? null : GetElement(reference.ElementId); }
 
         /// <summary>Adds a new element (a creation method's work); it needs an open transaction.</summary>
@@ -150,6 +151,7 @@ namespace Autodesk.Revit.DB
             if (commit)
             {
                 UpdaterRegistry.Run(this);
+                if (Application != null) Application.ProcessFailures(FailuresAccessor.Duplicates(this, added));
                 if (added.Count + modified.Count + deleted.Count > 0)
                 {
                     IsModified = true;
@@ -198,6 +200,7 @@ namespace Autodesk.Revit.DB
             if (string.IsNullOrEmpty(PathName)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document has not been saved yet: use SaveAs.");
             ToXElement().Save(PathName);
             IsModified = false;
+            if (Application != null) Application.Saved(this, false);
             return true;
         }
 
@@ -206,6 +209,29 @@ namespace Autodesk.Revit.DB
             PathName = Path.GetFullPath(filepath);
             Title = Path.GetFileNameWithoutExtension(filepath);
             Save();
+        }
+
+        public void SaveAs(string filepath, SaveAsOptions options)
+        {
+            if (File.Exists(filepath) && (options == null || !options.OverwriteExistingFile))
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("The file " + filepath + " already exists.");
+            SaveAs(filepath);
+        }
+
+        /// <summary>Opens the family of a project as a family document: the family and its symbols.</summary>
+        public Document EditFamily(Family loadedFamily)
+        {
+            if (IsFamilyDocument) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is a family document.");
+            var x = new XElement("RevitModel", new XAttribute("title", loadedFamily.Name), new XAttribute("family", "true"));
+            foreach (var e in elements.Values.Where(e => e == loadedFamily || (e is FamilySymbol s && s.familyId == loadedFamily.id)))
+            {
+                var ex = new XElement("Element");
+                e.Save(ex);
+                x.Add(ex);
+            }
+            var d = new Document(Application);
+            d.Read(x);
+            return d;
         }
 
         public bool Close() { return Close(true); }

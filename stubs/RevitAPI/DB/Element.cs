@@ -36,6 +36,13 @@ namespace Autodesk.Revit.DB
 
         public Category Category { get { return categoryId == -1 || doc == null ? null : doc.Settings.Categories.Lookup(categoryId); } }
         public ElementId LevelId { get { return new ElementId(levelId); } }
+
+        internal bool pinned;
+        public bool Pinned { get { return pinned; } set { Touch(); pinned = value; } }
+
+        /// <summary>Elements of this stand-in are never links, imports or hidden in a view.</summary>
+        public bool IsExternalFileReference() { return false; }
+        public bool IsHidden(View view) { return false; }
         public Location Location { get { return location; } }
 
         public ElementId GetTypeId() { return new ElementId(typeId); }
@@ -180,6 +187,7 @@ namespace Autodesk.Revit.DB
             if (typeId != -1) x.SetAttributeValue("type", typeId);
             if (levelId != -1) x.SetAttributeValue("level", levelId);
             if (hostId != -1) x.SetAttributeValue("host", hostId);
+            if (pinned) x.SetAttributeValue("pinned", "true");
             if (location is LocationPoint lp)
             {
                 x.SetAttributeValue("point", ModelXml.Xyz(lp.Point));
@@ -200,6 +208,7 @@ namespace Autodesk.Revit.DB
             typeId = (int?)x.Attribute("type") ?? -1;
             levelId = (int?)x.Attribute("level") ?? -1;
             hostId = (int?)x.Attribute("host") ?? -1;
+            pinned = (bool?)x.Attribute("pinned") ?? false;
             location = null;
             if (x.Attribute("point") != null) location = new LocationPoint(this, ModelXml.ParseXyz((string)x.Attribute("point")), ModelXml.Num(x, "rotation", 0));
             var loc = x.Element("Location");

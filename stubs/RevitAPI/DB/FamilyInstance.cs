@@ -22,6 +22,11 @@ namespace Autodesk.Revit.DB
         public bool HandFlipped { get { return handFlipped; } }
         public bool FacingFlipped { get { return facingFlipped; } }
 
+        /// <summary>The instance's x axis (hand) and y axis (facing) in the model, from its rotation and flips.</summary>
+        public XYZ HandOrientation { get { var r = Rotation(); return new XYZ(System.Math.Cos(r), System.Math.Sin(r), 0) * (handFlipped ? -1 : 1); } }
+        public XYZ FacingOrientation { get { var r = Rotation(); return new XYZ(-System.Math.Sin(r), System.Math.Cos(r), 0) * (facingFlipped ? -1 : 1); } }
+        private double Rotation() { var lp = location as LocationPoint; return lp == null ? 0 : lp.Rotation; }
+
         public bool flipHand() { Touch(); handFlipped = !handFlipped; return true; }
         public bool flipFacing() { Touch(); facingFlipped = !facingFlipped; return true; }
 

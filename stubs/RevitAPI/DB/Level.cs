@@ -1,5 +1,6 @@
 // Stand-in for Revit's Level: a named elevation (feet).
 using System.Collections.Generic;
+using System.Linq;
 using System.Xml.Linq;
 
 namespace Autodesk.Revit.DB
@@ -11,6 +12,14 @@ namespace Autodesk.Revit.DB
         protected Level() { }
 
         internal override int DefaultCategory { get { return (int)BuiltInCategory.OST_Levels; } }
+
+        /// <summary>A new level at the elevation (feet), named "Level n" until renamed.</summary>
+        public static Level Create(Document document, double elevation)
+        {
+            var l = new Level { elevation = elevation };
+            l.name = "Level " + (document.elements.Values.OfType<Level>().Count() + 1);
+            return document.Add(l);
+        }
 
         public double Elevation { get { return elevation; } set { Touch(); elevation = value; } }
 

@@ -16,6 +16,10 @@ namespace Autodesk.Revit.DB
         public Transaction(Document document) : this(document, null) { }
         public Transaction(Document document, string name) { doc = document; this.name = name; }
 
+        private FailureHandlingOptions failureHandlingOptions = new FailureHandlingOptions();
+        public FailureHandlingOptions GetFailureHandlingOptions() { return failureHandlingOptions; }
+        public void SetFailureHandlingOptions(FailureHandlingOptions options) { failureHandlingOptions = options; }
+
         public string GetName() { return name ?? "Transaction"; }
         public void SetName(string name) { this.name = name; }
         public TransactionStatus GetStatus() { return status; }

@@ -1,0 +1,8 @@
+// Stand-in for Revit's SaveAsOptions.
+namespace Autodesk.Revit.DB
+{
+    public class SaveAsOptions
+    {
+        public bool OverwriteExistingFile { get; set; }
+    }
+}
