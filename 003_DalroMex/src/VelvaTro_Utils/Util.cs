@@ -1,7 +1,11 @@
 using System;
+using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Runtime.CompilerServices;
+using System.Windows.Forms;
+using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 
 namespace VelvaTro_Utils
@@ -22,6 +26,37 @@ namespace VelvaTro_Utils
         public static bool IsZero(double a)
         {
             return Math.Abs(a) < Eps;
+        }
+
+        public static bool IsEqual(this double a, double b)
+        {
+            return IsZero(b - a);
+        }
+
+        public static bool IsEqual(XYZ p, XYZ q)
+        {
+            return IsZero(p.DistanceTo(q));
+        }
+
+        public static double FootToMeter(this double feet)
+        {
+            return feet * 0.3048;
+        }
+
+        /// <summary>
+        /// "x,y,z" in feet with '.' decimals, whatever the culture; e.g. "1.5,0,-2".
+        /// </summary>
+        public static string PointString(this XYZ p)
+        {
+            return string.Format(CultureInfo.InvariantCulture, "{0:R},{1:R},{2:R}", p.X, p.Y, p.Z);
+        }
+
+        /// <summary>
+        /// The first element of the class with the given name, or null.
+        /// </summary>
+        public static Element FindElementByName(Document doc, Type targetType, string targetName)
+        {
+            return new FilteredElementCollector(doc).OfClass(targetType).FirstOrDefault(e => e.Name.Equals(targetName));
         }
 
         /// <summary>
@@ -52,6 +87,11 @@ namespace VelvaTro_Utils
             }
         }
 
+        public static DialogResult InfoMsg(string title, string msg, MessageBoxButtons buttons)
+        {
+            return MessageBox.Show(msg, title, buttons);
+        }
+
         public static void ErrorMsg(string msg)
         {
             TaskDialog.Show(Caption + " - Error", msg);
@@ -61,6 +101,15 @@ namespace VelvaTro_Utils
         /// Loads an image embedded in the calling assembly, e.g. "DalroMex.Resources.x.png", as a
         /// WPF ImageSource (returned as object so that this class loads where WPF is absent).
         /// </summary>
+        /// <summary>
+        /// Lets WPF draw the element now (e.g. a status text during a long run).
+        /// </summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        public static void Refresh(this System.Windows.UIElement element)
+        {
+            element.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Render, new Action(delegate { }));
+        }
+
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static object GetEmbeddedImage(string resName)
         {
