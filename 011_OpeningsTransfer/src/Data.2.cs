@@ -24,6 +24,16 @@ namespace OpeningsTransfer
     public class DataItem
     {
         #region Initialization
+        public DataItem()
+        {
+        }
+
+        public DataItem(Dictionary<string, object> dataDict, Dictionary<string, object> paraDict)
+        {
+            DataDict = dataDict;
+            ParaDict = paraDict;
+        }
+
         public Dictionary<string, object> DataDict { get; set; }
         public Dictionary<string, object> ParaDict { get; set; }
 

@@ -20,6 +20,8 @@ using OpeningsTransfer.Resources;
 
 namespace OpeningsTransfer
 {
+    // the resource class, not DalroMex's namespace VelvaTro
+    using VelvaTro = OpeningsTransfer.Resources.VelvaTro;
     /// <summary>
     ///     Interaction logic for OTReadModlessForm.xaml
     /// </summary>

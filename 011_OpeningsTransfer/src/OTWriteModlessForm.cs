@@ -22,6 +22,8 @@ using Util = VelvaTro_Utils.Util;
 
 namespace OpeningsTransfer
 {
+    // the resource class, not DalroMex's namespace VelvaTro
+    using VelvaTro = OpeningsTransfer.Resources.VelvaTro;
   /// <summary>
   /// Interaction logic for OTWriteModlessForm.xaml
   /// </summary>

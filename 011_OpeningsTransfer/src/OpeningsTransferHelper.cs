@@ -14,6 +14,8 @@ using static OpeningsTransfer.RequestHandler;
 
 namespace OpeningsTransfer
 {
+    // the resource class, not DalroMex's namespace VelvaTro
+    using VelvaTro = OpeningsTransfer.Resources.VelvaTro;
     public class OpeningsTransferHelper
     {
         /// <summary>

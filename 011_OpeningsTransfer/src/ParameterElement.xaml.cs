@@ -3,7 +3,7 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 
 using System.Data.SQLite;
-using OpeningsTransfer.Config;
+using static OpeningsTransfer.Config;
 
 namespace OpeningsTransfer
 {

@@ -12,5 +12,14 @@ namespace OpeningsTransfer.Properties {
                 return defaultInstance;
             }
         }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("OpeningsTransfer")]
+        public string RibbonTabName {
+            get {
+                return ((string)(this["RibbonTabName"]));
+            }
+        }
     }
 }
