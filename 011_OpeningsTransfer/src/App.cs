@@ -31,9 +31,11 @@ namespace OpeningsTransfer
         /// Only one instance of each window exists at a time; the Closed handler sets the property
         /// back to null so the next button click opens a new window.
         /// </summary>
-        public OTWriteModlessForm MyOTWriteForm { get; private set; }
-        public OTReadModlessForm MyOTReadForm { get; private set; }
-        public AdjustOpeningParameters MyOTXchangeForm { get; private set; }
+        public OTWriteModlessForm MyOTWriteForm { get { return (OTWriteModlessForm)myOTWriteForm; } private set { myOTWriteForm = value; } }
+        public OTReadModlessForm MyOTReadForm { get { return (OTReadModlessForm)myOTReadForm; } private set { myOTReadForm = value; } }
+        public AdjustOpeningParameters MyOTXchangeForm { get { return (AdjustOpeningParameters)myOTXchangeForm; } private set { myOTXchangeForm = value; } }
+        // The windows are kept as object so that App loads where WPF is missing (Mono).
+        private object myOTWriteForm, myOTReadForm, myOTXchangeForm;
         /// <summary>
         /// The assembly path locates the add-in folder and is also the assembly path given to every
         /// ribbon button.
@@ -439,9 +441,7 @@ namespace OpeningsTransfer
                     AddInPath,
                     "OpeningsTransfer.ExportOpeningsToDatabase");
                 PushButton pb1 = _mPlaceHolder.AddPushButton(buttonData);
-                pb1.LargeImage = new BitmapImage(new Uri("pack://application:,,,/" +
-                    assemblyName + ";component/Resources/"
-                    + "OpeningsTransfer.png"));
+                SetLargeImage(pb1, assemblyName, "OpeningsTransfer.png");
 
                 // read parameters here
                 buttonData = new PushButtonData(
@@ -449,9 +449,7 @@ namespace OpeningsTransfer
                     OpeningsTransfer.Resources.VelvaTro.OT_read,
                     AddInPath, "OpeningsTransfer.ImportOpeningsFromDatabase");
                 PushButton pb2 = _mPlaceHolder.AddPushButton(buttonData);
-                pb2.LargeImage = new BitmapImage(new Uri("pack://application:,,,/" +
-                    assemblyName + ";component/Resources/"
-                    + "OpeningsTransferImport.png"));
+                SetLargeImage(pb2, assemblyName, "OpeningsTransferImport.png");
 
                 // xchange parameters here
                 buttonData = new PushButtonData(
@@ -459,9 +457,7 @@ namespace OpeningsTransfer
                     OpeningsTransfer.Resources.VelvaTro.OT_xchange,
                     AddInPath, "OpeningsTransfer.AdjustOpeningsParameters");
                 PushButton pb3 = _mPlaceHolder.AddPushButton(buttonData);
-                pb3.LargeImage = new BitmapImage(new Uri("pack://application:,,,/" +
-                    assemblyName + ";component/Resources/"
-                    + "OpeningsTransferXchange.png"));
+                SetLargeImage(pb3, assemblyName, "OpeningsTransferXchange.png");
 
                 // Selecting pb2 and then pb1 leaves the write button as the split button's visible
                 // default.
@@ -478,6 +474,26 @@ namespace OpeningsTransfer
                 Trace.Unindent();
                 Trace.Flush();
             }
+        }
+
+        private static void SetLargeImage(PushButton pb, string assemblyName, string fileName)
+        {
+            try
+            {
+                LoadLargeImage(pb, assemblyName, fileName);
+            }
+            catch (Exception ex)
+            {
+                // WPF images are unavailable where WPF is missing; the button stays without image.
+                Trace.WriteLine($"[{DateTime.Now}]:{fileName} {ex.Message}");
+            }
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        private static void LoadLargeImage(PushButton pb, string assemblyName, string fileName)
+        {
+            pb.LargeImage = new BitmapImage(new Uri("pack://application:,,,/" +
+                assemblyName + ";component/Resources/" + fileName));
         }
 
         #region Hightlight/rubberband e Selection Changed
