@@ -16,18 +16,22 @@ namespace OpeningsTransfer
 	{
 		public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
 		{
+			// An invalid licence ends the command as Cancelled with no form closed.
+			if (!DalroMex.Manager.Instance.IsValidLicense(false))
+			{
+				return Result.Cancelled;
+			}
+			return Run(commandData);
+		}
+
+		internal Result Run(ExternalCommandData commandData)
+		{
 			UIApplication uiApp = commandData.Application;
 			UIDocument uiDoc = uiApp.ActiveUIDocument;
 			Autodesk.Revit.ApplicationServices.Application app = uiApp.Application;
 			Document doc = uiDoc.Document;
 			string docTitle = doc.Title;
 			string docPath = doc.PathName;
-
-			// An invalid licence ends the command as Cancelled with no form closed.
-			if (!DalroMex.Manager.Instance.IsValidLicense(false))
-			{
-				return Result.Cancelled;
-			}
 
 			if (App.ThisApp.MyOTWriteForm != null)
 			{

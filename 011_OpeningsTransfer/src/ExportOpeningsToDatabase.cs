@@ -28,6 +28,14 @@ namespace OpeningsTransfer
                     Assembly.GetExecutingAssembly().Location),
                       "VelvaTro.log4net.xml")));
 
+            // Returns Cancelled without opening any window when the license check fails.
+            if (!Manager.Instance.IsValidLicense(false))
+                return Result.Cancelled;
+            return Run(commandData);
+        }
+
+        internal Result Run(ExternalCommandData commandData)
+        {
             UIApplication uiApp = commandData.Application;
             UIDocument uiDoc = uiApp.ActiveUIDocument;
             Document dBdata = uiDoc.Document;
@@ -35,10 +43,6 @@ namespace OpeningsTransfer
             Dictionary<string, double> projectLevels = new Dictionary<string, double>();
             try
             {
-                // Returns Cancelled without opening any window when the license check fails.
-                if (!Manager.Instance.IsValidLicense(false))
-                    return Result.Cancelled;
-
                 //Read project levels
                 using (FilteredElementCollector levelCollector = new FilteredElementCollector(dBdata))
                 {
@@ -71,8 +75,7 @@ namespace OpeningsTransfer
             }
             finally
             {
-                // The finally block runs even after a failed license check or an exception. It
-                // deletes the "<model name>_Families" folder next to FileName, e.g. for House.rvt
+                // The finally block runs even after an exception. It deletes the "<model name>_Families" folder next to FileName, e.g. for House.rvt
                 // that is ...\House_Families.
                 if (App.ThisApp.FileName != null)
                 {

@@ -43,18 +43,22 @@ namespace OpeningsTransfer
 
 		public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
 		{
+			// Without a valid licence the command ends as Cancelled before any form is touched.
+			if (!DalroMex.Manager.Instance.IsValidLicense(false))
+			{
+				return Result.Cancelled;
+			}
+			return Run(commandData);
+		}
+
+		internal Result Run(ExternalCommandData commandData)
+		{
 			UIApplication uiApp = commandData.Application;
 			UIDocument uiDoc = uiApp.ActiveUIDocument;
 			Autodesk.Revit.ApplicationServices.Application app = uiApp.Application;
 			Document doc = uiDoc.Document;
 			string docTitle = doc.Title;
 			string docPath = doc.PathName;
-
-			// Without a valid licence the command ends as Cancelled before any form is touched.
-			if (!DalroMex.Manager.Instance.IsValidLicense(false))
-			{
-				return Result.Cancelled;
-			}
 
 			// Closes an open write form first so the read form is not shown alongside it.
 			if (App.ThisApp.MyOTWriteForm != null)

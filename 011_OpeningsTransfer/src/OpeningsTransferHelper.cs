@@ -31,15 +31,12 @@ namespace OpeningsTransfer
             {
                 using (var collector = new FilteredElementCollector(doc))
                 {
-                    // The filter joins its tests with OR, so an element passes when any one of
-                    // them is false; the "AUSSP" test further down is what decides which elements
-                    // get processed.
+                    // Links, hidden and invalid elements are left out; the "AUSSP" test further
+                    // down decides which elements get processed.
                     var familyInstances = collector.WhereElementIsNotElementType()
                         .OfCategory(BuiltInCategory.OST_GenericModel)
                         .OfClass(typeof(FamilyInstance))
-                        .Where(e => !e.IsExternalFileReference() || !e.IsHidden(doc.ActiveView) || !e.IsValidObject ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").HasValue ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").AsString().Equals("AUSSP"));
+                        .Where(e => !e.IsExternalFileReference() && !e.IsHidden(doc.ActiveView) && e.IsValidObject);
 
                     // With elementsNeccessary false, an empty model goes on to read the database
                     // and ends with an empty result.
@@ -248,9 +245,7 @@ namespace OpeningsTransfer
                                                 {
                                                     item.DataDict[paraName.Value] = 0;
                                                 }
-                                                // Both values are boxed, so != compares references
-                                                // and is true even for equal numbers.
-                                                if (item.DataDict[paraName.Value] != item.ParaDict[paraName.Value]) otherWrote = true;
+                                                if (!object.Equals(item.DataDict[paraName.Value], item.ParaDict[paraName.Value])) otherWrote = true;
 
                                             }
                                             else if (storageType == StorageType.Double)
@@ -266,9 +261,7 @@ namespace OpeningsTransfer
                                                 {
                                                     item.DataDict[paraName.Value] = 0.0;
                                                 }
-                                                // This sets otherWrote when the two doubles are
-                                                // equal, and string values likewise when they match.
-                                                if (((double)item.DataDict[paraName.Value]).IsEqual((double)item.ParaDict[paraName.Value])) otherWrote = true;
+                                                if (!((double)item.DataDict[paraName.Value]).IsEqual((double)item.ParaDict[paraName.Value])) otherWrote = true;
                                             }
                                             else if (storageType == StorageType.ElementId)
                                                 item.ParaDict[paraName.Value] = para.AsElementId();
@@ -285,7 +278,7 @@ namespace OpeningsTransfer
                                                 }
                                                 // ElementId parameters get no DataDict entry and
                                                 // take no part in the comparison.
-                                                if (object.Equals(item.DataDict[paraName.Value], item.ParaDict[paraName.Value])) otherWrote = true;
+                                                if (!object.Equals(item.DataDict[paraName.Value], item.ParaDict[paraName.Value])) otherWrote = true;
                                             }
                                         }
                                     }
@@ -325,9 +318,7 @@ namespace OpeningsTransfer
                     var familyInstances = collector.WhereElementIsNotElementType()
                         .OfCategory(BuiltInCategory.OST_GenericModel)
                         .OfClass(typeof(FamilyInstance))
-                        .Where(e => !e.IsExternalFileReference() || !e.IsHidden(doc.ActiveView) || !e.IsValidObject ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").HasValue ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").AsString().Equals("AUSSP"));
+                        .Where(e => !e.IsExternalFileReference() && !e.IsHidden(doc.ActiveView) && e.IsValidObject);
 
                     // elements.Last() relies on Dictionary keeping insertion order while nothing
                     // is removed, so it returns the item just added.

@@ -55,6 +55,22 @@ namespace OpeningsTransfer
 			return xrequest.SelStack.Peek().Item1.Any();
 		};
 
+		/// <summary>
+		/// Runs an update of an open window. Where WPF is missing (Mono: the tests and the host
+		/// example) the update cannot load; it is skipped and the request's own work goes on.
+		/// </summary>
+		private static void Ui(Action update)
+		{
+			try
+			{
+				update();
+			}
+			catch (Exception ex) when (ex is TypeLoadException || ex is FileNotFoundException)
+			{
+				Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
+			}
+		}
+
 		public string GetName() => Resources.VelvaTro.RequestHandlerName;
 
 		public void Execute(UIApplication uiapp)
@@ -107,8 +123,8 @@ namespace OpeningsTransfer
 							// load a missing family before it places instances of it.
 							WriteFamiliesToDatabase(document, cmd, xrequest.SelListe);
 
-							App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = 0;
-							App.ThisApp.MyOTWriteForm.WriteProgressBar.Maximum = xrequest.SelListe.Count;
+							Ui(() => App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = 0);
+							Ui(() => App.ThisApp.MyOTWriteForm.WriteProgressBar.Maximum = xrequest.SelListe.Count);
 
 							App.TimeStamp = DateTime.Now;
 							xrequest.ReqId = RequestId.ExportElement;
@@ -146,8 +162,8 @@ namespace OpeningsTransfer
 								// idx 3.
 								int idx = xrequest.IntValue - xrequest.SelListe.Count;
 
-								App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = idx;
-								App.ThisApp.MyOTWriteForm.SetInfoText(string.Format(Resources.VelvaTro.ElementsCreated, idx, xrequest.IntValue));
+								Ui(() => App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = idx);
+								Ui(() => App.ThisApp.MyOTWriteForm.SetInfoText(string.Format(Resources.VelvaTro.ElementsCreated, idx, xrequest.IntValue)));
 							}
 							else
 							{
@@ -161,7 +177,7 @@ namespace OpeningsTransfer
 									// The form reloads from the database before the log entry is
 									// added. The UserLog insert is committed in its own
 									// transaction.
-									App.ThisApp.MyOTWriteForm.RefreshDb_Click(null, null);
+									Ui(() => App.ThisApp.MyOTWriteForm.RefreshDb_Click(null, null));
 
 									var dict = new Dictionary<string, object>()
 									{
@@ -267,7 +283,7 @@ namespace OpeningsTransfer
 											sqlite_db.Update("CAx_Openings", data, "ExportedUniqueId", item.DataDict["ExportedUniqueId"]);
 										}
 									}
-									App.ThisApp.MyOTReadForm.SyncWithDB();
+									Ui(() => App.ThisApp.MyOTReadForm.SyncWithDB());
 								}
 								else
 								{
@@ -284,8 +300,8 @@ namespace OpeningsTransfer
 									var familyNames = new HashSet<string>();
 
 									// progressbar setzen
-									App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0;
-									App.ThisApp.MyOTReadForm.ReadProgressBar.Maximum = xrequest.SelListe.Count;
+									Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0);
+									Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Maximum = xrequest.SelListe.Count);
 
 									LoadCAxFamilies(document, cmd, familyNames, xrequest.SelListe);
 
@@ -337,7 +353,7 @@ namespace OpeningsTransfer
 						{
 							application.FailuresProcessing -= FailuresProcessor;
 
-							App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0;
+							Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0);
 							App.ThisApp.AddSelectionChangedEvent();
 
 							Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
@@ -369,8 +385,8 @@ namespace OpeningsTransfer
 								int idx = xrequest.IntValue - xrequest.SelListe.Count;
 
 								// progressbar setzen
-								App.ThisApp.MyOTReadForm.ReadProgressBar.Value = ((idx < xrequest.IntValue) ? idx % App.ThisApp.MyOTReadForm.ReadProgressBar.Maximum - 0.5 : xrequest.IntValue);
-								App.ThisApp.MyOTReadForm.SetInfoText(string.Format(Resources.VelvaTro.ElementsCreated, idx, xrequest.IntValue));
+								Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = ((idx < xrequest.IntValue) ? idx % App.ThisApp.MyOTReadForm.ReadProgressBar.Maximum - 0.5 : xrequest.IntValue));
+								Ui(() => App.ThisApp.MyOTReadForm.SetInfoText(string.Format(Resources.VelvaTro.ElementsCreated, idx, xrequest.IntValue)));
 							}
 							else
 							{
@@ -432,14 +448,14 @@ namespace OpeningsTransfer
 												{
 													sqLiteCommand.Transaction = sqLiteTransaction;
 													// The statement is prepared once and executed per
-													// pair. AddWithValue is called inside the loop with
-													// the same parameter names.
+													// pair, with the parameters of that pair.
 													sqLiteCommand.CommandText = "UPDATE [CAx_Openings] SET ImportedUniqueId=@impUid WHERE ImportedUniqueId=@newUid";
 													sqLiteCommand.Prepare();
 													foreach (KeyValuePair<ElementId, ElementId> kvp in overlappingElements)
 													{
 														Element existingElem = document.GetElement(kvp.Key);
 														Element newElem = document.GetElement(kvp.Value);
+														sqLiteCommand.Parameters.Clear();
 														sqLiteCommand.Parameters.AddWithValue("@newUid", newElem.UniqueId.ToString());
 														sqLiteCommand.Parameters.AddWithValue("@impUid", existingElem.UniqueId.ToString());
 														sqLiteCommand.ExecuteNonQuery();
@@ -463,7 +479,7 @@ namespace OpeningsTransfer
 													// below runs without it.
 													application.FailuresProcessing -= FailuresProcessor;
 
-													App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0;
+													Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0);
 													App.ThisApp.AddSelectionChangedEvent();
 												}
 											}
@@ -474,13 +490,13 @@ namespace OpeningsTransfer
 										trans_elem.Commit();
 
 										App.CancelImport = false;
-										App.ThisApp.MyOTReadForm.Button_cancelImport.IsEnabled = false;
+										Ui(() => App.ThisApp.MyOTReadForm.Button_cancelImport.IsEnabled = false);
 									}
 								}
 
 								// Nachricht vor der temporären Deaktivierung des Fehlermeldungs-Eventhandlers zusammenstellen ...
 								//
-								App.ThisApp.MyOTReadForm.SyncWithDB();
+								Ui(() => App.ThisApp.MyOTReadForm.SyncWithDB());
 								using (var dummy = new System.Windows.Forms.Form { TopMost = true })
 								{
 									MessageBox.Show(dummy, string.Format(Resources.VelvaTro.ResultMsg2, I_del, I_new, I_mod, overlappingElements.Count), "Elemente importiert");
@@ -496,7 +512,7 @@ namespace OpeningsTransfer
 								}
 								application.FailuresProcessing -= FailuresProcessor;
 
-								App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0;
+								Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0);
 								App.ThisApp.AddSelectionChangedEvent();
 							}
 						}
@@ -546,8 +562,8 @@ namespace OpeningsTransfer
 								int idx = xrequest.IntValue - xrequest.SelListe.Count;
 
 								// progressbar setzen
-								App.ThisApp.MyOTXchangeForm.ReadProgressBar.Value = ((idx < xrequest.IntValue) ? idx % App.ThisApp.MyOTXchangeForm.ReadProgressBar.Maximum - 0.5 : xrequest.IntValue);
-								App.ThisApp.MyOTXchangeForm.SetInfoText(string.Format(Resources.VelvaTro.ElementsEdited, idx, xrequest.IntValue));
+								Ui(() => App.ThisApp.MyOTXchangeForm.ReadProgressBar.Value = ((idx < xrequest.IntValue) ? idx % App.ThisApp.MyOTXchangeForm.ReadProgressBar.Maximum - 0.5 : xrequest.IntValue));
+								Ui(() => App.ThisApp.MyOTXchangeForm.SetInfoText(string.Format(Resources.VelvaTro.ElementsEdited, idx, xrequest.IntValue)));
 							}
 							else
 							{
@@ -580,10 +596,8 @@ namespace OpeningsTransfer
 								.OfCategory(BuiltInCategory.OST_GenericModel)
 								.OfClass(typeof(FamilyInstance))
 								.Where(e => !e.IsExternalFileReference()
-											|| !e.IsHidden(document.ActiveView)
-											|| !e.IsValidObject
-											|| !(e as FamilyInstance).Symbol.LookupParameter("CAx_KZ").HasValue
-											|| !(e as FamilyInstance).Symbol.LookupParameter("CAx_KZ").AsString().Equals("AUSSP"))
+											&& !e.IsHidden(document.ActiveView)
+											&& e.IsValidObject)
 								.ToList();
 
 							App.TimeStamp = DateTime.Now;
@@ -591,20 +605,25 @@ namespace OpeningsTransfer
 							var selList = GetElementParameterValues(document, collection);
 
 							// Open form was clicked
+							Ui(() =>
+							{
 							if (App.ThisApp.MyOTReadForm != null && App.ThisApp.MyOTReadForm.IsVisible)
 								App.ThisApp.MyOTReadForm.ReadParameterData(selList);
 							else if (App.ThisApp.MyOTWriteForm != null && App.ThisApp.MyOTWriteForm.IsVisible)
 								App.ThisApp.MyOTWriteForm.ReadParameterData(selList);
+							});
 
 						}
 						// Form ist noch offen
+						Ui(() =>
+						{
 						if (App.ThisApp.MyOTReadForm != null && App.ThisApp.MyOTReadForm.IsVisible)
 						{
-							App.ThisApp.MyOTReadForm.SyncWithDB();
+							Ui(() => App.ThisApp.MyOTReadForm.SyncWithDB());
 						}
 						else if (App.ThisApp.MyOTWriteForm != null && App.ThisApp.MyOTWriteForm.IsVisible)
 						{
-							App.ThisApp.MyOTWriteForm.SyncWithDB();
+							Ui(() => App.ThisApp.MyOTWriteForm.SyncWithDB());
 						}
 						else if (App.ThisApp.MyOTXchangeForm != null && App.ThisApp.MyOTXchangeForm.IsVisible)
 						{
@@ -615,6 +634,7 @@ namespace OpeningsTransfer
 							if (App.OpeningsList.Any())
 								App.ThisApp.MyOTXchangeForm.SyncWithDB();
 						}
+						});
 						break;
 					}
 					case RequestId.AddSelectionChangedEvent:
@@ -643,6 +663,7 @@ namespace OpeningsTransfer
 							break;
 						}
 					case RequestId.HighlightExportedElements:
+					case RequestId.HighlightExtDb:
 					{
 						ICollection<ElementId> selection = new List<ElementId>();
 						foreach (DataItem item in xrequest.SelListe)
@@ -661,6 +682,7 @@ namespace OpeningsTransfer
 						break;
 					}
 					case RequestId.HighlightImportedElements:
+					case RequestId.HighlightRvtDb:
 					{
 						ICollection<ElementId> selection = new List<ElementId>();
 						foreach (DataItem item in xrequest.SelListe)
@@ -1095,7 +1117,7 @@ namespace OpeningsTransfer
 				HashSet<string> exportedFamiliesNames = new HashSet<string>();
 
 				int familyNo = 1;
-				App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = 0;
+				Ui(() => App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = 0);
 				foreach (DataItem item in selListe)
 				{
 					if (doc.GetElement(item.ExportedUniqueId) is FamilyInstance inst1 &&
@@ -1165,14 +1187,15 @@ namespace OpeningsTransfer
 											{ }
 											cmd.CommandText = "INSERT INTO CAx_Families (Category, FamilyName, RevitFamily) VALUES (@category, @fName, @rFamily)";
 											cmd.Prepare();
+											cmd.Parameters.Clear();
 											cmd.Parameters.AddWithValue("@category", catName);
 											cmd.Parameters.AddWithValue("@fName", familyTitle);
 											cmd.Parameters.Add("@rFamily", DbType.Binary, rFamily.Length);
 											cmd.Parameters["@rFamily"].Value = rFamily;
 											cmd.ExecuteNonQuery();
 											// progressbar setzen
-											App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = (familyNo * 100 / exportedFamiliesNames.Count);
-											App.ThisApp.MyOTWriteForm.SetInfoText(string.Format(Resources.VelvaTro.FamiliesExported, familyNo, exportedFamiliesNames.Count));
+											Ui(() => App.ThisApp.MyOTWriteForm.WriteProgressBar.Value = (familyNo * 100 / exportedFamiliesNames.Count));
+											Ui(() => App.ThisApp.MyOTWriteForm.SetInfoText(string.Format(Resources.VelvaTro.FamiliesExported, familyNo, exportedFamiliesNames.Count)));
 											familyNo = familyNo + 1;
 										}
 									}
