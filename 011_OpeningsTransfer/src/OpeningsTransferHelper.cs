@@ -56,35 +56,10 @@ namespace OpeningsTransfer
                     App.TimeStamp = DateTime.Now;
                     // refreshOnly reuses the file already held in App.ThisApp.FileName and asks
                     // for no file and no password.
-                    if (!refreshOnly)
+                    if (!refreshOnly && !ChooseDatabase())
                     {
-                        var path = Path.GetDirectoryName(App.ThisApp.FileName);
-                        // GetDirectoryName returns null for a null or root path, and an empty
-                        // string for a bare file name; both fall back to the add-in directory.
-                        if (path == null || !Directory.Exists(path))
-                            path = App.AddinDirectory;
-                        var fileDialog = new Microsoft.Win32.OpenFileDialog { DefaultExt = ".db3", Filter = "sqlite database (.db3)|*.db3", InitialDirectory = path };
-                        
-                        bool? result = fileDialog.ShowDialog();
-                        // ShowDialog returns a nullable bool, and only an explicit false counts as
-                        // cancel here.
-                        if (result == false)
-                        {
-                            ///// no database to use or create/open
-                            return elements;
-                        }
-                        // The chosen file is stored before the password prompt, so it stays set
-                        // even when that prompt is cancelled.
-                        App.ThisApp.FileName = fileDialog.FileName;
-
-                        //get password
-                        var pd = new PasswordDialog { WriteOpenings = false, SetPassword = false};
-                        result = pd.ShowDialog();
-                        if (result == false)
-                        {
-                            ///// no database to use or create/open
-                            return elements;
-                        }
+                        ///// no database to use or create/open
+                        return elements;
                     }
 
                     // The connection string carries no password, so the value entered in
@@ -301,6 +276,42 @@ namespace OpeningsTransfer
             }
 
             return elements;
+        }
+
+        /// <summary>
+        /// Asks for the database file and its password; false when either is cancelled. Kept
+        /// apart so that the comparison runs where the WPF dialogs can't (refreshOnly).
+        /// </summary>
+        private static bool ChooseDatabase()
+        {
+            var path = Path.GetDirectoryName(App.ThisApp.FileName);
+            // GetDirectoryName returns null for a null or root path, and an empty
+            // string for a bare file name; both fall back to the add-in directory.
+            if (path == null || !Directory.Exists(path))
+                path = App.AddinDirectory;
+            var fileDialog = new Microsoft.Win32.OpenFileDialog { DefaultExt = ".db3", Filter = "sqlite database (.db3)|*.db3", InitialDirectory = path };
+            
+            bool? result = fileDialog.ShowDialog();
+            // ShowDialog returns a nullable bool, and only an explicit false counts as
+            // cancel here.
+            if (result == false)
+            {
+                ///// no database to use or create/open
+                return false;
+            }
+            // The chosen file is stored before the password prompt, so it stays set
+            // even when that prompt is cancelled.
+            App.ThisApp.FileName = fileDialog.FileName;
+
+            //get password
+            var pd = new PasswordDialog { WriteOpenings = false, SetPassword = false};
+            result = pd.ShowDialog();
+            if (result == false)
+            {
+                ///// no database to use or create/open
+                return false;
+            }
+            return true;
         }
 
         /// <summary>
