@@ -862,8 +862,8 @@ namespace OpeningsTransfer
 			{
 				// Both forms are woken whatever the request did or threw, so neither is left
 				// waiting.
-				App.ThisApp.WakeOTReadFormUp();
-				App.ThisApp.WakeOTWriteFormUp();
+				Ui(() => App.ThisApp.WakeOTReadFormUp());
+				Ui(() => App.ThisApp.WakeOTWriteFormUp());
 			}
 		}
 
