@@ -48,7 +48,12 @@ namespace OpeningsTransfer.Tests
         {
             string dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "ot-" + Guid.NewGuid())).FullName;
             string db = Path.Combine(dir, "openings.db3");
-            Sql(db, File.ReadAllText(Path.Combine(App.AddinDirectory, "OpeningsTransfer.sql")));
+            using (var con = new SQLiteConnection("Data Source=" + db))
+            using (var cmd = new SQLiteCommand(File.ReadAllText(Path.Combine(App.AddinDirectory, "OpeningsTransfer.sql")), con))
+            {
+                con.Open();
+                cmd.ExecuteNonQuery();
+            }
             return db;
         }
 
