@@ -619,11 +619,11 @@ namespace OpeningsTransfer
 						{
 						if (App.ThisApp.MyOTReadForm != null && App.ThisApp.MyOTReadForm.IsVisible)
 						{
-							Ui(() => App.ThisApp.MyOTReadForm.SyncWithDB());
+							App.ThisApp.MyOTReadForm.SyncWithDB();
 						}
 						else if (App.ThisApp.MyOTWriteForm != null && App.ThisApp.MyOTWriteForm.IsVisible)
 						{
-							Ui(() => App.ThisApp.MyOTWriteForm.SyncWithDB());
+							App.ThisApp.MyOTWriteForm.SyncWithDB();
 						}
 						else if (App.ThisApp.MyOTXchangeForm != null && App.ThisApp.MyOTXchangeForm.IsVisible)
 						{
