@@ -14,6 +14,8 @@ using static OpeningsTransfer.RequestHandler;
 
 namespace OpeningsTransfer
 {
+    // the resource class, not DalroMex's namespace VelvaTro
+    using VelvaTro = OpeningsTransfer.Resources.VelvaTro;
     public class OpeningsTransferHelper
     {
         /// <summary>
@@ -29,15 +31,12 @@ namespace OpeningsTransfer
             {
                 using (var collector = new FilteredElementCollector(doc))
                 {
-                    // The filter joins its tests with OR, so an element passes when any one of
-                    // them is false; the "AUSSP" test further down is what decides which elements
-                    // get processed.
+                    // Links, hidden and invalid elements are left out; the "AUSSP" test further
+                    // down decides which elements get processed.
                     var familyInstances = collector.WhereElementIsNotElementType()
                         .OfCategory(BuiltInCategory.OST_GenericModel)
                         .OfClass(typeof(FamilyInstance))
-                        .Where(e => !e.IsExternalFileReference() || !e.IsHidden(doc.ActiveView) || !e.IsValidObject ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").HasValue ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").AsString().Equals("AUSSP"));
+                        .Where(e => !e.IsExternalFileReference() && !e.IsHidden(doc.ActiveView) && e.IsValidObject);
 
                     // With elementsNeccessary false, an empty model goes on to read the database
                     // and ends with an empty result.
@@ -57,35 +56,10 @@ namespace OpeningsTransfer
                     App.TimeStamp = DateTime.Now;
                     // refreshOnly reuses the file already held in App.ThisApp.FileName and asks
                     // for no file and no password.
-                    if (!refreshOnly)
+                    if (!refreshOnly && !ChooseDatabase())
                     {
-                        var path = Path.GetDirectoryName(App.ThisApp.FileName);
-                        // GetDirectoryName returns null for a null or root path, and an empty
-                        // string for a bare file name; both fall back to the add-in directory.
-                        if (path == null || !Directory.Exists(path))
-                            path = App.AddinDirectory;
-                        var fileDialog = new Microsoft.Win32.OpenFileDialog { DefaultExt = ".db3", Filter = "sqlite database (.db3)|*.db3", InitialDirectory = path };
-                        
-                        bool? result = fileDialog.ShowDialog();
-                        // ShowDialog returns a nullable bool, and only an explicit false counts as
-                        // cancel here.
-                        if (result == false)
-                        {
-                            ///// no database to use or create/open
-                            return elements;
-                        }
-                        // The chosen file is stored before the password prompt, so it stays set
-                        // even when that prompt is cancelled.
-                        App.ThisApp.FileName = fileDialog.FileName;
-
-                        //get password
-                        var pd = new PasswordDialog { WriteOpenings = false, SetPassword = false};
-                        result = pd.ShowDialog();
-                        if (result == false)
-                        {
-                            ///// no database to use or create/open
-                            return elements;
-                        }
+                        ///// no database to use or create/open
+                        return elements;
                     }
 
                     // The connection string carries no password, so the value entered in
@@ -246,9 +220,7 @@ namespace OpeningsTransfer
                                                 {
                                                     item.DataDict[paraName.Value] = 0;
                                                 }
-                                                // Both values are boxed, so != compares references
-                                                // and is true even for equal numbers.
-                                                if (item.DataDict[paraName.Value] != item.ParaDict[paraName.Value]) otherWrote = true;
+                                                if (!object.Equals(item.DataDict[paraName.Value], item.ParaDict[paraName.Value])) otherWrote = true;
 
                                             }
                                             else if (storageType == StorageType.Double)
@@ -264,9 +236,7 @@ namespace OpeningsTransfer
                                                 {
                                                     item.DataDict[paraName.Value] = 0.0;
                                                 }
-                                                // This sets otherWrote when the two doubles are
-                                                // equal, and string values likewise when they match.
-                                                if (((double)item.DataDict[paraName.Value]).IsEqual((double)item.ParaDict[paraName.Value])) otherWrote = true;
+                                                if (!((double)item.DataDict[paraName.Value]).IsEqual((double)item.ParaDict[paraName.Value])) otherWrote = true;
                                             }
                                             else if (storageType == StorageType.ElementId)
                                                 item.ParaDict[paraName.Value] = para.AsElementId();
@@ -283,7 +253,7 @@ namespace OpeningsTransfer
                                                 }
                                                 // ElementId parameters get no DataDict entry and
                                                 // take no part in the comparison.
-                                                if (object.Equals(item.DataDict[paraName.Value], item.ParaDict[paraName.Value])) otherWrote = true;
+                                                if (!object.Equals(item.DataDict[paraName.Value], item.ParaDict[paraName.Value])) otherWrote = true;
                                             }
                                         }
                                     }
@@ -309,6 +279,42 @@ namespace OpeningsTransfer
         }
 
         /// <summary>
+        /// Asks for the database file and its password; false when either is cancelled. Kept
+        /// apart so that the comparison runs where the WPF dialogs can't (refreshOnly).
+        /// </summary>
+        private static bool ChooseDatabase()
+        {
+            var path = Path.GetDirectoryName(App.ThisApp.FileName);
+            // GetDirectoryName returns null for a null or root path, and an empty
+            // string for a bare file name; both fall back to the add-in directory.
+            if (path == null || !Directory.Exists(path))
+                path = App.AddinDirectory;
+            var fileDialog = new Microsoft.Win32.OpenFileDialog { DefaultExt = ".db3", Filter = "sqlite database (.db3)|*.db3", InitialDirectory = path };
+            
+            bool? result = fileDialog.ShowDialog();
+            // ShowDialog returns a nullable bool, and only an explicit false counts as
+            // cancel here.
+            if (result == false)
+            {
+                ///// no database to use or create/open
+                return false;
+            }
+            // The chosen file is stored before the password prompt, so it stays set
+            // even when that prompt is cancelled.
+            App.ThisApp.FileName = fileDialog.FileName;
+
+            //get password
+            var pd = new PasswordDialog { WriteOpenings = false, SetPassword = false};
+            result = pd.ShowDialog();
+            if (result == false)
+            {
+                ///// no database to use or create/open
+                return false;
+            }
+            return true;
+        }
+
+        /// <summary>
         /// Collects every "AUSSP" opening with its location, orientation, levels and parameters for
         /// writing out. Every item is tagged as the exporting side, with the empty Guid as its
         /// imported id.
@@ -323,9 +329,7 @@ namespace OpeningsTransfer
                     var familyInstances = collector.WhereElementIsNotElementType()
                         .OfCategory(BuiltInCategory.OST_GenericModel)
                         .OfClass(typeof(FamilyInstance))
-                        .Where(e => !e.IsExternalFileReference() || !e.IsHidden(doc.ActiveView) || !e.IsValidObject ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").HasValue ||
-                                    !(((e as FamilyInstance)?.Symbol) as Element).LookupParameter("CAx_KZ").AsString().Equals("AUSSP"));
+                        .Where(e => !e.IsExternalFileReference() && !e.IsHidden(doc.ActiveView) && e.IsValidObject);
 
                     // elements.Last() relies on Dictionary keeping insertion order while nothing
                     // is removed, so it returns the item just added.

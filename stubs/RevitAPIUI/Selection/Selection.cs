@@ -76,7 +76,8 @@ namespace Autodesk.Revit.UI.Selection
 
         private List<ElementId> selected = new List<ElementId>();
 
-        public ICollection<ElementId> GetElementIds() { return new List<ElementId>(selected); }
+        /// <summary>The ids of the selected elements (set by SetElementIds or, in the host, by the picks).</summary>
+        public ICollection<ElementId> GetElementIds() { return selected.Where(i => uidoc.Document.GetElement(i) != null).ToList(); }
         public void SetElementIds(ICollection<ElementId> elementIds) { selected = new List<ElementId>(elementIds); }
 
         public Reference PickObject(ObjectType objectType) { return Next(objectType, null, null); }
