@@ -7,11 +7,12 @@ using Autodesk.Revit.UI.Events;
 
 namespace Autodesk.Revit.UI
 {
-    public class UIApplication
+    public class UIApplication : IDisposable
     {
         public UIApplication(Application application) { Application = application; }
 
         public Application Application { get; private set; }
+        public void Dispose() { }
 
         /// <summary>The active document (settable here: tests and the host activate one).</summary>
         public UIDocument ActiveUIDocument { get; set; }

@@ -200,9 +200,10 @@ namespace RevitHost
             return list;
         }
 
-        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point.</summary>
+        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point; "finish" ends a multiple pick.</summary>
         private static Reference ParsePick(string spec)
         {
+            if (spec == "finish") return new Reference(ElementId.InvalidElementId, null);
             int at = spec.IndexOf('@');
             var id = at == 0 ? ElementId.InvalidElementId : new ElementId(int.Parse(at < 0 ? spec : spec.Substring(0, at)));
             XYZ point = null;

@@ -24,6 +24,11 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
+        /// <summary>Raised while a transaction's failures are processed (this model raises no failures, so never).</summary>
+        public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing;
+
+        /// <summary>The session's open documents (linked ones included).</summary>
+        public DocumentSet Documents { get { var s = new DocumentSet(); s.AddRange(documents); return s; } }
 
         /// <summary>Opens a model file; raises DocumentOpened.</summary>
         public Document OpenDocumentFile(string fileName)

@@ -28,5 +28,10 @@ namespace Autodesk.Revit.DB
         OST_EnergyAnalysisModel = -2900022,
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
+        OST_PipeSegments = -2902701,
+        OST_PipeAccessory = -2902702,
+        OST_DuctInsulations = -2902703,
+        OST_PipeInsulations = -2902704,
+        OST_CableTrayFitting = -2902705,
     }
 }

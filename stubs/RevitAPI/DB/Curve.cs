@@ -51,7 +51,7 @@ namespace Autodesk.Revit.DB
 
         public double Distance(XYZ point) { return Project(point).Distance; }
 
-        internal IList<XYZ> Tessellate()
+        public IList<XYZ> Tessellate()
         {
             int n = this is Line ? 1 : 24;
             var list = new List<XYZ>();
@@ -60,5 +60,30 @@ namespace Autodesk.Revit.DB
         }
 
         public Curve CreateTransformed(Transform transform) { return (Curve)Transformed(transform); }
+
+        public Curve CreateReversed() { return Reversed(); }
+        internal virtual Curve Reversed() { throw new NotSupportedException("The stand-in reverses lines only."); }
+        public Curve CreateOffset(double offsetDist, XYZ referenceVector) { return Offset(offsetDist, referenceVector); }
+        internal virtual Curve Offset(double d, XYZ reference) { throw new NotSupportedException("The stand-in offsets lines only."); }
+
+        public void MakeUnbound() { bound = false; }
+
+        /// <summary>Where this curve meets another: computed for two lines (Overlap with the meeting point, else Disjoint).</summary>
+        public SetComparisonResult Intersect(Curve curve, out IntersectionResultArray resultArray)
+        {
+            resultArray = null;
+            if (!(this is Line a) || !(curve is Line b)) throw new NotSupportedException("The stand-in intersects lines only.");
+            XYZ n = a.Direction.CrossProduct(b.Direction);
+            if (n.IsZeroLength()) return SetComparisonResult.Disjoint;
+            XYZ w = b.Origin - a.Origin;
+            double t = w.CrossProduct(b.Direction).DotProduct(n) / n.DotProduct(n);
+            double u = w.CrossProduct(a.Direction).DotProduct(n) / n.DotProduct(n);
+            XYZ p = a.Origin + a.Direction * t;
+            if (p.DistanceTo(b.Origin + b.Direction * u) > 1e-6) return SetComparisonResult.Disjoint;
+            double ta = a.Nearest(p), tb = b.Nearest(p);
+            if (!a.IsInside(ta) || !b.IsInside(tb)) return SetComparisonResult.Disjoint;
+            resultArray = new IntersectionResultArray { new IntersectionResult { XYZPoint = p, Parameter = ta } };
+            return SetComparisonResult.Overlap;
+        }
     }
 }

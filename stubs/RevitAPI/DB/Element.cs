@@ -20,6 +20,9 @@ namespace Autodesk.Revit.DB
         internal readonly List<Parameter> parameters = new List<Parameter>();
         internal readonly List<GeometryObject> geometry = new List<GeometryObject>();
         internal readonly Dictionary<Guid, Entity> entities = new Dictionary<Guid, Entity>();
+        /// <summary>Connections of this element's connectors: { own connector index, other element id, other connector index }.</summary>
+        internal readonly List<int[]> connections = new List<int[]>();
+        internal readonly Dictionary<int, Connector> connectorObjects = new Dictionary<int, Connector>();
 
         protected Element() { }
 
@@ -39,6 +42,20 @@ namespace Autodesk.Revit.DB
         public Location Location { get { return location; } }
 
         public ElementId GetTypeId() { return new ElementId(typeId); }
+
+        /// <summary>The file this element refers to (a link type's model file), null for other elements.</summary>
+        public ExternalFileReference GetExternalFileReference() { return (this as RevitLinkType)?.FileReference(); }
+
+        /// <summary>The element's parameters by name.</summary>
+        public ParameterMap ParametersMap
+        {
+            get
+            {
+                var map = new ParameterMap();
+                foreach (Parameter p in Parameters) if (!map.Contains(p.Definition.Name)) map.Insert(p.Definition.Name, p);
+                return map;
+            }
+        }
 
         public void ChangeTypeId(ElementId typeId)
         {
@@ -131,6 +148,7 @@ namespace Autodesk.Revit.DB
             {
                 if (o is Curve c) pts.AddRange(c.Tessellate().Select(t.OfPoint));
                 else if (o is PolyLine pl) pts.AddRange(pl.GetCoordinates().Select(t.OfPoint));
+                else if (o is Solid s) pts.AddRange(s.faces.SelectMany(f => f.loop).Select(t.OfPoint));
                 else if (o is GeometryInstance gi) Collect(gi.SymbolGeometry, t.Multiply(gi.Transform), pts);
             }
         }
@@ -159,6 +177,7 @@ namespace Autodesk.Revit.DB
         public static ChangeType GetChangeTypeElementAddition() { return new ChangeType(ChangeType.Kind.Addition); }
         public static ChangeType GetChangeTypeElementDeletion() { return new ChangeType(ChangeType.Kind.Deletion); }
         public static ChangeType GetChangeTypeParameter(Parameter parameter) { return new ChangeType(ChangeType.Kind.Parameter, parameter.Id.IntegerValue); }
+        public static ChangeType GetChangeTypeParameter(ElementId parameterId) { return new ChangeType(ChangeType.Kind.Parameter, parameterId.IntegerValue); }
 
         // ---- change tracking ----
 
@@ -189,6 +208,7 @@ namespace Autodesk.Revit.DB
             foreach (var p in parameters) x.Add(p.Save());
             if (geometry.Count > 0) x.Add(new XElement("Geometry", geometry.Select(ModelXml.SaveGeometry)));
             foreach (var e in entities.Values) x.Add(e.Save());
+            foreach (var c in connections) x.Add(new XElement("Connection", new XAttribute("index", c[0]), new XAttribute("to", c[1]), new XAttribute("toIndex", c[2])));
         }
 
         internal virtual void Load(XElement x)
@@ -211,6 +231,8 @@ namespace Autodesk.Revit.DB
             if (g != null) geometry.AddRange(g.Elements().Select(ModelXml.LoadGeometry));
             entities.Clear();
             foreach (var e in x.Elements("Entity")) { var en = Entity.Load(e); entities[en.Schema.GUID] = en; }
+            connections.Clear();
+            foreach (var c in x.Elements("Connection")) connections.Add(new[] { (int)c.Attribute("index"), (int)c.Attribute("to"), (int)c.Attribute("toIndex") });
         }
 
         /// <summary>Called after a stored parameter of this element was set.</summary>

@@ -22,6 +22,34 @@ namespace Autodesk.Revit.DB
         public bool HandFlipped { get { return handFlipped; } }
         public bool FacingFlipped { get { return facingFlipped; } }
 
+        /// <summary>The instance's X axis (turned by its rotation), reversed when hand-flipped.</summary>
+        public XYZ HandOrientation { get { var v = GetTransform().BasisX; return handFlipped ? v.Negate() : v; } }
+        /// <summary>The instance's Y axis (turned by its rotation), reversed when facing-flipped.</summary>
+        public XYZ FacingOrientation { get { var v = GetTransform().BasisY; return facingFlipped ? v.Negate() : v; } }
+
+        /// <summary>Where the instance lies along its host's location curve (raw curve parameter).</summary>
+        public double HostParameter
+        {
+            get
+            {
+                var lc = Host == null ? null : Host.Location as LocationCurve;
+                var lp = location as LocationPoint;
+                return lc == null || lp == null ? 0 : lc.Curve.Project(lp.Point).Parameter;
+            }
+        }
+
+        /// <summary>The MEP side of the instance when its symbol defines connectors (a fitting when it is of a fitting category).</summary>
+        public MEPModel MEPModel
+        {
+            get
+            {
+                var s = Symbol;
+                if (s == null || s.connectorDefs.Count == 0) return null;
+                bool fitting = categoryId == (int)BuiltInCategory.OST_PipeFitting || categoryId == (int)BuiltInCategory.OST_DuctFitting || categoryId == (int)BuiltInCategory.OST_CableTrayFitting;
+                return fitting ? new MechanicalFitting(this) : new MEPModel(this);
+            }
+        }
+
         public bool flipHand() { Touch(); handFlipped = !handFlipped; return true; }
         public bool flipFacing() { Touch(); facingFlipped = !facingFlipped; return true; }
 

@@ -8,6 +8,9 @@ namespace Autodesk.Revit.DB
     {
         internal int familyId = -1;
         internal bool active;
+        /// <summary>The family's MEP connectors (model children <Connector origin direction [xAxis] shape radius width height systemType/>, family coordinates) and its part type.</summary>
+        internal readonly List<XElement> connectorDefs = new List<XElement>();
+        internal string partType;
 
         protected internal FamilySymbol() { }
 
@@ -38,6 +41,8 @@ namespace Autodesk.Revit.DB
             base.Save(x);
             x.SetAttributeValue("family", familyId);
             if (active) x.SetAttributeValue("active", "true");
+            if (partType != null) x.SetAttributeValue("partType", partType);
+            x.Add(connectorDefs);
         }
 
         internal override void Load(XElement x)
@@ -45,6 +50,9 @@ namespace Autodesk.Revit.DB
             base.Load(x);
             familyId = (int?)x.Attribute("family") ?? -1;
             active = (bool?)x.Attribute("active") ?? false;
+            partType = (string)x.Attribute("partType");
+            connectorDefs.Clear();
+            foreach (var c in x.Elements("Connector")) connectorDefs.Add(new XElement(c));
             if (categoryId == -1 && doc != null && doc.Lookup(familyId) is Family f) categoryId = f.categoryId;
         }
     }

@@ -30,6 +30,16 @@ namespace Autodesk.Revit.DB
         public FilteredElementCollector WhereElementIsElementType() { return WherePasses(new ElementIsElementTypeFilter()); }
         public FilteredElementCollector WhereElementIsNotElementType() { return WherePasses(new ElementIsElementTypeFilter(true)); }
         public FilteredElementCollector WherePasses(ElementFilter filter) { filters.Add(filter); return this; }
+        public FilteredElementCollector WhereElementIsViewIndependent() { return this; }
+        public FilteredElementCollector Excluding(ICollection<ElementId> idsToExclude) { var ex = new HashSet<int>(idsToExclude.Select(i => i.IntegerValue)); return WherePasses(new ElementIdSetFilter(ex)); }
+
+        /// <summary>The elements whose id is not in the set (Excluding's work).</summary>
+        private class ElementIdSetFilter : ElementFilter
+        {
+            private readonly HashSet<int> ids;
+            public ElementIdSetFilter(HashSet<int> ids) { this.ids = ids; }
+            internal override bool Match(Element e) { return !ids.Contains(e.id); }
+        }
 
         private IEnumerable<Element> Items()
         {

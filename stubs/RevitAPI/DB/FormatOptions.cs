@@ -7,5 +7,17 @@ namespace Autodesk.Revit.DB
 
         public DisplayUnitType DisplayUnits { get; set; }
         public double Accuracy { get; set; }
+        public UnitSymbolType UnitSymbol { get; set; } = UnitSymbolType.UST_NONE;
+        public bool UseDefault { get; set; }
+        public bool UseDigitGrouping { get; set; }
+        public bool UsePlusPrefix { get; set; }
+        public bool SuppressSpaces { get; set; }
+        public bool SuppressLeadingZeros { get; set; }
+        public bool SuppressTrailingZeros { get; set; }
+        public bool CanHaveUnitSymbol() { return true; }
+        public bool CanUsePlusPrefix() { return true; }
+        public bool CanSuppressSpaces() { return true; }
+        public bool CanSuppressLeadingZeros() { return true; }
+        public bool CanSuppressTrailingZeros() { return true; }
     }
 }

@@ -3,7 +3,7 @@ using System;
 
 namespace Autodesk.Revit.DB
 {
-    public enum ChangePriority { Annotations, DetailComponents, FloorsRoofsStructuralWalls, FreeFormElements, GridsLevelsReferencePlanes, InteriorWalls, MEPAccessoriesFittingsSegmentsWires, MEPCalculations, MEPFixtures, MEPSystems, Views, DoorsOpeningsWindows, Structure, RoomsSpacesZones }
+    public enum ChangePriority { Annotations, DetailComponents, FloorsRoofsStructuralWalls, FreeFormElements, GridsLevelsReferencePlanes, InteriorWalls, MEPAccessoriesFittingsSegmentsWires, MEPCalculations, MEPFixtures, MEPSystems, Views, FreeStandingComponents, DoorsOpeningsWindows, Structure, RoomsSpacesZones }
 
     public interface IUpdater
     {

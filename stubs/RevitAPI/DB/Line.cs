@@ -25,6 +25,9 @@ namespace Autodesk.Revit.DB
         internal override XYZ At(double t) { return origin.Add(direction.Multiply(t)); }
         internal override double Nearest(XYZ p) { return p.Subtract(origin).DotProduct(direction); }
 
+        internal override Curve Reversed() { return bound ? CreateBound(GetEndPoint(1), GetEndPoint(0)) : CreateUnbound(origin, direction.Negate()); }
+        internal override Curve Offset(double d, XYZ reference) { return CreateTransformed(Transform.CreateTranslation(direction.CrossProduct(reference).Normalize() * d)); }
+
         internal override GeometryObject Transformed(Transform t)
         {
             return new Line { origin = t.OfPoint(origin), direction = t.OfVector(direction).Normalize(), start = start, end = end, bound = bound };

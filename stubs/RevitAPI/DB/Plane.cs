@@ -1,7 +1,7 @@
 // Stand-in for Revit's Plane.
 namespace Autodesk.Revit.DB
 {
-    public class Plane : GeometryObject
+    public class Plane : GeometryObject, System.IDisposable
     {
         private Plane() { }
 
@@ -12,6 +12,13 @@ namespace Autodesk.Revit.DB
             if (System.Math.Abs(n.Z) > 0.9) x = (x - n * x.DotProduct(n)).Normalize();
             return new Plane { Origin = origin, Normal = n, XVec = x, YVec = n.CrossProduct(x) };
         }
+
+        public static Plane CreateByOriginAndBasis(XYZ origin, XYZ basisX, XYZ basisY)
+        {
+            return new Plane { Origin = origin, XVec = basisX.Normalize(), YVec = basisY.Normalize(), Normal = basisX.CrossProduct(basisY).Normalize() };
+        }
+
+        public void Dispose() { }
 
         public XYZ Origin { get; private set; }
         public XYZ Normal { get; private set; }

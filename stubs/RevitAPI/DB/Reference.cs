@@ -1,4 +1,4 @@
-// Stand-in for Revit's Reference: a picked element (and the point on it).
+// Stand-in for Revit's Reference: a picked element (and the point on it), or an element of a linked model picked through its link instance.
 namespace Autodesk.Revit.DB
 {
     public class Reference
@@ -8,8 +8,13 @@ namespace Autodesk.Revit.DB
         /// <summary>Stand-in only: a pick of an element, at a point on it (null for a plain element pick).</summary>
         public Reference(ElementId elementId, XYZ globalPoint) { ElementId = elementId; GlobalPoint = globalPoint; }
 
+        /// <summary>Stand-in only: a pick of element linkedElementId of the model that link instance elementId shows.</summary>
+        public Reference(ElementId elementId, ElementId linkedElementId, XYZ globalPoint) : this(elementId, globalPoint) { LinkedElementId = linkedElementId; }
+
         public ElementId ElementId { get; private set; }
         public XYZ GlobalPoint { get; private set; }
+        public ElementId LinkedElementId { get; private set; } = ElementId.InvalidElementId;
+        public ElementReferenceType ElementReferenceType { get; internal set; } = ElementReferenceType.REFERENCE_TYPE_NONE;
 
         public override string ToString() { return GlobalPoint == null ? ElementId.ToString() : ElementId + "@" + GlobalPoint; }
     }

@@ -12,6 +12,8 @@ namespace Autodesk.Revit.DB
         internal override int DefaultCategory { get { return (int)BuiltInCategory.OST_Views; } }
 
         public bool IsTemplate { get { return isTemplate; } }
+        /// <summary>The direction the view looks along (plans and the plain view: straight down).</summary>
+        public virtual XYZ ViewDirection { get { return XYZ.BasisZ.Negate(); } }
         public Level GenLevel { get { return doc == null ? null : doc.Lookup(levelId) as Level; } }
 
         internal override void Save(XElement x)

@@ -62,6 +62,27 @@ namespace Autodesk.Revit.DB
             }
         }
 
+        /// <summary>The wall's solid: a box along a straight location line, its width across it, from the base level (and base offset) up by the unconnected height.</summary>
+        public override GeometryElement get_Geometry(Options options)
+        {
+            var l = (location as LocationCurve)?.Curve as Line;
+            if (l == null) return base.get_Geometry(options);
+            var level = doc == null ? null : doc.Lookup(levelId) as Level;
+            double z = (level == null ? 0 : level.Elevation) + (get_Parameter(BuiltInParameter.WALL_BASE_OFFSET)?.AsDouble() ?? 0);
+            double h = get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM)?.AsDouble() ?? 10;
+            XYZ side = XYZ.BasisZ.CrossProduct(l.Direction).Normalize() * (Width / 2), lift = new XYZ(0, 0, z - l.GetEndPoint(0).Z);
+            XYZ a = l.GetEndPoint(0) + lift, b = l.GetEndPoint(1) + new XYZ(0, 0, z - l.GetEndPoint(1).Z);
+            var list = new List<GeometryObject> { Solid.Extrude(new List<XYZ> { a - side, b - side, b + side, a + side }, XYZ.BasisZ, h) };
+            list.AddRange(geometry);
+            return new GeometryElement(list);
+        }
+
+        /// <summary>The elements hosted by this wall (windows, doors, openings).</summary>
+        public IList<ElementId> FindInserts(bool addRectOpenings, bool includeShadows, bool includeEmbeddedWalls, bool includeSharedEmbeddedInserts)
+        {
+            return doc.elements.Values.Where(e => e.hostId == id).Select(e => e.Id).ToList();
+        }
+
         internal override IEnumerable<Parameter> ComputedParameters()
         {
             foreach (var p in base.ComputedParameters()) yield return p;

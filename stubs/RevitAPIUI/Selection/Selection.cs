@@ -42,6 +42,29 @@ namespace Autodesk.Revit.UI.Selection
             return b == null ? XYZ.Zero : (b.Min + b.Max) / 2;
         }
 
+        /// <summary>Several picks: the queued picks up to a finish mark (Reference to InvalidElementId without point; the host's --pick finish) or the queue's end; none queued cancels.</summary>
+        private IList<Reference> Many(ObjectType type, ISelectionFilter filter, string prompt)
+        {
+            if (Picks.Count == 0) return new List<Reference> { Next(type, filter, prompt) };
+            var list = new List<Reference>();
+            while (Picks.Count > 0)
+            {
+                var p = Picks.Peek();
+                if (p.ElementId.IntegerValue == -1 && p.GlobalPoint == null) { Picks.Dequeue(); System.Console.WriteLine("[Pick] finish"); break; }
+                try { list.Add(Next(type, filter, prompt)); }
+                catch (Autodesk.Revit.Exceptions.OperationCanceledException) { if (list.Count == 0) throw; }
+            }
+            return list;
+        }
+
+        public IList<Reference> PickObjects(ObjectType objectType) { return Many(objectType, null, null); }
+        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) { return Many(objectType, null, statusPrompt); }
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) { return Many(objectType, selectionFilter, null); }
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) { return Many(objectType, selectionFilter, statusPrompt); }
+
+        /// <summary>The elements selected before the command: none here.</summary>
+        public ICollection<ElementId> GetElementIds() { return new List<ElementId>(); }
+
         public Reference PickObject(ObjectType objectType) { return Next(objectType, null, null); }
         public Reference PickObject(ObjectType objectType, string statusPrompt) { return Next(objectType, null, statusPrompt); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) { return Next(objectType, selectionFilter, null); }

@@ -1,0 +1,14 @@
+// Stand-in for Revit's View3D and ViewPlan: views looking down their direction (3-D views from above-front, plans straight down).
+namespace Autodesk.Revit.DB
+{
+    public class View3D : View
+    {
+        protected View3D() { }
+        public override XYZ ViewDirection { get { return new XYZ(-1, 1, -1).Normalize(); } }
+    }
+
+    public class ViewPlan : View
+    {
+        protected ViewPlan() { }
+    }
+}
