@@ -1,7 +1,9 @@
 using System;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Runtime.CompilerServices;
+using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 
 namespace VelvaTro_Utils
@@ -19,9 +21,78 @@ namespace VelvaTro_Utils
         /// </summary>
         public const double Eps = 1.0e-9;
 
+        /// <summary>
+        /// Tolerance in feet for a point to count as lying on a plane.
+        /// </summary>
+        public const double TolPointOnPlane = Eps;
+
         public static bool IsZero(double a)
         {
             return Math.Abs(a) < Eps;
+        }
+
+        public static bool IsZero(this double a, double tolerance)
+        {
+            return Math.Abs(a) < tolerance;
+        }
+
+        public static bool IsEqual(XYZ p, XYZ q)
+        {
+            return IsZero(p.DistanceTo(q));
+        }
+
+        public static double MmToFoot(double mm)
+        {
+            return mm / 304.8;
+        }
+
+        /// <summary>
+        /// The element for messages, e.g. "Walls <12 Basic Wall>".
+        /// </summary>
+        public static string ElementDescription(Element e)
+        {
+            return (e.Category == null ? e.GetType().Name : e.Category.Name) + " <" + e.Id.IntegerValue + " " + e.Name + ">";
+        }
+
+        /// <summary>
+        /// ":" before a list that follows, "." when nothing follows.
+        /// </summary>
+        public static string DotOrColon(int n)
+        {
+            return 0 < n ? ":" : ".";
+        }
+
+        /// <summary>
+        /// The insulation or lining of a duct or pipe, or null when it has none.
+        /// </summary>
+        public static InsulationLiningBase GetInsulationLiningBaseFromElement(Element e)
+        {
+            return new FilteredElementCollector(e.Document).OfClass(typeof(InsulationLiningBase)).Cast<InsulationLiningBase>().FirstOrDefault(i => i.HostElementId == e.Id);
+        }
+
+        /// <summary>
+        /// The four corners of the box's bottom face, in model coordinates.
+        /// </summary>
+        public static XYZ[] GetBottomCorners(this BoundingBoxXYZ b)
+        {
+            return new[] { new XYZ(b.Min.X, b.Min.Y, b.Min.Z), new XYZ(b.Max.X, b.Min.Y, b.Min.Z), new XYZ(b.Max.X, b.Max.Y, b.Min.Z), new XYZ(b.Min.X, b.Max.Y, b.Min.Z) }.Select(b.Transform.OfPoint).ToArray();
+        }
+
+        /// <summary>
+        /// The plane coordinates (along XVec and YVec from Origin) of a point projected into the plane.
+        /// </summary>
+        public static UV ProjectInto(this Plane plane, XYZ p)
+        {
+            XYZ v = p - plane.Origin;
+            return new UV(v.DotProduct(plane.XVec), v.DotProduct(plane.YVec));
+        }
+
+        /// <summary>
+        /// Distance of a point from the plane, positive on the side its normal points to.
+        /// </summary>
+        public static double SignedDistanceTo(this Plane plane, XYZ p)
+        {
+            return plane.Normal.DotProduct(p - plane.Origin);
         }
 
         /// <summary>
