@@ -245,7 +245,7 @@ namespace SOLNENIA
                 case LanguageType.Czech:
                 case LanguageType.Polish:
                 case LanguageType.Hungarian:
-                case LanguageType.Portuguese_Brazil:
+                case LanguageType.Brazilian_Portuguese:
                     // Every language in this group is mapped to the same English culture.
                     culture = new CultureInfo("en-EN");
                     break;

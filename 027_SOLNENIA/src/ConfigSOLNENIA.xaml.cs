@@ -84,7 +84,7 @@ namespace SOLNENIA
 
                          }
                      }
-                     ConfigSOLNENIA dlg = new ConfigSOLNENIA(uiDoc,fams);
+                     ConfigHZK dlg = new ConfigHZK(uiDoc,fams);
                      // Closing the dialog with anything but a true result reports the command as
                      // Failed.
                      if (dlg.ShowDialog() != true)

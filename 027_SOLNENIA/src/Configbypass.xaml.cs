@@ -13,7 +13,7 @@ namespace SOLNENIA
     /// </summary> 
     public partial class ConfigBypass : System.Windows.Window
     {
-        private static readonly log4net.ILog log = log4net.LogManager.GetLogger(typeof(ConfigSOLNENIA));
+        private static readonly log4net.ILog log = log4net.LogManager.GetLogger(typeof(ConfigHZK));
 
         #region Common
 

@@ -21,12 +21,7 @@ namespace SOLNENIA
 
 	using DalroMex;
     
-    using SOLNENIA.MEP.Routing;
     using SOLNENIA.Resources;
-    using SOLNENIA.WPFControls;
-    using HZKCAxUtil;
-    using static HZKCAxUtil.CAx_Constants;
-    using MEP = SOLNENIA.MEP.Routing.MEP;
 
     [Transaction(TransactionMode.Manual)]
     public class CopyHeatingWithLink2Pipe : IExternalCommand

@@ -127,5 +127,33 @@ namespace SOLNENIA
         {
             return "ElementUpdater HZK";
         }
+
+        private void Set_ModelTypeCommentsParam(Document doc, ElementId id)
+        {
+            MEPCurve curve = doc.GetElement(id) as MEPCurve;
+
+            if (curve != null)
+            {
+                MEPSystem system = curve.MEPSystem;
+                if (system != null)
+                {
+                    MEPSystemType type = doc.GetElement(system.GetTypeId()) as MEPSystemType;
+                    if (type != null)
+                    {
+                        string typeComments = type.get_Parameter(BuiltInParameter.ALL_MODEL_TYPE_COMMENTS).AsString();
+                        Parameter param = curve.LookupParameter("CAx_Trasse_Medium");
+                        if (param != null && !param.IsReadOnly)
+                        {
+                            if (typeComments != String.Empty)
+                            {
+                                param.Set(typeComments);
+                            }
+                            else
+                                param.Set("X");
+                        }
+                    }
+                }
+            }
+        }
     }
 }
