@@ -207,6 +207,8 @@ namespace SOLNENIA
                 case DisplayUnitType.DUT_MILLIMETERS:
                     Offset = double.Parse(TextBox_offset.Text, numberFormat) / FEET_IN_METERS * 0.001; break;
             }
+            // ConfigDialog reports the command Succeeded only for a true dialog result.
+            DialogResult = true;
             Close();
         }
         #endregion

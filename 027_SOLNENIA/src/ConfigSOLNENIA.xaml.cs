@@ -23,8 +23,6 @@ namespace SOLNENIA
          public Result Execute(ExternalCommandData commandData,ref string message,ElementSet elements)
          {
              log.Debug("Start logging ConfigDialog");
-             UIDocument uiDoc=commandData.Application.ActiveUIDocument;
-             Document doc= uiDoc.Document;
 
              // Without a valid licence the command ends as Cancelled, before any document state is
              // set.
@@ -32,6 +30,16 @@ namespace SOLNENIA
              {
                  return Result.Cancelled;
              }
+             return Run(commandData);
+         }
+
+         /// <summary>
+         /// The command after the licence check.
+         /// </summary>
+         internal Result Run(ExternalCommandData commandData)
+         {
+             UIDocument uiDoc=commandData.Application.ActiveUIDocument;
+             Document doc= uiDoc.Document;
              // Set before the try block, so Data.Doc points at this document even when gathering
              // data fails later.
              Data.Doc = doc;
@@ -118,11 +126,19 @@ namespace SOLNENIA
          public Result Execute(ExternalCommandData commandData,ref string message,ElementSet elements)
          {
              log.Debug("Start logging ConfigDialog");
-             Document doc= commandData.Application.ActiveUIDocument.Document;
              if (!DalroMex.Manager.Instance.IsValidLicense(false))
              {
                  return Result.Cancelled;
              }
+             return Run(commandData);
+         }
+
+         /// <summary>
+         /// The command after the licence check.
+         /// </summary>
+         internal Result Run(ExternalCommandData commandData)
+         {
+             Document doc= commandData.Application.ActiveUIDocument.Document;
              try
              {
                  ConfigBypass dlg=new ConfigBypass(doc);

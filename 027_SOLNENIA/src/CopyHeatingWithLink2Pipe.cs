@@ -43,6 +43,20 @@ namespace SOLNENIA
           ref string message,
           ElementSet elements)
         {
+            // Without a valid licence the command ends before any selection or model change.
+            if (false == Manager.Instance.IsValidLicense(false))
+            {
+                return Result.Cancelled;
+            }
+
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             UIApplication uiApp = commandData.Application;
             UIDocument uiDoc = uiApp.ActiveUIDocument;
             Autodesk.Revit.ApplicationServices.Application app = uiApp.Application;
@@ -51,12 +65,6 @@ namespace SOLNENIA
 
             try
             {
-                // Without a valid licence the command ends before any selection or model change.
-                if (false == Manager.Instance.IsValidLicense(false))
-                {
-                    return Result.Cancelled;
-                }
-                
                 Selection sel = uiDoc.Selection;
                 List<ElementId> selectionElementIds = uiDoc.Selection.GetElementIds().ToList();
 
