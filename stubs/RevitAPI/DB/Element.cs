@@ -202,7 +202,8 @@ namespace Autodesk.Revit.DB
             if (location is LocationPoint lp)
             {
                 x.SetAttributeValue("point", ModelXml.Xyz(lp.Point));
-                if (lp.Rotation != 0) x.SetAttributeValue("rotation", ModelXml.Num(lp.Rotation));
+                if (!lp.Upright) { x.SetAttributeValue("basisX", ModelXml.Xyz(lp.frame.BasisX)); x.SetAttributeValue("basisY", ModelXml.Xyz(lp.frame.BasisY)); }
+                else if (lp.Rotation != 0) x.SetAttributeValue("rotation", ModelXml.Num(lp.Rotation));
             }
             if (location is LocationCurve lc) x.Add(new XElement("Location", ModelXml.SaveGeometry(lc.Curve)));
             foreach (var p in parameters) x.Add(p.Save());
@@ -222,6 +223,7 @@ namespace Autodesk.Revit.DB
             hostId = (int?)x.Attribute("host") ?? -1;
             location = null;
             if (x.Attribute("point") != null) location = new LocationPoint(this, ModelXml.ParseXyz((string)x.Attribute("point")), ModelXml.Num(x, "rotation", 0));
+            if (x.Attribute("basisX") != null) ((LocationPoint)location).frame = ModelXml.Frame(ModelXml.ParseXyz((string)x.Attribute("basisX")), ModelXml.ParseXyz((string)x.Attribute("basisY")));
             var loc = x.Element("Location");
             if (loc != null) location = new LocationCurve(this, (Curve)ModelXml.LoadGeometry(loc.Elements().First()));
             parameters.Clear();

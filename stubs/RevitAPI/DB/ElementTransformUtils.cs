@@ -24,7 +24,7 @@ namespace Autodesk.Revit.DB
                 copy.doc = document;
                 copy.Load(x);
                 copy.uniqueId = null;
-                if (copy.location is LocationPoint lp) copy.location = new LocationPoint(copy, lp.Point, lp.Rotation);
+                if (copy.location is LocationPoint lp) copy.location = new LocationPoint(copy, lp.Point, lp.frame);
                 if (copy.location is LocationCurve lc) copy.location = new LocationCurve(copy, lc.Curve);
                 document.Add(copy);
                 map[e.id] = copy;
@@ -59,8 +59,8 @@ namespace Autodesk.Revit.DB
                 if (e.location is LocationCurve lc) lc.Curve = Line.CreateBound(reflect(lc.Curve.GetEndPoint(0)), reflect(lc.Curve.GetEndPoint(1)));
                 else if (e.location is LocationPoint lp && e is Instance inst)
                 {
-                    XYZ y = reflect(inst.GetTransform().BasisY + lp.Point) - reflect(lp.Point);
-                    e.location = new LocationPoint(e, reflect(lp.Point), System.Math.Atan2(-y.X, y.Y));
+                    XYZ x = reflect(lp.frame.BasisX) - reflect(XYZ.Zero), y = reflect(lp.frame.BasisY) - reflect(XYZ.Zero);
+                    e.location = new LocationPoint(e, reflect(lp.Point), ModelXml.Frame(x.Negate(), y));
                     if (e is FamilyInstance fi) fi.handFlipped = !fi.handFlipped;
                     e.Touch();
                 }

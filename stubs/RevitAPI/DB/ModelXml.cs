@@ -14,6 +14,14 @@ namespace Autodesk.Revit.DB
         internal static double Num(XElement x, string attr, double dflt) { var a = x.Attribute(attr); return a == null ? dflt : Num(a.Value); }
         internal static string Xyz(XYZ p) { return Num(p.X) + "," + Num(p.Y) + "," + Num(p.Z); }
 
+        /// <summary>The rotation whose X and Y axes are the ones given.</summary>
+        internal static Transform Frame(XYZ basisX, XYZ basisY)
+        {
+            var t = Transform.Identity;
+            t.BasisX = basisX.Normalize(); t.BasisY = basisY.Normalize(); t.BasisZ = t.BasisX.CrossProduct(t.BasisY);
+            return t;
+        }
+
         internal static XYZ ParseXyz(string s)
         {
             var v = s.Split(',').Select(Num).ToArray();
