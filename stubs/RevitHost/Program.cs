@@ -200,10 +200,12 @@ namespace RevitHost
             return list;
         }
 
-        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point; "finish" ends a multiple pick.</summary>
+        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point; "finish" ends a multiple pick; "71:60" element 60 of the model that link instance 71 shows.</summary>
         private static Reference ParsePick(string spec)
         {
             if (spec == "finish") return new Reference(ElementId.InvalidElementId, null);
+            int colon = spec.IndexOf(':');
+            if (colon > 0) return new Reference(new ElementId(int.Parse(spec.Substring(0, colon))), new ElementId(int.Parse(spec.Substring(colon + 1))), null);
             int at = spec.IndexOf('@');
             var id = at == 0 ? ElementId.InvalidElementId : new ElementId(int.Parse(at < 0 ? spec : spec.Substring(0, at)));
             XYZ point = null;

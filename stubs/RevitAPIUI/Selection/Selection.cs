@@ -22,7 +22,7 @@ namespace Autodesk.Revit.UI.Selection
                 var r = Picks.Dequeue();
                 var e = uidoc.Document.GetElement(r.ElementId);
                 if (e == null) { System.Console.WriteLine("[Pick] no element " + r.ElementId + ": skipped"); continue; }
-                if (filter != null && (!filter.AllowElement(e) || (r.GlobalPoint != null && type != ObjectType.Element && !filter.AllowReference(r, r.GlobalPoint))))
+                if (filter != null && (!filter.AllowElement(e) || ((r.GlobalPoint != null || r.LinkedElementId.IntegerValue != -1) && type != ObjectType.Element && !filter.AllowReference(r, r.GlobalPoint))))
                 {
                     System.Console.WriteLine("[Pick] " + e + " refused by the selection filter");
                     continue;
