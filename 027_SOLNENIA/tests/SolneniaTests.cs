@@ -87,6 +87,20 @@ namespace SOLNENIA.Tests
         }
 
         [Fact]
+        public void CopyElements_with_picked_linked_windows_copies_under_those_only()
+        {
+            ExternalCommandData data = Open("copyheating.xml", 42);
+            data.Application.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(new ElementId(71), new ElementId(61), null));
+            data.Application.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(ElementId.InvalidElementId, null));
+            Data.SelectAllWindows = false;
+            Data.SelectMultiple = true;
+            Data.LinkedWindows = true;
+            Data.AdjustLength = false;
+            Assert.Equal(Result.Succeeded, Execute(new CopyElements(), data));
+            Assert.True(((LocationPoint)Added<FamilyInstance>().Single().Location).Point.IsAlmostEqualTo(new XYZ(25, 0.5, 0), 1e-9));
+        }
+
+        [Fact]
         public void BypassMEPCurve_leads_the_duct_over_the_crossing_pipe_with_four_elbows()
         {
             ExternalCommandData data = Open("bypass.xml", 30, Finish, 20);
