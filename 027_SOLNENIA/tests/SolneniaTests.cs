@@ -48,6 +48,9 @@ namespace SOLNENIA.Tests
         {
             ExternalCommandData data = Open("heating.xml");
             UIControlledApplication uic = new UIControlledApplication(data.Application);
+            // Startup writes the settings with their defaults, shutdown saves them: the test removes them again.
+            const string Settings = @"SOFTWARE\RALDERIO\REVIT\2020\HZK";
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(Settings, false);
             App app = new App();
             Assert.Equal(Result.Succeeded, app.OnStartup(uic));
             try
@@ -66,6 +69,7 @@ namespace SOLNENIA.Tests
             finally
             {
                 app.OnShutdown(uic);
+                Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(Settings);
             }
         }
 
