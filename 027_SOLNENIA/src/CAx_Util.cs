@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using Autodesk.Revit.DB;
+using Autodesk.Revit.UI;
 using VelvaTro_Utils;
 
 namespace SOLNENIA
@@ -528,6 +529,47 @@ namespace SOLNENIA
             return result;
 
         }
+        /// <summary>
+        /// The wall or ceiling that a pick refers to, in the host model or, through its link
+        /// instance, in a linked model; transform maps the element's model into the host's.
+        /// </summary>
+        public static void GetWallOrCeilingElement(UIDocument uidoc, Reference reference, out Transform transform, out Element element)
+        {
+            Element picked = uidoc.Document.GetElement(reference);
+            if (picked is RevitLinkInstance link)
+            {
+                transform = link.GetTotalTransform();
+                element = link.GetLinkDocument().GetElement(reference.LinkedElementId);
+            }
+            else
+            {
+                transform = Transform.Identity;
+                element = picked;
+            }
+        }
+
+        /// <summary>
+        /// The level of the picked wall or ceiling (a linked model's own level for a linked one).
+        /// </summary>
+        public static Level GetLevel(UIDocument uidoc, Reference reference)
+        {
+            GetWallOrCeilingElement(uidoc, reference, out Transform transform, out Element element);
+            return element == null ? null : element.Document.GetElement(element.LevelId) as Level;
+        }
+
+        /// <summary>
+        /// The horizontal coordinate frame at origin whose X axis points along basisX.
+        /// </summary>
+        public static Transform GetCoordinateTransform(XYZ origin, XYZ basisX)
+        {
+            Transform t = Transform.Identity;
+            t.Origin = origin;
+            t.BasisX = new XYZ(basisX.X, basisX.Y, 0).Normalize();
+            t.BasisZ = XYZ.BasisZ;
+            t.BasisY = t.BasisZ.CrossProduct(t.BasisX);
+            return t;
+        }
+
         public static bool ContainedInCollection(Parameter p, ParameterSet set)
         {
             // Matching is by parameter Id, not reference.
