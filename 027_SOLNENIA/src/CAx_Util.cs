@@ -535,26 +535,26 @@ namespace SOLNENIA
         /// </summary>
         public static void GetWallOrCeilingElement(UIDocument uidoc, Reference reference, out Transform transform, out Element element)
         {
-            Element picked = uidoc.Document.GetElement(reference);
-            if (picked is RevitLinkInstance link)
+            transform = Transform.Identity;
+            element = uidoc.Document.GetElement(reference);
+            if (element is RevitLinkInstance link && reference.LinkedElementId != ElementId.InvalidElementId)
             {
                 transform = link.GetTotalTransform();
                 element = link.GetLinkDocument().GetElement(reference.LinkedElementId);
             }
-            else
-            {
-                transform = Transform.Identity;
-                element = picked;
-            }
         }
 
         /// <summary>
-        /// The level of the picked wall or ceiling (a linked model's own level for a linked one).
+        /// The level of the picked wall or ceiling; for a linked one the host's level of the same
+        /// name.
         /// </summary>
         public static Level GetLevel(UIDocument uidoc, Reference reference)
         {
             GetWallOrCeilingElement(uidoc, reference, out Transform transform, out Element element);
-            return element == null ? null : element.Document.GetElement(element.LevelId) as Level;
+            Level level = element.Document.GetElement(element.LevelId) as Level;
+            if (level == null || element.Document == uidoc.Document)
+                return level;
+            return new FilteredElementCollector(uidoc.Document).OfClass(typeof(Level)).Cast<Level>().FirstOrDefault(l => l.Name == level.Name);
         }
 
         /// <summary>
