@@ -147,6 +147,14 @@ namespace SOLNENIA.Tests
         }
 
         [Fact]
+        public void A_pipe_through_a_wall_meets_it_in_a_disc_of_the_wall_thickness()
+        {
+            Open("rerouting.xml");
+            List<Solid> solids = BrarinixSolidUtils.GetSolidIntersections(doc.Application, doc.GetElement(new ElementId(21)), (Wall)doc.GetElement(new ElementId(8)));
+            Assert.Equal(0.25 * 0.25 * System.Math.PI * 1, solids.Single().Volume, 2);
+        }
+
+        [Fact]
         public void Line_line_intersection_gives_the_closest_points_and_refuses_parallel_lines()
         {
             XYZ a, b;
