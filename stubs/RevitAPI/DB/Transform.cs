@@ -32,7 +32,6 @@ namespace Autodesk.Revit.DB
         public XYZ BasisY { get; set; }
         public XYZ BasisZ { get; set; }
         public double Scale { get { return BasisX.GetLength(); } }
-        public double Determinant { get { return BasisX.DotProduct(BasisY.CrossProduct(BasisZ)); } }
         public bool IsIdentity
         {
             get { return Origin.IsZeroLength() && BasisX.IsAlmostEqualTo(XYZ.BasisX) && BasisY.IsAlmostEqualTo(XYZ.BasisY) && BasisZ.IsAlmostEqualTo(XYZ.BasisZ); }
