@@ -15,6 +15,7 @@ namespace Autodesk.Revit.UI
         public UIApplication(Application application) { Application = application; }
 
         public Application Application { get; private set; }
+        public void Dispose() { }
 
         /// <summary>The active document (settable here: tests and the host activate one).</summary>
         public UIDocument ActiveUIDocument
@@ -23,7 +24,6 @@ namespace Autodesk.Revit.UI
             set { activeUIDocument = value; if (Application != null && value != null) active[Application] = value; }
         }
 
-        public void Dispose() { }
 
         public AddInId ActiveAddInId { get; set; }
 

@@ -204,12 +204,12 @@ namespace RevitHost
             return list;
         }
 
-        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point; "12/34" element 34 in the model linked by 12.</summary>
+        /// <summary>"12" picks element 12; "12@x,y,z" the point (feet) on element 12; "@x,y,z" a free point; "finish" ends a multiple pick; "71:60" or "71/60" element 60 of the model that link instance 71 shows.</summary>
         private static Reference ParsePick(string spec)
         {
-            int slash = spec.IndexOf('/');
-            if (slash > 0)
-                return new Reference(new ElementId(int.Parse(spec.Substring(0, slash))), null) { LinkedElementId = new ElementId(int.Parse(spec.Substring(slash + 1))) };
+            if (spec == "finish") return new Reference(ElementId.InvalidElementId, null);
+            int colon = spec.IndexOfAny(new[] { ':', '/' });
+            if (colon > 0) return new Reference(new ElementId(int.Parse(spec.Substring(0, colon))), new ElementId(int.Parse(spec.Substring(colon + 1))), null);
             int at = spec.IndexOf('@');
             var id = at == 0 ? ElementId.InvalidElementId : new ElementId(int.Parse(at < 0 ? spec : spec.Substring(0, at)));
             XYZ point = null;

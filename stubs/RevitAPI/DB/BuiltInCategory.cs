@@ -30,5 +30,9 @@ namespace Autodesk.Revit.DB
         OST_CableTray = -2900024,
         OST_PipeAccessory = -2900025,
         OST_RvtLinks = -2902101,
+        OST_PipeSegments = -2902701,
+        OST_DuctInsulations = -2902703,
+        OST_PipeInsulations = -2902704,
+        OST_CableTrayFitting = -2902705,
     }
 }

@@ -8,6 +8,7 @@ namespace Autodesk.Revit.DB
     {
         private readonly List<Document> items = new List<Document>();
         public int Size { get { return items.Count; } }
+        public bool IsEmpty { get { return items.Count == 0; } }
         public bool Insert(Document d) { if (items.Contains(d)) return false; items.Add(d); return true; }
         public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
     }

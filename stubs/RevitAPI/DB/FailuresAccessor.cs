@@ -19,6 +19,17 @@ namespace Autodesk.Revit.DB
 
     public static class BuiltInFailures
     {
+        public static class InaccurateFailures
+        {
+            public static FailureDefinitionId InaccurateSketchLine { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000001"));
+            public static FailureDefinitionId InaccurateLine { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000002"));
+        }
+
+        public static class ConnectorFailures
+        {
+            public static FailureDefinitionId ElementsNeedToBeDisconnected { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000004"));
+        }
+
         public static class OverlapFailures
         {
             /// <summary>Identical instances in the same place.</summary>
