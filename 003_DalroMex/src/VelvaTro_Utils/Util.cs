@@ -36,6 +36,8 @@ namespace VelvaTro_Utils
         public static bool IsEqual(this double a, double b)
         {
             return IsZero(b - a);
+        }
+
         public static bool IsZero(this double a, double tolerance)
         {
             return Math.Abs(a) < tolerance;
@@ -65,6 +67,8 @@ namespace VelvaTro_Utils
         public static Element FindElementByName(Document doc, Type targetType, string targetName)
         {
             return new FilteredElementCollector(doc).OfClass(targetType).FirstOrDefault(e => e.Name.Equals(targetName));
+        }
+
         public static double MmToFoot(double mm)
         {
             return mm / 304.8;
