@@ -1,4 +1,5 @@
 // Stand-in for Revit's UIDocument: a document with its selection and active view.
+using System.Collections.Generic;
 using Autodesk.Revit.DB;
 
 namespace Autodesk.Revit.UI
@@ -23,5 +24,8 @@ namespace Autodesk.Revit.UI
         }
 
         public View ActiveView { get { return Document.ActiveView; } }
+
+        public void ShowElements(ICollection<ElementId> elementIds) { System.Console.WriteLine("[ShowElements] " + string.Join(", ", elementIds)); }
+        public void RefreshActiveView() { }
     }
 }

@@ -15,6 +15,7 @@ namespace Autodesk.Revit.ApplicationServices
 
         /// <summary>The session language (settable here: the host takes it from its command line).</summary>
         public LanguageType Language { get; set; } = LanguageType.English_USA;
+        public ProductType Product { get; set; } = ProductType.Revit;
         public string VersionNumber { get; set; } = "2020";
         public string VersionName { get { return "Autodesk Revit " + VersionNumber; } }
         public string Username { get; set; } = Environment.UserName;

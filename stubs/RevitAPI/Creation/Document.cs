@@ -1,4 +1,5 @@
 // Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host).
+using System.Linq;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
 
@@ -15,6 +16,19 @@ namespace Autodesk.Revit.Creation
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, Element host, StructuralType structuralType) { return Place(location, symbol, host, null, structuralType); }
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, Element host, Level level, StructuralType structuralType) { return Place(location, symbol, host, level, structuralType); }
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, XYZ referenceDirection, Element host, StructuralType structuralType) { return Place(location, symbol, host, null, structuralType); }
+
+        /// <summary>A takeoff (the first Junctions rule of the curve's type) at the branch connector, connected to it and to a new tap connector on the curve.</summary>
+        public FamilyInstance NewTakeoffFitting(Connector connector, MEPCurve curve)
+        {
+            var rules = (doc.GetElement(curve.GetTypeId()) as MEPCurveType)?.RoutingPreferenceManager;
+            if (rules == null || rules.GetNumberOfRules(RoutingPreferenceRuleGroupType.Junctions) == 0)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("The curve's type has no takeoff fitting in its routing preferences.");
+            var fitting = Place(connector.Origin, (FamilySymbol)doc.GetElement(rules.GetRule(RoutingPreferenceRuleGroupType.Junctions, 0).MEPPartId), null, null, StructuralType.NonStructural);
+            var ends = fitting.MEPModel.ConnectorManager.Connectors.Cast<Connector>().ToList();
+            ends.Last().ConnectTo(connector);
+            curve.ConnectorManager.NewCurveConnector().ConnectTo(ends.First());
+            return fitting;
+        }
 
         private FamilyInstance Place(XYZ point, FamilySymbol symbol, Element host, Level level, StructuralType structuralType)
         {

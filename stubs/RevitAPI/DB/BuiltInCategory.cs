@@ -28,5 +28,9 @@ namespace Autodesk.Revit.DB
         OST_EnergyAnalysisModel = -2900022,
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
+        OST_DuctAccessory = -2900025,
+        OST_PipeAccessory = -2900026,
+        OST_DuctTerminal = -2900027,
+        OST_Conduit = -2900028,
     }
 }

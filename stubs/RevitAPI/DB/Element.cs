@@ -20,6 +20,8 @@ namespace Autodesk.Revit.DB
         internal readonly List<Parameter> parameters = new List<Parameter>();
         internal readonly List<GeometryObject> geometry = new List<GeometryObject>();
         internal readonly Dictionary<Guid, Entity> entities = new Dictionary<Guid, Entity>();
+        /// <summary>Connector connections: own connector index, other element id, other connector index.</summary>
+        internal readonly List<int[]> links = new List<int[]>();
 
         protected Element() { }
 
@@ -184,11 +186,13 @@ namespace Autodesk.Revit.DB
             {
                 x.SetAttributeValue("point", ModelXml.Xyz(lp.Point));
                 if (lp.Rotation != 0) x.SetAttributeValue("rotation", ModelXml.Num(lp.Rotation));
+                if (lp.orient != null) x.SetAttributeValue("orient", ModelXml.Xyz(lp.orient.BasisX) + ";" + ModelXml.Xyz(lp.orient.BasisZ));
             }
             if (location is LocationCurve lc) x.Add(new XElement("Location", ModelXml.SaveGeometry(lc.Curve)));
             foreach (var p in parameters) x.Add(p.Save());
             if (geometry.Count > 0) x.Add(new XElement("Geometry", geometry.Select(ModelXml.SaveGeometry)));
             foreach (var e in entities.Values) x.Add(e.Save());
+            foreach (var l in links) x.Add(new XElement("Connect", new XAttribute("index", l[0]), new XAttribute("to", l[1] + ":" + l[2])));
         }
 
         internal virtual void Load(XElement x)
@@ -202,6 +206,7 @@ namespace Autodesk.Revit.DB
             hostId = (int?)x.Attribute("host") ?? -1;
             location = null;
             if (x.Attribute("point") != null) location = new LocationPoint(this, ModelXml.ParseXyz((string)x.Attribute("point")), ModelXml.Num(x, "rotation", 0));
+            if (x.Attribute("orient") != null) ((LocationPoint)location).orient = LocationPoint.Orientation(((string)x.Attribute("orient")).Split(';').Select(ModelXml.ParseXyz).ToArray());
             var loc = x.Element("Location");
             if (loc != null) location = new LocationCurve(this, (Curve)ModelXml.LoadGeometry(loc.Elements().First()));
             parameters.Clear();
@@ -211,6 +216,8 @@ namespace Autodesk.Revit.DB
             if (g != null) geometry.AddRange(g.Elements().Select(ModelXml.LoadGeometry));
             entities.Clear();
             foreach (var e in x.Elements("Entity")) { var en = Entity.Load(e); entities[en.Schema.GUID] = en; }
+            links.Clear();
+            foreach (var c in x.Elements("Connect")) links.Add(new[] { (int)c.Attribute("index") }.Concat(((string)c.Attribute("to")).Split(':').Select(int.Parse)).ToArray());
         }
 
         /// <summary>Called after a stored parameter of this element was set.</summary>

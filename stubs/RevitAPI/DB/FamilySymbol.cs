@@ -8,6 +8,8 @@ namespace Autodesk.Revit.DB
     {
         internal int familyId = -1;
         internal bool active;
+        /// <summary>The family's connectors (model file: <Connector origin direction [shape] [width height | radius] [type]/>, sizes in feet or instance parameter names).</summary>
+        internal readonly List<XElement> connectors = new List<XElement>();
 
         protected internal FamilySymbol() { }
 
@@ -38,6 +40,7 @@ namespace Autodesk.Revit.DB
             base.Save(x);
             x.SetAttributeValue("family", familyId);
             if (active) x.SetAttributeValue("active", "true");
+            foreach (var c in connectors) x.Add(new XElement(c));
         }
 
         internal override void Load(XElement x)
@@ -45,6 +48,8 @@ namespace Autodesk.Revit.DB
             base.Load(x);
             familyId = (int?)x.Attribute("family") ?? -1;
             active = (bool?)x.Attribute("active") ?? false;
+            connectors.Clear();
+            foreach (var c in x.Elements("Connector")) connectors.Add(new XElement(c));
             if (categoryId == -1 && doc != null && doc.Lookup(familyId) is Family f) categoryId = f.categoryId;
         }
     }

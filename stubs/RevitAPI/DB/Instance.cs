@@ -9,7 +9,7 @@ namespace Autodesk.Revit.DB
         {
             var lp = location as LocationPoint;
             if (lp == null) return Transform.Identity;
-            var t = Transform.CreateRotation(XYZ.BasisZ, lp.Rotation);
+            var t = lp.orient != null ? new Transform(lp.orient) : Transform.CreateRotation(XYZ.BasisZ, lp.Rotation);
             t.Origin = lp.Point;
             return t;
         }

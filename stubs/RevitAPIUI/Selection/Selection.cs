@@ -14,6 +14,24 @@ namespace Autodesk.Revit.UI.Selection
         /// <summary>Stand-in only: the user's next picks (element id, with the picked point for a point pick).</summary>
         public Queue<Reference> Picks { get; } = new Queue<Reference>();
 
+        private List<ElementId> selected = new List<ElementId>();
+
+        /// <summary>The elements selected (before a command: set by the host or a test).</summary>
+        public ICollection<ElementId> GetElementIds() { return new List<ElementId>(selected); }
+        public void SetElementIds(ICollection<ElementId> elementIds) { selected = new List<ElementId>(elementIds); }
+
+        /// <summary>All remaining picks that the filter takes; none: cancelled.</summary>
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter)
+        {
+            var list = new List<Reference> { Next(objectType, selectionFilter, null) };
+            while (Picks.Count > 0)
+            {
+                try { list.Add(Next(objectType, selectionFilter, null)); }
+                catch (Autodesk.Revit.Exceptions.OperationCanceledException) { }
+            }
+            return list;
+        }
+
         private Reference Next(ObjectType type, ISelectionFilter filter, string prompt)
         {
             System.Console.WriteLine("[Pick] " + (prompt ?? type.ToString()));
