@@ -110,7 +110,7 @@ namespace SplitMEPElements
                         key.SetValue("kabelDurchfSlaengeMin", "0.0", RegistryValueKind.String);
                         key.SetValue("kabelDurchfActive", 0, RegistryValueKind.DWord);
 
-                        key.SetValue("startFromEnd", 0, RegistryValueKind.DWord);
+                        key.SetValue("fromStartPoint", 1, RegistryValueKind.DWord);
                     }
                     // Rewritten on every start, so a moved install folder is picked up. The ".."
                     // resolves to the parent of the add-in folder, and any language other than
@@ -163,17 +163,17 @@ namespace SplitMEPElements
                     Data.KabelKanalSlaengeMin = value;
                     val = 0;
                     if (key.GetValue("kabelKanalActive") != null) { int.TryParse(key.GetValue("kabelKanalActive").ToString(), out val); }
-                    Data.WasserRohrActive = val == 1;
+                    Data.KabelKanalActive = val == 1;
 
                     value = 0d;
                     if (key.GetValue("kabelDurchfSlaenge") != null) { double.TryParse(key.GetValue("kabelDurchfSlaenge").ToString(), out value); }
-                    Data.KabelKanalSlaenge = value;
+                    Data.KabelDurchfSlaenge = value;
                     value = 0d;
                     if (key.GetValue("kabelDurchfSlaengeMin") != null) { double.TryParse(key.GetValue("kabelDurchfSlaengeMin").ToString(), out value); }
-                    Data.KabelKanalSlaengeMin = value;
+                    Data.KabelDurchfSlaengeMin = value;
                     val = 0;
                     if (key.GetValue("kabelDurchfActive") != null) { int.TryParse(key.GetValue("kabelDurchfActive").ToString(), out val); }
-                    Data.WasserRohrActive = val == 1;
+                    Data.KabelDurchfActive = val == 1;
 
                     val = 0;
                     if (key.GetValue("fromStartPoint") != null) { int.TryParse(key.GetValue("fromStartPoint").ToString(), out val); }

@@ -39,22 +39,28 @@ namespace SplitMEPElements
         #region public methods
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
+            if (!Manager.Instance.IsValidLicense(false))
+            {
+                return Result.Cancelled;
+            }
+            return Run(commandData);
+        }
 
+        /// <summary>
+        /// The command behind the licence check: settings, dialog and split.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             UIApplication uiapp = commandData.Application;
             UIDocument uidoc = uiapp.ActiveUIDocument;
             Autodesk.Revit.ApplicationServices.Application app = uiapp.Application;
             Document doc = uidoc.Document;
 
             #region Licensecheck and some settings
-            // Failures while checking the license or reading the registry are only logged. The
+            // Failures while reading the registry are only logged. The
             // dialog still opens with whatever values are in Data.
             try
             {
-                if (!Manager.Instance.IsValidLicense(false))
-                {
-                    return Result.Cancelled;
-                }
-
                 //Überprüfung, ob Elemente ausgewählt wurden
                 if (uidoc.Selection.GetElementIds().Count == 0)
                 {
@@ -64,7 +70,7 @@ namespace SplitMEPElements
                 }
 
 
-                const string regKey = "SOFTWARE\\RALDERIO\\REVIT\\\\2020\\SplitMEPElements\\Parameter";
+                const string regKey = "SOFTWARE\\RALDERIO\\REVIT\\2020\\SplitMEPElements\\Parameter";
                 RegistryKey key = Registry.CurrentUser.OpenSubKey(regKey, true);
 
                 if (key != null)
@@ -205,7 +211,7 @@ namespace SplitMEPElements
         #endregion
 
         #region private methods
-        private static void SplitElements(UIApplication uiapp)
+        internal static void SplitElements(UIApplication uiapp)
         {
             UIDocument uidoc = uiapp.ActiveUIDocument;
             Autodesk.Revit.ApplicationServices.Application app = uiapp.Application;
