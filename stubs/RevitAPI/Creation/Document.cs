@@ -25,6 +25,7 @@ namespace Autodesk.Revit.Creation
                 throw new Autodesk.Revit.Exceptions.InvalidOperationException("The curve's type has no takeoff fitting in its routing preferences.");
             var fitting = Place(connector.Origin, (FamilySymbol)doc.GetElement(rules.GetRule(RoutingPreferenceRuleGroupType.Junctions, 0).MEPPartId), null, null, StructuralType.NonStructural);
             var ends = fitting.MEPModel.ConnectorManager.Connectors.Cast<Connector>().ToList();
+            fitting.Location.Move(connector.Origin - ends.Last().Origin);
             ends.Last().ConnectTo(connector);
             curve.ConnectorManager.NewCurveConnector().ConnectTo(ends.First());
             return fitting;
