@@ -803,12 +803,17 @@ namespace SplitMEPElements
                                         }
                                         if (rolledBack) continue;
 
-                                        // A zero first piece appears when the length divides
-                                        // exactly. Keeping it would shorten the original curve to
-                                        // nothing.
+                                        // A zero piece appears when the length divides exactly:
+                                        // the first one from the end, the last one from the start.
+                                        // Keeping it would shorten the original curve to nothing, or
+                                        // add a piece running back over the last fitting.
                                         if (Util.IsZero(lenAndConn[0].Item2))
                                         {
                                             lenAndConn.RemoveAt(0);
+                                        }
+                                        else if (Util.IsZero(lenAndConn[lenAndConn.Count - 1].Item2))
+                                        {
+                                            lenAndConn.RemoveAt(lenAndConn.Count - 1);
                                         }
 
                                         trans.Start("Element verkuerzen");
