@@ -17,7 +17,7 @@ namespace Autodesk.Revit.DB
         {
             base.Save(x);
             if (shape == ConnectorProfileType.Round) x.SetAttributeValue("diameter", ModelXml.Num(diameter));
-            else { x.SetAttributeValue("width", ModelXml.Num(width)); x.SetAttributeValue("height", ModelXml.Num(height)); }
+            else if (width != 0 || height != 0) { x.SetAttributeValue("width", ModelXml.Num(width)); x.SetAttributeValue("height", ModelXml.Num(height)); }
         }
 
         internal override void Load(XElement x)
