@@ -43,12 +43,15 @@ namespace SplitMEPElements.Tests
             return uiapp;
         }
 
-        /// <summary>Lengths in mm of the pieces of the run at y (its neighbour 51 or 83 left out), from its start point.</summary>
-        double[] Lengths<T>(double y) where T : MEPCurve
+        static readonly XYZ[] DuctRun = { new XYZ(0, 0, 10), new XYZ(22.965879265091864, 0, 10) }, TapRun = { new XYZ(0, 30, 10), new XYZ(22.965879265091864, 30, 10) };
+
+        /// <summary>Lengths in mm of the curves of a class that lie on the run from p0 to p1, from p0 on.</summary>
+        double[] Lengths<T>(params XYZ[] run) where T : MEPCurve
         {
-            return new FilteredElementCollector(doc).OfClass(typeof(T)).Where(e => e.Id.IntegerValue != 51 && e.Id.IntegerValue != 83).Select(e => ((LocationCurve)e.Location).Curve)
-                .Where(c => Math.Abs(c.GetEndPoint(0).Y - y) < 1e-6 && Math.Abs(c.GetEndPoint(1).Y - y) < 1e-6)
-                .OrderBy(c => c.GetEndPoint(0).X).Select(c => Math.Round(c.Length * 304.8, 3)).ToArray();
+            var line = Line.CreateBound(run[0], run[1]);
+            return new FilteredElementCollector(doc).OfClass(typeof(T)).Select(e => ((LocationCurve)e.Location).Curve)
+                .Where(c => line.Distance(c.GetEndPoint(0)) < 1e-6 && line.Distance(c.GetEndPoint(1)) < 1e-6)
+                .OrderBy(c => c.GetEndPoint(0).DistanceTo(run[0])).Select(c => Math.Round(c.Length * 304.8, 3)).ToArray();
         }
 
         List<FamilyInstance> Fittings(int symbol)
@@ -106,9 +109,10 @@ namespace SplitMEPElements.Tests
             Command.SplitElements(uiapp);
 
             // 100 mm unions between the pieces; the rest is the last piece.
-            Assert.Equal(new[] { 2000.0, 2000, 2000, 700 }, Lengths<Duct>(0));
-            Assert.Equal(new[] { 1500.0, 1500, 1500, 200 }, Lengths<CableTray>(10));
-            Assert.Equal(new[] { 3000.0, 1400 }, Lengths<Pipe>(20));
+            Assert.Equal(new[] { 2000.0, 2000, 2000, 700 }, Lengths<Duct>(DuctRun));
+            Assert.Equal(new[] { 1500.0, 1500, 1500, 200 }, Lengths<CableTray>(new XYZ(0, 10, 12), new XYZ(0, 26.404199475065617, 12)));
+            Assert.Equal(new[] { 3000.0, 1400 }, Lengths<Pipe>(new XYZ(14.763779527559056, 20, 8), new XYZ(0, 20, 8)));
+            // The unions are turned to each run's direction, connector on connector.
             var ductUnions = Fittings(11).Where(f => Math.Abs(f.GetTransform().Origin.Y) < 1e-6).ToList();
             Assert.Equal(3, ductUnions.Count);
             Assert.All(ductUnions, f => Assert.Equal(400, Math.Round(f.LookupParameter("b").AsDouble() * 304.8, 6)));
@@ -123,7 +127,7 @@ namespace SplitMEPElements.Tests
         public void A_length_that_divides_the_run_exactly_leaves_no_empty_piece()
         {
             Command.SplitElements(Open(true, 3450, 0, 50));
-            Assert.Equal(new[] { 3450.0, 3450 }, Lengths<Duct>(0));
+            Assert.Equal(new[] { 3450.0, 3450 }, Lengths<Duct>(DuctRun));
             Assert.Single(Fittings(11));
             Assert.Equal(7000, Math.Round(End(doc.GetElement(new ElementId(51)), 0).AllRefs.Cast<Connector>().Single().Origin.X * 304.8, 3));
         }
@@ -132,7 +136,7 @@ namespace SplitMEPElements.Tests
         public void From_the_end_the_remainder_is_the_first_piece()
         {
             Command.SplitElements(Open(false, 2000, 0, 50));
-            Assert.Equal(new[] { 700.0, 2000, 2000, 2000 }, Lengths<Duct>(0));
+            Assert.Equal(new[] { 700.0, 2000, 2000, 2000 }, Lengths<Duct>(DuctRun));
         }
 
         [Fact]
@@ -141,8 +145,8 @@ namespace SplitMEPElements.Tests
             var uiapp = Open(true, 8000, 0, 50, 70);
             Data.WasserRohrActive = false;
             Command.SplitElements(uiapp);
-            Assert.Equal(new[] { 7000.0 }, Lengths<Duct>(0));
-            Assert.Equal(new[] { 4500.0 }, Lengths<Pipe>(20));
+            Assert.Equal(new[] { 7000.0 }, Lengths<Duct>(DuctRun));
+            Assert.Equal(new[] { 4500.0 }, Lengths<Pipe>(new XYZ(14.763779527559056, 20, 8), new XYZ(0, 20, 8)));
             Assert.True(End(doc.GetElement(new ElementId(50)), 1).IsConnectedTo(End(doc.GetElement(new ElementId(51)), 0)));
             Assert.Empty(Fittings(11).Concat(Fittings(15)));
         }
@@ -152,7 +156,7 @@ namespace SplitMEPElements.Tests
         {
             // Takeoff 200 mm wide at 2050 mm, 200 mm clearance: no cut between 1750 and 2350 mm.
             Command.SplitElements(Open(true, 2000, 200, 80));
-            Assert.Equal(new[] { 1650.0, 2000, 2000, 1050 }, Lengths<Duct>(30));
+            Assert.Equal(new[] { 1650.0, 2000, 2000, 1050 }, Lengths<Duct>(TapRun));
             var takeoff = Fittings(13).Single();
             var onMain = takeoff.MEPModel.ConnectorManager.Connectors.Cast<Connector>().Select(c => c.AllRefs.Cast<Connector>().Single()).ToList();
             Assert.Equal(1750, Math.Round(((LocationCurve)onMain[0].Owner.Location).Curve.GetEndPoint(0).X * 304.8, 3));
@@ -168,7 +172,7 @@ namespace SplitMEPElements.Tests
         {
             var uiapp = Open(true, 2000, 1000, 80);
             Command.SplitElements(uiapp);
-            Assert.Equal(new[] { 7000.0 }, Lengths<Duct>(30));
+            Assert.Equal(new[] { 7000.0 }, Lengths<Duct>(TapRun));
             Assert.Empty(Fittings(11));
             Assert.True(End(doc.GetElement(new ElementId(80)), 1).IsConnectedTo(End(doc.GetElement(new ElementId(83)), 0)));
             Assert.Equal(new[] { new ElementId(80) }, uiapp.ActiveUIDocument.Selection.GetElementIds());
