@@ -1,4 +1,5 @@
 // Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host).
+using System.Linq;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
 
@@ -23,6 +24,20 @@ namespace Autodesk.Revit.Creation
             var fi = Place(location, symbol, host, host as Level, StructuralType.NonStructural);
             ((LocationPoint)fi.location).Rotate(Line.CreateBound(location, location + XYZ.BasisZ), System.Math.Atan2(referenceDirection.Y, referenceDirection.X));
             return fi;
+        }
+
+        /// <summary>A takeoff (the first Junctions rule of the curve's type) at the branch connector, connected to it and to a new tap connector on the curve.</summary>
+        public FamilyInstance NewTakeoffFitting(Connector connector, MEPCurve curve)
+        {
+            var rules = (doc.GetElement(curve.GetTypeId()) as MEPCurveType)?.RoutingPreferenceManager;
+            if (rules == null || rules.GetNumberOfRules(RoutingPreferenceRuleGroupType.Junctions) == 0)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("The curve's type has no takeoff fitting in its routing preferences.");
+            var fitting = Place(connector.Origin, (FamilySymbol)doc.GetElement(rules.GetRule(RoutingPreferenceRuleGroupType.Junctions, 0).MEPPartId), null, null, StructuralType.NonStructural);
+            var ends = fitting.MEPModel.ConnectorManager.Connectors.Cast<Connector>().ToList();
+            fitting.Location.Move(connector.Origin - ends.Last().Origin);
+            ends.Last().ConnectTo(connector);
+            curve.ConnectorManager.NewCurveConnector().ConnectTo(ends.First());
+            return fitting;
         }
 
         private FamilyInstance Place(XYZ point, FamilySymbol symbol, Element host, Level level, StructuralType structuralType)

@@ -34,5 +34,8 @@ namespace Autodesk.Revit.DB
         OST_DuctInsulations = -2902703,
         OST_PipeInsulations = -2902704,
         OST_CableTrayFitting = -2902705,
+        OST_DuctAccessory = -2900026,
+        OST_DuctTerminal = -2900027,
+        OST_Conduit = -2900028,
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for Revit's Connector: an end of a duct, pipe or cable tray (at its location curve's ends, pointing out) or a connector of a family instance (defined on its symbol, placed by the instance's transform); connections are kept on both elements and saved with the model.
+// Stand-in for Revit's Connector: an end of a duct, pipe or cable tray (at its location curve's ends, pointing out; index 2.. a tap on the curve, facing what is connected to it) or a connector of a family instance (defined on its symbol, placed by the instance's transform); connections are kept on both elements and saved with the model.
 using System;
 using System.Linq;
 using System.Xml.Linq;
@@ -26,7 +26,7 @@ namespace Autodesk.Revit.DB
 
         public int Id { get { return index; } }
         public Element Owner { get { return owner; } }
-        public ConnectorType ConnectorType { get { return ConnectorType.End; } }
+        public ConnectorType ConnectorType { get { return owner is MEPCurve && index >= 2 ? ConnectorType.Curve : ConnectorType.End; } }
         public ConnectorManager ConnectorManager { get { return new ConnectorManager(owner); } }
 
         private XElement Definition { get { return (owner as FamilyInstance)?.Symbol?.connectorDefs.ElementAtOrDefault(index); } }
@@ -38,12 +38,19 @@ namespace Autodesk.Revit.DB
             get
             {
                 XYZ origin, z, x = null;
-                if (owner.Location is LocationCurve lc)
+                var other = index >= 2 ? AllRefs.Cast<Connector>().FirstOrDefault() : null;
+                if (other != null)
+                {
+                    origin = ((LocationCurve)owner.Location).Curve.Project(other.Origin).XYZPoint;
+                    var d = other.Origin - origin;
+                    z = d.IsZeroLength() ? other.CoordinateSystem.BasisZ.Negate() : d.Normalize();
+                }
+                else if (owner.Location is LocationCurve lc)
                 {
                     var c = lc.Curve;
-                    origin = c.GetEndPoint(index);
+                    origin = c.GetEndPoint(index == 1 ? 1 : 0);
                     z = (c.GetEndPoint(1) - c.GetEndPoint(0)).Normalize();
-                    if (index == 0) z = z.Negate();
+                    if (index != 1) z = z.Negate();
                 }
                 else
                 {
@@ -75,7 +82,10 @@ namespace Autodesk.Revit.DB
         private double Size(BuiltInParameter bip, string attr)
         {
             if (owner is MEPCurve) return owner.get_Parameter(bip)?.AsDouble() ?? 0;
-            return Attr(attr) == null ? 0 : ModelXml.Num(Attr(attr));
+            double v;
+            if (Attr(attr) == null) return 0;
+            if (double.TryParse(Attr(attr), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out v)) return v;
+            return owner.LookupParameter(Attr(attr))?.AsDouble() ?? 0;
         }
 
         public double Radius { get { return owner is MEPCurve ? Size(BuiltInParameter.RBS_PIPE_DIAMETER_PARAM, null) / 2 : Size(0, "radius"); } }

@@ -1,4 +1,4 @@
-// Stand-in for Revit's ConnectorManager, ConnectorSet and ConnectorSetIterator: an element's connectors.
+// Stand-in for Revit's ConnectorManager, ConnectorSet and ConnectorSetIterator: an element's connectors (a curve's two ends and its taps).
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
@@ -19,9 +19,13 @@ namespace Autodesk.Revit.DB
                 int n = owner is MEPCurve ? 2 : ((owner as FamilyInstance)?.Symbol?.connectorDefs.Count ?? 0);
                 var set = new ConnectorSet();
                 for (int i = 0; i < n; i++) set.Insert(Connector.Of(owner, i));
+                if (owner is MEPCurve) foreach (var c in owner.connections.Where(c => c[0] >= 2)) set.Insert(Connector.Of(owner, c[0]));
                 return set;
             }
         }
+
+        /// <summary>A new tap connector on a curve (index 2..); it is listed once something is connected to it.</summary>
+        internal Connector NewCurveConnector() { return Connector.Of(owner, owner.connections.Select(c => c[0]).Concat(new[] { 1 }).Max() + 1); }
 
         public ConnectorSet UnusedConnectors
         {
