@@ -7,7 +7,7 @@ using Autodesk.Revit.UI.Events;
 
 namespace Autodesk.Revit.UI
 {
-    public class UIApplication
+    public class UIApplication : IDisposable
     {
         public UIApplication(Application application) { Application = application; }
 
@@ -35,6 +35,8 @@ namespace Autodesk.Revit.UI
         public RibbonPanel CreateRibbonPanel(string tabName, string panelName) { return Ribbon.CreatePanel(tabName, panelName); }
         public List<RibbonPanel> GetRibbonPanels() { return Ribbon.Panels(Ribbon.AddInsTab); }
         public List<RibbonPanel> GetRibbonPanels(string tabName) { return Ribbon.Panels(tabName); }
+
+        public void Dispose() { }
 
         /// <summary>Stand-in only: the host raises Idling after a command; returns the number of handlers.</summary>
         public int RaiseIdling()

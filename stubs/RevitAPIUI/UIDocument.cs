@@ -1,4 +1,6 @@
 // Stand-in for Revit's UIDocument: a document with its selection and active view.
+using System.Collections.Generic;
+using System.Linq;
 using Autodesk.Revit.DB;
 
 namespace Autodesk.Revit.UI
@@ -23,5 +25,22 @@ namespace Autodesk.Revit.UI
         }
 
         public View ActiveView { get { return Document.ActiveView; } }
+
+        /// <summary>The elements the last ShowElements zoomed to (null: the whole model).</summary>
+        internal ICollection<ElementId> shownIds;
+
+        public void ShowElements(ICollection<ElementId> elementIds)
+        {
+            shownIds = elementIds.ToList();
+            System.Console.WriteLine("[ShowElements] " + string.Join(", ", shownIds));
+        }
+
+        public void RefreshActiveView() { }
+
+        /// <summary>One open window: the active view's.</summary>
+        public IList<UIView> GetOpenUIViews()
+        {
+            return ActiveView == null ? new List<UIView>() : new List<UIView> { new UIView(this, ActiveView.Id) };
+        }
     }
 }

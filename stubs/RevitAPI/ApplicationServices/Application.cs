@@ -24,6 +24,7 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
+        public event EventHandler<DocumentChangedEventArgs> DocumentChanged;
 
         /// <summary>Opens a model file; raises DocumentOpened.</summary>
         public Document OpenDocumentFile(string fileName)
@@ -47,6 +48,11 @@ namespace Autodesk.Revit.ApplicationServices
         {
             if (string.IsNullOrEmpty(SharedParametersFilename) || !System.IO.File.Exists(SharedParametersFilename)) return null;
             return new DefinitionFile(SharedParametersFilename);
+        }
+
+        internal void Changed(DocumentChangedEventArgs args)
+        {
+            if (DocumentChanged != null) DocumentChanged(this, args);
         }
 
         internal void Closing(Document d)

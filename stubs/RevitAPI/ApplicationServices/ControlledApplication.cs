@@ -21,6 +21,7 @@ namespace Autodesk.Revit.ApplicationServices
 
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened { add { app.DocumentOpened += value; } remove { app.DocumentOpened -= value; } }
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated { add { app.DocumentCreated += value; } remove { app.DocumentCreated -= value; } }
+        public event EventHandler<DocumentChangedEventArgs> DocumentChanged { add { app.DocumentChanged += value; } remove { app.DocumentChanged -= value; } }
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing { add { app.DocumentClosing += value; } remove { app.DocumentClosing -= value; } }
     }
 }

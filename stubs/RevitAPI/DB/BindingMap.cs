@@ -37,6 +37,10 @@ namespace Autodesk.Revit.DB
             return true;
         }
 
+        /// <summary>The palette group is not kept here.</summary>
+        public bool Insert(Definition key, Binding item, BuiltInParameterGroup parameterGroup) { return Insert(key, item); }
+        public bool ReInsert(Definition key, Binding item, BuiltInParameterGroup parameterGroup) { return ReInsert(key, item); }
+
         public bool Remove(Definition key)
         {
             if (!Contains(key)) return false;

@@ -9,7 +9,20 @@ namespace Autodesk.Revit.DB
     {
         internal readonly List<DefinitionGroup> items = new List<DefinitionGroup>();
 
+        internal DefinitionFile file;
+
         internal DefinitionGroups() { }
+
+        [System.Runtime.CompilerServices.IndexerName("ByName")]
+        public DefinitionGroup this[string name] { get { return get_Item(name); } }
+
+        public DefinitionGroup Create(string name)
+        {
+            var g = new DefinitionGroup(name) { id = (items.Count + 1).ToString(), file = file };
+            items.Add(g);
+            file.Save();
+            return g;
+        }
 
         public int Size { get { return items.Count; } }
         public DefinitionGroup get_Item(string name) { return items.FirstOrDefault(g => g.Name == name); }

@@ -154,6 +154,7 @@ namespace Autodesk.Revit.DB
                 {
                     IsModified = true;
                     ChangeLog.Add("Transaction \"" + t.GetName() + "\": " + Describe());
+                    if (Application != null) Application.Changed(new Autodesk.Revit.DB.Events.DocumentChangedEventArgs(this, added, modified, deleted));
                 }
             }
             else Restore(t.snapshot);

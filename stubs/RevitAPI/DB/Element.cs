@@ -159,6 +159,8 @@ namespace Autodesk.Revit.DB
         public static ChangeType GetChangeTypeElementAddition() { return new ChangeType(ChangeType.Kind.Addition); }
         public static ChangeType GetChangeTypeElementDeletion() { return new ChangeType(ChangeType.Kind.Deletion); }
         public static ChangeType GetChangeTypeParameter(Parameter parameter) { return new ChangeType(ChangeType.Kind.Parameter, parameter.Id.IntegerValue); }
+        public static ChangeType GetChangeTypeParameter(ElementId parameterId) { return new ChangeType(ChangeType.Kind.Parameter, parameterId.IntegerValue); }
+        public static ChangeType GetChangeTypeGeometry() { return new ChangeType(ChangeType.Kind.Geometry); }
 
         // ---- change tracking ----
 

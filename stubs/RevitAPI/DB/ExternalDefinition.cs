@@ -13,5 +13,7 @@ namespace Autodesk.Revit.DB
         public Guid GUID { get; private set; }
         public DefinitionGroup OwnerGroup { get; private set; }
         public string Description { get; private set; }
+        public bool Visible { get; internal set; } = true;
+        public BuiltInParameterGroup ParameterGroup { get { return BuiltInParameterGroup.INVALID; } }
     }
 }

@@ -9,6 +9,7 @@ namespace Autodesk.Revit.DB
     {
         internal bool handFlipped, facingFlipped;
         internal StructuralType structuralType;
+        internal readonly List<XYZ> connectorOrigins = new List<XYZ>();
 
         protected internal FamilyInstance() { }
 
@@ -19,6 +20,16 @@ namespace Autodesk.Revit.DB
         }
 
         public Element Host { get { return doc == null ? null : doc.Lookup(hostId); } }
+        /// <summary>Its connectors: a duct fitting's is a MechanicalFitting; null for a family without connectors.</summary>
+        public MEPModel MEPModel
+        {
+            get
+            {
+                if (connectorOrigins.Count == 0) return null;
+                return categoryId == (int)BuiltInCategory.OST_DuctFitting ? new Autodesk.Revit.DB.Mechanical.MechanicalFitting(this) : new MEPModel(this);
+            }
+        }
+
         public bool HandFlipped { get { return handFlipped; } }
         public bool FacingFlipped { get { return facingFlipped; } }
 
@@ -51,6 +62,7 @@ namespace Autodesk.Revit.DB
             if (handFlipped) x.SetAttributeValue("handFlipped", "true");
             if (facingFlipped) x.SetAttributeValue("facingFlipped", "true");
             if (structuralType != StructuralType.NonStructural) x.SetAttributeValue("structuralType", structuralType);
+            foreach (var p in connectorOrigins) x.Add(new XElement("Connector", new XAttribute("origin", ModelXml.Xyz(p))));
         }
 
         internal override void Load(XElement x)
@@ -58,6 +70,8 @@ namespace Autodesk.Revit.DB
             base.Load(x);
             handFlipped = (bool?)x.Attribute("handFlipped") ?? false;
             facingFlipped = (bool?)x.Attribute("facingFlipped") ?? false;
+            connectorOrigins.Clear();
+            foreach (var c in x.Elements("Connector")) connectorOrigins.Add(ModelXml.ParseXyz((string)c.Attribute("origin")));
             structuralType = x.Attribute("structuralType") == null ? StructuralType.NonStructural : (StructuralType)System.Enum.Parse(typeof(StructuralType), (string)x.Attribute("structuralType"));
         }
     }

@@ -5,5 +5,8 @@ namespace Autodesk.Revit.DB
     {
         internal InternalDefinition(string name, BuiltInParameter bip, ParameterType type) { Name = name; BuiltInParameter = bip; ParameterType = type; }
         public BuiltInParameter BuiltInParameter { get; private set; }
+
+        /// <summary>The id of its ParameterElement: this stand-in keeps no such elements.</summary>
+        public ElementId Id { get { return ElementId.InvalidElementId; } }
     }
 }

@@ -27,6 +27,9 @@ namespace Autodesk.Revit.DB
             entries.Add(new Entry { Updater = updater, Document = document });
         }
 
+        /// <summary>Whether a document edited with the updater opens without it (nothing to check here).</summary>
+        public static void SetIsUpdaterOptional(UpdaterId id, bool isOptional) { Must(id); }
+
         public static bool IsUpdaterRegistered(UpdaterId id) { return Find(id) != null; }
         public static void UnregisterUpdater(UpdaterId id) { entries.RemoveAll(e => e.Updater.GetUpdaterId().UpdaterGuid == id.UpdaterGuid); }
 

@@ -42,6 +42,16 @@ namespace Autodesk.Revit.UI.Selection
             return b == null ? XYZ.Zero : (b.Min + b.Max) / 2;
         }
 
+        private List<ElementId> selected = new List<ElementId>();
+
+        public ICollection<ElementId> GetElementIds() { return selected.Where(i => uidoc.Document.GetElement(i) != null).ToList(); }
+
+        public void SetElementIds(ICollection<ElementId> elementIds)
+        {
+            selected = elementIds.ToList();
+            System.Console.WriteLine("[Selection] " + string.Join(", ", selected));
+        }
+
         public Reference PickObject(ObjectType objectType) { return Next(objectType, null, null); }
         public Reference PickObject(ObjectType objectType, string statusPrompt) { return Next(objectType, null, statusPrompt); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) { return Next(objectType, selectionFilter, null); }
