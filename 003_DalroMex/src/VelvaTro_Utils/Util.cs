@@ -42,19 +42,46 @@ namespace VelvaTro_Utils
             TaskDialog.Show(title, msg);
         }
 
-        public static void InfoMsg(string title, string instruction, string content)
+        public static TaskDialogResult InfoMsg(string title, string instruction, string content)
         {
             using (TaskDialog dialog = new TaskDialog(title))
             {
                 dialog.MainInstruction = instruction;
                 dialog.MainContent = content;
-                dialog.Show();
+                return dialog.Show();
+            }
+        }
+
+        /// <summary>
+        /// A question in a task dialog with the buttons of a message box; the answer as the message
+        /// box would give it.
+        /// </summary>
+        public static System.Windows.Forms.DialogResult InfoMsg(string title, string msg, System.Windows.Forms.MessageBoxButtons buttons)
+        {
+            TaskDialogCommonButtons common = TaskDialogCommonButtons.Ok;
+            switch (buttons)
+            {
+                case System.Windows.Forms.MessageBoxButtons.OKCancel: common = TaskDialogCommonButtons.Ok | TaskDialogCommonButtons.Cancel; break;
+                case System.Windows.Forms.MessageBoxButtons.YesNo: common = TaskDialogCommonButtons.Yes | TaskDialogCommonButtons.No; break;
+                case System.Windows.Forms.MessageBoxButtons.YesNoCancel: common = TaskDialogCommonButtons.Yes | TaskDialogCommonButtons.No | TaskDialogCommonButtons.Cancel; break;
+            }
+            switch (TaskDialog.Show(title, msg, common))
+            {
+                case TaskDialogResult.Yes: return System.Windows.Forms.DialogResult.Yes;
+                case TaskDialogResult.No: return System.Windows.Forms.DialogResult.No;
+                case TaskDialogResult.Cancel: return System.Windows.Forms.DialogResult.Cancel;
+                default: return System.Windows.Forms.DialogResult.OK;
             }
         }
 
         public static void ErrorMsg(string msg)
         {
             TaskDialog.Show(Caption + " - Error", msg);
+        }
+
+        public static void ErrorMsg(string title, string msg)
+        {
+            TaskDialog.Show(title, msg);
         }
 
         /// <summary>
