@@ -183,7 +183,7 @@ namespace PositionNumbers
                             ManagePosNumbers.UpdateMainDict(app);
                             if (PosNumbers.IsInstance)
                             {
-                                PosNumbers.Instance.updateDialog(posNumber, null);
+                                App.MyForm.updateDialog(posNumber, null);
                             }
                         }
                     }

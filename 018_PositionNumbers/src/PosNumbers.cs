@@ -10,12 +10,10 @@ using System.Reflection;
 using Autodesk.Revit.UI;
 using VelvaTro_Utils;
 
-using VelvaTro_DialogHandling;
 using Settings = PositionNumbers.Properties.Settings;
 using Util = VelvaTro_Utils.Util;
 
 using Autodesk.Revit.DB;
-using VelvaTro_UtilsImport;
 using System.Diagnostics;
 using System.Windows.Forms;
 using System.ComponentModel;

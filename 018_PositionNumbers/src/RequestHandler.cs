@@ -1332,7 +1332,7 @@ namespace PositionNumbers
                                             // Parameter PlantParamName holen und 
                                             // aktualisieren
                                             var par = ((Element)curElmnt).LookupParameter(
-                                                            VelvaTro.PlantParamName);
+                                                            Resources.VelvaTro.PlantParamName);
                                             // Unlike CreatePlantParameter, existing values are
                                             // overwritten here. Only read-only parameters are
                                             // skipped.
