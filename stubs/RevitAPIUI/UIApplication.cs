@@ -26,7 +26,7 @@ namespace Autodesk.Revit.UI
         {
             var d = Application.OpenDocumentFile(fileName);
             ActiveUIDocument = new UIDocument(d) { uiapp = this };
-            if (ViewActivated != null) ViewActivated(this, new ViewActivatedEventArgs(d, null, ActiveUIDocument.ActiveView));
+            Raise(ViewActivated, new ViewActivatedEventArgs(d, null, ActiveUIDocument.ActiveView));
             return ActiveUIDocument;
         }
 
@@ -43,8 +43,19 @@ namespace Autodesk.Revit.UI
         {
             var handlers = Idling;
             if (handlers == null) return 0;
-            handlers(this, new IdlingEventArgs());
+            Raise(handlers, new IdlingEventArgs());
             return handlers.GetInvocationList().Length;
+        }
+
+        /// <summary>Calls each handler; as in Revit, one that throws is reported and the others still run.</summary>
+        private void Raise<T>(EventHandler<T> handlers, T args)
+        {
+            if (handlers == null) return;
+            foreach (EventHandler<T> h in handlers.GetInvocationList())
+            {
+                try { h(this, args); }
+                catch (Exception e) { Console.WriteLine("[Event] " + h.Method.DeclaringType + "." + h.Method.Name + " failed: " + (e.InnerException ?? e).GetType().Name + ": " + (e.InnerException ?? e).Message); }
+            }
         }
     }
 }
