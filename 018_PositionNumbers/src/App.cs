@@ -46,7 +46,10 @@ namespace PositionNumbers
 
         public static string RaldeRioPath { get; private set; }
 
-        public static PositionNumbers.PosNumbers MyForm { get; private set; }
+        // Kept as object: a field of a WPF type stops the class loading where WPF is absent (Mono).
+        private static object myForm;
+
+        public static PositionNumbers.PosNumbers MyForm { get { return (PositionNumbers.PosNumbers)myForm; } private set { myForm = value; } }
 
         public static UIControlledApplication MyUiControlledApplication { get; private set; }
 
@@ -281,9 +284,9 @@ namespace PositionNumbers
                         m_addInPath,
                         "PositionNumbers.ManagePosNumbers")
                     {
-                        LargeImage = GetEmbeddedImage("PositionNumbers.Resources.PosNumbers.png"),
                         ToolTip = "Positionsnummern erzeugen."
                     };
+                    SetLargeImage(pbdata_CreatePosNumbers);
 
                     ribbonPanel.AddItem(pbdata_CreatePosNumbers);
 
@@ -301,6 +304,26 @@ namespace PositionNumbers
                 return;
             }
 
+        }
+
+        /// <summary>
+        /// The button's image; where WPF is missing (Mono) the button stays without it.
+        /// </summary>
+        private static void SetLargeImage(PushButtonData data)
+        {
+            try
+            {
+                SetEmbeddedImage(data);
+            }
+            catch (Exception exc)
+            {
+                Trace.WriteLine(exc.Message);
+            }
+        }
+
+        private static void SetEmbeddedImage(PushButtonData data)
+        {
+            data.LargeImage = GetEmbeddedImage("PositionNumbers.Resources.PosNumbers.png");
         }
 
         /// <summary>

@@ -145,7 +145,7 @@ namespace PositionNumbers
                                     // This indexes by the current systemName, not
                                     // storedsystemName. It throws if the current name is not in
                                     // the dictionary, and the catch below then ends processing.
-                                    App.MyForm.DisplayMessage($"{"Der Systemname '"}{systemName}{"' existiert bereits in der Anlage '"}{ManagePosNumbers.ReverseSystemNameDict[systemName].First()}{"'"}");
+                                    DisplayMessage($"{"Der Systemname '"}{systemName}{"' existiert bereits in der Anlage '"}{ManagePosNumbers.ReverseSystemNameDict[systemName].First()}{"'"}");
                                     showErrorMsg = true;
                                     notBelongs = true;
                                 }
@@ -181,10 +181,7 @@ namespace PositionNumbers
                         using (UIApplication app = new UIApplication(doc.Application))
                         {
                             ManagePosNumbers.UpdateMainDict(app);
-                            if (PosNumbers.IsInstance)
-                            {
-                                App.MyForm.updateDialog(posNumber, null);
-                            }
+                            UpdateDialog(posNumber);
                         }
                     }
                 }
@@ -195,6 +192,21 @@ namespace PositionNumbers
                     Trace.Flush();
 
                 }
+            }
+        }
+
+        // The dialog is reached only through these methods: where WPF is missing (Mono) they fail
+        // when called, and the updater itself still compiles and runs.
+        private static void DisplayMessage(string message)
+        {
+            App.MyForm.DisplayMessage(message);
+        }
+
+        private static void UpdateDialog(string posNumber)
+        {
+            if (PosNumbers.IsInstance)
+            {
+                App.MyForm.updateDialog(posNumber, null);
             }
         }
 

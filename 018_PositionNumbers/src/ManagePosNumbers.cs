@@ -88,14 +88,22 @@ namespace PositionNumbers
         /// </summary>
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
-            UIApplication uiapp = commandData.Application;
-            UIDocument uidoc = uiapp.ActiveUIDocument;
-            Document doc = uidoc.Document;
-
             if (!DalroMex.Manager.Instance.IsValidLicense(false))
             {
                 return Result.Cancelled;
             }
+
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
+            UIApplication uiapp = commandData.Application;
+            UIDocument uidoc = uiapp.ActiveUIDocument;
+            Document doc = uidoc.Document;
 
             try
             {

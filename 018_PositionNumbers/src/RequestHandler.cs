@@ -288,7 +288,7 @@ namespace PositionNumbers
                             var posNr = ManagePosNumbers.ReverseElementIdDict[OrderedElementIds[OrderedElementIdsIdx]].PosNumber;
                             // An element without a number shows an empty text box rather than
                             // null.
-                            App.MyForm.SetTextBox_PosNumber(posNr ?? string.Empty);
+                            ShowPosNumber(posNr ?? string.Empty);
 
                             uidoc.RefreshActiveView();
                         }
@@ -513,7 +513,7 @@ namespace PositionNumbers
                             // Shows the existing number of the element at the current index. The
                             // manual editing step starts from this element.
                             var posNr = ManagePosNumbers.ReverseElementIdDict[OrderedElementIds[OrderedElementIdsIdx]].PosNumber;
-                            App.MyForm.SetTextBox_PosNumber(posNr ?? string.Empty);
+                            ShowPosNumber(posNr ?? string.Empty);
                         }
 
                         // akt. Selektion abwählen und neue setzen
@@ -531,9 +531,7 @@ namespace PositionNumbers
                         {
                             ManagePosNumbers.UpdateMainDict(curUiapp);
 
-                            App.MyForm.ClearMessage();
-
-                            App.MyForm.updateDialog(null, null);
+                            UpdateDialog(null);
                         }
                         break;
 
@@ -621,13 +619,11 @@ namespace PositionNumbers
                             // the rebuild.
                             if (request.DnValue != string.Empty)
                             {
-                                App.MyForm.ClearMessage();
-                                App.MyForm.updateDialog(request.DnValue, null);
+                                UpdateDialog(request.DnValue);
                             }
                             else
                             {
-                                App.MyForm.ClearMessage();
-                                App.MyForm.updateDialog(null, null);
+                                UpdateDialog(null);
                             }
 
                             request.Refresh?.Invoke();
@@ -735,7 +731,7 @@ namespace PositionNumbers
                     case RequestId.AutoSetPosNumber:
                         // The plant comes from the dialog's combo box, not from the request. It
                         // must be a key of PosNumbersDict, otherwise the number search throws.
-                        String plantName = App.MyForm.ComboBox_selectPlant.SelectedValue as string;
+                        String plantName = SelectedPlant();
                         try
                         {
                             using (var tGrp = new TransactionGroup(doc))
@@ -1007,7 +1003,7 @@ namespace PositionNumbers
                             {
                                 ManagePosNumbers.UpdateMainDict(curUiapp);
 
-                                App.MyForm.ClearMessage();
+                                ClearMessage();
 
                                 request.Refresh?.Invoke();
                             }
@@ -1125,13 +1121,11 @@ namespace PositionNumbers
 
                                 if (request.DnValue != string.Empty)
                                 {
-                                    App.MyForm.ClearMessage();
-                                    App.MyForm.updateDialog(request.DnValue, null);
+                                    UpdateDialog(request.DnValue);
                                 }
                                 else
                                 {
-                                    App.MyForm.ClearMessage();
-                                    App.MyForm.updateDialog(null, null);
+                                    UpdateDialog(null);
                                 }
 
                                 request.Refresh?.Invoke();
@@ -1211,8 +1205,7 @@ namespace PositionNumbers
                             {
                                 ManagePosNumbers.UpdateMainDict(curUiapp);
 
-                                App.MyForm.ClearMessage();
-                                App.MyForm.updateDialog(request.DnValue, null);
+                                UpdateDialog(request.DnValue);
 
                                 request.Refresh?.Invoke();
                             }
@@ -1356,7 +1349,7 @@ namespace PositionNumbers
                         {
                             ManagePosNumbers.UpdateMainDict(curUiapp);
 
-                            App.MyForm.updateDialog(request.DnValue, null);
+                            UpdateDialog(request.DnValue, false);
 
                             request.Refresh?.Invoke();
                         }
@@ -1404,13 +1397,9 @@ namespace PositionNumbers
                         {
                             ManagePosNumbers.UpdateMainDict(curUiapp);
 
-                            App.MyForm.ClearMessage();
-
                             // The item sources are cleared so the dialog rebuilds plant and
                             // abbreviation lists without the removed plant.
-                            App.MyForm.ComboBox_selectPlant.ItemsSource = null;
-                            App.MyForm.ComboBox_selectAbbreviation.ItemsSource = null;
-                            App.MyForm.updateDialog(null, null);
+                            ResetDialog();
                         }
                         break;
                 }
@@ -1556,6 +1545,43 @@ namespace PositionNumbers
         ///     Elmntinhalt von MyForm.ListView_selectedElmnts ersetzen (reset)
         /// 
         /// </summary>
+        #region dialog
+        // The dialog is reached only through these methods: where WPF is missing (Mono) they fail
+        // when called, and the rest of the handler still compiles and runs.
+
+        private static void ShowPosNumber(string posNr)
+        {
+            App.MyForm.SetTextBox_PosNumber(posNr);
+        }
+
+        private static void ClearMessage()
+        {
+            App.MyForm.ClearMessage();
+        }
+
+        private static void UpdateDialog(string plantName, bool clearMessage = true)
+        {
+            if (clearMessage)
+            {
+                App.MyForm.ClearMessage();
+            }
+            App.MyForm.updateDialog(plantName, null);
+        }
+
+        private static void ResetDialog()
+        {
+            App.MyForm.ClearMessage();
+            App.MyForm.ComboBox_selectPlant.ItemsSource = null;
+            App.MyForm.ComboBox_selectAbbreviation.ItemsSource = null;
+            App.MyForm.updateDialog(null, null);
+        }
+
+        private static string SelectedPlant()
+        {
+            return App.MyForm.ComboBox_selectPlant.SelectedValue as string;
+        }
+        #endregion // dialog
+
         private static void selectStartElement(UIDocument uidoc)
         {
             // Elmntliste lokal halten
