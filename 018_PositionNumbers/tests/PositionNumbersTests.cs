@@ -116,6 +116,38 @@ namespace PositionNumbers.Tests
         }
 
         [Fact]
+        public void The_walk_stays_inside_the_selection()
+        {
+            Open(20, 11, 12);
+            uiapp.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(doc.GetElement(new ElementId(11))));
+            Send(RequestId.InitializeSetManualPosNr, "strand");
+            Send(RequestId.HighlightIndexedPosNrElement, "INC");
+            Assert.Equal(new[] { 12 }, Selected());
+            Send(RequestId.HighlightIndexedPosNrElement, "INC");
+            Assert.Equal(new[] { 20 }, Selected());
+            Send(RequestId.HighlightIndexedPosNrElement, "INC");
+            Assert.Equal(new[] { 11 }, Selected());
+        }
+
+        [Fact]
+        public void The_manager_binds_missing_parameters_from_the_shared_parameter_file()
+        {
+            string file = "PositionNumbers_SharedParameters.txt";
+            File.Delete(file);
+            var model = System.Xml.Linq.XElement.Parse(File.ReadAllText(Path.Combine(Source, "positionnumbers.xml")));
+            System.Xml.Linq.Extensions.Remove(model.Elements("Binding"));
+            System.Xml.Linq.Extensions.Remove(model.Descendants("Parameter").Where(p => p.Attribute("name") != null));
+            doc = Document.FromXml(model.ToString(), new Application());
+            ManagePosNumbers.UpdateMainDict(new UIApplication(doc.Application) { ActiveUIDocument = new UIDocument(doc) });
+            Assert.NotNull(doc.GetElement(new ElementId(20)).LookupParameter("PosNrParamName"));
+            Assert.NotNull(doc.GetElement(new ElementId(10)).LookupParameter("PlantParamName"));
+            string text = File.ReadAllText(file);
+            Assert.Contains("\tTrassen", text);
+            Assert.Contains("\tPlantParamName\tTEXT", text);
+            Assert.Contains("\tPosNrParamName\tTEXT", text);
+        }
+
+        [Fact]
         public void Deleting_numbers_clears_those_of_the_selection()
         {
             Open(10, 12);
@@ -144,6 +176,27 @@ namespace PositionNumbers.Tests
             item.AddPosNumber("03", ManagePosNumbers.PosNumbersDict["A1"]["ZUL"]["03"]);
             Send(RequestId.HighlightPosNrElements, items: new List<object> { item, "not an item" });
             Assert.Equal(new[] { 10, 12 }, Selected().OrderBy(i => i));
+        }
+
+        [Fact]
+        public void The_tooltip_describes_the_duct_under_the_cursor()
+        {
+            Open();
+            Send(RequestId.CreateTooltipForm);
+            try
+            {
+                // The 3D view shows the whole model from above in an 800 x 600 window: the bottom
+                // edge is y = 0, where duct 10 runs from x = 0 to 10 of the model's 40 feet.
+                System.Windows.Forms.Cursor.Position = new System.Drawing.Point(100, 600);
+                uiapp.RaiseIdling();
+                Assert.True(App.TooltipForm.Visible);
+                Assert.Equal("A1 | 01", App.TooltipForm.Controls[0].Text);
+            }
+            finally
+            {
+                Send(RequestId.CloseTooltipForm);
+            }
+            Assert.Null(App.TooltipForm);
         }
 
         [Fact]
