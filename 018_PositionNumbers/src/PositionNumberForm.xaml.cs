@@ -408,10 +408,9 @@ namespace PositionNumbers
             {
                 case "TabItem_automatic":
                     {
-                        // The request for the automatic tab is built but never passed to
-                        // MakeRequest.
                         var exRequest = new ExchangeRequest();
                         exRequest.ReqId = RequestId.InitializeSetAutomaticPosNr;
+                        MakeRequest(exRequest);
                         break;
                     }
 
