@@ -467,16 +467,24 @@ namespace PositionNumbers
             // and is ignored.
             if (previousView != null && previousView.Document.GetHashCode() != actView.Document.GetHashCode())
             {
-                Autodesk.Revit.DB.Document doc = actView.Document;
-                if (doc != null && !doc.IsFamilyDocument && PosNumbers.IsInstance)
+                RefreshForm(actView.Document);
+            }
+        }
+
+        /// <summary>
+        /// The dialog is reached only here: where WPF is missing (Mono) this fails when called, and
+        /// the view handler itself still runs.
+        /// </summary>
+        private static void RefreshForm(Autodesk.Revit.DB.Document doc)
+        {
+            if (doc != null && !doc.IsFamilyDocument && PosNumbers.IsInstance)
+            {
+                using (Autodesk.Revit.UI.UIApplication uiApp = new Autodesk.Revit.UI.UIApplication(doc.Application))
                 {
-                    using (Autodesk.Revit.UI.UIApplication uiApp = new Autodesk.Revit.UI.UIApplication(doc.Application))
+                    ManagePosNumbers.UpdateMainDict(uiApp);
+                    if (PosNumbers.IsInstance)
                     {
-                        ManagePosNumbers.UpdateMainDict(uiApp);
-                        if (PosNumbers.IsInstance)
-                        {
-                            MyForm.updateDialog(null, null);
-                        }
+                        MyForm.updateDialog(null, null);
                     }
                 }
             }

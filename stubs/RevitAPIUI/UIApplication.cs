@@ -9,12 +9,21 @@ namespace Autodesk.Revit.UI
 {
     public class UIApplication : IDisposable
     {
+        private static readonly Dictionary<Application, UIDocument> active = new Dictionary<Application, UIDocument>();
+        private UIDocument activeUIDocument;
+
         public UIApplication(Application application) { Application = application; }
 
         public Application Application { get; private set; }
 
         /// <summary>The active document (settable here: tests and the host activate one).</summary>
-        public UIDocument ActiveUIDocument { get; set; }
+        public UIDocument ActiveUIDocument
+        {
+            get { UIDocument d; return activeUIDocument ?? (Application != null && active.TryGetValue(Application, out d) ? d : null); }
+            set { activeUIDocument = value; if (Application != null && value != null) active[Application] = value; }
+        }
+
+        public void Dispose() { }
 
         public AddInId ActiveAddInId { get; set; }
 
@@ -26,7 +35,7 @@ namespace Autodesk.Revit.UI
         {
             var d = Application.OpenDocumentFile(fileName);
             ActiveUIDocument = new UIDocument(d) { uiapp = this };
-            Raise(ViewActivated, new ViewActivatedEventArgs(d, null, ActiveUIDocument.ActiveView));
+            if (ViewActivated != null) ViewActivated(this, new ViewActivatedEventArgs(d, null, ActiveUIDocument.ActiveView));
             return ActiveUIDocument;
         }
 
@@ -36,26 +45,13 @@ namespace Autodesk.Revit.UI
         public List<RibbonPanel> GetRibbonPanels() { return Ribbon.Panels(Ribbon.AddInsTab); }
         public List<RibbonPanel> GetRibbonPanels(string tabName) { return Ribbon.Panels(tabName); }
 
-        public void Dispose() { }
-
         /// <summary>Stand-in only: the host raises Idling after a command; returns the number of handlers.</summary>
         public int RaiseIdling()
         {
             var handlers = Idling;
             if (handlers == null) return 0;
-            Raise(handlers, new IdlingEventArgs());
+            handlers(this, new IdlingEventArgs());
             return handlers.GetInvocationList().Length;
-        }
-
-        /// <summary>Calls each handler; as in Revit, one that throws is reported and the others still run.</summary>
-        private void Raise<T>(EventHandler<T> handlers, T args)
-        {
-            if (handlers == null) return;
-            foreach (EventHandler<T> h in handlers.GetInvocationList())
-            {
-                try { h(this, args); }
-                catch (Exception e) { Console.WriteLine("[Event] " + h.Method.DeclaringType + "." + h.Method.Name + " failed: " + (e.InnerException ?? e).GetType().Name + ": " + (e.InnerException ?? e).Message); }
-            }
         }
     }
 }
