@@ -24,7 +24,6 @@ namespace Autodesk.Revit.UI
             set { activeUIDocument = value; if (Application != null && value != null) active[Application] = value; }
         }
 
-
         public AddInId ActiveAddInId { get; set; }
 
         public event EventHandler<IdlingEventArgs> Idling;

@@ -1,4 +1,6 @@
 // Stand-in for Revit's UIDocument: a document with its selection and active view.
+using System.Collections.Generic;
+using System.Linq;
 using Autodesk.Revit.DB;
 
 namespace Autodesk.Revit.UI
@@ -24,21 +26,22 @@ namespace Autodesk.Revit.UI
 
         public View ActiveView { get { return Document.ActiveView; } }
 
-        /// <summary>The open view windows: the active view's.</summary>
-        public System.Collections.Generic.IList<UIView> GetOpenUIViews()
-        {
-            var list = new System.Collections.Generic.List<UIView>();
-            if (ActiveView != null) list.Add(new UIView(ActiveView));
-            return list;
-        }
+        /// <summary>The elements the last ShowElements zoomed to (null: the whole model).</summary>
+        internal ICollection<ElementId> shownIds;
 
-        /// <summary>Zooms to the elements: printed here.</summary>
-        public void ShowElements(System.Collections.Generic.ICollection<ElementId> elementIds)
+        public void ShowElements(ICollection<ElementId> elementIds)
         {
-            System.Console.WriteLine("[ShowElements] " + string.Join(", ", elementIds));
+            shownIds = elementIds.ToList();
+            System.Console.WriteLine("[ShowElements] " + string.Join(", ", shownIds));
         }
 
         public void RefreshActiveView() { }
         public void ShowElements(Element element) { System.Console.WriteLine("[View] shows " + element); }
+
+        /// <summary>One open window: the active view's.</summary>
+        public IList<UIView> GetOpenUIViews()
+        {
+            return ActiveView == null ? new List<UIView>() : new List<UIView> { new UIView(this, ActiveView.Id) };
+        }
     }
 }

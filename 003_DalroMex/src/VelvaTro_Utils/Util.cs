@@ -141,13 +141,13 @@ namespace VelvaTro_Utils
             TaskDialog.Show(title, msg);
         }
 
-        public static void InfoMsg(string title, string instruction, string content)
+        public static TaskDialogResult InfoMsg(string title, string instruction, string content)
         {
             using (TaskDialog dialog = new TaskDialog(title))
             {
                 dialog.MainInstruction = instruction;
                 dialog.MainContent = content;
-                dialog.Show();
+                return dialog.Show();
             }
         }
 
@@ -159,6 +159,11 @@ namespace VelvaTro_Utils
         public static void ErrorMsg(string msg)
         {
             TaskDialog.Show(Caption + " - Error", msg);
+        }
+
+        public static void ErrorMsg(string title, string msg)
+        {
+            TaskDialog.Show(title, msg);
         }
 
         /// <summary>

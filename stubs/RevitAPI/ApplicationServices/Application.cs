@@ -36,6 +36,7 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentSavedEventArgs> DocumentSaved;
         public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs;
         public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing;
+        public event EventHandler<DocumentChangedEventArgs> DocumentChanged;
 
         /// <summary>Opens a model file; raises DocumentOpened.</summary>
         public Document OpenDocumentFile(string fileName)
@@ -75,6 +76,11 @@ namespace Autodesk.Revit.ApplicationServices
             if (failures.Count == 0) return;
             if (FailuresProcessing != null) FailuresProcessing(this, new FailuresProcessingEventArgs(new FailuresAccessor(failures)));
             foreach (var f in failures) Console.WriteLine("[Warning] duplicate instances: " + string.Join(", ", f.GetFailingElementIds()));
+        }
+
+        internal void Changed(DocumentChangedEventArgs args)
+        {
+            if (DocumentChanged != null) DocumentChanged(this, args);
         }
 
         internal void Closing(Document d)

@@ -37,5 +37,6 @@ namespace Autodesk.Revit.DB
         OST_DuctAccessory = -2900026,
         OST_DuctTerminal = -2900027,
         OST_Conduit = -2900028,
+        OST_DuctSystem = -2900029,
     }
 }

@@ -99,6 +99,8 @@ namespace Autodesk.Revit.DB
                 yield return Parameter.Computed(this, BuiltInParameter.ELEM_TYPE_PARAM, "Type", StorageType.ElementId, type.Id);
                 yield return Parameter.Computed(this, BuiltInParameter.ALL_MODEL_TYPE_NAME, "Type Name", StorageType.String, type.Name);
             }
+            var system = MEPSystem.Of(this);
+            if (system != null) yield return Parameter.Computed(this, BuiltInParameter.RBS_SYSTEM_NAME_PARAM, "System Name", StorageType.String, system.Name);
         }
 
         public virtual GeometryElement get_Geometry(Options options)
@@ -185,6 +187,7 @@ namespace Autodesk.Revit.DB
         public static ChangeType GetChangeTypeElementDeletion() { return new ChangeType(ChangeType.Kind.Deletion); }
         public static ChangeType GetChangeTypeParameter(Parameter parameter) { return new ChangeType(ChangeType.Kind.Parameter, parameter.Id.IntegerValue); }
         public static ChangeType GetChangeTypeParameter(ElementId parameterId) { return new ChangeType(ChangeType.Kind.Parameter, parameterId.IntegerValue); }
+        public static ChangeType GetChangeTypeGeometry() { return new ChangeType(ChangeType.Kind.Geometry); }
 
         // ---- change tracking ----
 
