@@ -107,6 +107,7 @@ namespace DalroMex.Tests
             Assert.Equal(0.5, wall.WallType.Width, 6);
             Assert.Equal("CAX_autoWall_1", wall.get_Parameter(BuiltInParameter.ALL_MODEL_MARK).AsString());
             Assert.Equal(2, wall.get_Parameter(BuiltInParameter.WALL_HEIGHT_TYPE).AsElementId().IntegerValue);
+            Assert.Equal(9, wall.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble(), 6);
         }
 
         [Fact]

@@ -1,4 +1,4 @@
-// Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host).
+// Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host: on a wall's location line) and takeoffs.
 using System.Linq;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
@@ -55,6 +55,9 @@ namespace Autodesk.Revit.Creation
             double rotation = 0;
             if (host is Wall w)
             {
+                // on the wall: the point moved square onto its location line, at its own height
+                var q = ((LocationCurve)w.location).Curve.Project(point).XYZPoint;
+                point = new XYZ(q.X, q.Y, point.Z);
                 var o = w.Orientation;
                 rotation = System.Math.Atan2(o.Y, o.X) - System.Math.PI / 2;
             }

@@ -1,4 +1,4 @@
-// Stand-in for Revit's Wall: a location line on a level with a wall type; height, offsets and mark as parameters.
+// Stand-in for Revit's Wall: a location line on a level with a wall type; height, offsets and mark as parameters (the height follows the levels once the top is constrained to one).
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml.Linq;
@@ -75,6 +75,18 @@ namespace Autodesk.Revit.DB
             var list = new List<GeometryObject> { Solid.Extrude(new List<XYZ> { a - side, b - side, b + side, a + side }, XYZ.BasisZ, h) };
             list.AddRange(geometry);
             return new GeometryElement(list);
+        }
+
+        /// <summary>A top constraint set to a level makes the unconnected height that of the levels: top level and top offset less base level and base offset.</summary>
+        internal override void ParameterChanged(Parameter p)
+        {
+            var bip = p.BuiltIn;
+            if (bip != BuiltInParameter.WALL_HEIGHT_TYPE && bip != BuiltInParameter.WALL_TOP_OFFSET && bip != BuiltInParameter.WALL_BASE_OFFSET && bip != BuiltInParameter.WALL_BASE_CONSTRAINT) return;
+            var top = doc.Lookup(get_Parameter(BuiltInParameter.WALL_HEIGHT_TYPE)?.AsElementId().IntegerValue ?? -1) as Level;
+            var bottom = doc.Lookup(get_Parameter(BuiltInParameter.WALL_BASE_CONSTRAINT)?.AsElementId().IntegerValue ?? levelId) as Level;
+            var height = get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM);
+            if (top == null || height == null) return;
+            height.value = top.Elevation + (get_Parameter(BuiltInParameter.WALL_TOP_OFFSET)?.AsDouble() ?? 0) - (bottom == null ? 0 : bottom.Elevation) - (get_Parameter(BuiltInParameter.WALL_BASE_OFFSET)?.AsDouble() ?? 0);
         }
 
         /// <summary>The elements hosted by this wall (windows, doors, openings).</summary>
