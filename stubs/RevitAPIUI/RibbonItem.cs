@@ -9,6 +9,10 @@ namespace Autodesk.Revit.UI
         public string LongDescription { get; set; }
         public bool Enabled { get; set; } = true;
         public bool Visible { get; set; } = true;
+        internal Autodesk.Windows.RibbonPanelSource source;
+        internal ContextualHelp help;
+
+        public void SetContextualHelp(ContextualHelp contextualHelp) { help = contextualHelp; }
 
         internal virtual Autodesk.Windows.RibbonItem Mirror()
         {

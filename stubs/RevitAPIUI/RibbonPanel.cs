@@ -21,6 +21,7 @@ namespace Autodesk.Revit.UI
         {
             if (items.Any(i => i.Name == itemData.Name)) throw new Autodesk.Revit.Exceptions.ArgumentException("The panel already has an item named \"" + itemData.Name + "\".", "itemData");
             var item = itemData.Make();
+            item.source = source;
             items.Add(item);
             source.Items.Add(item.Mirror());
             return item;

@@ -28,5 +28,9 @@ namespace Autodesk.Revit.DB
         OST_EnergyAnalysisModel = -2900022,
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
+        OST_DuctAccessory = -2900070,
+        OST_PipeAccessory = -2900071,
+        OST_CableTrayFitting = -2900072,
+        OST_ElectricalEquipment = -2900073,
     }
 }

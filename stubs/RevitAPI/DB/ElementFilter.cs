@@ -13,4 +13,6 @@ namespace Autodesk.Revit.DB
     }
 
     public abstract class ElementQuickFilter : ElementFilter { }
+
+    public abstract class ElementSlowFilter : ElementFilter { }
 }

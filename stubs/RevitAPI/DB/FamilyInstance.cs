@@ -1,4 +1,4 @@
-// Stand-in for Revit's FamilyInstance: a placed family symbol, optionally hosted, with hand/facing flips.
+// Stand-in for Revit's FamilyInstance: a placed family symbol, optionally hosted, with hand/facing flips (and, for a fitting, its connectors).
 using System.Collections.Generic;
 using System.Xml.Linq;
 using Autodesk.Revit.DB.Structure;
@@ -9,6 +9,7 @@ namespace Autodesk.Revit.DB
     {
         internal bool handFlipped, facingFlipped;
         internal StructuralType structuralType;
+        internal ConnectorManager connectorManager;
 
         protected internal FamilyInstance() { }
 
@@ -51,6 +52,7 @@ namespace Autodesk.Revit.DB
             if (handFlipped) x.SetAttributeValue("handFlipped", "true");
             if (facingFlipped) x.SetAttributeValue("facingFlipped", "true");
             if (structuralType != StructuralType.NonStructural) x.SetAttributeValue("structuralType", structuralType);
+            if (connectorManager != null) connectorManager.Save(x);
         }
 
         internal override void Load(XElement x)
@@ -59,6 +61,7 @@ namespace Autodesk.Revit.DB
             handFlipped = (bool?)x.Attribute("handFlipped") ?? false;
             facingFlipped = (bool?)x.Attribute("facingFlipped") ?? false;
             structuralType = x.Attribute("structuralType") == null ? StructuralType.NonStructural : (StructuralType)System.Enum.Parse(typeof(StructuralType), (string)x.Attribute("structuralType"));
+            connectorManager = ConnectorManager.Load(this, x);
         }
     }
 }

@@ -30,6 +30,7 @@ namespace Autodesk.Revit.DB
         public FilteredElementCollector WhereElementIsElementType() { return WherePasses(new ElementIsElementTypeFilter()); }
         public FilteredElementCollector WhereElementIsNotElementType() { return WherePasses(new ElementIsElementTypeFilter(true)); }
         public FilteredElementCollector WherePasses(ElementFilter filter) { filters.Add(filter); return this; }
+        public FilteredElementCollector Excluding(ICollection<ElementId> idsToExclude) { return WherePasses(new ExclusionFilter(idsToExclude)); }
 
         private IEnumerable<Element> Items()
         {

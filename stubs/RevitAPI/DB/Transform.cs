@@ -31,6 +31,7 @@ namespace Autodesk.Revit.DB
         public XYZ BasisX { get; set; }
         public XYZ BasisY { get; set; }
         public XYZ BasisZ { get; set; }
+        public XYZ get_Basis(int index) { return index == 0 ? BasisX : index == 1 ? BasisY : BasisZ; }
         public double Scale { get { return BasisX.GetLength(); } }
         public bool IsIdentity
         {

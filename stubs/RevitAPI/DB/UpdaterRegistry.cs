@@ -38,6 +38,7 @@ namespace Autodesk.Revit.DB
         }
 
         public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change) { Must(id).Triggers.Add(new KeyValuePair<ElementFilter, ChangeType>(filter, change)); }
+        public static void SetIsUpdaterOptional(UpdaterId id, bool isOptional) { Must(id); }
         public static void RemoveAllTriggers(UpdaterId id) { var e = Find(id); if (e != null) e.Triggers.Clear(); }
 
         /// <summary>Runs, inside the committing transaction, each updater whose triggers match its changes (once each, in registration order).</summary>
