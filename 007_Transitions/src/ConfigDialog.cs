@@ -7,7 +7,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.Attributes;
 using Autodesk.Revit.UI.Selection;
-using RuntimePath;
 using DalroMex;
 using log4net;
 namespace Transitions

@@ -4,7 +4,6 @@ using Autodesk.Revit;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.Attributes;
-using RuntimePath;
 using System.Security;
 namespace Transitions
 {

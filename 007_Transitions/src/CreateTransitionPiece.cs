@@ -8,7 +8,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
-using RuntimePath;
 using DalroMex;
 using Autodesk.Revit.Attributes;
 using System.Xml.Linq;

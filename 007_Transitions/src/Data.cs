@@ -18,7 +18,6 @@ using Autodesk.Revit.DB.Structure;
 using Autodesk.Revit.Exceptions;
 using Autodesk.Revit.UI.Events;
 
-using ApplicationsManager;
 using log4net;
 
 

@@ -128,5 +128,34 @@ namespace Transitions
 
 
         }
+
+        /// <summary>
+        /// Picks two ducts (or other runs that the ChannelSelectionFilter lets through) and
+        /// returns their facing open ends.
+        /// </summary>
+        public static Connector[] PickFacingEnds(UIDocument uidoc)
+        {
+            Document doc = uidoc.Document;
+            Element first = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickFirstDuct));
+            Element second = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickSecondDuct));
+            return FacingEnds(first as MEPCurve, second as MEPCurve);
+        }
+
+        /// <summary>
+        /// The pair of unconnected end connectors, one of each curve, that lie closest together.
+        /// </summary>
+        public static Connector[] FacingEnds(MEPCurve a, MEPCurve b)
+        {
+            if (a == null || b == null || a.Id == b.Id)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException(Resources.VelvaTro.PickSecondDuct);
+            Connector[] best = null;
+            foreach (Connector ca in a.ConnectorManager.UnusedConnectors)
+                foreach (Connector cb in b.ConnectorManager.UnusedConnectors)
+                    if (best == null || ca.Origin.DistanceTo(cb.Origin) < best[0].Origin.DistanceTo(best[1].Origin))
+                        best = new[] { ca, cb };
+            if (best == null)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException(Resources.VelvaTro.PickSecondDuct);
+            return best;
+        }
     }
 }

@@ -7,6 +7,7 @@ using Transitions.Resources;
 
 namespace Transitions
 {
+	using VelvaTro = Transitions.Resources.VelvaTro;
 	/// <summary>
 	/// Description of UI.
 	/// </summary>

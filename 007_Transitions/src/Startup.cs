@@ -19,15 +19,16 @@ using Autodesk.Revit.Attributes;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
 using Autodesk.Revit.UI.Events;
+using Autodesk.Revit.ApplicationServices;
 using Microsoft.Win32;
 using EvroTix;
 using DalroMex;
 using log4net.Config;
 using log4net.Repository.Hierarchy;
-using RuntimePath;
 using Transitions.Properties;
 using Application = Autodesk.Revit.ApplicationServices.Application;
 using Binding = Autodesk.Revit.DB.Binding;
+using MessageBox = System.Windows.Forms.MessageBox;
 namespace Transitions
 {
 	[Transaction(TransactionMode.Manual)]
