@@ -25,11 +25,19 @@ namespace Transitions
 			{
 				return Result.Cancelled;
 			}
+			return Run(commandData);
+		}
+
+		/// <summary>
+		/// The part behind the licence check: reads the settings key and the data.
+		/// </summary>
+		internal Result Run(ExternalCommandData commandData)
+		{
 			Data lsw = new Data();
 
 			try
 			{
-				RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2020\Transitions\Parameter");
+				RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
 				// If the key is missing, rk is null and this line throws; the catch then logs the
 				// error and the command still returns Succeeded.
 				log.DebugFormat("RegistryKey: {0}", rk.Name);

@@ -197,17 +197,16 @@ namespace Transitions
 					RibbonPanel raldeRioPanel3 = application.CreateRibbonPanel("RALDERIO", "RALDERIO");
 					raldeRioPanel3.Enabled = true;
 					raldeRioPanel3.Visible = true;
-					// The Support button class is loaded from this assembly's path.
-					PushButtonData raldeRioPushButtonData = new PushButtonData("ServicePush", "Support",  AddInPath, "ValviLix.SupportDialog");
+					// The Support button runs the Support dialog of the ApplicationsManager (EvroTix).
+					PushButtonData raldeRioPushButtonData = new PushButtonData("ServicePush", "Support",  typeof(EvroTix.SupportDialog).Assembly.Location, "EvroTix.SupportDialog");
 					PushButton pushButtonService = raldeRioPanel3.AddItem(raldeRioPushButtonData) as PushButton;
-					pushButtonService.LargeImage = new BitmapImage(new Uri(Path.Combine(ButtonIconsFolder, "images\\ralderio_logo32.png"), UriKind.Absolute));
-					pushButtonService.Image = new BitmapImage(new Uri(Path.Combine(ButtonIconsFolder, "images\\CreateWall-S.png"), UriKind.Absolute));
+					SetImages(pushButtonService, Path.Combine(ButtonIconsFolder, "images\\ralderio_logo32.png"), Path.Combine(ButtonIconsFolder, "images\\CreateWall-S.png"));
 					pushButtonService.ToolTip = "RALDERIO MELROZO Support.";
 				}
 				RibbonPanel raldeRioPanel2 = application.CreateRibbonPanel("RALDERIO", Properties.Settings.Default.RibbonTabName);
 				raldeRioPanel2.Enabled = true;
 				raldeRioPanel2.Visible = true;
-				string HelpPath = Data.Language.Name == "de-DE" ? Path.Combine(myFolder, "..\\REVIT_TOOOLBOX_Handbuch.pdf") : Path.Combine(myFolder, "..\\REVIT_TOOOLBOX_Handbuch.pdf");
+				string HelpPath = Data.Language.Name == "de-DE" ? Path.Combine(myFolder, "..\\REVIT_TOOOLBOX_Handbuch.pdf") : Path.Combine(myFolder, "..\\REVIT_TOOOLBOX_Handbuch_E.pdf");
 				ContextualHelp contextHelp = new ContextualHelp(ContextualHelpType.ChmFile, HelpPath);
 				SplitButtonData splitButtonData = new SplitButtonData("SplitGroup1", "Split Group 1");
 				SplitButton splitButton = raldeRioPanel2.AddItem(splitButtonData) as SplitButton;
@@ -217,14 +216,13 @@ namespace Transitions
 				PushButton pushButton1 = splitButton.AddPushButton(pushButtonData1);
 				// Pack URIs load the images from resources embedded in this assembly, so these
 				// icons need no image files on disk.
-				pushButton1.LargeImage = new BitmapImage(new Uri("pack://application:,,,/" + assemblyExe + ";component/Resources/Übergang32.png"));
+				SetImages(pushButton1, "pack://application:,,,/" + assemblyExe + ";component/Resources/Übergang32.png", null);
 				pushButton1.SetContextualHelp(contextHelp);
 				PushButton pushButton2 = splitButton.AddPushButton(pushButtonData2);
-				pushButton2.LargeImage = new BitmapImage(new Uri("pack://application:,,,/" + assemblyExe + ";component/Resources/Etage32.png"));
+				SetImages(pushButton2, "pack://application:,,,/" + assemblyExe + ";component/Resources/Etage32.png", null);
 				pushButton2.SetContextualHelp(contextHelp);
 				PushButton pushButton3 = splitButton.AddPushButton(pushButtonData3);
-				pushButton3.LargeImage = new BitmapImage(new Uri("pack://application:,,,/" + assemblyExe + ";component/Resources/Calc_icon.png"));
-				pushButton3.Image = new BitmapImage(new Uri("pack://application:,,,/" + assemblyExe + ";component/Resources/Calc_icon_small.png"));
+				SetImages(pushButton3, "pack://application:,,,/" + assemblyExe + ";component/Resources/Calc_icon.png", "pack://application:,,,/" + assemblyExe + ";component/Resources/Calc_icon_small.png");
 				pushButton3.ToolTip = Resources.VelvaTro.ToolTipS;
 				pushButton3.SetContextualHelp(contextHelp);
 				splitButton.CurrentButton = pushButton1;
@@ -239,6 +237,29 @@ namespace Transitions
 				Trace.WriteLine(a.StackTrace);
 				Trace.Unindent();
 				Trace.Flush();
+			}
+		}
+		/// <summary>
+		/// Sets a button's images. Where WPF is missing (Mono) the images can't be made: the
+		/// button stays without them and the ribbon is built on.
+		/// </summary>
+		private static void SetImages(PushButton button, string largeImage, string image)
+		{
+			try
+			{
+				LoadImages(button, largeImage, image);
+			}
+			catch (Exception e)
+			{
+				Trace.WriteLine(string.Format("[{0}]:{1} {2}", DateTime.Now, button.Name, e.Message));
+			}
+		}
+		private static void LoadImages(PushButton button, string largeImage, string image)
+		{
+			button.LargeImage = new BitmapImage(new Uri(largeImage, UriKind.Absolute));
+			if (image != null)
+			{
+				button.Image = new BitmapImage(new Uri(image, UriKind.Absolute));
 			}
 		}
 			public static void SetTextBoxValue(Object sender, TextBoxEnterPressedEventArgs args)
@@ -258,6 +279,7 @@ namespace Transitions
 					spracheDialog = Thread.CurrentThread.CurrentUICulture = new CultureInfo("de-DE"); /*zeige KontextMenu auf deutsch*/
 					break;
 				case LanguageType.English_USA:
+				case LanguageType.English_GB:
 				case LanguageType.Spanish:
 				case LanguageType.Dutch:
 				case LanguageType.Chinese_Simplified:
@@ -285,7 +307,7 @@ namespace Transitions
 	{
 		public static void AppEvent_DocumentOpened_Handler(object sender, EventArgs args)
 		{
-			RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2020\Transitions\Parameter");
+			RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
 			RevitAPIPostDocEventArgs doc2 = args as RevitAPIPostDocEventArgs;
 			if (doc2 != null)
 			{
@@ -294,10 +316,10 @@ namespace Transitions
 		}
 		public static void AppEvent_DocumentClosing_Handler(object sender, EventArgs args)
 		{
-			RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2020\Transitions\Parameter");
+			RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
 			if (rk != null)
 			{
-				Registry.CurrentUser.CreateSubKey(@"SOFTWARE\RALDERIO\REVIT\2020\Transitions\Parameter");
+				Registry.CurrentUser.CreateSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
 				Data data = new Data();
 				RevitAPIPreDocEventArgs doc = args as RevitAPIPreDocEventArgs;
 				if (doc != null)
