@@ -1,4 +1,3 @@
-using System;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.UI;
@@ -13,36 +12,19 @@ namespace Transitions
 	{
 		public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
 		{
-			UIDocument uidoc = commandData.Application.ActiveUIDocument;
-			Document doc = uidoc.Document;
-			try
+			return PickElements.JoinPicked(commandData, ref message, Resources.VelvaTro.Floor_piece, (doc, ends) =>
 			{
-				Connector[] ends = PickElements.PickFacingEnds(uidoc);
 				MEPCurve first = (MEPCurve)ends[0].Owner;
-				using (Transaction t = new Transaction(doc, Resources.VelvaTro.Floor_piece))
+				ElementId systemTypeId = first.get_Parameter(BuiltInParameter.RBS_DUCT_SYSTEM_TYPE_PARAM).AsElementId();
+				Duct link = Duct.Create(doc, systemTypeId, first.GetTypeId(), first.ReferenceLevel.Id, ends[0].Origin, ends[1].Origin);
+				foreach (BuiltInParameter size in new[] { BuiltInParameter.RBS_CURVE_WIDTH_PARAM, BuiltInParameter.RBS_CURVE_HEIGHT_PARAM, BuiltInParameter.RBS_CURVE_DIAMETER_PARAM })
 				{
-					t.Start();
-					ElementId systemTypeId = first.get_Parameter(BuiltInParameter.RBS_DUCT_SYSTEM_TYPE_PARAM).AsElementId();
-					Duct link = Duct.Create(doc, systemTypeId, first.GetTypeId(), first.ReferenceLevel.Id, ends[0].Origin, ends[1].Origin);
-					foreach (BuiltInParameter size in new[] { BuiltInParameter.RBS_CURVE_WIDTH_PARAM, BuiltInParameter.RBS_CURVE_HEIGHT_PARAM, BuiltInParameter.RBS_CURVE_DIAMETER_PARAM })
-					{
-						Parameter p = link.get_Parameter(size);
-						if (p != null && !p.IsReadOnly) { p.Set(first.get_Parameter(size).AsDouble()); }
-					}
-					Connector[] linkEnds = PickElements.FacingEnds(first, link);
-					doc.Create.NewElbowFitting(ends[0], linkEnds[1]);
-					linkEnds = PickElements.FacingEnds(link, (MEPCurve)ends[1].Owner);
-					doc.Create.NewElbowFitting(linkEnds[0], ends[1]);
-					t.Commit();
+					Parameter p = link.get_Parameter(size);
+					if (p != null && !p.IsReadOnly) { p.Set(first.get_Parameter(size).AsDouble()); }
 				}
-				return Result.Succeeded;
-			}
-			catch (Autodesk.Revit.Exceptions.OperationCanceledException) { return Result.Cancelled; }
-			catch (Exception e)
-			{
-				message = e.Message;
-				return Result.Failed;
-			}
+				doc.Create.NewElbowFitting(ends[0], PickElements.FacingEnds(first, link)[1]);
+				doc.Create.NewElbowFitting(PickElements.FacingEnds(link, (MEPCurve)ends[1].Owner)[0], ends[1]);
+			});
 		}
 	}
 }

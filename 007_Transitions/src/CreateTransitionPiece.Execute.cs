@@ -1,4 +1,3 @@
-using System;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 namespace Transitions
@@ -11,25 +10,8 @@ namespace Transitions
 	{
 		public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
 		{
-			UIDocument uidoc = commandData.Application.ActiveUIDocument;
-			Document doc = uidoc.Document;
-			try
-			{
-				Connector[] ends = PickElements.PickFacingEnds(uidoc);
-				using (Transaction t = new Transaction(doc, Resources.VelvaTro.Transition_piece))
-				{
-					t.Start();
-					doc.Create.NewTransitionFitting(ends[0], ends[1]);
-					t.Commit();
-				}
-				return Result.Succeeded;
-			}
-			catch (Autodesk.Revit.Exceptions.OperationCanceledException) { return Result.Cancelled; }
-			catch (Exception e)
-			{
-				message = e.Message;
-				return Result.Failed;
-			}
+			return PickElements.JoinPicked(commandData, ref message, Resources.VelvaTro.Transition_piece,
+				(doc, ends) => doc.Create.NewTransitionFitting(ends[0], ends[1]));
 		}
 	}
 }

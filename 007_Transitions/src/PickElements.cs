@@ -130,15 +130,33 @@ namespace Transitions
         }
 
         /// <summary>
-        /// Picks two ducts (or other runs that the ChannelSelectionFilter lets through) and
-        /// returns their facing open ends.
+        /// Picks two ducts (or other runs that the ChannelSelectionFilter lets through) and joins
+        /// their facing open ends in one transaction. Esc cancels; a join that fails leaves the
+        /// model as it was and reports why.
         /// </summary>
-        public static Connector[] PickFacingEnds(UIDocument uidoc)
+        public static Result JoinPicked(ExternalCommandData commandData, ref string message, string transactionName, Action<Document, Connector[]> join)
         {
+            UIDocument uidoc = commandData.Application.ActiveUIDocument;
             Document doc = uidoc.Document;
-            Element first = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickFirstDuct));
-            Element second = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickSecondDuct));
-            return FacingEnds(first as MEPCurve, second as MEPCurve);
+            try
+            {
+                Element first = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickFirstDuct));
+                Element second = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickSecondDuct));
+                Connector[] ends = FacingEnds(first as MEPCurve, second as MEPCurve);
+                using (Transaction t = new Transaction(doc, transactionName))
+                {
+                    t.Start();
+                    join(doc, ends);
+                    t.Commit();
+                }
+                return Result.Succeeded;
+            }
+            catch (Autodesk.Revit.Exceptions.OperationCanceledException) { return Result.Cancelled; }
+            catch (Exception e)
+            {
+                message = e.Message;
+                return Result.Failed;
+            }
         }
 
         /// <summary>
