@@ -10,7 +10,7 @@ namespace Autodesk.Revit.DB.Mechanical
         {
             var type = document.GetElement(ductTypeId) as DuctType;
             if (type == null) throw new Autodesk.Revit.Exceptions.ArgumentException("The element is not a duct type.", "ductTypeId");
-            var duct = document.Add(new Duct { typeId = type.id, levelId = levelId.IntegerValue });
+            var duct = document.Add(new Duct { typeId = type.id, levelId = levelId.IntegerValue, name = type.Name });
             duct.location = new LocationCurve(duct, Line.CreateBound(startPoint, endPoint));
             duct.AddBuiltIn(BuiltInParameter.RBS_DUCT_SYSTEM_TYPE_PARAM, "System Type", StorageType.ElementId, systemTypeId);
             if (type.round) duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_DIAMETER_PARAM, "Diameter", StorageType.Double, 0.0);
