@@ -1,25 +1,40 @@
-// Stand-in for Revit's SplitButton: its push buttons are recorded and listed in the panel after it.
+// Stand-in for Revit's UI SplitButton and SplitButtonData: a drop-down of push buttons; each added button is also
+// shown in the panel's source (after the split button) so that the ribbon lists it.
 using System.Collections.Generic;
 using System.Linq;
+using Autodesk.Windows;
 
 namespace Autodesk.Revit.UI
 {
+    public class SplitButtonData : ButtonData
+    {
+        public SplitButtonData(string name, string text) : base(name, text) { }
+
+        internal override RibbonItem Make()
+        {
+            var b = new SplitButton();
+            CopyTo(b); CopyImages(b);
+            return b;
+        }
+    }
+
     public class SplitButton : RibbonButton
     {
         private readonly List<PushButton> buttons = new List<PushButton>();
+        private PushButton current;
+        internal RibbonPanelSource source;
 
         internal SplitButton() { }
 
-        public PushButton CurrentButton { get; set; }
+        public bool IsSynchronizedWithCurrentItem { get; set; } = true;
+        public PushButton CurrentButton { get { return current ?? buttons.FirstOrDefault(); } set { current = value; } }
 
         public PushButton AddPushButton(PushButtonData buttonData)
         {
-            if (buttons.Any(b => b.Name == buttonData.Name)) throw new Autodesk.Revit.Exceptions.ArgumentException("The split button already has an item named \"" + buttonData.Name + "\".", "buttonData");
-            var button = (PushButton)buttonData.Make();
-            buttons.Add(button);
-            if (CurrentButton == null) CurrentButton = button;
-            if (source != null) source.Items.Add(button.Mirror());
-            return button;
+            var b = (PushButton)buttonData.Make();
+            buttons.Add(b);
+            if (source != null) source.Items.Add(b.Mirror());
+            return b;
         }
 
         public IList<PushButton> GetItems() { return buttons.ToList(); }

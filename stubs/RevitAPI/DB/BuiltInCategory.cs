@@ -28,9 +28,13 @@ namespace Autodesk.Revit.DB
         OST_EnergyAnalysisModel = -2900022,
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
+        OST_PipeAccessory = -2900025,
+        OST_RvtLinks = -2902101,
+        OST_PipeSegments = -2902701,
+        OST_DuctInsulations = -2902703,
+        OST_PipeInsulations = -2902704,
+        OST_CableTrayFitting = -2902705,
         OST_DuctAccessory = -2900070,
-        OST_PipeAccessory = -2900071,
-        OST_CableTrayFitting = -2900072,
         OST_ElectricalEquipment = -2900073,
     }
 }

@@ -1,48 +1,57 @@
-// Stand-in for Revit's ConnectorManager: the connectors of a run or fitting, saved with the element as <Connector [origin] refs/> rows.
+// Stand-in for Revit's ConnectorManager, ConnectorSet and ConnectorSetIterator: an element's connectors.
+using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
-using System.Xml.Linq;
 
 namespace Autodesk.Revit.DB
 {
     public class ConnectorManager
     {
-        internal readonly List<Connector> connectors = new List<Connector>();
+        private readonly Element owner;
+        internal ConnectorManager(Element owner) { this.owner = owner; }
 
-        /// <summary>One connector per origin; a null origin follows the owner's location curve end of that index.</summary>
-        internal ConnectorManager(Element owner, params XYZ[] origins)
+        public Element Owner { get { return owner; } }
+
+        public ConnectorSet Connectors
         {
-            Owner = owner;
-            for (int i = 0; i < origins.Length; i++) connectors.Add(new Connector(owner, i, origins[i]));
+            get
+            {
+                int n = owner is MEPCurve ? 2 : ((owner as FamilyInstance)?.Symbol?.connectorDefs.Count ?? 0);
+                var set = new ConnectorSet();
+                for (int i = 0; i < n; i++) set.Insert(Connector.Of(owner, i));
+                return set;
+            }
         }
 
-        public Element Owner { get; private set; }
-        public ConnectorSet Connectors { get { return Set(connectors); } }
-        public ConnectorSet UnusedConnectors { get { return Set(connectors.Where(c => !c.IsConnected)); } }
-
-        private static ConnectorSet Set(IEnumerable<Connector> items)
+        public ConnectorSet UnusedConnectors
         {
-            var set = new ConnectorSet();
-            foreach (var c in items) set.Insert(c);
-            return set;
+            get
+            {
+                var set = new ConnectorSet();
+                foreach (Connector c in Connectors) if (!c.IsConnected) set.Insert(c);
+                return set;
+            }
         }
+    }
 
-        internal void Save(XElement x)
-        {
-            if (connectors.All(c => c.origin == null && c.refs.Count == 0)) return;
-            foreach (var c in connectors)
-                x.Add(new XElement("Connector", c.origin == null ? null : new XAttribute("origin", ModelXml.Xyz(c.origin)), new XAttribute("refs", string.Join(";", c.refs))));
-        }
+    public class ConnectorSet : IEnumerable
+    {
+        private readonly List<Connector> items = new List<Connector>();
+        public int Size { get { return items.Count; } }
+        public bool IsEmpty { get { return items.Count == 0; } }
+        public bool Insert(Connector item) { if (items.Contains(item)) return false; items.Add(item); return true; }
+        public bool Contains(Connector item) { return items.Contains(item); }
+        public ConnectorSetIterator ForwardIterator() { return new ConnectorSetIterator(items); }
+        public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
+    }
 
-        /// <summary>The saved connectors of an element, or null when it has none saved.</summary>
-        internal static ConnectorManager Load(Element owner, XElement x)
-        {
-            var rows = x.Elements("Connector").ToList();
-            if (rows.Count == 0) return null;
-            var m = new ConnectorManager(owner, rows.Select(r => r.Attribute("origin") == null ? null : ModelXml.ParseXyz((string)r.Attribute("origin"))).ToArray());
-            for (int i = 0; i < rows.Count; i++)
-                m.connectors[i].refs.AddRange(((string)rows[i].Attribute("refs") ?? "").Split(new[] { ';' }, System.StringSplitOptions.RemoveEmptyEntries));
-            return m;
-        }
+    public class ConnectorSetIterator
+    {
+        private readonly List<Connector> items;
+        private int position = -1;
+        internal ConnectorSetIterator(List<Connector> items) { this.items = items.ToList(); }
+        public bool MoveNext() { return ++position < items.Count; }
+        public void Reset() { position = -1; }
+        public object Current { get { return items[position]; } }
     }
 }

@@ -13,6 +13,4 @@ namespace Autodesk.Revit.DB
     }
 
     public abstract class ElementQuickFilter : ElementFilter { }
-
-    public abstract class ElementSlowFilter : ElementFilter { }
 }

@@ -1,4 +1,4 @@
-// Stand-in for Revit's FamilyInstance: a placed family symbol, optionally hosted, with hand/facing flips (and, for a fitting, its connectors).
+// Stand-in for Revit's FamilyInstance: a placed family symbol, optionally hosted, with hand/facing flips.
 using System.Collections.Generic;
 using System.Xml.Linq;
 using Autodesk.Revit.DB.Structure;
@@ -9,7 +9,6 @@ namespace Autodesk.Revit.DB
     {
         internal bool handFlipped, facingFlipped;
         internal StructuralType structuralType;
-        internal ConnectorManager connectorManager;
 
         protected internal FamilyInstance() { }
 
@@ -22,6 +21,36 @@ namespace Autodesk.Revit.DB
         public Element Host { get { return doc == null ? null : doc.Lookup(hostId); } }
         public bool HandFlipped { get { return handFlipped; } }
         public bool FacingFlipped { get { return facingFlipped; } }
+
+        public StructuralType StructuralType { get { return structuralType; } }
+
+        /// <summary>The instance's X axis (turned by its rotation), reversed when hand-flipped.</summary>
+        public XYZ HandOrientation { get { var v = GetTransform().BasisX; return handFlipped ? v.Negate() : v; } }
+        /// <summary>The instance's Y axis (turned by its rotation), reversed when facing-flipped.</summary>
+        public XYZ FacingOrientation { get { var v = GetTransform().BasisY; return facingFlipped ? v.Negate() : v; } }
+
+        /// <summary>Where the instance lies along its host's location curve (raw curve parameter).</summary>
+        public double HostParameter
+        {
+            get
+            {
+                var lc = Host == null ? null : Host.Location as LocationCurve;
+                var lp = location as LocationPoint;
+                return lc == null || lp == null ? 0 : lc.Curve.Project(lp.Point).Parameter;
+            }
+        }
+
+        /// <summary>The MEP side of the instance when its symbol defines connectors (a fitting when it is of a fitting category).</summary>
+        public MEPModel MEPModel
+        {
+            get
+            {
+                var s = Symbol;
+                if (s == null || s.connectorDefs.Count == 0) return null;
+                bool fitting = categoryId == (int)BuiltInCategory.OST_PipeFitting || categoryId == (int)BuiltInCategory.OST_DuctFitting || categoryId == (int)BuiltInCategory.OST_CableTrayFitting;
+                return fitting ? new MechanicalFitting(this) : new MEPModel(this);
+            }
+        }
 
         public bool flipHand() { Touch(); handFlipped = !handFlipped; return true; }
         public bool flipFacing() { Touch(); facingFlipped = !facingFlipped; return true; }
@@ -52,7 +81,6 @@ namespace Autodesk.Revit.DB
             if (handFlipped) x.SetAttributeValue("handFlipped", "true");
             if (facingFlipped) x.SetAttributeValue("facingFlipped", "true");
             if (structuralType != StructuralType.NonStructural) x.SetAttributeValue("structuralType", structuralType);
-            if (connectorManager != null) connectorManager.Save(x);
         }
 
         internal override void Load(XElement x)
@@ -61,7 +89,6 @@ namespace Autodesk.Revit.DB
             handFlipped = (bool?)x.Attribute("handFlipped") ?? false;
             facingFlipped = (bool?)x.Attribute("facingFlipped") ?? false;
             structuralType = x.Attribute("structuralType") == null ? StructuralType.NonStructural : (StructuralType)System.Enum.Parse(typeof(StructuralType), (string)x.Attribute("structuralType"));
-            connectorManager = ConnectorManager.Load(this, x);
         }
     }
 }

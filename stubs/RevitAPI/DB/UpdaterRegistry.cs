@@ -27,6 +27,9 @@ namespace Autodesk.Revit.DB
             entries.Add(new Entry { Updater = updater, Document = document });
         }
 
+        /// <summary>Whether documents saved with the updater's changes open without it silently: nothing to keep here.</summary>
+        public static void SetIsUpdaterOptional(UpdaterId id, bool isOptional) { Must(id); }
+
         public static bool IsUpdaterRegistered(UpdaterId id) { return Find(id) != null; }
         public static void UnregisterUpdater(UpdaterId id) { entries.RemoveAll(e => e.Updater.GetUpdaterId().UpdaterGuid == id.UpdaterGuid); }
 
@@ -38,7 +41,6 @@ namespace Autodesk.Revit.DB
         }
 
         public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change) { Must(id).Triggers.Add(new KeyValuePair<ElementFilter, ChangeType>(filter, change)); }
-        public static void SetIsUpdaterOptional(UpdaterId id, bool isOptional) { Must(id); }
         public static void RemoveAllTriggers(UpdaterId id) { var e = Find(id); if (e != null) e.Triggers.Clear(); }
 
         /// <summary>Runs, inside the committing transaction, each updater whose triggers match its changes (once each, in registration order).</summary>

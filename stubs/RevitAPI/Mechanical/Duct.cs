@@ -1,4 +1,4 @@
-// Stand-in for Revit's Autodesk.Revit.DB.Mechanical.Duct: Create draws a straight run of a duct type on a level, with the size parameters of the type's shape (0 until set).
+// Stand-in for Revit's Autodesk.Revit.DB.Mechanical.Duct: Create draws a straight rectangular run of a duct type on a level (width and height 0 until set).
 namespace Autodesk.Revit.DB.Mechanical
 {
     public class Duct : MEPCurve
@@ -13,12 +13,8 @@ namespace Autodesk.Revit.DB.Mechanical
             var duct = document.Add(new Duct { typeId = type.id, levelId = levelId.IntegerValue, name = type.Name });
             duct.location = new LocationCurve(duct, Line.CreateBound(startPoint, endPoint));
             duct.AddBuiltIn(BuiltInParameter.RBS_DUCT_SYSTEM_TYPE_PARAM, "System Type", StorageType.ElementId, systemTypeId);
-            if (type.round) duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_DIAMETER_PARAM, "Diameter", StorageType.Double, 0.0);
-            else
-            {
-                duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_WIDTH_PARAM, "Width", StorageType.Double, 0.0);
-                duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_HEIGHT_PARAM, "Height", StorageType.Double, 0.0);
-            }
+            duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_WIDTH_PARAM, "Width", StorageType.Double, 0.0);
+            duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_HEIGHT_PARAM, "Height", StorageType.Double, 0.0);
             return duct;
         }
     }

@@ -1,0 +1,9 @@
+// Stand-in for Revit's View3D: a view looking down its direction (from above-front; plans look straight down).
+namespace Autodesk.Revit.DB
+{
+    public class View3D : View
+    {
+        protected View3D() { }
+        public override XYZ ViewDirection { get { return new XYZ(-1, 1, -1).Normalize(); } }
+    }
+}
