@@ -1,4 +1,4 @@
-// Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host: on a wall's location line) and takeoffs.
+// Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host: on a wall's location line), takeoffs, and fittings between two runs' connectors.
 using System.Linq;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
@@ -37,6 +37,35 @@ namespace Autodesk.Revit.Creation
             fitting.Location.Move(connector.Origin - ends.Last().Origin);
             ends.Last().ConnectTo(connector);
             curve.ConnectorManager.NewCurveConnector().ConnectTo(ends.First());
+            return fitting;
+        }
+
+        public FamilyInstance NewTransitionFitting(Connector connector1, Connector connector2) { return Fitting(connector1, connector2, RoutingPreferenceRuleGroupType.Transitions); }
+        public FamilyInstance NewElbowFitting(Connector connector1, Connector connector2) { return Fitting(connector1, connector2, RoutingPreferenceRuleGroupType.Elbows); }
+
+        /// <summary>
+        /// Places the fitting that the first run's type names first in the group of its routing preferences, half-way
+        /// between the two connectors, and connects it to both. A transition needs two runs on one axis, an elbow two
+        /// runs that meet at an angle.
+        /// </summary>
+        private FamilyInstance Fitting(Connector a, Connector b, RoutingPreferenceRuleGroupType group)
+        {
+            var runA = a.Owner as MEPCurve;
+            var runB = b.Owner as MEPCurve;
+            if (runA == null || runB == null || a.IsConnected || b.IsConnected)
+                throw new Autodesk.Revit.Exceptions.ArgumentException("The connectors must be free ends of two runs.");
+            var rules = (doc.GetElement(runA.GetTypeId()) as MEPCurveType)?.RoutingPreferenceManager;
+            var symbol = rules == null || rules.GetNumberOfRules(group) == 0 ? null : doc.GetElement(rules.GetRule(group, 0).MEPPartId) as FamilySymbol;
+            if (symbol == null)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("The routing preferences name no fitting for " + group + ".");
+            XYZ dirA = a.CoordinateSystem.BasisZ, dirB = b.CoordinateSystem.BasisZ;
+            bool parallel = dirA.CrossProduct(dirB).GetLength() < 1e-9;
+            if (group == RoutingPreferenceRuleGroupType.Transitions ? !parallel || (b.Origin - a.Origin).CrossProduct(dirA).GetLength() > 1e-6 : parallel || !a.Origin.IsAlmostEqualTo(b.Origin))
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("No fitting for " + group + " can be placed between these runs.");
+            if (!symbol.IsActive) symbol.Activate();
+            var fitting = NewFamilyInstance((a.Origin + b.Origin) / 2, symbol, runA.ReferenceLevel, StructuralType.NonStructural);
+            Connector.Of(fitting, 0).ConnectTo(a);
+            Connector.Of(fitting, 1).ConnectTo(b);
             return fitting;
         }
 

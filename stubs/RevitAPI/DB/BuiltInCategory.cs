@@ -38,5 +38,6 @@ namespace Autodesk.Revit.DB
         OST_DuctTerminal = -2900027,
         OST_Conduit = -2900028,
         OST_DuctSystem = -2900029,
+        OST_ElectricalEquipment = -2900073,
     }
 }

@@ -10,6 +10,7 @@ namespace Autodesk.Revit.DB
         protected MEPCurve() { }
 
         public ConnectorManager ConnectorManager { get { return new ConnectorManager(this); } }
+        public Level ReferenceLevel { get { return doc == null ? null : doc.Lookup(levelId) as Level; } }
         public MEPSystem MEPSystem { get { return doc == null ? null : doc.Lookup(systemId) as MEPSystem; } }
 
         internal override void Save(XElement x) { base.Save(x); if (systemId != -1) x.SetAttributeValue("system", systemId); }
