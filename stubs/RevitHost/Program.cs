@@ -2,7 +2,8 @@
 // *.addin manifests of a folder in name order, loads each assembly and calls OnStartup (a failure, e.g. WPF under Mono,
 // is reported and the next add-in goes on), prints the ribbon, opens the model file, runs the command or macro named
 // on the command line with the picks and dialog answers given, runs queued external events and Idling, prints the
-// TaskDialogs (as they show), the result and the model's changes, and saves the model. Usage: USAGE.txt.
+// TaskDialogs (as they show), the result (a Cancelled or Failed command's changes rolled back) and the model's changes,
+// closes the model (DocumentClosing), saves it and shuts the add-ins down. Usage: USAGE.txt.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -129,8 +130,13 @@ namespace RevitHost
             if (command != null)
             {
                 string clipboard = Clipboard();
+                // as Revit does: what a command that ends Cancelled or Failed changed is rolled back
+                var group = new TransactionGroup(uidoc.Document, command);
+                group.Start();
                 try { outcome = command.Contains(":") ? RunMacro(command, addinsDir, uiapp) : RunCommand(command, addins, addinsDir, uiapp); }
                 catch (Exception e) { Console.WriteLine("[Run] " + command + " threw " + Inner(e)); outcome = Result.Failed; }
+                if (outcome == Result.Succeeded) group.Assimilate();
+                else { group.RollBack(); Console.WriteLine("[Run] " + outcome + ": the command's changes are rolled back"); }
                 string after = Clipboard();
                 if (after != clipboard) Console.WriteLine("[Clipboard] " + after);
             }
@@ -146,19 +152,22 @@ namespace RevitHost
                 if (n == 0) break;
             }
 
-            // 6. changes, shutdown, save
+            // 6. changes; the model closed (DocumentClosing) and saved; shutdown
             var doc = uidoc.Document;
             foreach (var line in doc.ChangeLog) Console.WriteLine("[Changes] " + line);
             if (doc.ChangeLog.Count == 0) Console.WriteLine("[Changes] none");
-            foreach (var ad in addins.Where(x => x.Instance != null))
-            {
-                try { ad.Instance.OnShutdown(new UIControlledApplication(uiapp)); }
-                catch (Exception e) { Console.WriteLine("[Shutdown] " + ad.Name + " failed: " + Inner(e)); }
-            }
+            Console.WriteLine("[Model] closing " + doc.Title);
+            try { doc.Close(false); }
+            catch (Exception e) { Console.WriteLine("[Model] a DocumentClosing handler failed: " + Inner(e)); }
             if (save)
             {
                 if (saveAs != null) doc.SaveAs(saveAs); else doc.Save();
                 Console.WriteLine("[Model] saved " + doc.PathName);
+            }
+            foreach (var ad in addins.Where(x => x.Instance != null))
+            {
+                try { ad.Instance.OnShutdown(new UIControlledApplication(uiapp)); }
+                catch (Exception e) { Console.WriteLine("[Shutdown] " + ad.Name + " failed: " + Inner(e)); }
             }
             return outcome == Result.Succeeded ? 0 : outcome == Result.Cancelled ? 1 : 2;
         }
