@@ -23,8 +23,13 @@ namespace Autodesk.Revit.UI
             var item = itemData.Make();
             items.Add(item);
             source.Items.Add(item.Mirror());
+            if (item is SplitButton sb) sb.source = source;
             return item;
         }
+
+        /// <summary>Two or three items stacked in one column; here added one after the other.</summary>
+        public IList<RibbonItem> AddStackedItems(RibbonItemData item1, RibbonItemData item2) { return new List<RibbonItem> { AddItem(item1), AddItem(item2) }; }
+        public IList<RibbonItem> AddStackedItems(RibbonItemData item1, RibbonItemData item2, RibbonItemData item3) { return new List<RibbonItem> { AddItem(item1), AddItem(item2), AddItem(item3) }; }
 
         public IList<RibbonItem> GetItems() { return items.ToList(); }
     }

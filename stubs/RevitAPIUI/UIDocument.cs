@@ -1,4 +1,5 @@
 // Stand-in for Revit's UIDocument: a document with its selection and active view.
+using System.Collections.Generic;
 using Autodesk.Revit.DB;
 
 namespace Autodesk.Revit.UI
@@ -23,5 +24,6 @@ namespace Autodesk.Revit.UI
         }
 
         public View ActiveView { get { return Document.ActiveView; } }
+        public IList<UIView> GetOpenUIViews() { return new List<UIView> { new UIView(ActiveView) }; }
     }
 }

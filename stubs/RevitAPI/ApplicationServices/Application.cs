@@ -24,6 +24,10 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
+        /// <summary>No failures arise in this model, so it is never raised.</summary>
+        public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing;
+
+        public IEnumerable<Document> Documents { get { return documents.ToArray(); } }
 
         /// <summary>Opens a model file; raises DocumentOpened.</summary>
         public Document OpenDocumentFile(string fileName)

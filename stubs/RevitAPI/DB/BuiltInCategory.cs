@@ -28,5 +28,8 @@ namespace Autodesk.Revit.DB
         OST_EnergyAnalysisModel = -2900022,
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
+        OST_DuctInsulations = -2900025,
+        OST_PipeInsulations = -2900026,
+        OST_DuctTerminal = -2900027,
     }
 }

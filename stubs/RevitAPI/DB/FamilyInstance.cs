@@ -18,6 +18,7 @@ namespace Autodesk.Revit.DB
             set { ChangeTypeId(value.Id); }
         }
 
+        public MEPModel MEPModel { get { return new MEPModel(this); } }
         public Element Host { get { return doc == null ? null : doc.Lookup(hostId); } }
         public bool HandFlipped { get { return handFlipped; } }
         public bool FacingFlipped { get { return facingFlipped; } }

@@ -4,5 +4,7 @@ namespace Autodesk.Revit.DB
     public class MEPCurve : HostObject
     {
         protected MEPCurve() { }
+
+        public ConnectorManager ConnectorManager { get { return ConnectorManager.For(this); } }
     }
 }

@@ -13,6 +13,17 @@ namespace Autodesk.Revit.DB
 
         public bool IsTemplate { get { return isTemplate; } }
         public Level GenLevel { get { return doc == null ? null : doc.Lookup(levelId) as Level; } }
+        public virtual ViewType ViewType { get { return this is ViewPlan ? ViewType.FloorPlan : ViewType.Undefined; } }
+
+        /// <summary>A plan view's horizontal sketch plane at its level's elevation (none for other views).</summary>
+        public SketchPlane SketchPlane
+        {
+            get
+            {
+                var level = GenLevel;
+                return level == null ? null : new SketchPlane { plane = Plane.CreateByNormalAndOrigin(XYZ.BasisZ, new XYZ(0, 0, level.Elevation)) };
+            }
+        }
 
         internal override void Save(XElement x)
         {
