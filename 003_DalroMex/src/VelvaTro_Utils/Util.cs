@@ -1,7 +1,11 @@
 using System;
+using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Runtime.CompilerServices;
+using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 
 namespace VelvaTro_Utils
@@ -19,9 +23,44 @@ namespace VelvaTro_Utils
         /// </summary>
         public const double Eps = 1.0e-9;
 
-        public static bool IsZero(double a)
+        public static bool IsZero(this double a)
         {
             return Math.Abs(a) < Eps;
+        }
+
+        public static bool IsZero(double a, double tolerance)
+        {
+            return Math.Abs(a) < tolerance;
+        }
+
+        public static bool IsEqual(double a, double b)
+        {
+            return IsZero(b - a);
+        }
+
+        /// <summary>
+        /// A point as text, e.g. "(1.5,2,0)", rounded to nine decimals so that equal points give equal text.
+        /// </summary>
+        public static string PointString(XYZ p)
+        {
+            return string.Format(CultureInfo.InvariantCulture, "({0},{1},{2})", Math.Round(p.X, 9), Math.Round(p.Y, 9), Math.Round(p.Z, 9));
+        }
+
+        /// <summary>
+        /// The document's levels, lowest first.
+        /// </summary>
+        public static List<Level> FindAndSortLevels(Document doc)
+        {
+            return new FilteredElementCollector(doc).OfClass(typeof(Level)).Cast<Level>().OrderBy(l => l.Elevation).ToList();
+        }
+
+        /// <summary>
+        /// The insulation or lining that the element (a duct, pipe, ...) hosts; null when it has none.
+        /// </summary>
+        public static InsulationLiningBase GetInsulationLiningBaseFromElement(Element e)
+        {
+            if (e == null) return null;
+            return new FilteredElementCollector(e.Document).WhereElementIsNotElementType().OfType<InsulationLiningBase>().FirstOrDefault(i => i.HostElementId == e.Id);
         }
 
         /// <summary>
