@@ -38,7 +38,7 @@ namespace MivaRia
             Guid projectIdentifier_Guid = Guid.Empty;
             // The project identifier keys the App.IdReference lookups, so it must be read before
             // any linking is done.
-            DalroMex.NamedGuidStorage.Get(doc, prnamespace, ref projectIdentifier_Guid, true);
+            DalroMex.NamedGuidStorage.Get(doc, prnamespace, out projectIdentifier_Guid, true);
 
             log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(App.LogConfigFilePath));
             // Without a valid license the command stops before any selection or change is made.

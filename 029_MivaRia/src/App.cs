@@ -18,6 +18,7 @@ using Autodesk.Revit.UI;
 using VelvaTro;
 using MivaRia.Resources;
 using EvroTix;
+using OpeningsTransfer;
 
 using log4net;
 

@@ -44,7 +44,7 @@ namespace MivaRia
                 var docGuidString = "GUID_project_identifier";
                 var docGuid = Guid.Empty;
                 // get Guid for the referencing the valid data
-                DalroMex.NamedGuidStorage.Get(doc, docGuidString, ref docGuid, true);
+                DalroMex.NamedGuidStorage.Get(doc, docGuidString, out docGuid, true);
                 // when document from te current Revit opens then view opening data
                 Data.ObtainData(doc);
 
@@ -146,7 +146,7 @@ namespace MivaRia
                     var docGuidString = "GUID_project_identifier";
                     var docGuid = Guid.Empty;
                     // get Guid for the referencing the valid data
-                    DalroMex.NamedGuidStorage.Get(doc, docGuidString, ref docGuid, true);
+                    DalroMex.NamedGuidStorage.Get(doc, docGuidString, out docGuid, true);
                     // when document from te current Revit opens then view opening data
                     Data.ObtainData(doc);
 
@@ -267,7 +267,7 @@ namespace MivaRia
                     {
                         var docGuid = Guid.Empty;
                         // Speicherung der Project Id für die spätere Zuordung der projektspezifischen Openings Parameter
-                        DalroMex.NamedGuidStorage.Get(doc, "GUID_project_identifier", ref docGuid, true);
+                        DalroMex.NamedGuidStorage.Get(doc, "GUID_project_identifier", out docGuid, true);
 
                         FilteredElementCollector collector = new FilteredElementCollector(doc);
                         collector.WhereElementIsNotElementType();
@@ -327,7 +327,7 @@ namespace MivaRia
                         var docGuidString = "GUID_project_identifier";
                         var docGuid = Guid.Empty;
                         // Speicherung der Project Id für die spätere Zuordung der projektspezifischen Openings Parameter
-                        DalroMex.NamedGuidStorage.Get(doc, docGuidString, ref docGuid, true);
+                        DalroMex.NamedGuidStorage.Get(doc, docGuidString, out docGuid, true);
                         // Drops this project's entry from the shared reference map once the
                         // document closes.
                         App.IdReference.Remove(docGuid);

@@ -27,7 +27,7 @@ namespace MivaRia
             Guid projectIdentifier_Guid = Guid.Empty;
             // The project identifier from named storage selects which entry of App.IdReference is
             // listed.
-            DalroMex.NamedGuidStorage.Get(doc, prnamespace, ref projectIdentifier_Guid, true);
+            DalroMex.NamedGuidStorage.Get(doc, prnamespace, out projectIdentifier_Guid, true);
 
             try
             {

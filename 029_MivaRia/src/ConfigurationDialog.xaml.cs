@@ -534,7 +534,7 @@ namespace MivaRia
                 Guid projectGuid = Guid.Empty;
                 // The project GUID is the row key in the database. It comes from storage in the
                 // document under GuidParameter.
-                DalroMex.NamedGuidStorage.Get(this.Doc, GuidParameter, ref projectGuid, true);
+                DalroMex.NamedGuidStorage.Get(this.Doc, GuidParameter, out projectGuid, true);
 
                 // The keys are the column names of MagicOpeningParameter. The family and symbol
                 // .Name reads throw if any of the six are null, which aborts saving before

@@ -6,8 +6,7 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.ExtensibleStorage;
 using Autodesk.Revit.DB.Structure;
 using Autodesk.Revit.UI;
-using OpeningUtil = MivaRia.OpeningUtils.OpeningUtil;
-using Grid = Autodesk.Revit.DB.Grid;
+using OpeningUtil = MivaRia.OpeningUtil;
 
 namespace MivaRia
 {

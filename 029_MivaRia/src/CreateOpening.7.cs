@@ -64,8 +64,8 @@ namespace MivaRia
                     Curve secondDirection;
                     try
                     {
-                        firstDirection = pickElement.PickOneElement(uiDoc, Resources.VelvaTro.SelectFirstParallelElement, ref baseLevelId);
-                        secondDirection = pickElement.PickOneElement(uiDoc, Resources.VelvaTro.SelectSecondParallelElement, ref baseLevelId);
+                        firstDirection = pickElement.PickOneElement(uiDoc, Resources.VelvaTro.SelectFirstParallelElement, out baseLevelId);
+                        secondDirection = pickElement.PickOneElement(uiDoc, Resources.VelvaTro.SelectSecondParallelElement, out baseLevelId);
                     }
                     catch (Exception ex)
                     {
@@ -112,13 +112,13 @@ namespace MivaRia
                     XYZ xyzSide;
                     try
                     {
-                        xyzStart = pickElement.PickOnePoint(uiDoc, Resources.VelvaTro.SelectStartPoint, ref baseLevelId);
+                        xyzStart = pickElement.PickOnePoint(uiDoc, Resources.VelvaTro.SelectStartPoint, out baseLevelId);
                         // Each point is flattened onto the base level elevation so the three picks
                         // lie in one horizontal plane.
                         xyzStart = new XYZ(xyzStart.X, xyzStart.Y, baseLevel.Elevation);
-                        xyzEnd = pickElement.PickOnePoint(uiDoc, Resources.VelvaTro.SelectEndPoint, ref baseLevelId);
+                        xyzEnd = pickElement.PickOnePoint(uiDoc, Resources.VelvaTro.SelectEndPoint, out baseLevelId);
                         xyzEnd = new XYZ(xyzEnd.X, xyzEnd.Y, baseLevel.Elevation);
-                        xyzSide = pickElement.PickOnePoint(uiDoc, Resources.VelvaTro.SelectDistPoint, ref baseLevelId);
+                        xyzSide = pickElement.PickOnePoint(uiDoc, Resources.VelvaTro.SelectDistPoint, out baseLevelId);
                         xyzSide = new XYZ(xyzSide.X, xyzSide.Y, baseLevel.Elevation);
                     }
                     catch (Exception ex)

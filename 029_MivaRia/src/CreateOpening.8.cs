@@ -6,11 +6,9 @@ using System.Windows.Forms;
 using Autodesk.Revit.Attributes;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
-using Autodesk.Revit.DB.Structure.StructuralSections;
 using Autodesk.Revit.Exceptions;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
-using EvroTix.Filters;
 using DalroMex;
 using MivaRia.Resources;
 using VelvaTro_Utils;
@@ -20,7 +18,6 @@ using Element = Autodesk.Revit.DB.Element;
 using Face = Autodesk.Revit.DB.Face;
 using Line = Autodesk.Revit.DB.Line;
 using Plane = Autodesk.Revit.DB.Plane;
-using Point = Autodesk.Revit.DB.Point;
 using Util = VelvaTro_Utils.Util;
 
 namespace MivaRia

@@ -1,5 +1,4 @@
 using System;
-using VelvaTro_Utils.Logging;
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml.Serialization;
@@ -15,9 +14,6 @@ using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.DB.Structure;
 using VelvaTro_Utils;
 using MivaRia.Resources;
-using VelvaTro_Utils.Revit;
-using VelvaTro_Utils.Helper;
-using DalroMex.model;
 using MathNet.Spatial.Euclidean;
 using MathNet.Spatial.Units;
 using Curve = Autodesk.Revit.DB.Curve;

@@ -65,7 +65,7 @@ namespace MivaRia
 
             const string PROJECT_IDENTIFIER_NAME = "GUID_project_identifier";
 
-            NamedGuidStorage.Get(doc, PROJECT_IDENTIFIER_NAME, ref projectIdentifier_Guid, true);
+            NamedGuidStorage.Get(doc, PROJECT_IDENTIFIER_NAME, out projectIdentifier_Guid, true);
 
             XmlConfigurator.Configure(new FileInfo(App.LogConfigFilePath));
 

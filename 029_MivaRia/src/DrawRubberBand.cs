@@ -6,6 +6,7 @@ using Autodesk.Revit.DB.ExtensibleStorage;
 using Autodesk.Revit.UI.Selection;
 using System;
 using System.Diagnostics;
+using OpeningsTransfer;
 
 
 // usings for gui

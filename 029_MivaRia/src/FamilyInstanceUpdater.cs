@@ -54,7 +54,7 @@ namespace MivaRia
             const string projectGuidKey = "GUID_project_identifier";
             // If no GUID is stored, projectGuid stays Guid.Empty, and that value is then used as
             // the key into App.IdReference.
-            NamedGuidStorage.Get(document, projectGuidKey, ref projectGuid);
+            NamedGuidStorage.Get(document, projectGuidKey, out projectGuid, false);
 
             // Create a file info object pointing to the log config file
             XmlConfigurator.Configure(new FileInfo(App.LogConfigFilePath));

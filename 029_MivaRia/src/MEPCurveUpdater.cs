@@ -46,7 +46,7 @@ namespace MivaRia
             // Opening references are kept per project, keyed by the GUID stored in the document.
             // App.IdReference must already hold an entry for this GUID, or every indexing below
             // throws.
-            DalroMex.NamedGuidStorage.Get(doc, sawq, ref project_guid, true);
+            DalroMex.NamedGuidStorage.Get(doc, sawq, out project_guid, true);
             // Logging is reconfigured on every call from the add-in's log configuration file.
             log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(App.LogConfigFilePath));
 

@@ -5,6 +5,7 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.ExtensibleStorage;
 
 using MathNet.Spatial.Euclidean;
+using Plane = Autodesk.Revit.DB.Plane;
 
 using System;
 using System.IO;

@@ -34,7 +34,7 @@ namespace MivaRia
             Autodesk.Revit.DB.Document doc = uidoc.Document;
 
             string prnamespace = "GUID_project_identifier";
-            DalroMex.NamedGuidStorage.Get(doc, prnamespace, ref projectIdentifier_Guid, true);
+            DalroMex.NamedGuidStorage.Get(doc, prnamespace, out projectIdentifier_Guid, true);
 
             log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(App.LogConfigFilePath));
             if (false == DalroMex.Manager.Instance.IsValidLicense(false))
