@@ -1,7 +1,4 @@
-// Stand-in for Revit's CylindricalFace (a curved wall's face); this model makes none, so its tests answer "outside".
-using System.Collections.Generic;
-using System.Linq;
-
+// Stand-in for Revit's CylindricalFace (a curved wall's face); this model makes none, so it has no extent.
 namespace Autodesk.Revit.DB
 {
     public class CylindricalFace : Face
@@ -9,11 +6,10 @@ namespace Autodesk.Revit.DB
         internal CylindricalFace() { }
         public XYZ Origin { get; internal set; }
         public XYZ Axis { get; internal set; }
-        public XYZ get_Radius(int index) { return null; }
+        public override XYZ ComputeNormal(UV point) { return XYZ.Zero; }
+        public override BoundingBoxUV GetBoundingBox() { return new BoundingBoxUV(); }
+        public override EdgeArrayArray EdgeLoops { get { return new EdgeArrayArray(); } }
+        public override IntersectionResult Project(XYZ point) { return null; }
         internal override GeometryObject Transformed(Transform t) { return this; }
-        internal override bool Contains(XYZ p) { return false; }
-        internal override XYZ PlanePoint(Curve c) { return null; }
-        internal override IEnumerable<Curve> Boundary() { return Enumerable.Empty<Curve>(); }
-        internal override double ComputeArea() { return 0; }
     }
 }

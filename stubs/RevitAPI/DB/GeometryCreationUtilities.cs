@@ -1,4 +1,4 @@
-// Stand-in for Revit's GeometryCreationUtilities: extrusion of one planar polygon loop into a prism, computed for real.
+// Stand-in for Revit's GeometryCreationUtilities: extrusions of one closed polygonal loop, computed for real.
 using System.Collections.Generic;
 using System.Linq;
 
@@ -8,19 +8,28 @@ namespace Autodesk.Revit.DB
     {
         public static Solid CreateExtrusionGeometry(IList<CurveLoop> profileLoops, XYZ extrusionDir, double extrusionDist)
         {
-            var bottom = profileLoops[0].Points();
-            XYZ d = extrusionDir.Normalize() * extrusionDist;
-            var top = bottom.Select(p => p + d).ToList();
-            var s = new Solid();
-            s.faces.Add(new PlanarFace(Enumerable.Reverse(bottom).ToList()));
-            s.faces.Add(new PlanarFace(top));
-            for (int i = 0; i < bottom.Count; i++)
-            {
-                int j = (i + 1) % bottom.Count;
-                s.faces.Add(new PlanarFace(new List<XYZ> { bottom[i], bottom[j], top[j], top[i] }));
-            }
-            s.volume = new PlanarFace(bottom).Area * System.Math.Abs(extrusionDir.Normalize().DotProduct(new PlanarFace(bottom).FaceNormal)) * extrusionDist;
-            return s;
+            var pts = profileLoops[0].Select(c => c.GetEndPoint(0)).ToList();
+            return Solid.Extrude(pts, extrusionDir, extrusionDist);
+        }
+    }
+
+    public enum BooleanOperationsType { Union, Difference, Intersect }
+
+    // Stand-in for Revit's BooleanOperationsUtils: boolean operations of solids are a modelling kernel's work, not rebuilt here.
+    public static class BooleanOperationsUtils
+    {
+        public static Solid ExecuteBooleanOperation(Solid solid0, Solid solid1, BooleanOperationsType booleanType)
+        {
+            throw new Autodesk.Revit.Exceptions.InvalidOperationException("Boolean operations of solids are not available in the stand-in.");
+        }
+    }
+
+    // Stand-in for Revit's SolidSolidCutUtils: cuts between elements' solids are a modelling kernel's work, not rebuilt here.
+    public static class SolidSolidCutUtils
+    {
+        public static void AddCutBetweenSolids(Document document, Element solidToBeCut, Element cuttingSolid)
+        {
+            throw new Autodesk.Revit.Exceptions.InvalidOperationException("Cuts between solids are not available in the stand-in.");
         }
     }
 }

@@ -1,17 +1,13 @@
-// Stand-in for Revit's IntersectionResultArray.
+// Stand-in for Revit's IntersectionResultArray and SetComparisonResult (results of Curve.Intersect).
 using System.Collections.Generic;
 
 namespace Autodesk.Revit.DB
 {
-    public class IntersectionResultArray : System.Collections.IEnumerable
+    public class IntersectionResultArray : List<IntersectionResult>
     {
-        readonly List<IntersectionResult> items = new List<IntersectionResult>();
-        public int Size { get { return items.Count; } }
-        public bool IsEmpty { get { return items.Count == 0; } }
-        public IntersectionResult get_Item(int index) { return items[index]; }
-        public void Append(IntersectionResult r) { items.Add(r); }
-        public System.Collections.IEnumerator GetEnumerator() { return items.GetEnumerator(); }
+        public int Size { get { return Count; } }
+        public bool IsEmpty { get { return Count == 0; } }
     }
 
-    public enum SetComparisonResult { Disjoint = 2, Overlap = 8, Subset = 16, Superset = 32, Equal = 64 }
+    public enum SetComparisonResult { Disjoint = 2, Overlap = 4, Subset = 8, Superset = 16, Equal = 64 }
 }

@@ -1,4 +1,4 @@
-// Stand-in for Revit's LogicalOrFilter and LogicalAndFilter.
+// Stand-in for Revit's LogicalOrFilter.
 using System.Collections.Generic;
 using System.Linq;
 
@@ -10,13 +10,5 @@ namespace Autodesk.Revit.DB
         public LogicalOrFilter(IList<ElementFilter> filters) { this.filters = filters.ToList(); }
         public LogicalOrFilter(ElementFilter filter1, ElementFilter filter2) { filters = new List<ElementFilter> { filter1, filter2 }; }
         internal override bool Match(Element e) { return filters.Any(f => f.Passes(e)); }
-    }
-
-    public class LogicalAndFilter : ElementFilter
-    {
-        private readonly List<ElementFilter> filters;
-        public LogicalAndFilter(IList<ElementFilter> filters) { this.filters = filters.ToList(); }
-        public LogicalAndFilter(ElementFilter filter1, ElementFilter filter2) { filters = new List<ElementFilter> { filter1, filter2 }; }
-        internal override bool Match(Element e) { return filters.All(f => f.Passes(e)); }
     }
 }

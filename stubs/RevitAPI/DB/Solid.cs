@@ -1,4 +1,4 @@
-// Stand-in for Revit's Solid: a closed set of planar faces (boxes and prisms), volume and faces computed for real.
+// Stand-in for Revit's Solid: a convex prism held as its planar faces (the only solids this model makes: boxes of walls and extrusions), computed for real.
 using System.Collections.Generic;
 using System.Linq;
 
@@ -6,62 +6,36 @@ namespace Autodesk.Revit.DB
 {
     public class Solid : GeometryObject
     {
-        internal readonly List<Face> faces = new List<Face>();
-        internal double volume;
+        internal readonly List<PlanarFace> faces = new List<PlanarFace>();
 
-        internal Solid() { }
+        internal Solid(IEnumerable<PlanarFace> faces) { this.faces.AddRange(faces); }
 
-        public double Volume { get { return volume; } }
-        public double SurfaceArea { get { return faces.Sum(f => f.Area); } }
         public FaceArray Faces { get { var a = new FaceArray(); foreach (var f in faces) a.Append(f); return a; } }
-        public EdgeArray Edges { get { var a = new EdgeArray(); foreach (var f in faces) foreach (var c in f.Boundary()) a.Append(new Edge(c)); return a; } }
+        public double Volume { get { return 0 == faces.Count ? 0 : faces.Sum(f => f.Origin.DotProduct(f.FaceNormal) * f.Area) / 3; } }
 
-        public XYZ ComputeCentroid()
-        {
-            var pts = faces.OfType<PlanarFace>().SelectMany(f => f.loop).ToList();
-            return pts.Count == 0 ? XYZ.Zero : pts.Aggregate(XYZ.Zero, (a, b) => a + b) / pts.Count;
-        }
+        internal override GeometryObject Transformed(Transform t) { return new Solid(faces.Select(f => (PlanarFace)f.Transformed(t))); }
 
-        public BoundingBoxXYZ GetBoundingBox()
+        /// <summary>The prism that the closed planar polygon makes when swept along direction by distance.</summary>
+        internal static Solid Extrude(IList<XYZ> polygon, XYZ direction, double distance)
         {
-            var pts = faces.OfType<PlanarFace>().SelectMany(f => f.loop).ToList();
-            if (pts.Count == 0) return null;
-            return new BoundingBoxXYZ { Min = new XYZ(pts.Min(p => p.X), pts.Min(p => p.Y), pts.Min(p => p.Z)), Max = new XYZ(pts.Max(p => p.X), pts.Max(p => p.Y), pts.Max(p => p.Z)) };
-        }
-
-        public SolidCurveIntersection IntersectWithCurve(Curve curve, SolidCurveIntersectionOptions options)
-        {
-            var hits = faces.Select(f => { f.Intersect(curve, out var r); return r; }).Where(r => r != null).Select(r => r.get_Item(0).Parameter).OrderBy(t => t).ToList();
-            var result = new SolidCurveIntersection();
-            if (hits.Count >= 2) result.segments.Add(Line.CreateBound(curve.Evaluate(hits.First(), false), curve.Evaluate(hits.Last(), false)));
-            return result;
-        }
-
-        internal override GeometryObject Transformed(Transform t)
-        {
-            var s = new Solid { volume = volume };
-            s.faces.AddRange(faces.Select(f => (Face)f.Transformed(t)));
-            return s;
+            XYZ d = direction.Normalize() * distance;
+            var top = polygon.Select(p => p + d).ToList();
+            var list = new List<PlanarFace> { new PlanarFace(polygon.Reverse().ToList()), new PlanarFace(top) };
+            for (int i = 0; i < polygon.Count; i++)
+            {
+                var a = polygon[i]; var b = polygon[(i + 1) % polygon.Count];
+                list.Add(new PlanarFace(new List<XYZ> { a, b, b + d, a + d }));
+            }
+            var centre = polygon.Aggregate(XYZ.Zero, (s, p) => s + p) / polygon.Count + d / 2;
+            foreach (var f in list) if (f.FaceNormal.DotProduct(f.Origin - centre) < 0) f.Reverse();
+            return new Solid(list);
         }
     }
 
-    public class SolidCurveIntersectionOptions { }
-
-    public class SolidCurveIntersection
+    public class FaceArray : List<Face>
     {
-        internal readonly List<Curve> segments = new List<Curve>();
-        public int SegmentCount { get { return segments.Count; } }
-        public Curve GetCurveSegment(int index) { return segments[index]; }
-    }
-
-    public class FaceArray : IEnumerable<Face>
-    {
-        readonly List<Face> items = new List<Face>();
-        public int Size { get { return items.Count; } }
-        public bool IsEmpty { get { return items.Count == 0; } }
-        public Face get_Item(int index) { return items[index]; }
-        public void Append(Face f) { items.Add(f); }
-        public IEnumerator<Face> GetEnumerator() { return items.GetEnumerator(); }
-        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() { return items.GetEnumerator(); }
+        public int Size { get { return Count; } }
+        public bool IsEmpty { get { return Count == 0; } }
+        public void Append(Face face) { Add(face); }
     }
 }

@@ -1,23 +1,17 @@
-// Stand-in for Revit's failure processing (FailuresProcessingEventArgs, FailuresAccessor, FailureMessageAccessor, FailureDefinitionId, BuiltInFailures) and FamilyLoadingIntoDocumentEventArgs.
+// Stand-in for Revit's failure processing (FailuresProcessingEventArgs, FailuresAccessor, FailureMessageAccessor, FailureDefinitionId, BuiltInFailures): this model raises no failures, so the handlers see none.
 using System;
 using System.Collections.Generic;
+using Autodesk.Revit.DB;
 
 namespace Autodesk.Revit.DB.Events
 {
     public class FailuresProcessingEventArgs : RevitAPIEventArgs
     {
         private readonly FailuresAccessor accessor;
-        internal FailureProcessingResult result = FailureProcessingResult.Continue;
-        internal FailuresProcessingEventArgs(FailuresAccessor a) { accessor = a; }
+        internal FailuresProcessingEventArgs(FailuresAccessor accessor) { this.accessor = accessor; }
+        internal FailureProcessingResult Result { get; private set; } = FailureProcessingResult.Continue;
         public FailuresAccessor GetFailuresAccessor() { return accessor; }
-        public void SetProcessingResult(FailureProcessingResult result) { this.result = result; }
-    }
-
-    public class FamilyLoadingIntoDocumentEventArgs : RevitAPIPreDocEventArgs
-    {
-        internal FamilyLoadingIntoDocumentEventArgs(Document d, string name, string path) : base(d) { FamilyName = name; FamilyPath = path; }
-        public string FamilyName { get; }
-        public string FamilyPath { get; }
+        public void SetProcessingResult(FailureProcessingResult result) { Result = result; }
     }
 }
 
@@ -25,13 +19,27 @@ namespace Autodesk.Revit.DB
 {
     public enum FailureProcessingResult { Continue, ProceedWithRollBack, ProceedWithCommit, WaitForUserInput }
 
+    public class FailuresAccessor
+    {
+        internal readonly List<FailureMessageAccessor> messages = new List<FailureMessageAccessor>();
+        public IList<FailureMessageAccessor> GetFailureMessages() { return messages; }
+        public void DeleteWarning(FailureMessageAccessor failure) { messages.Remove(failure); }
+    }
+
+    public class FailureMessageAccessor
+    {
+        internal FailureDefinitionId id;
+        internal List<ElementId> failing = new List<ElementId>();
+        public FailureDefinitionId GetFailureDefinitionId() { return id; }
+        public ICollection<ElementId> GetFailingElementIds() { return failing; }
+    }
+
     public class FailureDefinitionId
     {
-        private readonly Guid guid;
-        public FailureDefinitionId(Guid guid) { this.guid = guid; }
-        public Guid Guid { get { return guid; } }
-        public override bool Equals(object obj) { return obj is FailureDefinitionId f && f.guid == guid; }
-        public override int GetHashCode() { return guid.GetHashCode(); }
+        public FailureDefinitionId(Guid guid) { Guid = guid; }
+        public Guid Guid { get; private set; }
+        public override bool Equals(object obj) { return obj is FailureDefinitionId f && f.Guid == Guid; }
+        public override int GetHashCode() { return Guid.GetHashCode(); }
         public static bool operator ==(FailureDefinitionId a, FailureDefinitionId b) { return ReferenceEquals(a, null) ? ReferenceEquals(b, null) : a.Equals(b); }
         public static bool operator !=(FailureDefinitionId a, FailureDefinitionId b) { return !(a == b); }
     }
@@ -40,27 +48,18 @@ namespace Autodesk.Revit.DB
     {
         public static class InaccurateFailures
         {
-            public static FailureDefinitionId InaccurateSketchLine { get; } = new FailureDefinitionId(new Guid("11111111-0000-0000-0000-000000000001"));
-            public static FailureDefinitionId InaccurateLine { get; } = new FailureDefinitionId(new Guid("11111111-0000-0000-0000-000000000002"));
+            public static FailureDefinitionId InaccurateSketchLine { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000001"));
+            public static FailureDefinitionId InaccurateLine { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000002"));
         }
+
         public static class OverlapFailures
         {
-            public static FailureDefinitionId DuplicateInstances { get; } = new FailureDefinitionId(new Guid("11111111-0000-0000-0000-000000000003"));
+            public static FailureDefinitionId DuplicateInstances { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000003"));
         }
-    }
 
-    public class FailureMessageAccessor
-    {
-        internal readonly List<ElementId> failing = new List<ElementId>();
-        internal FailureDefinitionId id;
-        public ICollection<ElementId> GetFailingElementIds() { return failing; }
-        public FailureDefinitionId GetFailureDefinitionId() { return id; }
-    }
-
-    public class FailuresAccessor
-    {
-        internal readonly List<FailureMessageAccessor> messages = new List<FailureMessageAccessor>();
-        public IList<FailureMessageAccessor> GetFailureMessages() { return messages; }
-        public void DeleteWarning(FailureMessageAccessor message) { messages.Remove(message); }
+        public static class ConnectorFailures
+        {
+            public static FailureDefinitionId ElementsNeedToBeDisconnected { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000004"));
+        }
     }
 }
