@@ -24,6 +24,7 @@ namespace Autodesk.Revit.UI
         }
 
         public View ActiveView { get { return Document.ActiveView; } }
+        public void RefreshActiveView() { }
         public IList<UIView> GetOpenUIViews() { return new List<UIView> { new UIView(ActiveView) }; }
     }
 }

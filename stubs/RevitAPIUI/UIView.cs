@@ -8,7 +8,7 @@ namespace Autodesk.Revit.UI
     {
         internal UIView(View view) { ViewId = view == null ? ElementId.InvalidElementId : view.Id; }
         public ElementId ViewId { get; }
-        public System.Drawing.Rectangle GetWindowRectangle() { return new System.Drawing.Rectangle(0, 0, 1000, 800); }
+        public Rectangle GetWindowRectangle() { return new Rectangle(0, 0, 1000, 800); }
         public IList<XYZ> GetZoomCorners() { return new List<XYZ> { new XYZ(-50, -40, 0), new XYZ(50, 40, 0) }; }
     }
 }

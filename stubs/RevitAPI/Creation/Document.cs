@@ -1,4 +1,5 @@
 // Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host).
+using System.Collections.Generic;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
 
@@ -15,6 +16,24 @@ namespace Autodesk.Revit.Creation
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, Element host, StructuralType structuralType) { return Place(location, symbol, host, null, structuralType); }
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, Element host, Level level, StructuralType structuralType) { return Place(location, symbol, host, level, structuralType); }
         public FamilyInstance NewFamilyInstance(XYZ location, FamilySymbol symbol, XYZ referenceDirection, Element host, StructuralType structuralType) { return Place(location, symbol, host, null, structuralType); }
+
+        /// <summary>A rectangular opening in a wall between two corner points.</summary>
+        public Opening NewOpening(Wall wall, XYZ pntStart, XYZ pntEnd) { return doc.Add(new Opening(wall, new List<XYZ> { pntStart, pntEnd })); }
+
+        /// <summary>An opening cut by a closed profile through a floor, ceiling or roof.</summary>
+        public Opening NewOpening(Element hostElement, CurveArray profile, bool bPerpendicularFace)
+        {
+            var pts = new List<XYZ>();
+            foreach (Curve c in profile) pts.Add(c.GetEndPoint(0));
+            return doc.Add(new Opening(hostElement, pts));
+        }
+
+        public ModelCurve NewModelCurve(Curve geometryCurve, SketchPlane sketchPlane)
+        {
+            var mc = doc.Add(new ModelCurve { SketchPlane = sketchPlane });
+            mc.location = new LocationCurve(mc, geometryCurve);
+            return mc;
+        }
 
         private FamilyInstance Place(XYZ point, FamilySymbol symbol, Element host, Level level, StructuralType structuralType)
         {

@@ -33,5 +33,10 @@ namespace Autodesk.Revit.DB
         OST_DuctInsulations = -2902703,
         OST_PipeInsulations = -2902704,
         OST_CableTrayFitting = -2902705,
+        OST_DuctAccessory = -2902901,
+        OST_PlumbingFixtures = -2902902,
+        OST_CurtaSystem = -2902903,
+        OST_MEPSpaceSeparationLines = -2902904,
+        OST_DuctTerminal = -2902905,
     }
 }

@@ -3,7 +3,7 @@ namespace Autodesk.Revit.DB
 {
     public class ChangeType
     {
-        internal enum Kind { Any, Addition, Deletion, Parameter }
+        internal enum Kind { Any, Addition, Deletion, Parameter, Geometry }
         internal readonly Kind kind;
         internal readonly int parameterId;
 

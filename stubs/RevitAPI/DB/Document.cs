@@ -124,6 +124,8 @@ namespace Autodesk.Revit.DB
         public void Regenerate() { }
 
         public Units GetUnits() { return units; }
+        public void SetUnits(Units units) { RequireTransaction(); this.units = units; }
+        public ProjectLocation ActiveProjectLocation { get { return new ProjectLocation(); } }
 
         // ---- shared definitions of the parameters that bindings give elements ----
 

@@ -161,6 +161,13 @@ namespace Autodesk.Revit.DB
             return entities.TryGetValue(schema.GUID, out e) ? e.Copy() : new Entity();
         }
 
+        public bool DeleteEntity(Schema schema)
+        {
+            if (!entities.ContainsKey(schema.GUID)) return false;
+            Touch();
+            return entities.Remove(schema.GUID);
+        }
+
         public void SetEntity(Entity entity)
         {
             if (!entity.IsValid()) throw new Autodesk.Revit.Exceptions.ArgumentException("The entity is not valid.");
@@ -173,6 +180,7 @@ namespace Autodesk.Revit.DB
 
         // ---- updater triggers ----
 
+        public static ChangeType GetChangeTypeGeometry() { return new ChangeType(ChangeType.Kind.Geometry); }
         public static ChangeType GetChangeTypeAny() { return new ChangeType(ChangeType.Kind.Any); }
         public static ChangeType GetChangeTypeElementAddition() { return new ChangeType(ChangeType.Kind.Addition); }
         public static ChangeType GetChangeTypeElementDeletion() { return new ChangeType(ChangeType.Kind.Deletion); }

@@ -9,5 +9,9 @@ namespace Autodesk.Revit.DB
         public abstract BoundingBoxUV GetBoundingBox();
         public abstract EdgeArrayArray EdgeLoops { get; }
         public abstract IntersectionResult Project(XYZ point);
+        public virtual bool IsInside(UV point) { return false; }
+        public SetComparisonResult Intersect(Curve curve) { IntersectionResultArray r; return Intersect(curve, out r); }
+        public virtual SetComparisonResult Intersect(Curve curve, out IntersectionResultArray results) { results = null; return SetComparisonResult.Disjoint; }
+        public ElementId MaterialElementId { get; internal set; } = ElementId.InvalidElementId;
     }
 }

@@ -1,7 +1,7 @@
 // Stand-in for Revit's InsulationLiningBase: insulation or lining of a host element (model attribute host), with its thickness as a parameter.
 namespace Autodesk.Revit.DB
 {
-    public class InsulationLiningBase : Element
+    public class InsulationLiningBase : MEPCurve
     {
         protected InsulationLiningBase() { }
         public ElementId HostElementId { get { return new ElementId(hostId); } }

@@ -62,6 +62,16 @@ namespace Autodesk.Revit.DB
             return null;
         }
 
+        /// <summary>Sets a number from its text in display units (here: the text read as a plain number).</summary>
+        public bool SetValueString(string valueString)
+        {
+            double d;
+            if (storage != StorageType.Double || !double.TryParse(valueString, NumberStyles.Float, CultureInfo.CurrentCulture, out d)) return false;
+            return Put(StorageType.Double, d);
+        }
+
+        public DisplayUnitType DisplayUnitType { get { return DisplayUnitType.DUT_DECIMAL_FEET; } }
+
         public bool Set(double v) { return Put(StorageType.Double, v); }
         public bool Set(int v) { return Put(StorageType.Integer, v); }
         public bool Set(string v) { return Put(StorageType.String, v); }

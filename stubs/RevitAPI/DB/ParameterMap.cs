@@ -11,5 +11,7 @@ namespace Autodesk.Revit.DB
         public bool Contains(string key) { return items.ContainsKey(key); }
         public void Insert(string key, Parameter item) { items[key] = item; }
         public Parameter get_Item(string key) { return items[key]; }
+        [System.Runtime.CompilerServices.IndexerName("ItemByName")]
+        public Parameter this[string key] { get { return items[key]; } }
     }
 }

@@ -53,6 +53,31 @@ namespace Autodesk.Revit.DB
         }
 
         /// <summary>Whether a point of the face's plane lies inside the polygon.</summary>
+        public XYZ Evaluate(UV params_) { return Origin + XVector * params_.U + YVector * params_.V; }
+        public override bool IsInside(UV point) { return Contains(Evaluate(point)); }
+        public IList<CurveLoop> GetEdgesAsCurveLoops()
+        {
+            var l = new CurveLoop();
+            foreach (Edge e in EdgeLoops[0]) l.Append(e.AsCurve());
+            return new List<CurveLoop> { l };
+        }
+
+        /// <summary>Where a line crosses the face (its bound part, or all of it when unbound).</summary>
+        public override SetComparisonResult Intersect(Curve curve, out IntersectionResultArray results)
+        {
+            results = null;
+            var line = curve as Line;
+            if (line == null) return SetComparisonResult.Disjoint;
+            double den = FaceNormal.DotProduct(line.Direction);
+            if (Math.Abs(den) < 1e-12) return SetComparisonResult.Disjoint;
+            double t = FaceNormal.DotProduct(Origin - line.Origin) / den;
+            XYZ p = line.Origin + line.Direction * t;
+            if ((line.IsBound && (t < -1e-9 || t > line.Length + 1e-9)) || !Contains(p)) return SetComparisonResult.Disjoint;
+            results = new IntersectionResultArray();
+            results.Add(new IntersectionResult { XYZPoint = p, Parameter = curve.Project(p).Parameter });
+            return SetComparisonResult.Overlap;
+        }
+
         internal bool Contains(XYZ q)
         {
             XYZ n = FaceNormal;
@@ -85,6 +110,7 @@ namespace Autodesk.Revit.DB
         internal Edge(Curve curve) { this.curve = curve; }
         public Curve AsCurve() { return curve; }
         public XYZ Evaluate(double param) { return curve.Evaluate(param, true); }
+        public IList<XYZ> Tessellate() { return curve.Tessellate(); }
         internal override GeometryObject Transformed(Transform t) { return new Edge(curve.CreateTransformed(t)); }
     }
 

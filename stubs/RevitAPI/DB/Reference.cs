@@ -16,6 +16,16 @@ namespace Autodesk.Revit.DB
         public ElementId LinkedElementId { get; private set; } = ElementId.InvalidElementId;
         public ElementReferenceType ElementReferenceType { get; internal set; } = ElementReferenceType.REFERENCE_TYPE_NONE;
 
+        /// <summary>"id" or "link id:RVTLINK:linked id" (the form Revit's stable representations take, without unique ids).</summary>
+        public string ConvertToStableRepresentation(Document document) { return LinkedElementId == ElementId.InvalidElementId ? ElementId.ToString() : ElementId + ":0:RVTLINK:" + LinkedElementId; }
+
+        public static Reference ParseFromStableRepresentation(Document document, string representation)
+        {
+            var parts = representation.Split(':');
+            var id = new ElementId(int.Parse(parts[0]));
+            return parts.Length >= 4 ? new Reference(id, new ElementId(int.Parse(parts[3])), null) : new Reference(id, null);
+        }
+
         public override string ToString() { return GlobalPoint == null ? ElementId.ToString() : ElementId + "@" + GlobalPoint; }
     }
 }

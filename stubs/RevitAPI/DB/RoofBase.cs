@@ -1,4 +1,6 @@
 // Stand-in for Revit's roofs, floors/ceilings, and openings: host elements with plain geometry.
+using System.Collections.Generic;
+
 namespace Autodesk.Revit.DB
 {
     public class RoofBase : HostObject { protected RoofBase() { } }
@@ -8,7 +10,14 @@ namespace Autodesk.Revit.DB
     public class Opening : Element
     {
         protected Opening() { }
-        internal Opening(Element host) { hostId = host == null ? -1 : host.id; }
+        internal Opening(Element host, List<XYZ> corners)
+        {
+            hostId = host == null ? -1 : host.id;
+            levelId = host == null ? -1 : host.levelId;
+            BoundaryRect = corners;
+            geometry.Add(PolyLine.Create(corners));
+        }
+        public IList<XYZ> BoundaryRect { get; private set; }
         public Element Host { get { return doc == null ? null : doc.Lookup(hostId); } }
     }
 }

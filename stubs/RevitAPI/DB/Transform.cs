@@ -40,6 +40,20 @@ namespace Autodesk.Revit.DB
         public XYZ OfVector(XYZ v) { return BasisX.Multiply(v.X).Add(BasisY.Multiply(v.Y)).Add(BasisZ.Multiply(v.Z)); }
         public XYZ OfPoint(XYZ p) { return Origin.Add(OfVector(p)); }
 
+        public double Determinant { get { return BasisX.DotProduct(BasisY.CrossProduct(BasisZ)); } }
+
+        public Transform Inverse
+        {
+            get
+            {
+                double d = Determinant;
+                XYZ r0 = BasisY.CrossProduct(BasisZ) / d, r1 = BasisZ.CrossProduct(BasisX) / d, r2 = BasisX.CrossProduct(BasisY) / d;
+                var t = new Transform { BasisX = new XYZ(r0.X, r1.X, r2.X), BasisY = new XYZ(r0.Y, r1.Y, r2.Y), BasisZ = new XYZ(r0.Z, r1.Z, r2.Z) };
+                t.Origin = t.OfVector(Origin).Negate();
+                return t;
+            }
+        }
+
         public Transform Multiply(Transform right)
         {
             return new Transform

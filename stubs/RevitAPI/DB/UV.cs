@@ -7,6 +7,10 @@ namespace Autodesk.Revit.DB
         public UV(double u, double v) { U = u; V = v; }
         public double U { get; private set; }
         public double V { get; private set; }
+        public static UV Zero { get { return new UV(0, 0); } }
+        public double GetLength() { return System.Math.Sqrt(U * U + V * V); }
+        public static UV operator -(UV a, UV b) { return new UV(a.U - b.U, a.V - b.V); }
+        public static UV operator +(UV a, UV b) { return new UV(a.U + b.U, a.V + b.V); }
     }
 
     // Stand-in for Revit's BoundingBoxUV.

@@ -24,6 +24,8 @@ namespace Autodesk.Revit.DB
 
         public DecimalSymbol DecimalSymbol { get; set; }
 
+        public void SetFormatOptions(UnitType unitType, FormatOptions options) { this.options[unitType] = options; }
+
         public FormatOptions GetFormatOptions(UnitType unitType)
         {
             FormatOptions f;

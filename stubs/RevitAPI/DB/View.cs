@@ -15,6 +15,7 @@ namespace Autodesk.Revit.DB
         /// <summary>The direction the view looks along (plans and the plain view: straight down).</summary>
         public virtual XYZ ViewDirection { get { return XYZ.BasisZ.Negate(); } }
         public Level GenLevel { get { return doc == null ? null : doc.Lookup(levelId) as Level; } }
+        public XYZ Origin { get { return XYZ.Zero; } }
         public virtual ViewType ViewType { get { return this is ViewPlan ? ViewType.FloorPlan : ViewType.Undefined; } }
 
         /// <summary>A plan view's horizontal sketch plane at its level's elevation (none for other views).</summary>

@@ -17,7 +17,7 @@ namespace Autodesk.Revit.DB
 
     public class ModelCurve : Element
     {
-        protected ModelCurve() { }
+        internal ModelCurve() { }
         public Curve GeometryCurve { get { return (location as LocationCurve)?.Curve; } }
         public SketchPlane SketchPlane { get; internal set; }
     }

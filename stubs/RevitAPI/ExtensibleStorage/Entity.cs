@@ -42,6 +42,9 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         }
 
         public FieldType Get<FieldType>(Field field) { return Get<FieldType>(field.FieldName); }
+        /// <summary>Values are kept in internal units (feet), which is what DUT_DECIMAL_FEET asks for.</summary>
+        public FieldType Get<FieldType>(string fieldName, DisplayUnitType unit) { object v = Get<FieldType>(fieldName); return v is double d ? (FieldType)(object)UnitUtils.ConvertFromInternalUnits(d, unit) : (FieldType)v; }
+        public void Set<FieldType>(string fieldName, FieldType value, DisplayUnitType unit) { object v = value; Set(fieldName, v is double d ? (FieldType)(object)UnitUtils.ConvertToInternalUnits(d, unit) : value); }
 
         internal Entity Copy()
         {

@@ -11,6 +11,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
 
         public Schema Schema { get; private set; }
         public string FieldName { get; private set; }
+        public bool IsValidObject { get { return Schema != null; } }
         public Type ValueType { get; private set; }
         public FieldKind ContainerType { get; private set; }
         public string Documentation { get; internal set; } = "";

@@ -23,6 +23,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public static Schema Lookup(Guid guid) { Schema s; lock (registry) return registry.TryGetValue(guid, out s) ? s : null; }
 
         public IList<Field> ListFields() { return fields.ToList(); }
+        public static IList<Schema> ListSchemas() { lock (registry) return registry.Values.ToList(); }
         public Field GetField(string name) { return fields.FirstOrDefault(f => f.FieldName == name); }
 
         internal static Schema Register(Schema s)

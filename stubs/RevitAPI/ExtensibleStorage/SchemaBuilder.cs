@@ -21,6 +21,8 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public SchemaBuilder SetVendorId(string vendorId) { schema.VendorId = vendorId; return this; }
 
         public FieldBuilder AddSimpleField(string fieldName, Type fieldType) { return Add(fieldName, fieldType, FieldKind.Simple); }
+        public FieldBuilder AddArrayField(string fieldName, Type fieldType) { return Add(fieldName, fieldType, FieldKind.Array); }
+        public SchemaBuilder SetDocumentation(string documentation) { return this; }
 
         private FieldBuilder Add(string name, Type type, FieldKind kind)
         {
@@ -51,5 +53,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         private readonly Field field;
         internal FieldBuilder(Field field) { this.field = field; }
         public FieldBuilder SetDocumentation(string documentation) { field.Documentation = documentation; return this; }
+        public FieldBuilder SetUnitType(UnitType unitType) { return this; }
     }
 }

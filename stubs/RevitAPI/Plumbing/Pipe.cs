@@ -4,6 +4,7 @@ namespace Autodesk.Revit.DB.Plumbing
     public class Pipe : MEPCurve
     {
         protected Pipe() { }
+        public bool IsPlaceholder { get { return false; } }
         internal override int DefaultCategory { get { return (int)BuiltInCategory.OST_PipeCurves; } }
     }
 }

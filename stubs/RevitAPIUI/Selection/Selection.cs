@@ -65,6 +65,20 @@ namespace Autodesk.Revit.UI.Selection
         /// <summary>The elements selected before the command: none here.</summary>
         public ICollection<ElementId> GetElementIds() { return new List<ElementId>(); }
 
+        /// <summary>A point: the next queued pick's point (a pick "@x,y,z"); none queued cancels.</summary>
+        public XYZ PickPoint() { return PickPoint(null); }
+        public XYZ PickPoint(string statusPrompt)
+        {
+            System.Console.WriteLine("[Pick] " + (statusPrompt ?? "point"));
+            while (Picks.Count > 0)
+            {
+                var r = Picks.Dequeue();
+                if (r.GlobalPoint != null) { System.Console.WriteLine("[Pick] -> " + r.GlobalPoint); return r.GlobalPoint; }
+            }
+            System.Console.WriteLine("[Pick] cancelled (no more picks)");
+            throw new Autodesk.Revit.Exceptions.OperationCanceledException();
+        }
+
         public Reference PickObject(ObjectType objectType) { return Next(objectType, null, null); }
         public Reference PickObject(ObjectType objectType, string statusPrompt) { return Next(objectType, null, statusPrompt); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) { return Next(objectType, selectionFilter, null); }
