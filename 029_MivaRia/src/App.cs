@@ -9,6 +9,7 @@ using System.Windows.Media.Animation;
 using System.Windows.Media;
 using System.Windows.Media.Imaging;
 
+using Autodesk.Revit.ApplicationServices;
 using Autodesk.Revit.Attributes;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Events;
@@ -32,6 +33,7 @@ using Point3D = MathNet.Spatial.Euclidean.Point3D;
 using Transform = Autodesk.Revit.DB.Transform;
 using Vector3D = MathNet.Spatial.Euclidean.Vector3D;
 using ViewDetailLevel = Autodesk.Revit.DB.ViewDetailLevel;
+using SOLNENIA;
 
 namespace MivaRia {
   /// <summary>
@@ -182,9 +184,9 @@ namespace MivaRia {
           if (regKey.GetValue("openingSelectionType") != null) {
             Int32.TryParse(regKey.GetValue("openingSelectionType").ToString(), out tryParseResult);
           }
-          // Registry value 0 selects WallDilatation; any other value selects CommonOpening. The
+          // Registry value 0 selects RevitOpening; any other value selects HlsOpening. The
           // default written above is 1.
-          Data.OpeningSelectionType = tryParseResult == 0 ? Data.OpeningType.WallDilatation : Data.OpeningType.CommonOpening;
+          Data.OpeningSelectionType = tryParseResult == 0 ? Data.OpeningType.RevitOpening : Data.OpeningType.HlsOpening;
 
           tryParseResult = 0;
           if (regKey.GetValue("autoupdate") != null) {
@@ -346,7 +348,7 @@ namespace MivaRia {
                 regKey.SetValue("decimalSymbolType", Data.Doc.GetUnits().DecimalSymbol.ToString());
               }
 
-              regKey.SetValue("openingSelectionType", Data.OpeningSelectionType == Data.OpeningType.WallDilatation ? 0 : 1, RegistryValueKind.DWord);
+              regKey.SetValue("openingSelectionType", Data.OpeningSelectionType == Data.OpeningType.RevitOpening ? 0 : 1, RegistryValueKind.DWord);
               regKey.SetValue("openingCommonType", Data.OpeningCommonType, RegistryValueKind.DWord);
 
               regKey.SetValue("autoupdate", Data.Autoupdate ? 1 : 0, RegistryValueKind.DWord);

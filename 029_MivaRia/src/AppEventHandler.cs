@@ -349,7 +349,7 @@ namespace MivaRia
                                 }
 
                                 // Straight is stored as 0 and every other opening type as 1.
-                                subkey.SetValue("openingSelectionType", Data.OpeningSelectionType.Equals(Data.OpeningType.Straight) ? 0 : 1, RegistryValueKind.DWord);
+                                subkey.SetValue("openingSelectionType", Data.OpeningSelectionType.Equals(Data.OpeningType.RevitOpening) ? 0 : 1, RegistryValueKind.DWord);
                                 subkey.SetValue("openingCommonType", Data.OpeningCommonType, RegistryValueKind.DWord);
                                 // Booleans are stored as DWord 1 or 0. Offsets, heights and level
                                 // names are stored as strings.

@@ -76,7 +76,7 @@ namespace MivaRia
                             rkApp.SetValue("decimalSymbolType", Data.Doc.GetUnits().DecimalSymbol.ToString());
                         }
                         // Individual is stored as 0 and any other selection type as 1.
-                        rkApp.SetValue("openingSelectionType", Data.OpeningSelectionType == OpeningSelectionType.Individual ? 0 : 1, RegistryValueKind.DWord);
+                        rkApp.SetValue("openingSelectionType", Data.OpeningSelectionType == Data.OpeningType.RevitOpening ? 0 : 1, RegistryValueKind.DWord);
                         rkApp.SetValue("openingCommonType", Data.OpeningCommonType, RegistryValueKind.DWord);
                         //wall door
                         rkApp.SetValue("autoupdate", Data.Autoupdate ? 1 : 0, RegistryValueKind.DWord);

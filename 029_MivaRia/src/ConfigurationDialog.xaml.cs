@@ -529,7 +529,7 @@ namespace MivaRia
                 #region for database
                 // The registry path is used below only when this key already exists under
                 // HKEY_CURRENT_USER.
-                String PARAM_REGISTRY_PATH = "SOFTWARE\\RALDERIO\\REVIT\\2019\\MagicOpening\\Parameter";
+                String PARAM_REGISTRY_PATH = "SOFTWARE\\RALDERIO\\REVIT\\2019\\Openings\\Parameter";
                 string GuidParameter = "GUID_project_identifier";
                 Guid projectGuid = Guid.Empty;
                 // The project GUID is the row key in the database. It comes from storage in the

@@ -9,6 +9,7 @@ using VelvaTro_Utils;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using SOLNENIA;
 
 
 namespace MivaRia

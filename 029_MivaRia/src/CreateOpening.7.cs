@@ -17,6 +17,7 @@ using System.Windows.Forms;
 using EvroTix;
 using static MivaRia.Data;
 using Path = System.IO.Path;
+using SOLNENIA;
 
 
 namespace MivaRia

@@ -19,6 +19,7 @@ using Face = Autodesk.Revit.DB.Face;
 using Line = Autodesk.Revit.DB.Line;
 using Plane = Autodesk.Revit.DB.Plane;
 using Util = VelvaTro_Utils.Util;
+using SOLNENIA;
 
 namespace MivaRia
 {
@@ -40,7 +41,7 @@ namespace MivaRia
                 Plane plane = Plane.CreateByOriginAndBasis(new XYZ(0, 0, startLevel.Elevation), XYZ.BasisX, XYZ.BasisY);
 
                 ISelectionFilter selFilter = new ChannelSelectionFilter(doc);
-                var refList = sel.PickObjects(ObjectType.Element, selFilter, VelvaTro.SelectChannels);
+                var refList = sel.PickObjects(ObjectType.Element, selFilter, Resources.VelvaTro.SelectChannels);
 
                 // Bounding box in the rotated plane frame. With type 1 it grows over all channels;
                 // with type 0 it is reset after each one.

@@ -295,7 +295,7 @@ namespace MivaRia
 			try
 			{
 				// PickObject throws when the user presses Escape; that case returns null.
-				pickedRef = sel.PickObject(ObjectType.PointOnElement, VelvaTro.SelectWallCeilingAndFloorFace);
+				pickedRef = sel.PickObject(ObjectType.PointOnElement, Resources.VelvaTro.SelectWallCeilingAndFloorFace);
 			}
 			catch (System.Exception)
 			{

@@ -22,6 +22,7 @@ using MivaRia;
 using Autodesk.Revit.UI;
 using System.Runtime.InteropServices;
 using MathNet.Spatial.Euclidean;
+using SOLNENIA;
 
 namespace MivaRia
 {

@@ -17,6 +17,7 @@ namespace MivaRia
     using System.Configuration;
     using System.Diagnostics;
     using log4net;
+    using SOLNENIA;
 
     /// <summary>
     /// Static helpers for openings. App.IdReference maps a project Guid to a dictionary keyed by
@@ -937,7 +938,7 @@ namespace MivaRia
                             {
                                 var interSects = iResult.Cast<IntersectionResult>().Select(p => p).ToList();
                                 PlanarFace pf = face as PlanarFace;
-                                result = new UnitVector3D(pf.FaceNormal.X, pf.FaceNormal.Y, pf.FaceNormal.Z);
+                                result = UnitVector3D.Create(pf.FaceNormal.X, pf.FaceNormal.Y, pf.FaceNormal.Z);
                             }
                         }
                     }
