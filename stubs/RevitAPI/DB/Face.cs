@@ -10,6 +10,7 @@ namespace Autodesk.Revit.DB
         public abstract EdgeArrayArray EdgeLoops { get; }
         public abstract IntersectionResult Project(XYZ point);
         public virtual bool IsInside(UV point) { return false; }
+        public bool IsInside(UV point, out IntersectionResult result) { result = IsInside(point) ? new IntersectionResult { UVPoint = point } : null; return result != null; }
         public SetComparisonResult Intersect(Curve curve) { IntersectionResultArray r; return Intersect(curve, out r); }
         public virtual SetComparisonResult Intersect(Curve curve, out IntersectionResultArray results) { results = null; return SetComparisonResult.Disjoint; }
         public ElementId MaterialElementId { get; internal set; } = ElementId.InvalidElementId;

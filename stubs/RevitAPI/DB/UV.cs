@@ -11,6 +11,7 @@ namespace Autodesk.Revit.DB
         public double GetLength() { return System.Math.Sqrt(U * U + V * V); }
         public static UV operator -(UV a, UV b) { return new UV(a.U - b.U, a.V - b.V); }
         public static UV operator +(UV a, UV b) { return new UV(a.U + b.U, a.V + b.V); }
+        public static UV operator *(double f, UV a) { return new UV(f * a.U, f * a.V); }
     }
 
     // Stand-in for Revit's BoundingBoxUV.
