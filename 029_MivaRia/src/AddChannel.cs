@@ -29,6 +29,17 @@ namespace MivaRia
         public static UIApplication Uiapp { get; private set; }
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
+            // Without a valid license the command stops before any selection or change is made.
+            if (false == DalroMex.Manager.Instance.IsValidLicense(false))
+                return Result.Cancelled;
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             UIApplication uiApp = commandData.Application;
             Uiapp = uiApp;
             UIDocument uidoc = uiApp.ActiveUIDocument;
@@ -41,9 +52,6 @@ namespace MivaRia
             DalroMex.NamedGuidStorage.Get(doc, prnamespace, out projectIdentifier_Guid, true);
 
             log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(App.LogConfigFilePath));
-            // Without a valid license the command stops before any selection or change is made.
-            if (false == DalroMex.Manager.Instance.IsValidLicense(false))
-                return Result.Cancelled;
 
             try
             {

@@ -940,10 +940,9 @@ namespace MivaRia {
                         continue;
                       }
                       List<Solid> solids = BrarinixSolidUtils.GetSolidIntersections(doc.Application, elem, openingSolid);
-                      // If any channel does not meet the probe, the whole method returns and the
-                      // remaining openings in the list are not recalculated.
+                      // A channel that does not meet the probe is skipped.
                       if (!solids.Any()) {
-                        return;
+                        continue;
                       }
 
                       PlanarFace removalFace = null;
@@ -1209,12 +1208,10 @@ namespace MivaRia {
                       openingFamInst.LookupParameter("OKB_zu_Achse").Set(zLocTrans.Z);
                     }
 
-                    // The presence check and the Set use opposite parameter names; a family with
-                    // only one of "Tiefe_Obj" or "Breite_Obj" throws here.
-                    if (openingFamInst.LookupParameter("Tiefe_Obj") != null) {
+                    if (openingFamInst.LookupParameter("Breite_Obj") != null) {
                       openingFamInst.LookupParameter("Breite_Obj").Set(origV);
                     }
-                    if (openingFamInst.LookupParameter("Breite_Obj") != null) {
+                    if (openingFamInst.LookupParameter("Tiefe_Obj") != null) {
                       openingFamInst.LookupParameter("Tiefe_Obj").Set(did2);
                     }
 

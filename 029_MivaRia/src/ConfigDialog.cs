@@ -21,6 +21,19 @@ namespace MivaRia
 
         public Autodesk.Revit.UI.Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
+            // An invalid licence cancels the command before the model is read or any setting is
+            // saved.
+            var valid = Manager.Instance.IsValidLicense(false);
+            if (!valid)
+                return Result.Cancelled;
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             // Configured on every run, before the first log call, so this command's messages
             // follow the settings in App.LogConfigFilePath.
             log4net.Config.XmlConfigurator.Configure(new FileInfo(App.LogConfigFilePath));
@@ -28,12 +41,6 @@ namespace MivaRia
 
             var uiDoc = commandData.Application.ActiveUIDocument;
             var doc = uiDoc.Document;
-
-            // An invalid licence cancels the command before the model is read or any setting is
-            // saved.
-            var valid = Manager.Instance.IsValidLicense(false);
-            if (!valid)
-                return Result.Cancelled;
 
             string RegistrypathCfgApp = @"SOFTWARE\RALDERIO\REVIT\2019\Openings\Parameter";
 

@@ -327,9 +327,9 @@ namespace MivaRia
                 // parameter set.
                 if (CAx_Util.ContainedInCollection(p, parameters))
                     p.Set(openingOffset);
-                if (opening.LookupParameter("Tiefe_Obj") != null)
-                    opening.LookupParameter("Breite_Obj").Set(wStepOperator);
                 if (opening.LookupParameter("Breite_Obj") != null)
+                    opening.LookupParameter("Breite_Obj").Set(wStepOperator);
+                if (opening.LookupParameter("Tiefe_Obj") != null)
                     opening.LookupParameter("Tiefe_Obj").Set(hStepOperator);
                 if (opening.LookupParameter("X_Überstand") != null)
                     opening.LookupParameter("X_Überstand").Set(0);
@@ -493,6 +493,12 @@ namespace MivaRia
             {
                 Element wall;
                 CAx_Util.GetWallOrCeilingElement(uidoc, wallFloorRefList.Item2.First(), out t, out wall);
+                // The opening's rectangle around the insert point, corners 0 and 2 opposite: in a
+                // wall vertical along the wall, in a floor or roof horizontal.
+                XYZ u = wall is Wall ? ((wall.Location as LocationCurve).Curve as Line).Direction : XYZ.BasisX;
+                XYZ v = wall is Wall ? XYZ.BasisZ : XYZ.BasisY;
+                foreach (int[] c in new[] { new[] { -1, -1 }, new[] { 1, -1 }, new[] { 1, 1 }, new[] { -1, 1 } })
+                    points.Add(insertPoint + u * (c[0] * wStep / 2) + v * (c[1] * hStep / 2));
                 opening = CreateRevitOpening(uidoc, wall, elIdlist, points);
             }
             else if (Data.OpeningSelectionType == Data.OpeningType.HlsOpening || Data.LinkedWalls)

@@ -210,7 +210,10 @@ namespace MivaRia
 					UV pointLoc = new UV(minX, minY) + 0.5 * (new UV(maxX, maxY) - new UV(minX, minY));
 					XYZ extendedPointLoc = wallPlane.Evaluate(pointLoc) + param * 0.5 * xyFace.FaceNormal;
 
+					// The opening's rectangle in the wall's front plane, corners 0 and 2 opposite.
 					List<XYZ> segmentPoints = new List<XYZ>();
+					foreach (UV corner in new[] { new UV(-1, -1), new UV(1, -1), new UV(1, 1), new UV(-1, 1) })
+						segmentPoints.Add(wallPlane.Evaluate(pointLoc + new UV(corner.U * openingWidth / 2, corner.V * openingHeight / 2)));
 
 					// A native Revit opening is only made when the wall is in this document and
 					// not in a link.

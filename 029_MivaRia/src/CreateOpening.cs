@@ -59,6 +59,20 @@ namespace MivaRia
         public static Guid projectIdentifier_Guid;
         public static Result ExecuteCmd(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
+            // The licence check runs before any data is loaded. A failed check returns Cancelled,
+            // not Failed.
+            if (!Manager.Instance.IsValidLicense(false))
+            {
+                return Result.Cancelled;
+            }
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check (normal or aligned, as App.CreateAlignedOpenings says).
+        /// </summary>
+        internal static Result Run(ExternalCommandData commandData)
+        {
             var uiApp = commandData.Application;
             CreateOpening.Uiapp = uiApp;
 
@@ -69,13 +83,6 @@ namespace MivaRia
             NamedGuidStorage.Get(doc, PROJECT_IDENTIFIER_NAME, out projectIdentifier_Guid, true);
 
             XmlConfigurator.Configure(new FileInfo(App.LogConfigFilePath));
-
-            // The licence check runs before any data is loaded. A failed check returns Cancelled,
-            // not Failed.
-            if (!Manager.Instance.IsValidLicense(false))
-            {
-                return Result.Cancelled;
-            }
 
             if (!Data.ObtainData(commandData))
             {

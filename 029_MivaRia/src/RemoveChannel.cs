@@ -28,6 +28,16 @@ namespace MivaRia
         public static UIApplication Uiapp { get; private set; }
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
+            if (false == DalroMex.Manager.Instance.IsValidLicense(false))
+                return Result.Cancelled;
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             UIApplication uiApp = commandData.Application;
             Uiapp = uiApp;
             UIDocument uidoc = uiApp.ActiveUIDocument;
@@ -37,8 +47,6 @@ namespace MivaRia
             DalroMex.NamedGuidStorage.Get(doc, prnamespace, out projectIdentifier_Guid, true);
 
             log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(App.LogConfigFilePath));
-            if (false == DalroMex.Manager.Instance.IsValidLicense(false))
-                return Result.Cancelled;
 
             try
             {
