@@ -22,8 +22,9 @@ namespace Autodesk.Revit.UI
             if (items.Any(i => i.Name == itemData.Name)) throw new Autodesk.Revit.Exceptions.ArgumentException("The panel already has an item named \"" + itemData.Name + "\".", "itemData");
             var item = itemData.Make();
             items.Add(item);
-            source.Items.Add(item.Mirror());
-            if (item is SplitButton sb) sb.source = source;
+            var mirror = item.Mirror();
+            source.Items.Add(mirror);
+            if (item is SplitButton sb) { sb.source = source; sb.mirror = mirror; }
             return item;
         }
 

@@ -20,6 +20,7 @@ namespace Autodesk.Revit.UI
     public class SplitButton : RibbonButton
     {
         internal RibbonPanelSource source;
+        internal Autodesk.Windows.RibbonItem mirror;
         private readonly List<PushButton> buttons = new List<PushButton>();
 
         internal SplitButton() { }
@@ -31,7 +32,7 @@ namespace Autodesk.Revit.UI
         {
             var b = (PushButton)buttonData.Make();
             buttons.Add(b);
-            if (source != null) source.Items.Add(b.Mirror());
+            if (source != null) source.Items.Insert(source.Items.IndexOf(mirror) + buttons.Count, b.Mirror());
             return b;
         }
     }
