@@ -456,21 +456,18 @@ namespace MivaRia {
         SplitButton splitButtonSelectOpeningFam_WD = splitButtonList[0] as SplitButton;
 
         PushButton pushButtonOpening1_WD = splitButtonSelectOpeningFam_WD.AddPushButton(buttonDataCreateOpening);
-        pushButtonOpening1_WD.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening_17.png")));
-        pushButtonOpening1_WD.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening32.png")));
+        SetIcons(pushButtonOpening1_WD, "images\\CreateOpening_17.png", "images\\CreateOpening32.png");
         pushButtonOpening1_WD.ToolTip = Resources.VelvaTro.TooltipProjectAlignedOpenings;
 
         PushButton pushButtonOpeningAligned_WD = splitButtonSelectOpeningFam_WD.AddPushButton(buttonDataCreateOpeningAligned);
-        pushButtonOpeningAligned_WD.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening_17.png")));
-        pushButtonOpeningAligned_WD.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening32.png")));
+        SetIcons(pushButtonOpeningAligned_WD, "images\\CreateOpening_17.png", "images\\CreateOpening32.png");
         pushButtonOpeningAligned_WD.ToolTip = Resources.VelvaTro.TooltipChannelAlignedOpenings;
 
         // The plain opening command is the default face of the split button.
         splitButtonSelectOpeningFam_WD.CurrentButton = pushButtonOpening1_WD;
 
         PushButton pushButtonChannel = splitButtonList[1] as PushButton;
-        pushButtonChannel.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\AddChannel_17.png"), UriKind.Absolute));
-        pushButtonChannel.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\settings32.png")));
+        SetIcons(pushButtonChannel, "images\\AddChannel_17.png", "images\\settings32.png");
         pushButtonChannel.ToolTip = Resources.VelvaTro.TooltipAddChannel;
 
         PushButtonData pushButtonDataRemoveChannel = new PushButtonData("RemoveChannel", Resources.VelvaTro.RemoveChannel, m_addInPath, typeof(RemoveChannel).FullName);
@@ -479,13 +476,11 @@ namespace MivaRia {
         IList<RibbonItem> stackedButtonItemList = tooblixPanel.AddStackedItems(pushButtonDataRemoveChannel, pushButtonDataConfig);
 
         PushButton pushButtonRemoveChannel = stackedButtonItemList[0] as PushButton;
-        pushButtonRemoveChannel.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\RemoveChannel_17.png"), UriKind.Absolute));
-        pushButtonRemoveChannel.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\RemoveChannel32.png")));
+        SetIcons(pushButtonRemoveChannel, "images\\RemoveChannel_17.png", "images\\RemoveChannel32.png");
         pushButtonRemoveChannel.ToolTip = Resources.VelvaTro.TooltipRemoveChannel;
 
         PushButton pushButtonConfig = stackedButtonItemList[1] as PushButton;
-        pushButtonConfig.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\settings32.png")));
-        pushButtonConfig.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\config-S.png"), UriKind.Absolute));
+        SetIcons(pushButtonConfig, "images\\config-S.png", "images\\settings32.png");
         pushButtonConfig.ToolTip = Resources.VelvaTro.TooltipConfigureOpenings;
 
         EvroTix.App.registerPanel();
@@ -542,6 +537,24 @@ namespace MivaRia {
     public static void UnregisterUpdater() {
       UpdaterRegistry.UnregisterUpdater(m_mepCurveUpdater.GetUpdaterId());
       UpdaterRegistry.UnregisterUpdater(FamilyInstUpdater.GetUpdaterId());
+    }
+
+    /// <summary>
+    /// Sets a button's small and large icon from the images folder; where WPF is missing the
+    /// button stays without icons.
+    /// </summary>
+    private static void SetIcons(PushButton button, string image, string largeImage) {
+      try {
+        SetIconImages(button, image, largeImage);
+      }
+      catch (Exception ex) {
+        System.Diagnostics.Trace.WriteLine(button.Name + ": " + ex.Message);
+      }
+    }
+
+    private static void SetIconImages(PushButton button, string image, string largeImage) {
+      button.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, image), UriKind.Absolute));
+      button.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, largeImage)));
     }
 
     private static string GetFamilyFileName(FamilyLoadingIntoDocumentEventArgs e) {
