@@ -16,17 +16,33 @@ namespace Autodesk.Revit.DB
     public enum BooleanOperationsType { Union, Difference, Intersect }
 
     // Stand-in for Revit's BooleanOperationsUtils: boolean operations of solids are a modelling kernel's work, not rebuilt here.
+    /// <summary>
+    /// Boolean operations on the stand-in's solids, computed for real for convex solids (boxes and prisms):
+    /// an intersection clips the first solid by every face plane of the second, a union keeps the faces of both.
+    /// </summary>
     public static class BooleanOperationsUtils
     {
         public static Solid ExecuteBooleanOperation(Solid solid0, Solid solid1, BooleanOperationsType booleanType)
         {
-            throw new Autodesk.Revit.Exceptions.InvalidOperationException("Boolean operations of solids are not available in the stand-in.");
+            if (solid0 == null || solid1 == null) throw new Autodesk.Revit.Exceptions.ArgumentNullException(solid0 == null ? "solid0" : "solid1");
+            switch (booleanType)
+            {
+                case BooleanOperationsType.Intersect:
+                    Solid s = solid0;
+                    foreach (var f in solid1.faces) s = CutWithHalfSpace(s, Plane.CreateByNormalAndOrigin(f.FaceNormal.Negate(), f.Origin));
+                    return s;
+                case BooleanOperationsType.Union:
+                    return new Solid(solid0.faces.Concat(solid1.faces));
+                default:
+                    throw new Autodesk.Revit.Exceptions.InvalidOperationException("Differences of solids are not available in the stand-in.");
+            }
         }
 
-        /// <summary>The part of the solid on the side of the plane its normal points to: every face clipped against the plane, computed for real.</summary>
+        /// <summary>The part of the solid on the side of the plane its normal points to: every face clipped against the plane and the cut closed by a cap face.</summary>
         public static Solid CutWithHalfSpace(Solid solid, Plane plane)
         {
             var kept = new List<PlanarFace>();
+            var onPlane = new List<XYZ>();
             foreach (var f in solid.faces)
             {
                 var pts = new List<XYZ>();
@@ -34,16 +50,24 @@ namespace Autodesk.Revit.DB
                 {
                     XYZ a = f.loop[i], b = f.loop[(i + 1) % f.loop.Count];
                     double da = plane.Normal.DotProduct(a - plane.Origin), db = plane.Normal.DotProduct(b - plane.Origin);
-                    if (da >= 0) pts.Add(a);
-                    if ((da >= 0) != (db >= 0)) pts.Add(a + (b - a) * (da / (da - db)));
+                    if (da >= -1e-9) pts.Add(a);
+                    if (System.Math.Abs(da) <= 1e-9) onPlane.Add(a);
+                    if ((da > 1e-9 && db < -1e-9) || (da < -1e-9 && db > 1e-9)) { XYZ c = a + (b - a) * (da / (da - db)); pts.Add(c); onPlane.Add(c); }
                 }
-                if (pts.Count >= 3) kept.Add(new PlanarFace(pts));
+                if (pts.Count >= 3 && pts.Any(p => plane.Normal.DotProduct(p - plane.Origin) > 1e-9)) kept.Add(new PlanarFace(pts));
+            }
+            var cap = new List<XYZ>();
+            foreach (var p in onPlane) if (!cap.Any(q => q.IsAlmostEqualTo(p))) cap.Add(p);
+            if (cap.Count >= 3 && kept.Count > 0)
+            {
+                XYZ centre = cap.Aggregate(XYZ.Zero, (a, b) => a + b) / cap.Count;
+                XYZ u = (cap[0] - centre).Normalize(), v = plane.Normal.Negate().CrossProduct(u);
+                kept.Add(new PlanarFace(cap.OrderBy(p => System.Math.Atan2((p - centre).DotProduct(v), (p - centre).DotProduct(u))).ToList()));
             }
             return new Solid(kept);
         }
     }
 
-    // Stand-in for Revit's SolidSolidCutUtils: cuts between elements' solids are a modelling kernel's work, not rebuilt here.
     /// <summary>Stand-in for Revit's SolidUtils.</summary>
     public static class SolidUtils
     {

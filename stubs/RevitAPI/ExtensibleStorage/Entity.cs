@@ -37,7 +37,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             if (typeof(FieldType) == typeof(string)) return (FieldType)(object)"";
             if (typeof(FieldType) == typeof(ElementId)) return (FieldType)(object)ElementId.InvalidElementId;
             if (typeof(FieldType) == typeof(XYZ)) return (FieldType)(object)XYZ.Zero;
-            if (f.ContainerType == FieldKind.Array) return (FieldType)Activator.CreateInstance(typeof(FieldType));
+            if (f.ContainerType == FieldKind.Array) return (FieldType)Activator.CreateInstance(typeof(FieldType).IsInterface ? typeof(List<>).MakeGenericType(typeof(FieldType).GetGenericArguments()) : typeof(FieldType));
             return default(FieldType);
         }
 
@@ -55,7 +55,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
 
         public void Dispose() { }
 
-        // ---- the model file: <Entity schema="guid" name="SchemaName"><Field name=".." type="System.Guid" value=".."/></Entity> ----
+        // ---- the model file: <Entity schema="guid" name="SchemaName"><Field name=".." type="System.Guid" value=".."/></Entity>; an array field has kind="Array" and its values separated by ';' ----
 
         internal XElement Save()
         {
@@ -65,6 +65,11 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
                 var fx = new XElement("Field", new XAttribute("name", f.FieldName), new XAttribute("type", f.ValueType.FullName));
                 object v;
                 if (values.TryGetValue(f.FieldName, out v) && f.ContainerType == FieldKind.Simple) fx.SetAttributeValue("value", Format(v));
+                if (f.ContainerType == FieldKind.Array)
+                {
+                    fx.SetAttributeValue("kind", "Array");
+                    if (v != null) fx.SetAttributeValue("value", string.Join(";", ((System.Collections.IEnumerable)v).Cast<object>().Select(Format)));
+                }
                 x.Add(fx);
             }
             return x;
@@ -78,14 +83,21 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             {
                 schema = new Schema(guid, (string)x.Attribute("name") ?? "");
                 foreach (var fx in x.Elements("Field"))
-                    schema.fields.Add(new Field(schema, (string)fx.Attribute("name"), TypeOf((string)fx.Attribute("type")), FieldKind.Simple));
+                    schema.fields.Add(new Field(schema, (string)fx.Attribute("name"), TypeOf((string)fx.Attribute("type")), (string)fx.Attribute("kind") == "Array" ? FieldKind.Array : FieldKind.Simple));
                 schema = Schema.Register(schema);
             }
             var e = new Entity(schema);
             foreach (var fx in x.Elements("Field"))
             {
                 var f = schema.GetField((string)fx.Attribute("name"));
-                if (f != null && fx.Attribute("value") != null) e.values[f.FieldName] = Parse(f.ValueType, (string)fx.Attribute("value"));
+                if (f == null || fx.Attribute("value") == null) continue;
+                if (f.ContainerType == FieldKind.Array)
+                {
+                    var list = (System.Collections.IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(f.ValueType));
+                    foreach (var item in ((string)fx.Attribute("value")).Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)) list.Add(Parse(f.ValueType, item));
+                    e.values[f.FieldName] = list;
+                }
+                else e.values[f.FieldName] = Parse(f.ValueType, (string)fx.Attribute("value"));
             }
             return e;
         }
