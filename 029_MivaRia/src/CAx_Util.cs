@@ -55,9 +55,12 @@ namespace MivaRia
             return null;
         }
 
+        /// <summary>
+        /// Whether the parameter, if there is one, belongs to the set (027's test, by id).
+        /// </summary>
         public static bool ContainedInCollection(Parameter p, ParameterSet set)
         {
-            return SOLNENIA.CAx_Util.ContainedInCollection(p, set);
+            return p != null && SOLNENIA.CAx_Util.ContainedInCollection(p, set);
         }
     }
 }
