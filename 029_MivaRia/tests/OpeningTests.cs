@@ -6,6 +6,7 @@ using Autodesk.Revit.ApplicationServices;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.ExtensibleStorage;
 using Autodesk.Revit.UI;
+using Microsoft.Win32;
 using Xunit;
 
 // App, Data and the updater registry are static: the tests run one after the other.
@@ -13,13 +14,12 @@ using Xunit;
 
 namespace MivaRia.Tests
 {
-    public class OpeningTests
+    public class OpeningTests : IDisposable
     {
         static readonly string Source = Path.Combine(Path.GetDirectoryName(typeof(OpeningTests).Assembly.Location), "..", "..", "..");
+        const string Settings = @"SOFTWARE\RALDERIO\REVIT\2019\Openings";
 
-        Document doc;
-
-        /// <summary>The messages of the WinForms message boxes the commands showed; each is answered with its default button.</summary>
+        /// <summary>The titles of the WinForms message boxes the commands showed; each is answered with its default button.</summary>
         static readonly List<string> Boxes = new List<string>();
 
         static OpeningTests()
@@ -34,18 +34,43 @@ namespace MivaRia.Tests
             };
         }
 
-        /// <summary>Starts the add-in on the test model with the given picks (null: finish a multiple pick).</summary>
-        ExternalCommandData Open(params int?[] picks)
+        Document doc;
+        ExternalCommandData data;
+        UIControlledApplication uic;
+        readonly App app = new App();
+        /// <summary>003's add-in, started once as Revit does: it sets where the licence check looks.</summary>
+        static readonly DalroMex.App licensing = new DalroMex.App();
+
+        /// <summary>
+        /// Starts the add-in with its default settings on the test model and queues the picks
+        /// (element ids; null finishes a multiple pick).
+        /// </summary>
+        void Open(string model = "openings.xml")
         {
-            Application app = new Application();
-            doc = Document.FromXml(File.ReadAllText(Path.Combine(Source, "openings.xml")), app);
-            UIApplication uiapp = new UIApplication(app) { ActiveUIDocument = new UIDocument(doc) };
-            foreach (int? id in picks)
-                uiapp.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(new ElementId(id ?? -1), null));
-            Assert.Equal(Result.Succeeded, new App().OnStartup(new UIControlledApplication(uiapp)));
+            Registry.CurrentUser.DeleteSubKeyTree(Settings, false);
+            Application session = new Application();
+            doc = Document.FromXml(File.ReadAllText(Path.Combine(Source, model)), session);
+            UIApplication uiapp = new UIApplication(session) { ActiveUIDocument = new UIDocument(doc) };
+            data = new ExternalCommandData(uiapp);
+            uic = new UIControlledApplication(uiapp);
+            if (DalroMex.App.RaldeRioPath == null)
+                Assert.Equal(Result.Succeeded, licensing.OnStartup(uic));
+            Assert.Equal(Result.Succeeded, app.OnStartup(uic));
+            App.CreateAlignedOpenings = false;
             TaskDialog.Shown.Clear();
             Boxes.Clear();
-            return new ExternalCommandData(uiapp);
+        }
+
+        public void Dispose()
+        {
+            app.OnShutdown(uic);
+            Registry.CurrentUser.DeleteSubKeyTree(Settings, false);
+        }
+
+        void Picks(params int?[] ids)
+        {
+            foreach (int? id in ids)
+                data.Application.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(new ElementId(id ?? -1), null));
         }
 
         List<FamilyInstance> Openings()
@@ -53,16 +78,46 @@ namespace MivaRia.Tests
             return new FilteredElementCollector(doc).OfClass(typeof(FamilyInstance)).Cast<FamilyInstance>().ToList();
         }
 
-        [Fact]
-        public void Create_opening_in_a_wall_around_the_picked_duct()
+        static IList<ElementId> Channels(Element opening)
         {
-            ExternalCommandData data = Open(31, null, 40, null);
+            return opening.GetEntity(ElementSchemaHelper.GetElementSchema()).Get<IList<ElementId>>("ElementIdList");
+        }
+
+        static double Mm(Element e, string parameter) { return Math.Round(e.LookupParameter(parameter).AsDouble() * 304.8); }
+
+        static XYZ Point(Element e) { return (e.Location as LocationPoint).Point; }
+
+        [Fact]
+        public void Startup_builds_the_ribbon_and_registers_the_updaters_and_the_commands_stop_at_the_licence_check()
+        {
+            Open();
+            RibbonPanel panel = uic.GetRibbonPanels("RALDERIO").Single(p => p.Name == "MagicOpening");
+            Assert.Equal(new[] { "SplitGroup1", "AddChannel", "RemoveChannel", "ConfigOpenings" }, panel.GetItems().Select(i => i.Name));
+            Assert.Equal(new[] { "CreateOpeningNormal", "CreateOpeningAligned" }, ((SplitButton)panel.GetItems()[0]).GetItems().Select(i => i.Name));
+            Assert.True(UpdaterRegistry.IsUpdaterRegistered(App.FamilyInstUpdater.GetUpdaterId()));
+
+            string message = "";
+            Picks(31, null, 40, null);
+            Assert.Equal(Result.Cancelled, new CreateOpening().Execute(data, ref message, new ElementSet()));
+            Assert.Equal(Result.Cancelled, new AddChannel().Execute(data, ref message, new ElementSet()));
+            Assert.Empty(Openings());
+        }
+
+        [Fact]
+        public void Create_opening_in_a_wall_around_the_picked_duct_in_stepped_sizes()
+        {
+            Open();
+            Picks(31, null, 40, null);
             Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
             FamilyInstance opening = Openings().Single();
             Assert.Equal("_HLSE_CAx WD_Bezug_UKD_OKB", opening.Symbol.Family.Name);
-            foreach (Parameter p in opening.Parameters) Console.WriteLine(p.Definition.Name + " = " + p.AsValueString());
-            Console.WriteLine((opening.Location as LocationPoint).Point + " rot " + (opening.Location as LocationPoint).Rotation);
-            Console.WriteLine(string.Join(",", opening.GetEntity(ElementSchemaHelper.GetElementSchema()).Get<IList<ElementId>>("ElementIdList")));
+            Assert.True(Point(opening).IsAlmostEqualTo(new XYZ(10, 0, 0), 1e-6));
+            // 1 ft wide = 304.8 mm, next step 400 mm; 0.5 ft high = 152.4 mm, within 0.01 ft of 150 mm.
+            Assert.Equal(400, Mm(opening, "Trassenbreite"));
+            Assert.Equal(150, Mm(opening, "Trassenhöhe"));
+            Assert.Equal(5, opening.LookupParameter("OKB_zu_Achse").AsDouble(), 6);
+            Assert.Equal(0.82, opening.LookupParameter("Tiefe").AsDouble(), 6);
+            Assert.Equal(new[] { 40 }, Channels(opening).Select(i => i.IntegerValue));
         }
     }
 }
