@@ -108,6 +108,7 @@ namespace Autodesk.Revit.DB
                     if (!gone.Contains(e.id) && (e.hostId == i || e.typeId == i || (e is FamilySymbol fs && fs.familyId == i)))
                         todo.Enqueue(e.id);
             }
+            foreach (var e in elements.Values) foreach (var en in e.entities.Values) en.Forget(gone);
             foreach (int i in gone)
             {
                 var e = elements[i];

@@ -8,8 +8,12 @@ namespace Autodesk.Revit.DB
     {
         public static Solid CreateExtrusionGeometry(IList<CurveLoop> profileLoops, XYZ extrusionDir, double extrusionDist)
         {
-            var pts = profileLoops[0].Select(c => c.GetEndPoint(0)).ToList();
-            return Solid.Extrude(pts, extrusionDir, extrusionDist);
+            // each curve as its tessellation without the end point, so that arcs make polygons
+            var pts = profileLoops[0].SelectMany(c => { var t = c.Tessellate(); return t.Take(t.Count - 1); }).ToList();
+            var owners = profileLoops[0].SelectMany(c => { var cf = c is Arc ? new CylindricalFace() : null; return Enumerable.Repeat(cf, c.Tessellate().Count - 1); }).ToList();
+            var solid = Solid.Extrude(pts, extrusionDir, extrusionDist);
+            for (int i = 0; i < owners.Count; i++) solid.faces[2 + i].curved = owners[i];
+            return solid;
         }
     }
 
@@ -54,7 +58,7 @@ namespace Autodesk.Revit.DB
                     if (System.Math.Abs(da) <= 1e-9) onPlane.Add(a);
                     if ((da > 1e-9 && db < -1e-9) || (da < -1e-9 && db > 1e-9)) { XYZ c = a + (b - a) * (da / (da - db)); pts.Add(c); onPlane.Add(c); }
                 }
-                if (pts.Count >= 3 && pts.Any(p => plane.Normal.DotProduct(p - plane.Origin) > 1e-9)) kept.Add(new PlanarFace(pts));
+                if (pts.Count >= 3 && pts.Any(p => plane.Normal.DotProduct(p - plane.Origin) > 1e-9)) kept.Add(new PlanarFace(pts) { curved = f.curved });
             }
             var cap = new List<XYZ>();
             foreach (var p in onPlane) if (!cap.Any(q => q.IsAlmostEqualTo(p))) cap.Add(p);

@@ -8,6 +8,8 @@ namespace Autodesk.Revit.DB
     public class PlanarFace : Face
     {
         internal List<XYZ> loop;
+        /// <summary>The curved face (of an extruded arc) this flat facet approximates; null for a real planar face.</summary>
+        internal Face curved;
 
         internal PlanarFace(List<XYZ> loop) { this.loop = loop; }
 
@@ -100,7 +102,7 @@ namespace Autodesk.Revit.DB
             return p;
         }
 
-        internal override GeometryObject Transformed(Transform t) { return new PlanarFace(loop.Select(t.OfPoint).ToList()); }
+        internal override GeometryObject Transformed(Transform t) { return new PlanarFace(loop.Select(t.OfPoint).ToList()) { curved = curved }; }
     }
 
     // Stand-in for Revit's Edge: a straight edge of a face.

@@ -10,7 +10,18 @@ namespace Autodesk.Revit.DB
 
         internal Solid(IEnumerable<PlanarFace> faces) { this.faces.AddRange(faces); }
 
-        public FaceArray Faces { get { var a = new FaceArray(); foreach (var f in faces) a.Append(f); return a; } }
+        /// <summary>The faces; the facets of an extruded arc show as the one curved face they approximate.</summary>
+        public FaceArray Faces
+        {
+            get
+            {
+                var a = new FaceArray();
+                foreach (var f in faces)
+                    if (f.curved == null) a.Append(f);
+                    else if (!a.Contains(f.curved)) a.Append(f.curved);
+                return a;
+            }
+        }
         public double Volume { get { return 0 == faces.Count ? 0 : faces.Sum(f => f.Origin.DotProduct(f.FaceNormal) * f.Area) / 3; } }
 
         internal override GeometryObject Transformed(Transform t) { return new Solid(faces.Select(f => (PlanarFace)f.Transformed(t))); }

@@ -46,10 +46,22 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public FieldType Get<FieldType>(string fieldName, DisplayUnitType unit) { object v = Get<FieldType>(fieldName); return v is double d ? (FieldType)(object)UnitUtils.ConvertFromInternalUnits(d, unit) : (FieldType)v; }
         public void Set<FieldType>(string fieldName, FieldType value, DisplayUnitType unit) { object v = value; Set(fieldName, v is double d ? (FieldType)(object)UnitUtils.ConvertToInternalUnits(d, unit) : value); }
 
+        /// <summary>As Revit does: ids of deleted elements that the entity holds become InvalidElementId.</summary>
+        internal void Forget(ICollection<int> deleted)
+        {
+            foreach (var key in values.Keys.ToList())
+            {
+                if (values[key] is ElementId id && deleted.Contains(id.IntegerValue)) values[key] = ElementId.InvalidElementId;
+                else if (values[key] is IList<ElementId> list)
+                    for (int i = 0; i < list.Count; i++) if (deleted.Contains(list[i].IntegerValue)) list[i] = ElementId.InvalidElementId;
+            }
+        }
+
         internal Entity Copy()
         {
             var e = new Entity(Schema);
-            foreach (var kv in values) e.values[kv.Key] = kv.Value;
+            // an array is copied, as Revit hands out and stores values, not the caller's list
+            foreach (var kv in values) e.values[kv.Key] = kv.Value is System.Collections.IList l && !(kv.Value is Array) ? Activator.CreateInstance(kv.Value.GetType(), l) : kv.Value;
             return e;
         }
 
