@@ -119,5 +119,62 @@ namespace MivaRia.Tests
             Assert.Equal(0.82, opening.LookupParameter("Tiefe").AsDouble(), 6);
             Assert.Equal(new[] { 40 }, Channels(opening).Select(i => i.IntegerValue));
         }
+
+        /// <summary>The opening that the create command makes around duct 40.</summary>
+        FamilyInstance OpeningAroundDuct40()
+        {
+            Picks(31, null, 40, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            return Openings().Single();
+        }
+
+        [Fact]
+        public void Common_opening_for_two_ducts_spans_both()
+        {
+            Open();
+            Data.OpeningCommonType = (int)ApplicationMode.Magic;
+            Picks(31, null, 40, 41, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            FamilyInstance opening = Openings().Single();
+            Assert.Equal(new[] { 40, 41 }, Channels(opening).Select(i => i.IntegerValue).OrderBy(i => i));
+            Assert.Equal(15, Point(opening).X, 6);
+        }
+
+        [Fact]
+        public void Add_channel_to_an_opening_and_remove_it_again()
+        {
+            Open();
+            FamilyInstance opening = OpeningAroundDuct40();
+            Picks(opening.Id.IntegerValue, null, 41, null);
+            Assert.Equal(Result.Succeeded, new AddChannel().Run(data));
+            Assert.Equal(new[] { 40, 41 }, Channels(opening).Select(i => i.IntegerValue));
+            Assert.Equal(15, Point(opening).X, 6);
+
+            Picks(opening.Id.IntegerValue, null, 41, null);
+            Assert.Equal(Result.Succeeded, new RemoveChannel().Run(data));
+            Assert.Equal(new[] { 40 }, Channels(opening).Select(i => i.IntegerValue));
+            Assert.Equal(10, Point(opening).X, 6);
+        }
+
+        [Fact]
+        public void Updaters_follow_a_moved_duct_and_delete_the_opening_of_a_deleted_one()
+        {
+            Open();
+            FamilyInstance opening = OpeningAroundDuct40();
+            using (Transaction t = new Transaction(doc, "move"))
+            {
+                t.Start();
+                ElementTransformUtils.MoveElement(doc, new ElementId(40), new XYZ(2, 0, 0));
+                t.Commit();
+            }
+            Assert.Equal(12, Point(opening).X, 6);
+            using (Transaction t = new Transaction(doc, "delete"))
+            {
+                t.Start();
+                doc.Delete(new ElementId(40));
+                t.Commit();
+            }
+            Assert.Empty(Openings());
+        }
     }
 }
