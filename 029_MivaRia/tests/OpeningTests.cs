@@ -176,5 +176,65 @@ namespace MivaRia.Tests
             }
             Assert.Empty(Openings());
         }
+
+        [Fact]
+        public void Aligned_opening_for_a_duct_that_crosses_the_wall_at_an_angle()
+        {
+            Open();
+            Data.OpeningCommonType = (int)ApplicationMode.Magic;
+            App.CreateAlignedOpenings = true;
+            Picks(31, null, 42, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            FamilyInstance opening = Openings().Single();
+            // The duct crosses the wall's axis at x = 30 and its back face at x = 29.754.
+            Assert.InRange(Point(opening).X, 29.7, 30.3);
+            Assert.Equal(new[] { 42 }, Channels(opening).Select(i => i.IntegerValue));
+        }
+
+        [Fact]
+        public void Opening_between_two_levels_and_at_level_and_height_is_a_slab_opening_where_the_duct_meets_the_start_level()
+        {
+            Open();
+            Data.Between2Levels = true;
+            Picks(43, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            FamilyInstance opening = Openings().Single();
+            Assert.Equal("_HLSE_CAx DD_Bezug_UKD_OKB", opening.Symbol.Family.Name);
+            // Placed at the middle height between EG (0) and OG (10).
+            Assert.True(new XYZ(5, 10, 5).IsAlmostEqualTo(Point(opening), 1e-6), Point(opening).ToString());
+            Assert.Equal(new[] { 43 }, Channels(opening).Select(i => i.IntegerValue));
+
+            Data.Between2Levels = false;
+            Data.LevelAndHeight = true;
+            Data.OpeningHeight = 3;
+            Picks(43, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            Assert.Equal(2, Openings().Count);
+        }
+
+        [Fact]
+        public void Opening_a_project_gives_it_a_guid_moves_channel_lists_to_the_new_schema_and_lists_the_references()
+        {
+            Open();
+            string model = File.ReadAllText(Path.Combine(Source, "openings.xml")).Replace("</RevitModel>",
+                "<Element id=\"60\" class=\"FamilyInstance\" type=\"51\" level=\"1\" category=\"OST_GenericModel\" point=\"10,0,0\">" +
+                "<Entity schema=\"34E74344-122A-4FAC-B51E-1D6ED528ECF7\" name=\"ElementIdList\">" +
+                "<Field name=\"ElementIdList\" type=\"Autodesk.Revit.DB.ElementId\" kind=\"Array\" value=\"40\" /></Entity></Element></RevitModel>");
+            string file = Path.Combine(Path.GetTempPath(), "openings-" + Guid.NewGuid() + ".rvt");
+            File.WriteAllText(file, model);
+            try
+            {
+                Document opened = data.Application.Application.OpenDocumentFile(file);
+                Element opening = opened.GetElement(new ElementId(60));
+                Assert.Equal(new[] { 40 }, Channels(opening).Select(i => i.IntegerValue));
+                Assert.False(opening.GetEntity(Schema.Lookup(new Guid("34E74344-122A-4FAC-B51E-1D6ED528ECF7"))).IsValid());
+                Assert.True(DalroMex.NamedGuidStorage.Get(opened, "GUID_project_identifier", out Guid project, false));
+                Assert.Equal(60, App.IdReference[project][40].Single().OpeningId);
+            }
+            finally
+            {
+                File.Delete(file);
+            }
+        }
     }
 }
