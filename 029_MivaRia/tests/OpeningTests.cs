@@ -38,7 +38,7 @@ namespace MivaRia.Tests
         ExternalCommandData data;
         UIControlledApplication uic;
         readonly App app = new App();
-        /// <summary>003's add-in, started once as Revit does: it sets where the licence check looks.</summary>
+        /// <summary>003's add-in, started once in a session of its own: it sets where the licence check looks.</summary>
         static readonly DalroMex.App licensing = new DalroMex.App();
 
         /// <summary>
@@ -54,7 +54,7 @@ namespace MivaRia.Tests
             data = new ExternalCommandData(uiapp);
             uic = new UIControlledApplication(uiapp);
             if (DalroMex.App.RaldeRioPath == null)
-                Assert.Equal(Result.Succeeded, licensing.OnStartup(uic));
+                Assert.Equal(Result.Succeeded, licensing.OnStartup(new UIControlledApplication(new UIApplication(new Application()))));
             Assert.Equal(Result.Succeeded, app.OnStartup(uic));
             App.CreateAlignedOpenings = false;
             TaskDialog.Shown.Clear();
@@ -216,20 +216,43 @@ namespace MivaRia.Tests
         public void Opening_a_project_gives_it_a_guid_moves_channel_lists_to_the_new_schema_and_lists_the_references()
         {
             Open();
-            string model = File.ReadAllText(Path.Combine(Source, "openings.xml")).Replace("</RevitModel>",
-                "<Element id=\"60\" class=\"FamilyInstance\" type=\"51\" level=\"1\" category=\"OST_GenericModel\" point=\"10,0,0\">" +
+            Document opened = OpenFile("<Element id=\"60\" class=\"FamilyInstance\" type=\"51\" level=\"1\" category=\"OST_GenericModel\" point=\"10,0,0\">" +
                 "<Entity schema=\"34E74344-122A-4FAC-B51E-1D6ED528ECF7\" name=\"ElementIdList\">" +
-                "<Field name=\"ElementIdList\" type=\"Autodesk.Revit.DB.ElementId\" kind=\"Array\" value=\"40\" /></Entity></Element></RevitModel>");
+                "<Field name=\"ElementIdList\" type=\"Autodesk.Revit.DB.ElementId\" kind=\"Array\" value=\"40\" /></Entity></Element>");
+            Element opening = opened.GetElement(new ElementId(60));
+            Assert.Equal(new[] { 40 }, Channels(opening).Select(i => i.IntegerValue));
+            Assert.False(opening.GetEntity(Schema.Lookup(new Guid("34E74344-122A-4FAC-B51E-1D6ED528ECF7"))).IsValid());
+            Assert.True(DalroMex.NamedGuidStorage.Get(opened, "GUID_project_identifier", out Guid project, false));
+            Assert.Equal(60, App.IdReference[project][40].Single().OpeningId);
+        }
+
+        [Fact]
+        public void Closing_a_project_keeps_the_settings_in_the_registry_for_the_next_start()
+        {
+            Open();
+            Document opened = OpenFile("");
+            Data.OpeningSelectionType = Data.OpeningType.RevitOpening;
+            Data.OpeningCommonType = (int)ApplicationMode.Magic;
+            opened.Close(false);
+            using (RegistryKey key = Registry.CurrentUser.OpenSubKey(Settings + @"\Parameter"))
+                Assert.Equal(0, key.GetValue("openingSelectionType"));
+
+            app.OnShutdown(uic);
+            Data.OpeningSelectionType = Data.OpeningType.HlsOpening;
+            Data.OpeningCommonType = (int)ApplicationMode.Standard;
+            Assert.Equal(Result.Succeeded, app.OnStartup(uic));
+            Assert.Equal(Data.OpeningType.RevitOpening, Data.OpeningSelectionType);
+            Assert.Equal((int)ApplicationMode.Magic, Data.OpeningCommonType);
+        }
+
+        /// <summary>Opens the test model, with more elements, as a project file (.rvt) in the session; the add-in's document events run.</summary>
+        Document OpenFile(string elements)
+        {
             string file = Path.Combine(Path.GetTempPath(), "openings-" + Guid.NewGuid() + ".rvt");
-            File.WriteAllText(file, model);
+            File.WriteAllText(file, File.ReadAllText(Path.Combine(Source, "openings.xml")).Replace("</RevitModel>", elements + "</RevitModel>"));
             try
             {
-                Document opened = data.Application.Application.OpenDocumentFile(file);
-                Element opening = opened.GetElement(new ElementId(60));
-                Assert.Equal(new[] { 40 }, Channels(opening).Select(i => i.IntegerValue));
-                Assert.False(opening.GetEntity(Schema.Lookup(new Guid("34E74344-122A-4FAC-B51E-1D6ED528ECF7"))).IsValid());
-                Assert.True(DalroMex.NamedGuidStorage.Get(opened, "GUID_project_identifier", out Guid project, false));
-                Assert.Equal(60, App.IdReference[project][40].Single().OpeningId);
+                return data.Application.Application.OpenDocumentFile(file);
             }
             finally
             {
