@@ -73,6 +73,11 @@ namespace MivaRia.Tests
                 data.Application.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(new ElementId(id ?? -1), null));
         }
 
+        void PointPick(int id, double x, double y)
+        {
+            data.Application.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(new ElementId(id), new XYZ(x, y, 0)));
+        }
+
         List<FamilyInstance> Openings()
         {
             return new FilteredElementCollector(doc).OfClass(typeof(FamilyInstance)).Cast<FamilyInstance>().ToList();
@@ -243,6 +248,23 @@ namespace MivaRia.Tests
             Assert.Equal(Result.Succeeded, app.OnStartup(uic));
             Assert.Equal(Data.OpeningType.RevitOpening, Data.OpeningSelectionType);
             Assert.Equal((int)ApplicationMode.Magic, Data.OpeningCommonType);
+        }
+
+        [Fact]
+        public void Opening_in_a_wall_drawn_in_the_floor_plan_by_three_points()
+        {
+            Open();
+            Data.GroundPlanWall = true;
+            Data.GroundPlanSelectionType = 1;
+            PointPick(70, 50, -0.41);
+            PointPick(70, 60, -0.41);
+            PointPick(70, 50, 0.41);
+            Picks(44, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            FamilyInstance opening = Openings().Single();
+            Assert.Equal("_HLSE_CAx WD_Bezug_UKD_OKB", opening.Symbol.Family.Name);
+            Assert.Equal(55, Point(opening).X, 6);
+            Assert.Equal(new[] { 44 }, Channels(opening).Select(i => i.IntegerValue));
         }
 
         /// <summary>Opens the test model, with more elements, as a project file (.rvt) in the session; the add-in's document events run.</summary>

@@ -11,6 +11,9 @@ namespace Autodesk.Revit.DB
     {
         protected ViewPlan() { }
 
+        /// <summary>Towards the viewer, as Revit gives it for plans: up.</summary>
+        public override XYZ ViewDirection { get { return XYZ.BasisZ; } }
+
         public static ViewPlan Create(Document document, ElementId viewFamilyTypeId, ElementId levelId)
         {
             var v = document.Add(new ViewPlan { name = "Plan " + levelId.IntegerValue });
