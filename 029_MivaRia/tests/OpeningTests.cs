@@ -267,6 +267,44 @@ namespace MivaRia.Tests
             Assert.Equal(new[] { 44 }, Channels(opening).Select(i => i.IntegerValue));
         }
 
+        [Fact]
+        public void Settings_saved_for_a_project_in_the_database_come_back_when_its_view_is_activated()
+        {
+            Open();
+            App.ConfigDBFilePath = Path.Combine(Path.GetTempPath(), "openings-" + Guid.NewGuid() + ".db3");
+            File.Copy(Path.Combine(Source, "bin", "Debug", "ConfigurationData.db3"), App.ConfigDBFilePath);
+            try
+            {
+                DalroMex.NamedGuidStorage.Get(doc, "GUID_project_identifier", out Guid project, true);
+                // What the settings dialog writes for a project (a row of MagicOpeningParameter).
+                var db = new VelvaTro.DatabaseHelper(app, App.ConfigDBFilePath);
+                db.BeginTransaction();
+                db.Insert("MagicOpeningParameter", new Dictionary<string, object>
+                {
+                    { "projectGuid", project.ToString() }, { "OpeningCommonType", 1 }, { "Autoupdate", false },
+                    { "OpeningSelectionType", Data.OpeningType.RevitOpening }, { "OpeningOffsetX_WD", 0.1 }, { "OpeningOffsetY_WD", 0.2 },
+                    { "OpeningOffsetX_DD", 0.0 }, { "OpeningOffsetY_DD", 0.0 }, { "LinkedWalls", false }, { "GroundPlanWall", false },
+                    { "Between2Levels", true }, { "LevelAndHeight", false }, { "OpeningHeight", 3.0 },
+                    { "StartLevelNameDD", "EG" }, { "StopLevelNameDD", "OG" }, { "StartLevelNameWD", "EG" }, { "StopLevelNameWD", "OG" },
+                    { "OpeningsFamilyName_WD_straightWall", "_HLSE_CAx WD_Bezug_UKD_OKB" }, { "OpeningsFamilySymbolName_WD_straightWall", "Standard" },
+                    { "OpeningsFamilyName_WD_curvedWall", "_HLSE_CAx WD_RuWand_Bezug_UKD_OKB" }, { "OpeningsFamilySymbolName_WD_curvedWall", "Standard" },
+                    { "OpeningsFamilyName_DD", "_HLSE_CAx DD_Bezug_UKD_OKB" }, { "OpeningsFamilySymbolName_DD", "Standard" }
+                }, false);
+                db.Commit();
+
+                AppEventHandler.AppEvent_ViewActivated_Handler(null, new Autodesk.Revit.UI.Events.ViewActivatedEventArgs(doc, null, doc.ActiveView));
+                Assert.Equal((int)ApplicationMode.Magic, Data.OpeningCommonType);
+                Assert.Equal(Data.OpeningType.RevitOpening, Data.OpeningSelectionType);
+                Assert.True(Data.Between2Levels);
+                Assert.False(Data.Autoupdate);
+                Assert.Equal(0.2, Data.OpeningOffsetY_WD, 6);
+            }
+            finally
+            {
+                File.Delete(App.ConfigDBFilePath);
+            }
+        }
+
         /// <summary>Opens the test model, with more elements, as a project file (.rvt) in the session; the add-in's document events run.</summary>
         Document OpenFile(string elements)
         {
