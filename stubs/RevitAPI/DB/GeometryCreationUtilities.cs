@@ -19,26 +19,42 @@ namespace Autodesk.Revit.DB
 
     public enum BooleanOperationsType { Union, Difference, Intersect }
 
-    // Stand-in for Revit's BooleanOperationsUtils: boolean operations of solids are a modelling kernel's work, not rebuilt here.
-    /// <summary>
-    /// Boolean operations on the stand-in's solids, computed for real for convex solids (boxes and prisms):
-    /// an intersection clips the first solid by every face plane of the second, a union keeps the faces of both.
-    /// </summary>
+    // Stand-in for Revit's BooleanOperationsUtils: the intersection of two convex solids (the only solids of this model)
+    // and the cut by a half-space, computed for real; a union keeps the faces of both; a difference is a modelling
+    // kernel's work, not rebuilt here.
     public static class BooleanOperationsUtils
     {
         public static Solid ExecuteBooleanOperation(Solid solid0, Solid solid1, BooleanOperationsType booleanType)
         {
-            if (solid0 == null || solid1 == null) throw new Autodesk.Revit.Exceptions.ArgumentNullException(solid0 == null ? "solid0" : "solid1");
-            switch (booleanType)
+            if (booleanType == BooleanOperationsType.Union)
+                return new Solid(solid0.faces.Concat(solid1.faces));
+            if (booleanType != BooleanOperationsType.Intersect)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("Differences of solids are not available in the stand-in.");
+            // The boundary: each solid's faces clipped to the inside of the other (a face lying on the other's face once).
+            var faces = Inside(solid0.faces, solid1).ToList();
+            faces.AddRange(Inside(solid1.faces.Where(f => !solid0.faces.Any(g => g.FaceNormal.IsAlmostEqualTo(f.FaceNormal, 1e-9) && System.Math.Abs((f.Origin - g.Origin).DotProduct(g.FaceNormal)) < 1e-9)), solid0));
+            return new Solid(faces);
+        }
+
+        private static IEnumerable<PlanarFace> Inside(IEnumerable<PlanarFace> faces, Solid other)
+        {
+            foreach (var f in faces)
             {
-                case BooleanOperationsType.Intersect:
-                    Solid s = solid0;
-                    foreach (var f in solid1.faces) s = CutWithHalfSpace(s, Plane.CreateByNormalAndOrigin(f.FaceNormal.Negate(), f.Origin));
-                    return s;
-                case BooleanOperationsType.Union:
-                    return new Solid(solid0.faces.Concat(solid1.faces));
-                default:
-                    throw new Autodesk.Revit.Exceptions.InvalidOperationException("Differences of solids are not available in the stand-in.");
+                var pts = f.loop;
+                foreach (var g in other.faces)
+                {
+                    var kept = new List<XYZ>();
+                    for (int i = 0; i < pts.Count; i++)
+                    {
+                        XYZ a = pts[i], b = pts[(i + 1) % pts.Count];
+                        double da = g.FaceNormal.DotProduct(a - g.Origin), db = g.FaceNormal.DotProduct(b - g.Origin);
+                        if (da <= 1e-9) kept.Add(a);
+                        if ((da < -1e-9 && db > 1e-9) || (da > 1e-9 && db < -1e-9)) kept.Add(a + (b - a) * (da / (da - db)));
+                    }
+                    pts = kept;
+                    if (pts.Count < 3) break;
+                }
+                if (pts.Count >= 3) yield return new PlanarFace(pts) { curved = f.curved };
             }
         }
 
