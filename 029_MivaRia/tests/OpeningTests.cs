@@ -162,6 +162,29 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void Recalculation_skips_a_channel_that_misses_the_opening_and_goes_on_with_the_next_opening()
+        {
+            Open();
+            FamilyInstance first = OpeningAroundDuct40();
+            Picks(31, null, 41, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            FamilyInstance second = Openings().Single(o => o.Id != first.Id);
+            using (Transaction t = new Transaction(doc, "stale size"))
+            {
+                t.Start();
+                second.LookupParameter("Trassenbreite").Set(0.1);
+                t.Commit();
+            }
+            Assert.Equal(0.1, second.LookupParameter("Trassenbreite").AsDouble(), 6);
+
+            // Duct 44 (x = 55) lies outside the probe around either opening.
+            Picks(first.Id.IntegerValue, second.Id.IntegerValue, null, 44, null);
+            Assert.Equal(Result.Succeeded, new AddChannel().Run(data));
+            Assert.Equal(400, Mm(second, "Trassenbreite"));
+            Assert.Equal(10, Point(first).X, 6);
+        }
+
+        [Fact]
         public void Updaters_follow_a_moved_duct_and_delete_the_opening_of_a_deleted_one()
         {
             Open();
