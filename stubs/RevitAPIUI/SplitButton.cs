@@ -1,4 +1,5 @@
-// Stand-in for Revit's SplitButtonData and SplitButton: a drop-down of push buttons; each added button is recorded in the panel after the split button.
+// Stand-in for Revit's UI SplitButton and SplitButtonData: a drop-down of push buttons; each added button is also
+// shown in the panel's source (after the split button) so that the ribbon lists it.
 using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Windows;
@@ -12,28 +13,30 @@ namespace Autodesk.Revit.UI
         internal override RibbonItem Make()
         {
             var b = new SplitButton();
-            CopyTo(b);
+            CopyTo(b); CopyImages(b);
             return b;
         }
     }
 
     public class SplitButton : RibbonButton
     {
-        internal RibbonPanelSource source;
-        internal Autodesk.Windows.RibbonItem mirror;
         private readonly List<PushButton> buttons = new List<PushButton>();
+        private PushButton current;
+        internal RibbonPanelSource source;
 
         internal SplitButton() { }
 
-        public PushButton CurrentButton { get; set; }
-        public IList<PushButton> GetItems() { return buttons.ToList(); }
+        public bool IsSynchronizedWithCurrentItem { get; set; } = true;
+        public PushButton CurrentButton { get { return current ?? buttons.FirstOrDefault(); } set { current = value; } }
 
         public PushButton AddPushButton(PushButtonData buttonData)
         {
             var b = (PushButton)buttonData.Make();
             buttons.Add(b);
-            if (source != null) source.Items.Insert(source.Items.IndexOf(mirror) + buttons.Count, b.Mirror());
+            if (source != null) source.Items.Add(b.Mirror());
             return b;
         }
+
+        public IList<PushButton> GetItems() { return buttons.ToList(); }
     }
 }

@@ -9,13 +9,21 @@ namespace Autodesk.Revit.UI
 {
     public class UIApplication : IDisposable
     {
+        private static readonly Dictionary<Application, UIDocument> active = new Dictionary<Application, UIDocument>();
+        private UIDocument activeUIDocument;
+
         public UIApplication(Application application) { Application = application; }
 
         public Application Application { get; private set; }
         public void Dispose() { }
 
         /// <summary>The active document (settable here: tests and the host activate one).</summary>
-        public UIDocument ActiveUIDocument { get; set; }
+        public UIDocument ActiveUIDocument
+        {
+            get { UIDocument d; return activeUIDocument ?? (Application != null && active.TryGetValue(Application, out d) ? d : null); }
+            set { activeUIDocument = value; if (Application != null && value != null) active[Application] = value; }
+        }
+
 
         public AddInId ActiveAddInId { get; set; }
 

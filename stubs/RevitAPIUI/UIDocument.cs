@@ -1,5 +1,4 @@
 // Stand-in for Revit's UIDocument: a document with its selection and active view.
-using System.Collections.Generic;
 using Autodesk.Revit.DB;
 
 namespace Autodesk.Revit.UI
@@ -24,7 +23,22 @@ namespace Autodesk.Revit.UI
         }
 
         public View ActiveView { get { return Document.ActiveView; } }
+
+        /// <summary>The open view windows: the active view's.</summary>
+        public System.Collections.Generic.IList<UIView> GetOpenUIViews()
+        {
+            var list = new System.Collections.Generic.List<UIView>();
+            if (ActiveView != null) list.Add(new UIView(ActiveView));
+            return list;
+        }
+
+        /// <summary>Zooms to the elements: printed here.</summary>
+        public void ShowElements(System.Collections.Generic.ICollection<ElementId> elementIds)
+        {
+            System.Console.WriteLine("[ShowElements] " + string.Join(", ", elementIds));
+        }
+
         public void RefreshActiveView() { }
-        public IList<UIView> GetOpenUIViews() { return new List<UIView> { new UIView(ActiveView) }; }
+        public void ShowElements(Element element) { System.Console.WriteLine("[View] shows " + element); }
     }
 }

@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.CompilerServices;
+using System.Windows.Forms;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 
@@ -33,6 +34,11 @@ namespace VelvaTro_Utils
             return Math.Abs(a) < Eps;
         }
 
+        public static bool IsEqual(this double a, double b)
+        {
+            return IsZero(b - a);
+        }
+
         public static bool IsZero(this double a, double tolerance = Eps)
         {
             return Math.Abs(a) < tolerance;
@@ -43,17 +49,17 @@ namespace VelvaTro_Utils
             return IsZero(p.DistanceTo(q));
         }
 
-        public static bool IsEqual(double a, double b)
+        public static double FootToMeter(this double feet)
         {
-            return IsZero(b - a);
+            return feet * 0.3048;
         }
 
         /// <summary>
-        /// A point as text, e.g. "(1.5,2,0)", rounded to nine decimals so that equal points give equal text.
+        /// "x,y,z" in feet with '.' decimals, whatever the culture; e.g. "1.5,0,-2".
         /// </summary>
-        public static string PointString(XYZ p)
+        public static string PointString(this XYZ p)
         {
-            return string.Format(CultureInfo.InvariantCulture, "({0},{1},{2})", Math.Round(p.X, 9), Math.Round(p.Y, 9), Math.Round(p.Z, 9));
+            return string.Format(CultureInfo.InvariantCulture, "{0:R},{1:R},{2:R}", p.X, p.Y, p.Z);
         }
 
         /// <summary>
@@ -62,6 +68,14 @@ namespace VelvaTro_Utils
         public static List<Level> FindAndSortLevels(Document doc)
         {
             return new FilteredElementCollector(doc).OfClass(typeof(Level)).Cast<Level>().OrderBy(l => l.Elevation).ToList();
+        }
+
+        /// <summary>
+        /// The first element of the class with the given name, or null.
+        /// </summary>
+        public static Element FindElementByName(Document doc, Type targetType, string targetName)
+        {
+            return new FilteredElementCollector(doc).OfClass(targetType).FirstOrDefault(e => e.Name.Equals(targetName));
         }
 
         public static double MmToFoot(double mm)
@@ -146,6 +160,11 @@ namespace VelvaTro_Utils
             }
         }
 
+        public static DialogResult InfoMsg(string title, string msg, MessageBoxButtons buttons)
+        {
+            return MessageBox.Show(msg, title, buttons);
+        }
+
         public static void ErrorMsg(string msg)
         {
             TaskDialog.Show(Caption + " - Error", msg);
@@ -155,6 +174,15 @@ namespace VelvaTro_Utils
         /// Loads an image embedded in the calling assembly, e.g. "DalroMex.Resources.x.png", as a
         /// WPF ImageSource (returned as object so that this class loads where WPF is absent).
         /// </summary>
+        /// <summary>
+        /// Lets WPF draw the element now (e.g. a status text during a long run).
+        /// </summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        public static void Refresh(this System.Windows.UIElement element)
+        {
+            element.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Render, new Action(delegate { }));
+        }
+
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static object GetEmbeddedImage(string resName)
         {

@@ -49,7 +49,9 @@ namespace Autodesk.Revit.DB
         public static bool CanMirrorElements(Document document, ICollection<ElementId> elemIds) { return elemIds.All(i => document.GetElement(i)?.location != null); }
 
         /// <summary>Mirrors the elements in place (mirrorCopies false) across the plane: location curves and points reflected, a point-placed instance's hand flipped.</summary>
-        public static void MirrorElements(Document document, ICollection<ElementId> elementsToMirror, Plane plane, bool mirrorCopies)
+        public static bool CanMirrorElement(Document document, ElementId elemId) { return CanMirrorElements(document, new List<ElementId> { elemId }); }
+
+        public static IList<ElementId> MirrorElements(Document document, ICollection<ElementId> elementsToMirror, Plane plane, bool mirrorCopies)
         {
             var ids = mirrorCopies ? CopyElements(document, elementsToMirror, XYZ.Zero) : elementsToMirror;
             System.Func<XYZ, XYZ> reflect = p => p - plane.Normal * (2 * (p - plane.Origin).DotProduct(plane.Normal));
@@ -65,6 +67,7 @@ namespace Autodesk.Revit.DB
                     e.Touch();
                 }
             }
+            return mirrorCopies ? ids.ToList() : new List<ElementId>();
         }
     }
 }

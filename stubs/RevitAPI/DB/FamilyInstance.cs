@@ -22,6 +22,8 @@ namespace Autodesk.Revit.DB
         public bool HandFlipped { get { return handFlipped; } }
         public bool FacingFlipped { get { return facingFlipped; } }
 
+        public StructuralType StructuralType { get { return structuralType; } }
+
         /// <summary>The instance's X axis (turned by its rotation), reversed when hand-flipped.</summary>
         public XYZ HandOrientation { get { var v = GetTransform().BasisX; return handFlipped ? v.Negate() : v; } }
         /// <summary>The instance's Y axis (turned by its rotation), reversed when facing-flipped.</summary>

@@ -13,10 +13,12 @@ namespace Autodesk.Revit.DB
 
         public ElementId ElementId { get; private set; }
         public XYZ GlobalPoint { get; private set; }
-        public ElementId LinkedElementId { get; private set; } = ElementId.InvalidElementId;
         public ElementReferenceType ElementReferenceType { get; internal set; } = ElementReferenceType.REFERENCE_TYPE_NONE;
 
-        /// <summary>"id" or "link id:RVTLINK:linked id" (the form Revit's stable representations take, without unique ids).</summary>
+        /// <summary>The element picked inside a linked model (ElementId is then the link instance).</summary>
+        public ElementId LinkedElementId { get; set; } = ElementId.InvalidElementId;
+
+        /// <summary>"id" or "link id:0:RVTLINK:linked id" (the form Revit's stable representations take, without unique ids).</summary>
         public string ConvertToStableRepresentation(Document document) { return LinkedElementId == ElementId.InvalidElementId ? ElementId.ToString() : ElementId + ":0:RVTLINK:" + LinkedElementId; }
 
         public static Reference ParseFromStableRepresentation(Document document, string representation)

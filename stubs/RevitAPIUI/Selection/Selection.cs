@@ -22,7 +22,7 @@ namespace Autodesk.Revit.UI.Selection
                 var r = Picks.Dequeue();
                 var e = uidoc.Document.GetElement(r.ElementId);
                 if (e == null) { System.Console.WriteLine("[Pick] no element " + r.ElementId + ": skipped"); continue; }
-                if (filter != null && (!filter.AllowElement(e) || ((r.GlobalPoint != null || r.LinkedElementId.IntegerValue != -1) && type != ObjectType.Element && !filter.AllowReference(r, r.GlobalPoint))))
+                if (filter != null && (!filter.AllowElement(e) || ((r.GlobalPoint != null || type == ObjectType.LinkedElement || r.LinkedElementId.IntegerValue != -1) && type != ObjectType.Element && !filter.AllowReference(r, r.GlobalPoint))))
                 {
                     System.Console.WriteLine("[Pick] " + e + " refused by the selection filter");
                     continue;
@@ -42,28 +42,43 @@ namespace Autodesk.Revit.UI.Selection
             return b == null ? XYZ.Zero : (b.Min + b.Max) / 2;
         }
 
-        /// <summary>Several picks: the queued picks up to a finish mark (Reference to InvalidElementId without point; the host's --pick finish) or the queue's end; none queued cancels.</summary>
-        private IList<Reference> Many(ObjectType type, ISelectionFilter filter, string prompt)
+        /// <summary>Several picks: the queued picks up to a finish mark (a pick of no element: the host's --pick finish or a free point) or the queue's end; picks the filter refuses are skipped; none queued cancels.</summary>
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt)
         {
-            if (Picks.Count == 0) return new List<Reference> { Next(type, filter, prompt) };
+            if (Picks.Count == 0) { System.Console.WriteLine("[Pick] cancelled (no more picks)"); throw new Autodesk.Revit.Exceptions.OperationCanceledException(); }
             var list = new List<Reference>();
-            while (Picks.Count > 0)
+            while (Picks.Count > 0 && Picks.Peek().ElementId.IntegerValue != -1)
             {
-                var p = Picks.Peek();
-                if (p.ElementId.IntegerValue == -1 && p.GlobalPoint == null) { Picks.Dequeue(); System.Console.WriteLine("[Pick] finish"); break; }
-                try { list.Add(Next(type, filter, prompt)); }
-                catch (Autodesk.Revit.Exceptions.OperationCanceledException) { if (list.Count == 0) throw; }
+                try { list.Add(Next(objectType, selectionFilter, statusPrompt)); }
+                catch (Autodesk.Revit.Exceptions.OperationCanceledException) { break; }
             }
+            if (Picks.Count > 0) { Picks.Dequeue(); System.Console.WriteLine("[Pick] finish"); }
             return list;
         }
 
-        public IList<Reference> PickObjects(ObjectType objectType) { return Many(objectType, null, null); }
-        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) { return Many(objectType, null, statusPrompt); }
-        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) { return Many(objectType, selectionFilter, null); }
-        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) { return Many(objectType, selectionFilter, statusPrompt); }
+        public IList<Reference> PickObjects(ObjectType objectType) { return PickObjects(objectType, null, null); }
+        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) { return PickObjects(objectType, null, statusPrompt); }
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) { return PickObjects(objectType, selectionFilter, null); }
 
-        /// <summary>The elements selected before the command: none here.</summary>
-        public ICollection<ElementId> GetElementIds() { return new List<ElementId>(); }
+        /// <summary>The point of the next pick (a free point or a point on an element); none left cancels.</summary>
+        public XYZ PickPoint(ObjectSnapTypes snapSettings, string statusPrompt)
+        {
+            System.Console.WriteLine("[Pick] " + statusPrompt);
+            if (Picks.Count == 0 || Picks.Peek().GlobalPoint == null)
+            {
+                System.Console.WriteLine("[Pick] cancelled (no point)");
+                throw new Autodesk.Revit.Exceptions.OperationCanceledException();
+            }
+            var p = Picks.Dequeue().GlobalPoint;
+            System.Console.WriteLine("[Pick] -> " + p);
+            return p;
+        }
+
+        private List<ElementId> selected = new List<ElementId>();
+
+        /// <summary>The ids of the selected elements (set by SetElementIds or, in the host, by the picks).</summary>
+        public ICollection<ElementId> GetElementIds() { return selected.Where(i => uidoc.Document.GetElement(i) != null).ToList(); }
+        public void SetElementIds(ICollection<ElementId> elementIds) { selected = new List<ElementId>(elementIds); }
 
         /// <summary>A point: the next queued pick's point (a pick "@x,y,z"); none queued cancels.</summary>
         public XYZ PickPoint() { return PickPoint(null); }
