@@ -9,6 +9,7 @@ using System.Windows.Media.Animation;
 using System.Windows.Media;
 using System.Windows.Media.Imaging;
 
+using Autodesk.Revit.ApplicationServices;
 using Autodesk.Revit.Attributes;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Events;
@@ -18,6 +19,7 @@ using Autodesk.Revit.UI;
 using VelvaTro;
 using MivaRia.Resources;
 using EvroTix;
+using OpeningsTransfer;
 
 using log4net;
 
@@ -31,6 +33,7 @@ using Point3D = MathNet.Spatial.Euclidean.Point3D;
 using Transform = Autodesk.Revit.DB.Transform;
 using Vector3D = MathNet.Spatial.Euclidean.Vector3D;
 using ViewDetailLevel = Autodesk.Revit.DB.ViewDetailLevel;
+using SOLNENIA;
 
 namespace MivaRia {
   /// <summary>
@@ -181,9 +184,9 @@ namespace MivaRia {
           if (regKey.GetValue("openingSelectionType") != null) {
             Int32.TryParse(regKey.GetValue("openingSelectionType").ToString(), out tryParseResult);
           }
-          // Registry value 0 selects WallDilatation; any other value selects CommonOpening. The
+          // Registry value 0 selects RevitOpening; any other value selects HlsOpening. The
           // default written above is 1.
-          Data.OpeningSelectionType = tryParseResult == 0 ? Data.OpeningType.WallDilatation : Data.OpeningType.CommonOpening;
+          Data.OpeningSelectionType = tryParseResult == 0 ? Data.OpeningType.RevitOpening : Data.OpeningType.HlsOpening;
 
           tryParseResult = 0;
           if (regKey.GetValue("autoupdate") != null) {
@@ -345,7 +348,7 @@ namespace MivaRia {
                 regKey.SetValue("decimalSymbolType", Data.Doc.GetUnits().DecimalSymbol.ToString());
               }
 
-              regKey.SetValue("openingSelectionType", Data.OpeningSelectionType == Data.OpeningType.WallDilatation ? 0 : 1, RegistryValueKind.DWord);
+              regKey.SetValue("openingSelectionType", Data.OpeningSelectionType == Data.OpeningType.RevitOpening ? 0 : 1, RegistryValueKind.DWord);
               regKey.SetValue("openingCommonType", Data.OpeningCommonType, RegistryValueKind.DWord);
 
               regKey.SetValue("autoupdate", Data.Autoupdate ? 1 : 0, RegistryValueKind.DWord);
@@ -453,21 +456,18 @@ namespace MivaRia {
         SplitButton splitButtonSelectOpeningFam_WD = splitButtonList[0] as SplitButton;
 
         PushButton pushButtonOpening1_WD = splitButtonSelectOpeningFam_WD.AddPushButton(buttonDataCreateOpening);
-        pushButtonOpening1_WD.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening_17.png")));
-        pushButtonOpening1_WD.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening32.png")));
+        SetIcons(pushButtonOpening1_WD, "images\\CreateOpening_17.png", "images\\CreateOpening32.png");
         pushButtonOpening1_WD.ToolTip = Resources.VelvaTro.TooltipProjectAlignedOpenings;
 
         PushButton pushButtonOpeningAligned_WD = splitButtonSelectOpeningFam_WD.AddPushButton(buttonDataCreateOpeningAligned);
-        pushButtonOpeningAligned_WD.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening_17.png")));
-        pushButtonOpeningAligned_WD.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\CreateOpening32.png")));
+        SetIcons(pushButtonOpeningAligned_WD, "images\\CreateOpening_17.png", "images\\CreateOpening32.png");
         pushButtonOpeningAligned_WD.ToolTip = Resources.VelvaTro.TooltipChannelAlignedOpenings;
 
         // The plain opening command is the default face of the split button.
         splitButtonSelectOpeningFam_WD.CurrentButton = pushButtonOpening1_WD;
 
         PushButton pushButtonChannel = splitButtonList[1] as PushButton;
-        pushButtonChannel.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\AddChannel_17.png"), UriKind.Absolute));
-        pushButtonChannel.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\settings32.png")));
+        SetIcons(pushButtonChannel, "images\\AddChannel_17.png", "images\\settings32.png");
         pushButtonChannel.ToolTip = Resources.VelvaTro.TooltipAddChannel;
 
         PushButtonData pushButtonDataRemoveChannel = new PushButtonData("RemoveChannel", Resources.VelvaTro.RemoveChannel, m_addInPath, typeof(RemoveChannel).FullName);
@@ -476,13 +476,11 @@ namespace MivaRia {
         IList<RibbonItem> stackedButtonItemList = tooblixPanel.AddStackedItems(pushButtonDataRemoveChannel, pushButtonDataConfig);
 
         PushButton pushButtonRemoveChannel = stackedButtonItemList[0] as PushButton;
-        pushButtonRemoveChannel.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\RemoveChannel_17.png"), UriKind.Absolute));
-        pushButtonRemoveChannel.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\RemoveChannel32.png")));
+        SetIcons(pushButtonRemoveChannel, "images\\RemoveChannel_17.png", "images\\RemoveChannel32.png");
         pushButtonRemoveChannel.ToolTip = Resources.VelvaTro.TooltipRemoveChannel;
 
         PushButton pushButtonConfig = stackedButtonItemList[1] as PushButton;
-        pushButtonConfig.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\settings32.png")));
-        pushButtonConfig.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, "images\\config-S.png"), UriKind.Absolute));
+        SetIcons(pushButtonConfig, "images\\config-S.png", "images\\settings32.png");
         pushButtonConfig.ToolTip = Resources.VelvaTro.TooltipConfigureOpenings;
 
         EvroTix.App.registerPanel();
@@ -539,6 +537,24 @@ namespace MivaRia {
     public static void UnregisterUpdater() {
       UpdaterRegistry.UnregisterUpdater(m_mepCurveUpdater.GetUpdaterId());
       UpdaterRegistry.UnregisterUpdater(FamilyInstUpdater.GetUpdaterId());
+    }
+
+    /// <summary>
+    /// Sets a button's small and large icon from the images folder; where WPF is missing the
+    /// button stays without icons.
+    /// </summary>
+    private static void SetIcons(PushButton button, string image, string largeImage) {
+      try {
+        SetIconImages(button, image, largeImage);
+      }
+      catch (Exception ex) {
+        System.Diagnostics.Trace.WriteLine(button.Name + ": " + ex.Message);
+      }
+    }
+
+    private static void SetIconImages(PushButton button, string image, string largeImage) {
+      button.Image = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, image), UriKind.Absolute));
+      button.LargeImage = new BitmapImage(new Uri(Path.Combine(m_buttonIconsFolder, largeImage)));
     }
 
     private static string GetFamilyFileName(FamilyLoadingIntoDocumentEventArgs e) {
@@ -937,10 +953,9 @@ namespace MivaRia {
                         continue;
                       }
                       List<Solid> solids = BrarinixSolidUtils.GetSolidIntersections(doc.Application, elem, openingSolid);
-                      // If any channel does not meet the probe, the whole method returns and the
-                      // remaining openings in the list are not recalculated.
+                      // A channel that does not meet the probe is skipped.
                       if (!solids.Any()) {
-                        return;
+                        continue;
                       }
 
                       PlanarFace removalFace = null;
@@ -1206,12 +1221,10 @@ namespace MivaRia {
                       openingFamInst.LookupParameter("OKB_zu_Achse").Set(zLocTrans.Z);
                     }
 
-                    // The presence check and the Set use opposite parameter names; a family with
-                    // only one of "Tiefe_Obj" or "Breite_Obj" throws here.
-                    if (openingFamInst.LookupParameter("Tiefe_Obj") != null) {
+                    if (openingFamInst.LookupParameter("Breite_Obj") != null) {
                       openingFamInst.LookupParameter("Breite_Obj").Set(origV);
                     }
-                    if (openingFamInst.LookupParameter("Breite_Obj") != null) {
+                    if (openingFamInst.LookupParameter("Tiefe_Obj") != null) {
                       openingFamInst.LookupParameter("Tiefe_Obj").Set(did2);
                     }
 

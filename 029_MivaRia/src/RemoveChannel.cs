@@ -28,17 +28,25 @@ namespace MivaRia
         public static UIApplication Uiapp { get; private set; }
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
+            if (false == DalroMex.Manager.Instance.IsValidLicense(false))
+                return Result.Cancelled;
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             UIApplication uiApp = commandData.Application;
             Uiapp = uiApp;
             UIDocument uidoc = uiApp.ActiveUIDocument;
             Autodesk.Revit.DB.Document doc = uidoc.Document;
 
             string prnamespace = "GUID_project_identifier";
-            DalroMex.NamedGuidStorage.Get(doc, prnamespace, ref projectIdentifier_Guid, true);
+            DalroMex.NamedGuidStorage.Get(doc, prnamespace, out projectIdentifier_Guid, true);
 
             log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(App.LogConfigFilePath));
-            if (false == DalroMex.Manager.Instance.IsValidLicense(false))
-                return Result.Cancelled;
 
             try
             {

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
@@ -38,7 +39,7 @@ namespace VelvaTro_Utils
             return IsZero(b - a);
         }
 
-        public static bool IsZero(this double a, double tolerance)
+        public static bool IsZero(this double a, double tolerance = Eps)
         {
             return Math.Abs(a) < tolerance;
         }
@@ -59,6 +60,14 @@ namespace VelvaTro_Utils
         public static string PointString(this XYZ p)
         {
             return string.Format(CultureInfo.InvariantCulture, "{0:R},{1:R},{2:R}", p.X, p.Y, p.Z);
+        }
+
+        /// <summary>
+        /// The document's levels, lowest first.
+        /// </summary>
+        public static List<Level> FindAndSortLevels(Document doc)
+        {
+            return new FilteredElementCollector(doc).OfClass(typeof(Level)).Cast<Level>().OrderBy(l => l.Elevation).ToList();
         }
 
         /// <summary>

@@ -1,4 +1,5 @@
-// Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host: on a wall's location line), takeoffs, and fittings between two runs' connectors.
+// Stand-in for Revit's Autodesk.Revit.Creation.Document: places family instances (copies of their symbol's parameters, at a point, on a level, in a host: on a wall's location line), takeoffs, fittings between two runs' connectors, openings and model curves.
+using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
@@ -67,6 +68,24 @@ namespace Autodesk.Revit.Creation
             Connector.Of(fitting, 0).ConnectTo(a);
             Connector.Of(fitting, 1).ConnectTo(b);
             return fitting;
+        }
+
+        /// <summary>A rectangular opening in a wall between two corner points.</summary>
+        public Opening NewOpening(Wall wall, XYZ pntStart, XYZ pntEnd) { return doc.Add(new Opening(wall, new List<XYZ> { pntStart, pntEnd })); }
+
+        /// <summary>An opening cut by a closed profile through a floor, ceiling or roof.</summary>
+        public Opening NewOpening(Element hostElement, CurveArray profile, bool bPerpendicularFace)
+        {
+            var pts = new List<XYZ>();
+            foreach (Curve c in profile) pts.Add(c.GetEndPoint(0));
+            return doc.Add(new Opening(hostElement, pts));
+        }
+
+        public ModelCurve NewModelCurve(Curve geometryCurve, SketchPlane sketchPlane)
+        {
+            var mc = doc.Add(new ModelCurve { SketchPlane = sketchPlane });
+            mc.location = new LocationCurve(mc, geometryCurve);
+            return mc;
         }
 
         private FamilyInstance Place(XYZ point, FamilySymbol symbol, Element host, Level level, StructuralType structuralType)

@@ -39,5 +39,8 @@ namespace Autodesk.Revit.DB
         OST_Conduit = -2900028,
         OST_DuctSystem = -2900029,
         OST_ElectricalEquipment = -2900073,
+        OST_PlumbingFixtures = -2902902,
+        OST_CurtaSystem = -2902903,
+        OST_MEPSpaceSeparationLines = -2902904,
     }
 }

@@ -8,7 +8,7 @@ namespace Autodesk.Revit.DB
 
     public class SketchPlane : Element
     {
-        protected SketchPlane() { }
+        internal SketchPlane() { }
 
         public Plane GetPlane() { return plane; }
         internal Plane plane;

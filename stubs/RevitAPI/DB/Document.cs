@@ -110,6 +110,7 @@ namespace Autodesk.Revit.DB
                     if (!gone.Contains(e.id) && (e.hostId == i || e.typeId == i || (e is FamilySymbol fs && fs.familyId == i)))
                         todo.Enqueue(e.id);
             }
+            foreach (var e in elements.Values) foreach (var en in e.entities.Values) en.Forget(gone);
             foreach (int i in gone)
             {
                 var e = elements[i];
@@ -126,6 +127,8 @@ namespace Autodesk.Revit.DB
         public void Regenerate() { }
 
         public Units GetUnits() { return units; }
+        public void SetUnits(Units units) { RequireTransaction(); this.units = units; }
+        public ProjectLocation ActiveProjectLocation { get { return new ProjectLocation(); } }
 
         // ---- shared definitions of the parameters that bindings give elements ----
 

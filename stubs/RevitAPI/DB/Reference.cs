@@ -18,6 +18,16 @@ namespace Autodesk.Revit.DB
         /// <summary>The element picked inside a linked model (ElementId is then the link instance).</summary>
         public ElementId LinkedElementId { get; set; } = ElementId.InvalidElementId;
 
+        /// <summary>"id" or "link id:0:RVTLINK:linked id" (the form Revit's stable representations take, without unique ids).</summary>
+        public string ConvertToStableRepresentation(Document document) { return LinkedElementId == ElementId.InvalidElementId ? ElementId.ToString() : ElementId + ":0:RVTLINK:" + LinkedElementId; }
+
+        public static Reference ParseFromStableRepresentation(Document document, string representation)
+        {
+            var parts = representation.Split(':');
+            var id = new ElementId(int.Parse(parts[0]));
+            return parts.Length >= 4 ? new Reference(id, new ElementId(int.Parse(parts[3])), null) : new Reference(id, null);
+        }
+
         public override string ToString() { return GlobalPoint == null ? ElementId.ToString() : ElementId + "@" + GlobalPoint; }
     }
 }

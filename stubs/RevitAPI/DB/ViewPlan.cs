@@ -30,6 +30,9 @@ namespace Autodesk.Revit.DB
     {
         protected ViewPlan() { }
 
+        /// <summary>Towards the viewer, as Revit gives it for plans: up.</summary>
+        public override XYZ ViewDirection { get { return XYZ.BasisZ; } }
+
         /// <summary>A plan view of the level, of the given view type.</summary>
         public static ViewPlan Create(Document document, ElementId viewFamilyTypeId, ElementId levelId)
         {

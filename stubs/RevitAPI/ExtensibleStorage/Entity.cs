@@ -37,22 +37,37 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             if (typeof(FieldType) == typeof(string)) return (FieldType)(object)"";
             if (typeof(FieldType) == typeof(ElementId)) return (FieldType)(object)ElementId.InvalidElementId;
             if (typeof(FieldType) == typeof(XYZ)) return (FieldType)(object)XYZ.Zero;
-            if (f.ContainerType == FieldKind.Array) return (FieldType)Activator.CreateInstance(typeof(FieldType));
+            if (f.ContainerType == FieldKind.Array) return (FieldType)Activator.CreateInstance(typeof(FieldType).IsInterface ? typeof(List<>).MakeGenericType(typeof(FieldType).GetGenericArguments()) : typeof(FieldType));
             return default(FieldType);
         }
 
         public FieldType Get<FieldType>(Field field) { return Get<FieldType>(field.FieldName); }
+        /// <summary>Values are kept in internal units (feet), which is what DUT_DECIMAL_FEET asks for.</summary>
+        public FieldType Get<FieldType>(string fieldName, DisplayUnitType unit) { object v = Get<FieldType>(fieldName); return v is double d ? (FieldType)(object)UnitUtils.ConvertFromInternalUnits(d, unit) : (FieldType)v; }
+        public void Set<FieldType>(string fieldName, FieldType value, DisplayUnitType unit) { object v = value; Set(fieldName, v is double d ? (FieldType)(object)UnitUtils.ConvertToInternalUnits(d, unit) : value); }
+
+        /// <summary>As Revit does: ids of deleted elements that the entity holds become InvalidElementId.</summary>
+        internal void Forget(ICollection<int> deleted)
+        {
+            foreach (var key in values.Keys.ToList())
+            {
+                if (values[key] is ElementId id && deleted.Contains(id.IntegerValue)) values[key] = ElementId.InvalidElementId;
+                else if (values[key] is IList<ElementId> list)
+                    for (int i = 0; i < list.Count; i++) if (deleted.Contains(list[i].IntegerValue)) list[i] = ElementId.InvalidElementId;
+            }
+        }
 
         internal Entity Copy()
         {
             var e = new Entity(Schema);
-            foreach (var kv in values) e.values[kv.Key] = kv.Value;
+            // an array is copied, as Revit hands out and stores values, not the caller's list
+            foreach (var kv in values) e.values[kv.Key] = kv.Value is System.Collections.IList l && !(kv.Value is Array) ? Activator.CreateInstance(kv.Value.GetType(), l) : kv.Value;
             return e;
         }
 
         public void Dispose() { }
 
-        // ---- the model file: <Entity schema="guid" name="SchemaName"><Field name=".." type="System.Guid" value=".."/></Entity> ----
+        // ---- the model file: <Entity schema="guid" name="SchemaName"><Field name=".." type="System.Guid" value=".."/></Entity>; an array field has kind="Array" and its values separated by ';' ----
 
         internal XElement Save()
         {
@@ -62,6 +77,11 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
                 var fx = new XElement("Field", new XAttribute("name", f.FieldName), new XAttribute("type", f.ValueType.FullName));
                 object v;
                 if (values.TryGetValue(f.FieldName, out v) && f.ContainerType == FieldKind.Simple) fx.SetAttributeValue("value", Format(v));
+                if (f.ContainerType == FieldKind.Array)
+                {
+                    fx.SetAttributeValue("kind", "Array");
+                    if (v != null) fx.SetAttributeValue("value", string.Join(";", ((System.Collections.IEnumerable)v).Cast<object>().Select(Format)));
+                }
                 x.Add(fx);
             }
             return x;
@@ -75,14 +95,21 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             {
                 schema = new Schema(guid, (string)x.Attribute("name") ?? "");
                 foreach (var fx in x.Elements("Field"))
-                    schema.fields.Add(new Field(schema, (string)fx.Attribute("name"), TypeOf((string)fx.Attribute("type")), FieldKind.Simple));
+                    schema.fields.Add(new Field(schema, (string)fx.Attribute("name"), TypeOf((string)fx.Attribute("type")), (string)fx.Attribute("kind") == "Array" ? FieldKind.Array : FieldKind.Simple));
                 schema = Schema.Register(schema);
             }
             var e = new Entity(schema);
             foreach (var fx in x.Elements("Field"))
             {
                 var f = schema.GetField((string)fx.Attribute("name"));
-                if (f != null && fx.Attribute("value") != null) e.values[f.FieldName] = Parse(f.ValueType, (string)fx.Attribute("value"));
+                if (f == null || fx.Attribute("value") == null) continue;
+                if (f.ContainerType == FieldKind.Array)
+                {
+                    var list = (System.Collections.IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(f.ValueType));
+                    foreach (var item in ((string)fx.Attribute("value")).Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)) list.Add(Parse(f.ValueType, item));
+                    e.values[f.FieldName] = list;
+                }
+                else e.values[f.FieldName] = Parse(f.ValueType, (string)fx.Attribute("value"));
             }
             return e;
         }

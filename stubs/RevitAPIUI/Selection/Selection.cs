@@ -80,6 +80,9 @@ namespace Autodesk.Revit.UI.Selection
         public ICollection<ElementId> GetElementIds() { return selected.Where(i => uidoc.Document.GetElement(i) != null).ToList(); }
         public void SetElementIds(ICollection<ElementId> elementIds) { selected = new List<ElementId>(elementIds); }
 
+        public XYZ PickPoint() { return PickPoint(null); }
+        public XYZ PickPoint(string statusPrompt) { return PickPoint(ObjectSnapTypes.None, statusPrompt ?? "point"); }
+
         public Reference PickObject(ObjectType objectType) { return Next(objectType, null, null); }
         public Reference PickObject(ObjectType objectType, string statusPrompt) { return Next(objectType, null, statusPrompt); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) { return Next(objectType, selectionFilter, null); }
