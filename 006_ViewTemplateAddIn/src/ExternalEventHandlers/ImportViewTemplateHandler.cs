@@ -107,10 +107,8 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
                                 else
                                 {
                                     MessageBox.Show(VelvaTro.ErrorExternalDocumentNotFound, VelvaTro.ErrorMessageTitle, MessageBoxButtons.OK, MessageBoxIcon.Error);
+                                    return;
                                 }
-                                // Replace with no external document falls through and then reports
-                                // ImportConfirmed with an empty template name.
-                                break;
                             case DialogResultAction.ImportAndRename:
 
                                 // Clone the reference view in this document
