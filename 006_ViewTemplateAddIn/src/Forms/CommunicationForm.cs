@@ -1,6 +1,7 @@
 using Autodesk.Revit.DB;
 using System;
 using System.Windows.Forms;
+using View = Autodesk.Revit.DB.View;
 
 namespace ViewTemplate_Add_In.Forms
 {
