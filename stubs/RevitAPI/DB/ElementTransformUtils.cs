@@ -1,5 +1,6 @@
 // Stand-in for Revit's ElementTransformUtils: copies, moves, rotates and mirrors elements by their location.
 using System.Collections.Generic;
+using System.Linq;
 using System.Xml.Linq;
 
 namespace Autodesk.Revit.DB
@@ -19,6 +20,37 @@ namespace Autodesk.Revit.DB
             document.Add(copy);
             if (copy.location != null) copy.location.Move(translation);
             return new List<ElementId> { copy.Id };
+        }
+
+        /// <summary>Copies elements into another document (or the same): a copy whose name its class already has there gets a number;
+        /// the filters and patterns that a copied view refers to are the target's same-named ones, or are copied along.</summary>
+        public static ICollection<ElementId> CopyElements(Document sourceDocument, ICollection<ElementId> elementsToCopy, Document destinationDocument, Transform transform, CopyPasteOptions options)
+        {
+            return elementsToCopy.Select(id => CopyInto(sourceDocument.GetElement(id), destinationDocument).Id).ToList();
+        }
+
+        public static ICollection<ElementId> CopyElements(View sourceView, ICollection<ElementId> elementsToCopy, View destinationView, Transform additionalTransform, CopyPasteOptions options)
+        {
+            return CopyElements(sourceView.Document, elementsToCopy, destinationView.Document, additionalTransform, options);
+        }
+
+        private static Element CopyInto(Element e, Document target)
+        {
+            var x = new XElement("Element");
+            e.Save(x);
+            var copy = (Element)System.Activator.CreateInstance(e.GetType(), true);
+            copy.doc = target;
+            copy.Load(x);
+            copy.uniqueId = null;
+            for (int n = 1; Named(target, e.GetType(), copy.name) != null; n++) copy.name = e.name + " " + n;
+            if (copy is View v)
+                v.MapReferences(id => { var r = e.doc.GetElement(id); return r == null ? id : (Named(target, r.GetType(), r.name) ?? CopyInto(r, target)).Id; });
+            return target.Add(copy);
+        }
+
+        private static Element Named(Document document, System.Type type, string name)
+        {
+            return document.elements.Values.FirstOrDefault(e => e.GetType() == type && e.name == name);
         }
 
         public static void MoveElement(Document document, ElementId elementToMove, XYZ translation)
