@@ -1,6 +1,8 @@
-// Stand-in for Revit's LabelUtils: the user-visible name of a built-in parameter (the name its elements give it here).
+// Stand-in for Revit's LabelUtils and UnitSymbolType: the user-visible name of a built-in parameter (the name its elements give it here); labels of unit enums are their names.
 namespace Autodesk.Revit.DB
 {
+    public enum UnitSymbolType { UST_NONE, UST_M, UST_CM, UST_MM, UST_FOOT_SINGLE_QUOTE, UST_INCH_DOUBLE_QUOTE }
+
     public static class LabelUtils
     {
         public static string GetLabelFor(BuiltInParameter parameter)
@@ -15,5 +17,8 @@ namespace Autodesk.Revit.DB
                 default: return parameter.ToString();
             }
         }
+        public static string GetLabelFor(UnitType unitType) { return unitType.ToString(); }
+        public static string GetLabelFor(DisplayUnitType displayUnitType) { return displayUnitType.ToString(); }
+        public static string GetLabelFor(UnitSymbolType unitSymbolType) { return unitSymbolType.ToString(); }
     }
 }
