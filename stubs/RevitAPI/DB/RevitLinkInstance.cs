@@ -15,6 +15,13 @@ namespace Autodesk.Revit.DB
         internal string FullPath { get { return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(doc.PathName) ?? "", path ?? "")); } }
         internal ExternalFileReference FileReference() { return new ExternalFileReference(new ModelPath(FullPath)); }
 
+        /// <summary>A link type for the model file (its full path); the file is read when an instance asks for it.</summary>
+        public static RevitLinkLoadResult Create(Document document, ModelPath path, RevitLinkOptions options)
+        {
+            var type = document.Add(new RevitLinkType { path = path.path, name = Path.GetFileName(path.path) });
+            return new RevitLinkLoadResult { ElementId = type.Id };
+        }
+
         internal override void Save(XElement x) { base.Save(x); x.SetAttributeValue("path", path); }
         internal override void Load(XElement x) { base.Load(x); path = (string)x.Attribute("path"); }
     }
@@ -26,6 +33,12 @@ namespace Autodesk.Revit.DB
         protected RevitLinkInstance() { }
 
         internal override int DefaultCategory { get { return (int)BuiltInCategory.OST_RvtLinks; } }
+
+        public static RevitLinkInstance Create(Document document, ElementId revitLinkTypeId)
+        {
+            var type = document.GetElement(revitLinkTypeId);
+            return document.Add(new RevitLinkInstance { typeId = revitLinkTypeId.IntegerValue, name = type.Name });
+        }
 
         /// <summary>The linked model, opened in the session the first time it is asked for.</summary>
         public Document GetLinkDocument()
@@ -71,5 +84,6 @@ namespace Autodesk.Revit.DB
     public static class ModelPathUtils
     {
         public static string ConvertModelPathToUserVisiblePath(ModelPath path) { return path.path; }
+        public static ModelPath ConvertUserVisiblePathToModelPath(string path) { return new ModelPath(path); }
     }
 }
