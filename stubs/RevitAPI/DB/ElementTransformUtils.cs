@@ -38,8 +38,8 @@ namespace Autodesk.Revit.DB
             return map.Values.Select(c => c.Id).ToList();
         }
 
-        /// <summary>Copies elements into another document (or the same): a copy whose name its class already has there gets a number;
-        /// the filters and patterns that a copied view refers to are the target's same-named ones, or are copied along.</summary>
+        /// <summary>Copies elements into another document (or the same): a view whose name is taken there gets a number, and the
+        /// filters and patterns that it refers to are the target's same-named ones, or are copied along.</summary>
         public static ICollection<ElementId> CopyElements(Document sourceDocument, ICollection<ElementId> elementsToCopy, Document destinationDocument, Transform transform, CopyPasteOptions options)
         {
             return elementsToCopy.Select(id => CopyInto(sourceDocument.GetElement(id), destinationDocument).Id).ToList();
@@ -58,15 +58,17 @@ namespace Autodesk.Revit.DB
             copy.doc = target;
             copy.Load(x);
             copy.uniqueId = null;
-            for (int n = 1; Named(target, e.GetType(), copy.name) != null; n++) copy.name = e.name + " " + n;
             if (copy is View v)
+            {
+                for (int n = 1; Named(target, typeof(View), copy.name) != null; n++) copy.name = e.name + " " + n;
                 v.MapReferences(id => { var r = e.doc.GetElement(id); return r == null ? id : (Named(target, r.GetType(), r.name) ?? CopyInto(r, target)).Id; });
+            }
             return target.Add(copy);
         }
 
         private static Element Named(Document document, System.Type type, string name)
         {
-            return document.elements.Values.FirstOrDefault(e => e.GetType() == type && e.name == name);
+            return document.elements.Values.FirstOrDefault(e => type.IsInstanceOfType(e) && e.name == name);
         }
 
         public static void MoveElement(Document document, ElementId elementToMove, XYZ translation) { document.GetElement(elementToMove).location.Move(translation); }
