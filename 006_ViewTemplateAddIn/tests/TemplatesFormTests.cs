@@ -32,10 +32,15 @@ namespace ViewTemplate_Add_In.Tests
             uiapp = new UIApplication(app) { ActiveUIDocument = new UIDocument(doc) };
             string message = "";
             Assert.Equal(Result.Succeeded, new Command().Execute(new ExternalCommandData(uiapp), ref message, new ElementSet()));
-            form = Application_OpenForms().OfType<TemplatesForm>().Single();
+            form = Application_OpenForms().OfType<TemplatesForm>().Last();
         }
 
-        public void Dispose() { form.Close(); ExternalEvent.RunPending(uiapp); }
+        public void Dispose()
+        {
+            form.Close();
+            System.Windows.Forms.Application.DoEvents();
+            ExternalEvent.RunPending(uiapp);
+        }
 
         static IEnumerable<Form> Application_OpenForms() { return System.Windows.Forms.Application.OpenForms.Cast<Form>(); }
 
@@ -47,20 +52,28 @@ namespace ViewTemplate_Add_In.Tests
         List<string> Run(string button, params Action<Form>[] answers)
         {
             var seen = new List<string>();
-            Form last = null;
-            var timer = new Timer { Interval = 30 };
+            Watch(seen, answers, null);
+            try { Click(form, button); ExternalEvent.RunPending(uiapp); }
+            finally { watching.Dispose(); }
+            return seen;
+        }
+
+        Timer watching;
+
+        /// <summary> A new timer for each dialog: a timer does not tick again while its Tick (the answer that opens the next dialog) runs </summary>
+        void Watch(List<string> seen, Action<Form>[] answers, Form last)
+        {
+            var timer = watching = new Timer { Interval = 30 };
             timer.Tick += (s, e) =>
             {
                 Form f = Application_OpenForms().LastOrDefault(x => x.Modal && x.Visible);
                 if (f == null || f == last) return;
-                last = f;
+                timer.Dispose();
                 seen.Add(f.GetType().Name + ": " + (f is ConfirmationForm ? Find<TextBox>(f, "tbInfo").Text : f.Text));
+                Watch(seen, answers, f);
                 if (seen.Count <= answers.Length) answers[seen.Count - 1](f); else f.Close();
             };
             timer.Start();
-            try { Click(form, button); ExternalEvent.RunPending(uiapp); }
-            finally { timer.Dispose(); }
-            return seen;
         }
 
         void OpenExternal() { form.SelectExternalFile(External); ExternalEvent.RunPending(uiapp); }
@@ -127,6 +140,58 @@ namespace ViewTemplate_Add_In.Tests
             Assert.Equal(new ElementId(20), target.GetFilters().Last());
             Assert.Equal("LinePatternElement Dot", Pattern(target.GetFilterOverrides(new ElementId(20)).ProjectionLinePatternId));
             Assert.Equal(1, new FilteredElementCollector(doc).OfClass(typeof(FilterElement)).Count(f => f.Name == "Ducts"));
+        }
+        string Templates()
+        {
+            return string.Join("; ", new FilteredElementCollector(doc).OfClass(typeof(View)).Cast<View>().Where(v => v.IsTemplate).OrderBy(v => v.Name).Select(v => v.Name + ": " + Filters(v)));
+        }
+
+        /// <summary> Answers the clash dialog by its button; a rename types the given names, one per rename dialog </summary>
+        Action<Form>[] Answers(string button, params string[] names)
+        {
+            return new Action<Form>[] { f => Click(f, button) }.Concat(names.Select(n => (Action<Form>)(f =>
+            {
+                Find<TextBox>(f, "tbNewName").Text = n;
+                Click(f, "bRename");
+            }))).ToArray();
+        }
+
+        [Theory]
+        [InlineData("bReplace", "ViewTemplateReplaceSucceed: Mechanical Plan", "Architectural Plan: Walls; Mechanical Plan: Ducts (hidden), Walls; Structural Plan: ")]
+        [InlineData("bAddAutoRename", "ViewTemplateImportSucceed: Mechanical Plan 1", "Architectural Plan: Walls; Mechanical Plan: Walls; Mechanical Plan 1: Ducts (hidden), Walls; Structural Plan: ")]
+        [InlineData("bAddRename", "ViewTemplateImportSucceed: HVAC", "Architectural Plan: Walls; HVAC: Ducts (hidden), Walls; Mechanical Plan: Walls; Structural Plan: ")]
+        [InlineData("bCancel", null, "Architectural Plan: Walls; Mechanical Plan: Walls; Structural Plan: ")]
+        public void A_template_of_the_same_name_is_replaced_imported_renamed_or_left(string button, string report, string templates)
+        {
+            OpenExternal();
+            Choose("Mechanical Plan", new string[0]);
+            var dialogs = Run("bImport", Answers(button, "HVAC"));
+            Assert.Equal(report == null ? null : "ConfirmationForm: " + report, dialogs.Skip(button == "bAddRename" ? 2 : 1).SingleOrDefault());
+            Assert.Equal(templates, Templates());
+        }
+
+        [Fact]
+        public void Replace_without_an_external_file_only_reports_the_error()
+        {
+            Choose("Mechanical Plan", new string[0]);
+            var dialogs = Run("bImport", Answers("bReplace"));
+            Assert.Equal(2, dialogs.Count);
+            Assert.EndsWith("ErrorMessageTitle", dialogs[1]);
+        }
+
+        [Theory]
+        [InlineData("bAddAutoRename", "Walls1")]
+        [InlineData("bAddRename", "Own walls", "Own walls")]
+        // a taken name brings the rename dialog back
+        [InlineData("bAddRename", "Walls 2", "Walls", "Walls 2")]
+        [InlineData("bCancel", "")]
+        public void A_filter_of_the_same_name_is_replaced_renamed_or_skipped(string button, string filters, params string[] names)
+        {
+            OpenExternal();
+            Choose("Mechanical Plan", new[] { "Walls" }, "Structural Plan");
+            var dialogs = Run("bApply", Answers(button, names));
+            Assert.Equal(filters, Filters(Template("Structural Plan")));
+            Assert.Equal(2 + names.Length, dialogs.Count);
         }
     }
 }
