@@ -136,9 +136,10 @@ namespace ViewTemplate_Add_In.Forms
         {
             ExternalFileDocument = null;
             ExternalRevitOperations = null;
-            SelectionFailed();
+            // The form may be closed already (it closes the file when it closes).
             if (IsDisposed)
                 return;
+            SelectionFailed();
             bBrowse.Enabled = true;
             bClearFile.Enabled = false;
             FillReferenceTemplates();
