@@ -37,6 +37,15 @@ namespace Autodesk.Revit.DB
             set { Touch(); name = value; }
         }
 
+        /// <summary>Sets a name that must be unique among the elements of the kind (views, filters).</summary>
+        internal void SetUniqueName(Type kind, string value)
+        {
+            if (doc != null && doc.elements.Values.Any(e => e != this && kind.IsInstanceOfType(e) && e.name == value))
+                throw new Autodesk.Revit.Exceptions.ArgumentException("Name must be unique.", "name");
+            Touch();
+            name = value;
+        }
+
         public Category Category { get { return categoryId == -1 || doc == null ? null : doc.Settings.Categories.Lookup(categoryId); } }
         public ElementId LevelId { get { return new ElementId(levelId); } }
 

@@ -26,12 +26,7 @@ namespace Autodesk.Revit.DB
         public override string Name
         {
             get { return base.Name; }
-            set
-            {
-                if (doc != null && doc.elements.Values.Any(e => e != this && e is View && e.name == value))
-                    throw new Autodesk.Revit.Exceptions.ArgumentException("Name must be unique.", "name");
-                base.Name = value;
-            }
+            set { SetUniqueName(typeof(View), value); }
         }
 
         // ---- filters ----
