@@ -22,7 +22,7 @@ Partial Public Class SystemSettingsWindow
         Dim i As Double = 0
         Dim blSystemExist = False
 
-        Dim objXMLFile As New TinINI.XmlValueStore
+        Dim objXMLFile As New TinINI.clsXML
         Dim fiSystemTarget As FileInfo
 
         ' The reserved names are matched in lower case, so "_LastConfig" from the start buttons

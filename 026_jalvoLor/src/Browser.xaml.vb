@@ -140,7 +140,7 @@ Partial Public Class SystemSettingsWindow
                 filTemp = New FileInfo(dirSGSystemConfig.FullName & strTrennzeichen & cboSystemSearch.SelectedItem & ".xml")
         End Select
 
-        Dim altxtInsertSystemName As XmlValueStore = New TinINI.XmlValueStore
+        Dim altxtInsertSystemName As clsXML = New TinINI.clsXML
         txtSystemOffsetGround.Text = altxtInsertSystemName.funXMLWertLesen(filTemp.FullName, "Setting", "OffsetGround").Trim
         txtSystemOffsetDoor.Text = altxtInsertSystemName.funXMLWertLesen(filTemp.FullName, "Setting", "OffsetDoor").Trim
         ' This copies the preset's Frame value into System.xml of the current system folder. It

@@ -74,7 +74,7 @@ Partial Public Class SystemSettingsWindow
     Private wpSystemFrame As New WrapPanel
     Private Sub wpfTinELSwitchGroup_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
-        Dim objIni As New TinINI.IniFile2
+        Dim objIni As New TinINI.clsINI
         Dim objScreen As Screen = Screen.PrimaryScreen
         Dim intScreenheight = objScreen.Bounds.Height
         Dim intScreenwidth = objScreen.Bounds.Width
@@ -204,8 +204,8 @@ Partial Public Class SystemSettingsWindow
     ''' even then.
     ''' </summary>
     Private Sub wpfTinELSwitchGroup_Closed(sender As Object, e As EventArgs) Handles Me.Closed
-        Dim objIni As TinINI.IniFile2
-        objIni = New TinINI.IniFile2
+        Dim objIni As TinINI.clsINI
+        objIni = New TinINI.clsINI
         objIni.subIniWertSchreiben(strBrowserLokalINIPath, "ELSwitchGroup", "Left", CStr(Me.Left))
         objIni.subIniWertSchreiben(strBrowserLokalINIPath, "ELSwitchGroup", "Top", CStr(Me.Top))
         objIni.subIniWertSchreiben(strBrowserLokalINIPath, "ELSwitchGroup", "Height", CStr(Me.Height))

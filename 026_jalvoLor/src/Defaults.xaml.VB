@@ -26,7 +26,7 @@ Partial Public Class SystemSettingsWindow
         End Try
     End Sub
     Private Sub subdynamicExpander_Expanded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim ini As New IniFile2
+        Dim ini As New clsINI
         Dim newExpander As Expander = CType(e.Source, Expander)
 
         newExpander.BringIntoView()
@@ -138,8 +138,8 @@ Partial Public Class SystemSettingsWindow
         Dim drop As Button = New Button()
         Dim imagePathStr As String
         Dim filePathStr As String
-        Dim ini As New IniFile2
-        Dim xml As New XmlValueStore
+        Dim ini As New clsINI
+        Dim xml As New clsXML
         Dim MagicWallStrTrennzeichen As String = ".prb"
         drop.Tag = filePRB.FullName
         'Der ToolTipp vom Button wird aus dem RFA-Namen zusammengebaut

@@ -23,7 +23,7 @@ Partial Public Class LoadedFamilyDropHandler
             Dim blnNewCoduitType As Boolean = False
 
             Dim _index As Integer = 0
-            Dim tini As New IniFile2
+            Dim tini As New clsINI
             colCopyCB.OfClass(GetType(ConduitType))
             For Each cb As ConduitType In colCopyCB
                 ' This is a substring match, so an empty strArt matches every type name.

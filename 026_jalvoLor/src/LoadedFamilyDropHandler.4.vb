@@ -21,7 +21,7 @@ Partial Public Class LoadedFamilyDropHandler
             Dim blnExists As Boolean = False
 
             Dim intcount As Integer = 0
-            Dim inifileTIN As New IniFile2
+            Dim inifileTIN As New clsINI
             objMEIDELEITERS.OfClass(GetType(CableTrayType))
             For Each CableTrayType As CableTrayType In objMEIDELEITERS
 

@@ -24,7 +24,7 @@ Partial Public Class LoadedFamilyDropHandler
             Dim bolAddValueTyp As Boolean = False
             Dim icounter As Integer = 0
 
-            Dim newINI As IniFile2 = New IniFile2
+            Dim newINI As clsINI = New clsINI
             collectorTypTyp.OfClass(GetType(WireType))
 
             ' Project types are added first and are not checked for duplicates. After each ReDim

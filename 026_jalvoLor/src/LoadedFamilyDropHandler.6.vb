@@ -22,7 +22,7 @@ Partial Public Class LoadedFamilyDropHandler
             Dim colListe1 As New FilteredElementCollector(uidoc.Document)
             Dim blnOK As Boolean = False
             Dim i As Integer = 0
-            Dim myINIs As New TinINI.IniFile2
+            Dim myINIs As New TinINI.clsINI
             ' Abfrage ob Projektbrowser im Template ist ja oder Nein
 
             colListe1.OfClass(GetType(Autodesk.Revit.DB.Plumbing.PipeType))

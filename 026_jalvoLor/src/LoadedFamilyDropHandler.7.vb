@@ -26,7 +26,7 @@ Partial Public Class LoadedFamilyDropHandler
             Dim fcPTS As New FilteredElementCollector(uidoc.Document)
             Dim blnIstPTSStyleGeladen As Boolean = False
             Dim sglInc As Integer = 0
-            Dim objINI As New IniFile2 'FirmenDaten 
+            Dim objINI As New clsINI 'FirmenDaten 
             'vorhandene Typen in branchentemplate und projekt ermitteln
             fcPTS.OfClass(GetType(PipeType))
             ' Rebuilds the shared arrayTyp from index 0. ReDim Preserve sets the upper bound to
@@ -40,7 +40,7 @@ Partial Public Class LoadedFamilyDropHandler
 
             ' Template types are offered only when the local INI setting reads "1". Otherwise only
             ' project types are listed.
-            If objINI.get_Browser_Projekt_FromTemplate(strBrowserLokalINIPath) = "1" Then
+            If objINI.Browser_Projekt_FromTemplate(strBrowserLokalINIPath) = "1" Then
                 If Not DocDefinition Is Nothing Then
                     Dim fcPTS_Def As New FilteredElementCollector(DocDefinition)
                     fcPTS_Def.OfClass(GetType(PipeType))

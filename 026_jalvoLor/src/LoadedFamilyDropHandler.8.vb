@@ -15,7 +15,7 @@ Partial Class LoadedFamilyDropHandler
             Dim myCollector As New FilteredElementCollector(uidoc.Document)
             Dim bWrite As Boolean = False
             Dim intCounter As Integer = 0
-            Dim oINI As New TinINI.IniFile2
+            Dim oINI As New TinINI.clsINI
 
             myCollector.OfClass(GetType(DuctType))
 

@@ -57,7 +57,7 @@ Partial Public Class LoadedFamilyDropHandler
     Sub subElektroAnreihenSelect(uidoc As Autodesk.Revit.UI.UIDocument)
         Dim doc As Autodesk.Revit.DB.Document = uidoc.Document
         Dim fI As Autodesk.Revit.DB.FamilyInstance = Nothing
-        Dim myclsINI As New IniFile2
+        Dim myclsINI As New clsINI
 
         Dim uiSel As Autodesk.Revit.UI.Selection.Selection = uidoc.Selection
         Dim uiRef As Autodesk.Revit.DB.Reference = uiSel.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element, "Select a FamilyInstanz")

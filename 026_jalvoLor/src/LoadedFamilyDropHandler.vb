@@ -19,7 +19,7 @@ Partial Public Class LoadedFamilyDropHandler
 
 
         Dim status As Boolean = False
-        Dim tiXML As New XmlValueStore
+        Dim tiXML As New clsXML
 
 
         ' Next free slot in arrayTyp. Both the lookup loop and the load loop add to it.
@@ -561,7 +561,7 @@ Partial Public Class LoadedFamilyDropHandler
 
                         If intPlacementType > 0 Then
 
-                            Dim sw As IniFile2 = New IniFile2
+                            Dim sw As clsINI = New clsINI
                             ' The default placement mode comes from the local INI file. Type 2
                             ' families read their own key instead.
                             Dim Placement As String = sw.funIniWertLesen(strBrowserLokalINIPath, "Vorgaben", "Placement")

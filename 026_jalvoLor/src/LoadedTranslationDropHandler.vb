@@ -42,7 +42,7 @@ Public Class LoadedTranslationDropHandler
         mywpfTinTranslation.LblFamilyXMLToExcelError.Text = ""
         '################################################################################################################
         Dim lngFehler As Integer = 0
-        Dim objClass As New TinINI.XmlValueStore
+        Dim objClass As New TinINI.clsXML
         '################################################################################################################
         Try
             '####################################################################

@@ -19,7 +19,7 @@ Partial Public Class SystemSettingsWindow
     ''' </summary>
     Public Function funSGSystemLoad(dirSGSystem As DirectoryInfo) As Boolean
 
-        Dim clsini As New TinINI.IniFile2
+        Dim clsini As New TinINI.clsINI
         If dirSGSystem.Exists = False Then
             Return False
         End If
@@ -51,7 +51,7 @@ Partial Public Class SystemSettingsWindow
         cboSystemOffset04H.SelectedIndex = 0
         cboSystemOffset04B.SelectedIndex = 0
 
-        Dim XMLClass As New TinINI.XmlValueStore
+        Dim XMLClass As New TinINI.clsXML
         Dim dirSymbolList As DirectoryInfo() = dirSGSystem.GetDirectories
         Array.Sort(dirSymbolList, New myDirComparer())
         For Each DirSymbole As DirectoryInfo In dirSymbolList
@@ -406,7 +406,7 @@ Partial Public Class SystemSettingsWindow
     ''' </summary>
     Public Sub subSystemFrameLoad()
 
-        Dim XMLClass As New TinINI.XmlValueStore
+        Dim XMLClass As New TinINI.clsXML
         Dim strDatei As String()
 
         Try

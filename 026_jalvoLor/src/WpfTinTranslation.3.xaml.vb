@@ -18,7 +18,7 @@ Partial Public Class WpfTinTranslation
         End If
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         mywpfTinTranslation.LblFEToExcelError.Text = ""
-        Dim xmlStore = New XmlValueStore
+        Dim xmlStore = New clsXML
         Dim iRow, iCol, iCount, i As Integer
 
         Dim ExcelApp, ExcelWb, ExcelWsh As Object

@@ -30,7 +30,7 @@ Partial Public Class WpfTinTranslation
         Dim bolFolder As Boolean = False
         Dim bolFolderOpen As Boolean = False
         Dim xmlDoc As New Xml.XmlDocument
-        Dim [Lib] As New XmlValueStore
+        Dim [Lib] As New clsXML
 
         ' The Excel object is late-bound through COM, so Excel must be installed, and the members
         ' are resolved at run time.

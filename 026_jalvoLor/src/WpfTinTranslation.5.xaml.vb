@@ -26,7 +26,7 @@ Partial Public Class WpfTinTranslation
         Dim xmlRoot As XmlNode
         Dim xmlList As XmlNodeList
         Dim xmlNode As XmlNode
-        Dim htmXML As New XmlValueStore
+        Dim htmXML As New clsXML
 
         'Öffnen
         xlApp = CreateObject("Excel.Application")

@@ -55,7 +55,7 @@ Public Class clsStart
     ''' return skips all later steps.
     ''' </summary>
     Function OnStartup(application As Autodesk.Revit.UI.UIControlledApplication) As Autodesk.Revit.UI.Result Implements Autodesk.Revit.UI.IExternalApplication.OnStartup
-        Dim mytinINIGlobal As New TinINI.IniFile2
+        Dim mytinINIGlobal As New TinINI.clsINI
 
         ' Per-user folder under AppData, named from strProjectBoxName plus "RV20" and the
         ' version number. The local INI lives inside it.
@@ -660,7 +660,7 @@ Public Class clsStart
 
         If mytinINIGlobal.funIniWertLesen(strBrowserLokalINIPath, "LiveUpdate", "online") <> "0" Then
 
-            Dim mytinXML As New TinINI.XmlValueStore
+            Dim mytinXML As New TinINI.clsXML
             Dim strFamilyUpdateUrl = "www.vendor.example/LiveUpdateRevit/FamilyUpdate" & strProjectBoxVersionNummer & "/"
             Dim strFamilyUpdateXml = "tinFamilyUpdate.xml"
 
@@ -895,7 +895,7 @@ Public Class clsStart
         If bolDocDefinition Then
             Exit Sub
         End If
-        Dim mytinINIGlobal As New TinINI.IniFile2
+        Dim mytinINIGlobal As New TinINI.clsINI
         Dim blExist As Boolean = False
 
         ' bolDocTempLoad is cleared before any template is opened. OpenDocumentFile below
@@ -1292,7 +1292,7 @@ Public Class clsStart
         If bolDocDefinition Then
             Exit Sub
         End If
-        Dim mytinINIGlobal As New TinINI.IniFile2
+        Dim mytinINIGlobal As New TinINI.clsINI
         Dim blExist As Boolean = False
 
         ' Cleared before the templates are opened, so the DocumentOpened events raised by

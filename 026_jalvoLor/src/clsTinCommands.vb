@@ -35,7 +35,7 @@ Public Class clsTinCommands
     End Function
 
     Sub subTabOn()
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         Try
 
             ' A setting read as False hides the tab with Hidden, which keeps its layout space. If
@@ -458,14 +458,14 @@ NextInputLine:
                             ' The list is rebuilt for every matching symbol. It holds the
                             ' family-wide parameters first and that type's own parameters after
                             ' them, and is then replaced by what funSetParameters returns.
-                            lstParametersNotFound = New List(Of tinCommands.clsTinCommands.SetParameters)
+                            lstParametersNotFound = New List(Of clsTinCommands_.SetParameters)
 
                             ' Zunächst alle Allgemeinen Parameter der Familie setzen
                             For j = 0 To xmlListePAR.Count - 1
                                 ' A malformed Guid or a missing Name or value element throws here.
                                 ' The outer Catch then skips this symbol entirely, while a bad
                                 ' type parameter further down skips only that entry.
-                                lstParametersNotFound.Add(New tinCommands.clsTinCommands.SetParameters With {.GUID = New System.Guid(xmlListePAR(j).Item("Guid").InnerText), .Name = xmlListePAR(j).Item("Name").InnerText, .Value = xmlListePAR(j).Item(ParaVal).InnerText})
+                                lstParametersNotFound.Add(New clsTinCommands_.SetParameters With {.GUID = New System.Guid(xmlListePAR(j).Item("Guid").InnerText), .Name = xmlListePAR(j).Item("Name").InnerText, .Value = xmlListePAR(j).Item(ParaVal).InnerText})
                             Next
 
                             ' Jetzt Familientypen und deren parameter setzen
@@ -496,7 +496,7 @@ NextInputLine:
 
                                     For j = 0 To xmlListeTYPEINZELPara.Count - 1
                                         Try
-                                            lstParametersNotFound.Add(New tinCommands.clsTinCommands.SetParameters With {.GUID = New System.Guid(xmlListeTYPEINZELPara(j).Item("Guid").InnerText), .Name = xmlListeTYPEINZELPara(j).Item("Name").InnerText, .Value = xmlListeTYPEINZELPara(j).Item(ParaVal).InnerText})
+                                            lstParametersNotFound.Add(New clsTinCommands_.SetParameters With {.GUID = New System.Guid(xmlListeTYPEINZELPara(j).Item("Guid").InnerText), .Name = xmlListeTYPEINZELPara(j).Item("Name").InnerText, .Value = xmlListeTYPEINZELPara(j).Item(ParaVal).InnerText})
                                         Catch ex As Exception
                                         End Try
 
@@ -506,7 +506,7 @@ NextInputLine:
                             Next
 
                             ' -------- Parameter übergeben ----------------------------------------------------------
-                            lstParametersNotFound = tinCommands.clsTinCommands.funSetParameters(uidoc.Document, elem, lstParametersNotFound)
+                            lstParametersNotFound = clsTinCommands_.funSetParameters(uidoc.Document, elem, lstParametersNotFound)
 
 
                         End If
@@ -549,7 +549,7 @@ NextInputLine:
 
     Function funFamilyNameTranslate(strFamilieNamePath As String) As String
 
-        Dim myClsXml As New XmlValueStore
+        Dim myClsXml As New clsXML
         Dim strOrdner As String
         ' This writes the shared strRFANameTrans as a side effect. The German Name must be
         ' non-empty for any translation to be used, and an empty translation or unknown language
@@ -582,11 +582,11 @@ NextInputLine:
     End Function
 
 
-    Function funFamilyParameters(strFamilieNamePath As String, Optional Typ As String = "") As List(Of tinCommands.clsTinCommands.SetParameters)
+    Function funFamilyParameters(strFamilieNamePath As String, Optional Typ As String = "") As List(Of clsTinCommands_.SetParameters)
 
-        Dim myClsXml As New XmlValueStore
+        Dim myClsXml As New clsXML
 
-        funFamilyParameters = New List(Of tinCommands.clsTinCommands.SetParameters)
+        funFamilyParameters = New List(Of clsTinCommands_.SetParameters)
 
         Try
             Dim strOrdner As String = IO.Path.GetDirectoryName(strFamilieNamePath) & strTrennzeichen & IO.Path.GetFileNameWithoutExtension(strFamilieNamePath) & ".xml"
@@ -621,7 +621,7 @@ NextInputLine:
             xmlListePAR = XMLRoot.SelectNodes("Parameter")
 
             For j = 0 To xmlListePAR.Count - 1
-                funFamilyParameters.Add(New tinCommands.clsTinCommands.SetParameters With {.GUID = New System.Guid(xmlListePAR(j).Item("Guid").InnerText), .Name = xmlListePAR(j).Item("Name").InnerText, .Value = xmlListePAR(j).Item(ParaVal).InnerText})
+                funFamilyParameters.Add(New clsTinCommands_.SetParameters With {.GUID = New System.Guid(xmlListePAR(j).Item("Guid").InnerText), .Name = xmlListePAR(j).Item("Name").InnerText, .Value = xmlListePAR(j).Item(ParaVal).InnerText})
             Next
 
             If Typ <> "" Then
@@ -633,7 +633,7 @@ NextInputLine:
                         ' Parameter einlesen  
                         xmlListePAR = xmlListeTyp(i).SelectNodes("Parameter")
                         For j = 0 To xmlListePAR.Count - 1
-                            funFamilyParameters.Add(New tinCommands.clsTinCommands.SetParameters With {.GUID = New System.Guid(xmlListePAR(j).Item("Guid").InnerText), .Name = xmlListePAR(j).Item("Name").InnerText, .Value = xmlListePAR(j).Item(ParaVal).InnerText})
+                            funFamilyParameters.Add(New clsTinCommands_.SetParameters With {.GUID = New System.Guid(xmlListePAR(j).Item("Guid").InnerText), .Name = xmlListePAR(j).Item("Name").InnerText, .Value = xmlListePAR(j).Item(ParaVal).InnerText})
                         Next
                         Exit For
                     End If
@@ -647,7 +647,7 @@ NextInputLine:
 
     Function funGruppenNameTranslate(strGruppenNamePath As String) As String
 
-        Dim myClsXml As New XmlValueStore
+        Dim myClsXml As New clsXML
         Dim strOrdner As String
         ' Shares strRFANameTrans with the family name lookup, so calling this replaces the last
         ' translated family name.
@@ -679,7 +679,7 @@ NextInputLine:
     End Function
 
     Function funVerzeichnisNameTranslate(strGruppenNamePath As String) As String
-        Dim myClsXml As New XmlValueStore
+        Dim myClsXml As New clsXML
         Dim strOrdner As String
         strRFANameTrans = ""
         ' Also records the German folder name in strVerzeichnisNameOriginalTrans, which is left
@@ -713,7 +713,7 @@ NextInputLine:
 
     Function funGetSGPRGNameTranslate(strFamName As String) As String
 
-        Dim myClsXml As New XmlValueStore
+        Dim myClsXml As New clsXML
         Dim strTYPNam As String
         Dim strFamNamTrans As String
         Dim dirInfo = New IO.DirectoryInfo(strSGSystemAktuellPath)
@@ -757,7 +757,7 @@ NextInputLine:
     End Function
 
     Function funVerzeichnisNameOriginalTranslate(strGruppenNamePath As String) As String
-        Dim myClsXml As New XmlValueStore
+        Dim myClsXml As New clsXML
         Dim dirInfo = New IO.DirectoryInfo(IO.Path.GetDirectoryName(strGruppenNamePath))
         Dim subdirInfo As IO.DirectoryInfo
 

@@ -17,7 +17,7 @@ Public Class clsTinDragDropSG
 
 		Dim collector As New Autodesk.Revit.DB.FilteredElementCollector(uidoc.Document)
 		Dim newFamilySymbol As Autodesk.Revit.DB.FamilySymbol = Nothing
-		Dim clsIni As New TinINI.XmlValueStore
+		Dim clsIni As New TinINI.clsXML
 		Dim trans As New Autodesk.Revit.DB.Transaction(uidoc.Document, "Switch Group")
 		trans.Start()
 
@@ -187,7 +187,7 @@ Public Class clsTinDragDropSG
 
 			Case "SGSystemCopy"
 				Dim objFamilyInst As Autodesk.Revit.DB.FamilyInstance = Nothing
-				Dim objIni As New TinINI.IniFile2
+				Dim objIni As New TinINI.clsINI
 				myclsTinCommands = New clsTinCommands
 
 				Dim objref As Autodesk.Revit.DB.Reference = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
@@ -398,7 +398,7 @@ Public Class clsTinDragDropSG
 
 			Case "SGOffsetCopy"
 				Dim objFamilyInst As Autodesk.Revit.DB.FamilyInstance = Nothing
-				Dim objIni As New TinINI.IniFile2
+				Dim objIni As New TinINI.clsINI
 				myclsTinCommands = New clsTinCommands
 
 				Dim objref As Autodesk.Revit.DB.Reference = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
@@ -728,7 +728,7 @@ Public Class clsTinDragDropSG
 			Dim xyzPlace As Autodesk.Revit.DB.XYZ = PointElement.Point
 			Dim dblRotation As Double = PointElement.Rotation
 			Dim bolMove As Boolean = False
-			Dim clsIni As New TinINI.XmlValueStore
+			Dim clsIni As New TinINI.clsXML
 			Dim strFrameOrientation As String = "Left"
 			Dim strRoof As String = "0"
 			Dim dblOffsetGround As Double = 0.0
@@ -938,8 +938,8 @@ Public Class clsTinDragDropSG
 							If cFamilyInstance IsNot Nothing Then
 								' transfer shareparameter
 								Try
-									Dim list As List(Of clsTinCommands.SetParameters) = myclsTinCommands.funFamilyParameters(fiSearch.FullName, cFamilyInstance.Name)
-									clsTinCommands.funSetParameters(uidoc.Document, cFamilyInstance, list)
+									Dim list As List(Of clsTinCommands_.SetParameters) = myclsTinCommands.funFamilyParameters(fiSearch.FullName, cFamilyInstance.Name)
+									clsTinCommands_.funSetParameters(uidoc.Document, cFamilyInstance, list)
 								Catch ex As Exception
 								End Try
 

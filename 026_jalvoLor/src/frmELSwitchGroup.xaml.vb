@@ -12,13 +12,13 @@ Partial Public Class SystemSettingsWindow
     ''' current language and loads its image.
     ''' </summary>
     Private Sub cboSystemName3_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cboSystemName3.SelectionChanged
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         ' A cleared selection (index -1) exits before anything is written, so the stored
         ' SystemName3 is kept.
         If Not cboSystemName3.SelectedIndex >= 0 Then Exit Sub
         ' Group names go to the shared global INI in section ELSwitchGroup, keyed by slot number.
         objINI.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemName3", CStr(cboSystemName3.SelectedItem))
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         ' The key suffix follows the UI language: "english" reads "SystemText3". Any other value
         ' of strSprache leaves the suffix empty, so the plain key "SystemText" is used.
@@ -44,11 +44,11 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cboSystemName4_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cboSystemName4.SelectionChanged
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         ' Index -1 means the selection was cleared. Exiting here keeps the stored SystemName4.
         If Not cboSystemName4.SelectedIndex >= 0 Then Exit Sub
         objINI.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemName4", CStr(cboSystemName4.SelectedItem))
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         Select Case strSprache
             Case "francaise"
@@ -70,11 +70,11 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cboSystemName5_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cboSystemName5.SelectionChanged
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         ' Index -1 means the selection was cleared. Exiting here keeps the stored SystemName5.
         If Not cboSystemName5.SelectedIndex >= 0 Then Exit Sub
         objINI.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemName5", CStr(cboSystemName5.SelectedItem))
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         Select Case strSprache
             Case "francaise"
@@ -97,7 +97,7 @@ Partial Public Class SystemSettingsWindow
 
 #Region "cmdSystem"
     Private Sub cmdSystem1_Checked(sender As Object, e As RoutedEventArgs) Handles cmdSystem1.Checked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         ' Clearing the other four toggles makes them act as a single choice. Only Checked is
         ' handled, so these resets trigger no further handler here.
         cmdSystem2.IsChecked = False
@@ -120,7 +120,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cmdSystem2_Checked(sender As Object, e As RoutedEventArgs) Handles cmdSystem2.Checked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         cmdSystem1.IsChecked = False
         cmdSystem3.IsChecked = False
         cmdSystem4.IsChecked = False
@@ -137,7 +137,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cmdSystem3_Checked(sender As Object, e As RoutedEventArgs) Handles cmdSystem3.Checked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         cmdSystem1.IsChecked = False
         cmdSystem2.IsChecked = False
         cmdSystem4.IsChecked = False
@@ -154,7 +154,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cmdSystem4_Checked(sender As Object, e As RoutedEventArgs) Handles cmdSystem4.Checked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         cmdSystem1.IsChecked = False
         cmdSystem2.IsChecked = False
         cmdSystem3.IsChecked = False
@@ -170,7 +170,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cmdSystem5_Checked(sender As Object, e As RoutedEventArgs) Handles cmdSystem5.Checked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         cmdSystem1.IsChecked = False
         cmdSystem2.IsChecked = False
         cmdSystem3.IsChecked = False
@@ -194,7 +194,7 @@ Partial Public Class SystemSettingsWindow
         ' the handler from writing a System.xml path that has no group folder.
         If cboSystemName1.SelectedItem = "" Then Exit Sub
         lblSystem1.Text = txtSystemText1.Text
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         Select Case strSprache
             Case "francaise"
@@ -215,7 +215,7 @@ Partial Public Class SystemSettingsWindow
         ' Nothing compares as equal to "" here, so no file is written without a selected group.
         If cboSystemName2.SelectedItem = "" Then Exit Sub
         lblSystem2.Text = txtSystemText2.Text
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         Select Case strSprache
             Case "francaise"
@@ -232,7 +232,7 @@ Partial Public Class SystemSettingsWindow
         If lblSystem3 Is Nothing Then Exit Sub
         If cboSystemName3.SelectedItem = "" Then Exit Sub
         lblSystem3.Text = txtSystemText3.Text
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         Select Case strSprache
             Case "francaise"
@@ -249,7 +249,7 @@ Partial Public Class SystemSettingsWindow
         If lblSystem4 Is Nothing Then Exit Sub
         If cboSystemName4.SelectedItem = "" Then Exit Sub
         lblSystem4.Text = txtSystemText4.Text
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         Select Case strSprache
             Case "francaise"
@@ -266,7 +266,7 @@ Partial Public Class SystemSettingsWindow
         If lblSystem5 Is Nothing Then Exit Sub
         If cboSystemName5.SelectedItem = "" Then Exit Sub
         lblSystem5.Text = txtSystemText5.Text
-        Dim objXML As New XmlValueStore
+        Dim objXML As New clsXML
         Dim SystemTextName As String = ""
         Select Case strSprache
             Case "francaise"
@@ -283,7 +283,7 @@ Partial Public Class SystemSettingsWindow
     ''' Handles both Checked and Unchecked, so the flag is rewritten on every toggle.
     ''' </summary>
     Private Sub chkSystemShow1_Checked(sender As Object, e As RoutedEventArgs) Handles chkSystemShow1.Checked, chkSystemShow1.Unchecked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         ' IsChecked is a nullable Boolean. An indeterminate state (Nothing) takes the Else branch
         ' and stores "0".
         If chkSystemShow1.IsChecked Then
@@ -294,7 +294,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub chkSystemShow2_Checked(sender As Object, e As RoutedEventArgs) Handles chkSystemShow2.Checked, chkSystemShow2.Unchecked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         If chkSystemShow2.IsChecked Then
             objINI.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemShow2", "1")
         Else
@@ -303,7 +303,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub chkSystemShow3_Checked(sender As Object, e As RoutedEventArgs) Handles chkSystemShow3.Checked, chkSystemShow3.Unchecked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         If chkSystemShow3.IsChecked Then
             objINI.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemShow3", "1")
         Else
@@ -312,7 +312,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub chkSystemShow4_Checked(sender As Object, e As RoutedEventArgs) Handles chkSystemShow4.Checked, chkSystemShow4.Unchecked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         If chkSystemShow4.IsChecked Then
             objINI.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemShow4", "1")
         Else
@@ -321,7 +321,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub chkSystemShow5_Checked(sender As Object, e As RoutedEventArgs) Handles chkSystemShow5.Checked, chkSystemShow5.Unchecked
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         If chkSystemShow5.IsChecked Then
             objINI.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemShow5", "1")
         Else

@@ -66,7 +66,7 @@ Partial Public Class SystemSettingsWindow
     Friend WithEvents txtSystemText4 As System.Windows.Controls.TextBox
 
     Public Sub subInsertSG_Drag()
-        Dim objXMLSetting As New TinINI.XmlValueStore
+        Dim objXMLSetting As New TinINI.clsXML
         modDeklaration.filSGSystemLastInsertXML = Nothing
         ' The saved setting file sits in the local browser folder and is named "SG" plus the
         ' last part of the current system path plus ".xml". If it is missing, nothing is

@@ -36,7 +36,7 @@ Partial Public Class wpfJalvoLor
 
 
             Dim ribtab As New RibbonTab
-            Dim tinIni As New IniFile2()
+            Dim tinIni As New clsINI()
 
             ribtab = e.AddedItems(0)
 
@@ -346,7 +346,7 @@ Partial Public Class wpfJalvoLor
     ''' picks and when a tab switch restores the saved name.
     ''' </summary>
     Private Sub RibGaBibAlle_SelectionChanged(ByVal sender As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Object)) Handles RibGaBibAlle.SelectionChanged
-        Dim tinIni As New IniFile2()
+        Dim tinIni As New clsINI()
 
         ' SelectedValue is an Object compared with "", so Nothing also counts as empty here. In
         ' that case strDialog2 is shown, and neither the INI nor the loaded view changes.
@@ -377,7 +377,7 @@ Partial Public Class wpfJalvoLor
     ''' the Ar key and loaded into the Ar view.
     ''' </summary>
     Private Sub RibGaBibAr_SelectionChanged(ByVal sender As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Object)) Handles RibGaBibAr.SelectionChanged
-        Dim tinIni As New IniFile2()
+        Dim tinIni As New clsINI()
 
         If Not RibGaBibAr.SelectedValue = "" Then
         Else
@@ -398,7 +398,7 @@ Partial Public Class wpfJalvoLor
     ''' </summary>
     Private Sub RibGaBibHeizung_SelectionChanged(ByVal sender As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Object)) Handles RibGaBibHeizung.SelectionChanged
 
-        Dim tinIni As New IniFile2()
+        Dim tinIni As New clsINI()
 
         If Not RibGaBibHeizung.SelectedValue = "" Then
         Else
@@ -418,7 +418,7 @@ Partial Public Class wpfJalvoLor
     ''' </summary>
     Private Sub RibGaBibLuft_SelectionChanged(ByVal sender As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Object)) Handles RibGaBibLuft.SelectionChanged
 
-        Dim tinIni As New IniFile2()
+        Dim tinIni As New clsINI()
 
         If Not RibGaBibLuft.SelectedValue = "" Then
         Else

@@ -72,16 +72,16 @@ Module modSprache
     ''' </summary>
     Public Sub subSpracheBestimmen()
 
-        ' A new IniFile2 is created per call, and no reader state is kept between calls.
-        Dim myINI As New IniFile2
+        ' A new clsINI is created per call, and no reader state is kept between calls.
+        Dim myINI As New clsINI
 
         ' Sprache aus INI auslesen
-        strSprache = myINI.get_Browser_Programm_Sprache(strBrowserLokalINIPath)
+        strSprache = myINI.Browser_Programm_Sprache(strBrowserLokalINIPath)
 
         ' An empty stored language is written back as "deutsch". Later calls read it directly from
         ' the INI, and German becomes the default until the user picks another language.
         If strSprache = "" Then
-            myINI.set_Browser_Programm_Sprache(strBrowserLokalINIPath, "deutsch")
+            myINI.Browser_Programm_Sprache(strBrowserLokalINIPath) = "deutsch"
             strSprache = "deutsch"
         End If
 
@@ -112,7 +112,7 @@ Module modSprache
     ''' </summary>
     Public Sub subSprache(strMaskenName As String)
 
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         ' Re-reading the stored language on every call keeps strCfgPath in step with a language
         ' just picked in the options window. The window is relabelled with the new file on its
         ' next call.
@@ -274,7 +274,7 @@ Module modSprache
     ''' stays empty.
     ''' </summary>
     Public Sub subSpracheToolTipDialoge()
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         subSpracheBestimmen()
 
         ' Dialoge MessageBox

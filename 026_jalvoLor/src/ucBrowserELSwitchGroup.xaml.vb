@@ -218,7 +218,7 @@ Partial Public Class SystemSettingsWindow
 
 
     Private Sub TabELSwitchGroup_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles TabELSwitchGroup.SelectionChanged
-        Dim INIFile As New IniFile2
+        Dim INIFile As New clsINI
 
         ' The event can fire while the XAML is still loading, before these fields are assigned, so
         ' it returns until they exist.
@@ -236,7 +236,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub SubSystemLoad()
-        Dim INIFile As New IniFile2
+        Dim INIFile As New clsINI
 
         ' The panel starts hidden and only becomes visible when the default system is also
         ' enabled; Hidden keeps its layout space, unlike the collapsed buttons.
@@ -330,8 +330,8 @@ Partial Public Class SystemSettingsWindow
     ''' Public because it is attached to frame buttons created at runtime, not through Handles.
     ''' </summary>
     Public Sub subcmdSystemFrame_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Dim XMLFile As New XmlValueStore
-        Dim INIFile As New IniFile2
+        Dim XMLFile As New clsXML
+        Dim INIFile As New clsINI
 
         If CType(sender, System.Windows.Controls.Primitives.ToggleButton).IsChecked = True Then
             strSystemFrame = CType(sender, System.Windows.Controls.Primitives.ToggleButton).Tag
@@ -357,8 +357,8 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cboSystemName1_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cboSystemName1.SelectionChanged
-        Dim INIFile As New IniFile2
-        Dim XMLFile As New XmlValueStore
+        Dim INIFile As New clsINI
+        Dim XMLFile As New clsXML
 
         If cboSystemName1.SelectedIndex < 0 Then Exit Sub
 
@@ -397,7 +397,7 @@ Partial Public Class SystemSettingsWindow
     End Sub
 
     Private Sub cboSystemName2_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cboSystemName2.SelectionChanged
-        Dim INIFile As New IniFile2
+        Dim INIFile As New clsINI
 
         ' Same steps as system 1, stored under SystemName2.
         If cboSystemName2.SelectedIndex < 0 Then Exit Sub
@@ -405,7 +405,7 @@ Partial Public Class SystemSettingsWindow
         INIFile.subIniWertSchreiben(strBrowserGlobalINIPath, "ELSwitchGroup", "SystemName2", cboSystemName2.SelectedItem)
 
 
-        Dim XMLFile As New XmlValueStore
+        Dim XMLFile As New clsXML
         Dim intSystemText As String = ""
         Select Case strSprache
 

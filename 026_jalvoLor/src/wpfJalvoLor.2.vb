@@ -25,7 +25,7 @@ Partial Public Class wpfJalvoLor
     ''' distinct family name in that category.
     ''' </summary>
     Sub subRevitFamilyExpanderLoad()
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
         Try
             ' Any existing groups are dropped first, so repeated loads replace the list rather
             ' than adding to it.
@@ -346,7 +346,7 @@ Partial Public Class wpfJalvoLor
     ''' Tag.
     ''' </summary>
     Private Sub subdynamicExpander_Expanded(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
         Dim exp As Expander = e.Source
         exp.BringIntoView()
         Dim strDateiOption As String = exp.Tag
@@ -496,7 +496,7 @@ Partial Public Class wpfJalvoLor
     ''' </summary>
     Private Sub subconAbsetzArt_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
         strFamilyArt = CType(sender, System.Windows.Controls.MenuItem).Header
         strDragCommands = "Family"
         strRFAName = CType(sender, System.Windows.Controls.MenuItem).Tag
@@ -511,7 +511,7 @@ Partial Public Class wpfJalvoLor
     ''' Drags the family stored in the button's Tag.
     ''' </summary>
     Sub subcmdPrB_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
 
         strRFAName = CType(sender, Windows.Controls.Button).Tag
         ' On the Elektro tab with the "AP" browser setting, dir\name.ext is replaced by dir,

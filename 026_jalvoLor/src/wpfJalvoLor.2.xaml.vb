@@ -71,7 +71,7 @@ Partial Public Class wpfJalvoLor
         subSpracheToolTipDialoge()
 
 
-        Dim clsINI = New IniFile2
+        Dim clsINI = New clsINI
         ' Any stored value other than "0", including an empty one, is normalized to "1". Later
         ' code only ever sees "0" or "1".
         If Not clsINI.Browser_Vorgaben_FamilyTextAndImage(strBrowserLokalINIPath) = "0" Then

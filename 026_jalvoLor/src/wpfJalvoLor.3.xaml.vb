@@ -24,7 +24,7 @@ Partial Public Class wpfJalvoLor
     Sub subFamilienEinlesen()
 
 
-        Dim myTinINI As New IniFile2
+        Dim myTinINI As New clsINI
         ' The standard library path is read again from the settings inside the company loop, so
         ' both places must keep reading the same key.
         Dim strProgramPath As String = myTinINI.Browser_ProgrammPath_Family(strBrowserGlobalINIPath)

@@ -13,7 +13,7 @@ Partial Public Class wpfJalvoLor
     ''' </summary>
     ''' <param name="list">Liste mit den abgefragten TypBau-Angaben</param>
     Public Sub subBauteileTooltipErstellen(ByVal list As List(Of String))
-        Dim iniTooltipps As New IniFile2
+        Dim iniTooltipps As New clsINI
         Try
             ' Every list is set back to Nothing, not to an empty array, so a tab that gets no
             ' codes in this run keeps Nothing, and code that reads these arrays has to check for

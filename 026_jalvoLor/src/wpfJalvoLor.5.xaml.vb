@@ -18,7 +18,7 @@ Partial Public Class wpfJalvoLor
     ''' ventilation, and wall rows are copied as they are.
     ''' </summary>
     Sub subSystemTooltipErstellen(ByVal listPlumbing As List(Of String), ByVal listMech As List(Of String), ByVal listWall As List(Of String))
-        Dim objClsIni As New IniFile2
+        Dim objClsIni As New clsINI
 
         Try
 

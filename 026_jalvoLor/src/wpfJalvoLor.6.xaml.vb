@@ -11,7 +11,7 @@ Partial Public Class wpfJalvoLor
 
     Private Sub RibGaBibWasser_SelectionChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles RibGaBibWasser.SelectionChanged
 
-        Dim _tinINI As New IniFile2
+        Dim _tinINI As New clsINI
 
         ' SelectedValue is an Object, and VB's = treats Nothing as equal to "", so a cleared
         ' selection also shows the notice and saves nothing.
@@ -37,7 +37,7 @@ Partial Public Class wpfJalvoLor
 
     Private Sub RibGaBibElektro_SelectionChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles RibGaBibElektro.SelectionChanged
 
-        Dim _tinINI As New IniFile2
+        Dim _tinINI As New clsINI
 
         If RibGaBibElektro.SelectedValue = "" Then
             System.Windows.Forms.MessageBox.Show(strDialog2)
@@ -53,7 +53,7 @@ Partial Public Class wpfJalvoLor
 
     Private Sub RibGaBibGas_SelectionChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles RibGaBibGas.SelectionChanged
 
-        Dim _tinINI As New IniFile2
+        Dim _tinINI As New clsINI
 
 
         If RibGaBibGas.SelectedValue = "" Then

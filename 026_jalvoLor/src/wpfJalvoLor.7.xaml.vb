@@ -23,8 +23,8 @@ Partial Public Class wpfJalvoLor
 
     Sub subFamilyExpanderLoad(ByVal dir As IO.DirectoryInfo, ByVal strSymArt As String)
 
-        Dim myclsINI As New IniFile2
-        Dim myclsXML As New XmlValueStore
+        Dim myclsINI As New clsINI
+        Dim myclsXML As New clsXML
         '-------------------------------------------------------------------------
         '--- Prüfen ob es sich um einen Firmenordner handelt   --- 02.09.2020  ---
         '-------------------------------------------------------------------------
@@ -35,7 +35,7 @@ Partial Public Class wpfJalvoLor
         ' company root's "Heizung" folder.
         If dir.Name.IndexOf("(Firma)_") = -1 Then
         Else
-            dir = New IO.DirectoryInfo(myclsINI.get_Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name.Replace("(Firma)_", ""))
+            dir = New IO.DirectoryInfo(myclsINI.Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name.Replace("(Firma)_", ""))
             ' This flag changes the rest of the method. Groups list *.rfa without any renaming,
             ' and the company merge and the company-only pass are both skipped, because dir
             ' already is the company folder.
@@ -664,9 +664,9 @@ Partial Public Class wpfJalvoLor
                 '--- Familien aus dem gleichnamigen Firmen-Gruppenverzeichnis    ---
                 '--- zusätzlich in diese Gruppe einfügen                          ---
                 '--------------------------------------------------------------------
-                If IO.Directory.Exists(myclsINI.get_Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name & strTrennzeichen & subdir1.Name) Then
+                If IO.Directory.Exists(myclsINI.Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name & strTrennzeichen & subdir1.Name) Then
                     If blnFirmenverzeichnis = False Then
-                        Dim dirfirmaGruppe As New IO.DirectoryInfo(myclsINI.get_Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name & strTrennzeichen & subdir1.Name)
+                        Dim dirfirmaGruppe As New IO.DirectoryInfo(myclsINI.Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name & strTrennzeichen & subdir1.Name)
                         ' Company files are listed as *.rfa and never renamed to .prb, unlike the
                         ' library files above.
                         For Each subdir2 In dirfirmaGruppe.GetFiles("*.rfa")
@@ -926,8 +926,8 @@ Partial Public Class wpfJalvoLor
             ' have no counterpart in the library. Its own Try keeps the library groups built above
             ' if it fails.
             If blnFirmenverzeichnis = False Then
-                If IO.Directory.Exists(myclsINI.get_Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name) Then
-                    Dim dirfirma As New IO.DirectoryInfo(myclsINI.get_Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name)
+                If IO.Directory.Exists(myclsINI.Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name) Then
+                    Dim dirfirma As New IO.DirectoryInfo(myclsINI.Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name)
 
                     '----------------------------------------------------------------------------
                     '--- Sortieren der Verzeichnisse nach Namen ---
@@ -944,7 +944,7 @@ Partial Public Class wpfJalvoLor
                         ' there are skipped, because the first loop already merges their files
                         ' into the matching expander when dir holds that group. Adding them here
                         ' as well would list them twice.
-                        If Not IO.Directory.Exists(myclsINI.get_Browser_ProgrammPath_Family(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name & strTrennzeichen & subdir1.Name) Then
+                        If Not IO.Directory.Exists(myclsINI.Browser_ProgrammPath_Family(strBrowserGlobalINIPath) & strTrennzeichen & dir.Name & strTrennzeichen & subdir1.Name) Then
                             If subdir1.Name = "ZZ00" Then   ' = Filterverzeichnis 1,2 und 3        
                                 Continue For
                             End If

@@ -260,7 +260,7 @@ Partial Public Class wpfJalvoLor
   ''' .prb file under the family path whose name contains the search text becomes a button.
   ''' </summary>
   Public Sub subFamilySearch()
-    Dim Clsini As New IniFile2
+    Dim Clsini As New clsINI
     Dim exp As New Expander()
     Dim wp As New WrapPanel
     Dim cm As New ContextMenu
@@ -487,7 +487,7 @@ Partial Public Class wpfJalvoLor
   End Sub
 
   Private Sub ribElektrocmdAPUP_Click(sender As Object, e As RoutedEventArgs) Handles ribElektrocmdAPUP.Click
-    Dim Clsini As New IniFile2
+    Dim Clsini As New clsINI
     Dim bitmap As ImageSource
 
     ' IsChecked is a nullable Boolean. "= True" is false for Nothing, so an indeterminate state

@@ -1,7 +1,7 @@
-Imports TinINI.IniFile2
+Imports TinINI.clsINI
 Imports System.IO
 Imports System.Xml
-Imports TinINI.XmlValueStore
+Imports TinINI.clsXML
 Imports System.Diagnostics
 Imports System.Windows
 Imports System.Windows.Media
@@ -13,7 +13,7 @@ Partial Public Class wpfJalvoLor
 
     Sub subReadFromTemplate()
         'Open Ini
-        Dim myIni As New TinINI.IniFile2
+        Dim myIni As New TinINI.clsINI
         If myIni.Browser_Projekt_FromTemplate(strBrowserLokalINIPath) = "1" Then
             ribAllecmdFromTemplate.IsChecked = True
             ribArcmdFromTemplate.IsChecked = True
@@ -90,7 +90,7 @@ Partial Public Class wpfJalvoLor
 #Region "Icons"
 
     Private Sub ribcmdFromTemplate_Click(sender As Object, e As RoutedEventArgs) Handles ribAllecmdFromTemplate.Click, ribArcmdFromTemplate.Click, ribHzcmdFromTemplate.Click, ribLucmdFromTemplate.Click, ribSacmdFromTemplate.Click, ribElektrocmdFromTemplate.Click
-        Dim myIni As New TinINI.IniFile2
+        Dim myIni As New TinINI.clsINI
         If sender.IsChecked = True Then
             myIni.Browser_Projekt_FromTemplate(strBrowserLokalINIPath) = "1"
 
@@ -201,7 +201,7 @@ Partial Public Class wpfJalvoLor
         Dim strURLAppPath As String = "www.pelleza.ch/LiveUpdateRevit/FamilyUpdate" & strProjectBoxVersionNummer & "/"
         Dim strURLFileName As String = ""
         Dim strURLFileName7zr As String = "7za.exe"
-        Dim myXML As New TinINI.XmlValueStore
+        Dim myXML As New TinINI.clsXML
         Dim strURLAppPathXML As String = "www.pelleza.ch/LiveUpdateRevit/FamilyUpdate" & strProjectBoxVersionNummer & "/"
         Dim strURLAppFileNameXML As String = "tinFamilyUpdate.xml"
 

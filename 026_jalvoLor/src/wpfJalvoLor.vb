@@ -19,7 +19,7 @@ Partial Public Class wpfJalvoLor
     ''' </summary>
     Public Sub subBauteileTooltipErstellenOld(list As List(Of String))
 
-        Dim clsini As New IniFile2
+        Dim clsini As New clsINI
 
         ' Any exception in the loop ends the whole run in the Catch below, for example a Nothing
         ' list or a Nothing entry. The tooltips and arrays then keep only what was added before

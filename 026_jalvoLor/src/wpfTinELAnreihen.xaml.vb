@@ -47,7 +47,7 @@ Public Class ArrangeElementsWindow
     ''' </summary>
     Private Sub wpfTinPlanAnreihen_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         'Falls Fenster ohne Cmd geschlossen wird, ohne die Punkte zu setzen
-        Dim ini As New IniFile2 ' Ini-Klasse instanzieren
+        Dim ini As New clsINI ' Ini-Klasse instanzieren
         ini.subIniWertSchreiben(strBrowserLokalINIPath, "PelleZaSymbolAnreihen", "Left", Me.Left)
         ini.subIniWertSchreiben(strBrowserLokalINIPath, "PelleZaSymbolAnreihen", "Top", Me.Top)
         ini.subIniWertSchreiben(strBrowserLokalINIPath, "PelleZaSymbolAnreihen", "Height", Me.Height)
@@ -59,7 +59,7 @@ Public Class ArrangeElementsWindow
     End Sub
 
     Private Sub wpfTinPlanAnreihen_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Dim ini As New IniFile2 ' Ini-Klasse instanzieren
+        Dim ini As New clsINI ' Ini-Klasse instanzieren
         If dwgShow IsNot Nothing Then 'Wichtig fürs Debuggen
             txtSymAbstandX.IsEnabled = False
             txtSymAbstandY.IsEnabled = False
@@ -150,7 +150,7 @@ Public Class ArrangeElementsWindow
         Dim strWandAbstandYStart As String
         Dim dblXStart As Double
         Dim dblYStart As Double
-        Dim ini As New TinINI.IniFile2
+        Dim ini As New TinINI.clsINI
 
         Dim myclsTinCommands As New clsTinCommands
         'Koordinaten des Startpunkts berechnen bei Auto-Abstand

@@ -14,7 +14,7 @@ Public Class wpfTinFamilyUpdateInfo
 
     Private Sub wpfTinFamilyUpdateInfo_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
-        Dim objTinXML As New TinINI.IniFile2
+        Dim objTinXML As New TinINI.clsINI
 
         ' Every branch shows the same label texts. Only "deutsch" also sets the window title.
         Select Case modDeklaration.strSprache

@@ -17,7 +17,7 @@ Partial Public Class wpfTinInfo
     End Sub
 
     Private Sub wpfTinInfo_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
 
         txtVersion.Text = strProgrammName & " (" & strVersionsNummer & ")"
         txtFamilienProjektBox.Text = objINI.Browser_ProgrammPath_Family(strBrowserGlobalINIPath)
@@ -49,7 +49,7 @@ Partial Public Class wpfTinInfo
     '---------------------------------------------------------------------------
     Private Sub cmdInfo_Click(sender As Object, e As RoutedEventArgs) Handles cmdInfo.Click
         Dim intBit As Integer = 0
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         Dim objFiles As StreamWriter
         Dim f As FileInfo
         Dim strPfadCSV As String = ""

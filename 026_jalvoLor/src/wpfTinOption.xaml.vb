@@ -71,7 +71,7 @@ Class wpfTinOption
     ''' for an unknown value.
     ''' </summary>
     Private Sub wpfTinOption_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         '***************************************
         If rdbPlaceOnWorkPlane.IsChecked = True Then
             myINI.subIniWertSchreiben(strBrowserLokalINIPath, "Vorgaben", "Placement", "PlaceOnWorkPlane")
@@ -84,7 +84,7 @@ Class wpfTinOption
     End Sub
 
     Private Sub wpfTinOption_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         InitializeComponent()
         '************************************** CollectionVorlagen ********************
         Try
@@ -102,19 +102,19 @@ Class wpfTinOption
         Catch
         End Try
         '************************************** Pfade ********************
-        txtFamilienProjektBox.Text = myINI.get_Browser_ProgrammPath_Family(strBrowserGlobalINIPath)
-        txtFamilienFirma.Text = myINI.get_Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath)
+        txtFamilienProjektBox.Text = myINI.Browser_ProgrammPath_Family(strBrowserGlobalINIPath)
+        txtFamilienFirma.Text = myINI.Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath)
         '****************************** TEMPLATE *********************************
-        txtFirmaTemplate.Text = myINI.get_Browser_ProgrammPath_Template_Firma(strBrowserLokalINIPath)
+        txtFirmaTemplate.Text = myINI.Browser_ProgrammPath_Template_Firma(strBrowserLokalINIPath)
         ' An empty template path forces the template-only flag to "0" in the local INI right away,
         ' even if the dialog is later cancelled.
         If txtFirmaTemplate.Text = "" Then
-            myINI.set_Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath, "0")
+            myINI.Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath) = "0"
             chkFirmaTemplate.IsChecked = False
         Else
             ' Only the exact value "1" checks the box. Any other value, including a missing key,
             ' leaves it unchecked.
-            Dim strFirmaTemplate As String = myINI.get_Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath)
+            Dim strFirmaTemplate As String = myINI.Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath)
             If strFirmaTemplate = "1" Then
                 chkFirmaTemplate.IsChecked = True
             Else
@@ -149,7 +149,7 @@ Class wpfTinOption
                 rdbPlaceOff.IsChecked = True
         End Select
         '************************************** ButtonSize Bauteil anzeigen ********************
-        txtButtonSize.Text = myINI.get_Browser_Vorgaben_ButtonSize(strBrowserLokalINIPath)
+        txtButtonSize.Text = myINI.Browser_Vorgaben_ButtonSize(strBrowserLokalINIPath)
 
 
         '************************************** TabFilterConfig ********************
@@ -243,12 +243,12 @@ Class wpfTinOption
 
         ' Only "0" turns the option off; any other value, including an empty or missing key, shows
         ' it as on. The tooltip option below follows the same rule.
-        If myINI.get_Browser_Vorgaben_FamilyTextAndImage(strBrowserLokalINIPath) = "0" Then
+        If myINI.Browser_Vorgaben_FamilyTextAndImage(strBrowserLokalINIPath) = "0" Then
             chkAnzeigeFamilyTextAndImage.IsChecked = False
         Else
             chkAnzeigeFamilyTextAndImage.IsChecked = True
         End If
-        If myINI.get_Browser_Vorgaben_strAnzeigeFamilyTooltip(strBrowserLokalINIPath) = "0" Then
+        If myINI.Browser_Vorgaben_strAnzeigeFamilyTooltip(strBrowserLokalINIPath) = "0" Then
             chkAnzeigeFamilyTooltip.IsChecked = False
         Else
             chkAnzeigeFamilyTooltip.IsChecked = True
@@ -272,7 +272,7 @@ Class wpfTinOption
     ''' </summary>
     Private Sub cmdFamilienProjektBox_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdFamilienProjektBox.Click
 
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
 
         Dim myPfadDlg As New System.Windows.Forms.FolderBrowserDialog
         myPfadDlg.SelectedPath = txtFamilienProjektBox.Text
@@ -289,7 +289,7 @@ Class wpfTinOption
     ''' </summary>
     Private Sub cmdFamilienFirma_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdFamilienFirma.Click
 
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
 
         Dim myPfadDlg As New System.Windows.Forms.FolderBrowserDialog
         myPfadDlg.SelectedPath = txtFamilienFirma.Text
@@ -306,7 +306,7 @@ Class wpfTinOption
     ''' limits the choice to .rte files.
     ''' </summary>
     Private Sub cmdFirmaTemplate_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdFirmaTemplate.Click
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
 
         Dim myPfadDlg As New System.Windows.Forms.OpenFileDialog
         myPfadDlg.FileName = txtFirmaTemplate.Text
@@ -326,40 +326,40 @@ Class wpfTinOption
     ''' the Closing handler that Me.Close at the end raises.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdOK.Click
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         '................. Programm Pfade speichern ........................................
 
-        myINI.set_Browser_ProgrammPath_Family(strBrowserGlobalINIPath, txtFamilienProjektBox.Text)
-        myINI.set_Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath, txtFamilienFirma.Text)
+        myINI.Browser_ProgrammPath_Family(strBrowserGlobalINIPath) = txtFamilienProjektBox.Text
+        myINI.Browser_ProgrammPath_Family_Firma(strBrowserGlobalINIPath) = txtFamilienFirma.Text
 
         '...................................... TEMPLATE .................................
-        myINI.set_Browser_ProgrammPath_Template_Firma(strBrowserLokalINIPath, txtFirmaTemplate.Text)
+        myINI.Browser_ProgrammPath_Template_Firma(strBrowserLokalINIPath) = txtFirmaTemplate.Text
         If txtFirmaTemplate.Text = "" Then
-            myINI.set_Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath, "0")
+            myINI.Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath) = "0"
         Else
             If chkFirmaTemplate.IsChecked = True Then
-                myINI.set_Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath, "1")
+                myINI.Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath) = "1"
             Else
-                myINI.set_Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath, "0")
+                myINI.Browser_Vorgaben_Template_Firma(strBrowserLokalINIPath) = "0"
             End If
         End If
         '...................................... chkAnzeigeFamilyTextAndImage.IsChecked .................................
         If chkAnzeigeFamilyTextAndImage.IsChecked = False Then
-            myINI.set_Browser_Vorgaben_FamilyTextAndImage(strBrowserLokalINIPath, "0")
+            myINI.Browser_Vorgaben_FamilyTextAndImage(strBrowserLokalINIPath) = "0"
             ' The global strAnzeigeFamilyTextAndImage is set alongside the INI, so both hold the
             ' same value after OK. The tooltip option below does the same with
             ' strAnzeigeFamilyTooltip.
             strAnzeigeFamilyTextAndImage = "0"
         Else
-            myINI.set_Browser_Vorgaben_FamilyTextAndImage(strBrowserLokalINIPath, "1")
+            myINI.Browser_Vorgaben_FamilyTextAndImage(strBrowserLokalINIPath) = "1"
             strAnzeigeFamilyTextAndImage = "1"
         End If
         '...................................... chkAnzeigeFamilyTooltip.IsChecked .................................
         If chkAnzeigeFamilyTooltip.IsChecked = False Then
-            myINI.set_Browser_Vorgaben_strAnzeigeFamilyTooltip(strBrowserLokalINIPath, "0")
+            myINI.Browser_Vorgaben_strAnzeigeFamilyTooltip(strBrowserLokalINIPath) = "0"
             strAnzeigeFamilyTooltip = "0"
         Else
-            myINI.set_Browser_Vorgaben_strAnzeigeFamilyTooltip(strBrowserLokalINIPath, "1")
+            myINI.Browser_Vorgaben_strAnzeigeFamilyTooltip(strBrowserLokalINIPath) = "1"
             strAnzeigeFamilyTooltip = "1"
         End If
         '...............................ButtonSize..................
@@ -367,7 +367,7 @@ Class wpfTinOption
         ' Empty or non-numeric text falls back to strButtonSizeDefault before saving. For example,
         ' "" is saved as strButtonSizeDefault, while "48" is saved as "48".
         If strButtonSize = "" Or Not IsNumeric(strButtonSize) Then strButtonSize = strButtonSizeDefault
-        myINI.set_Browser_Vorgaben_ButtonSize(strBrowserLokalINIPath, strButtonSize)
+        myINI.Browser_Vorgaben_ButtonSize(strBrowserLokalINIPath) = strButtonSize
         '....................................................................................
         bolFirmaTemplateOnly = False
         strFirmaTemplatePath = ""
@@ -414,7 +414,7 @@ Class wpfTinOption
     ''' 4, El 5. Filters 6 and 7 are on only for Alle, and filter 8 is on for Alle, Hz, Sa and El.
     ''' </summary>
     Private Sub cmdTabDefoult_Click(sender As Object, e As RoutedEventArgs) Handles cmdTabDefoult.Click
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         '....................................Reset Table.....................
         Try
             For i As Integer = 0 To 9
@@ -617,7 +617,7 @@ Class wpfTinOption
     ''' resolved late-bound at run time.
     ''' </summary>
     Private Sub cmdTabSave_Click(sender As Object, e As RoutedEventArgs) Handles cmdTabSave.Click
-        Dim myINI As New IniFile2
+        Dim myINI As New clsINI
         Dim strName As String = ""
         '....................................Save.....................
         Try
@@ -681,8 +681,8 @@ Class wpfTinOption
     ''' fails, and Cancel does not undo it. Refresh errors are swallowed.
     ''' </summary>
     Private Sub rdbDeutsch_Checked(sender As Object, e As RoutedEventArgs) Handles rdbDeutsch.Checked
-        Dim myINI As New IniFile2
-        myINI.set_Browser_Programm_Sprache(strBrowserLokalINIPath, "deutsch")
+        Dim myINI As New clsINI
+        myINI.Browser_Programm_Sprache(strBrowserLokalINIPath) = "deutsch"
         Try
             subSpracheToolTipDialoge()
             subSprache("MaskewpfTinOption")
@@ -697,8 +697,8 @@ Class wpfTinOption
     ''' Loaded.
     ''' </summary>
     Private Sub rdbFrancaise_Checked(sender As Object, e As RoutedEventArgs) Handles rdbFrancaise.Checked
-        Dim myINI As New IniFile2
-        myINI.set_Browser_Programm_Sprache(strBrowserLokalINIPath, "francaise")
+        Dim myINI As New clsINI
+        myINI.Browser_Programm_Sprache(strBrowserLokalINIPath) = "francaise"
         Try
             subSpracheToolTipDialoge()
             subSprache("MaskewpfTinOption")
@@ -713,8 +713,8 @@ Class wpfTinOption
     ''' Loaded.
     ''' </summary>
     Private Sub rdbItaliano_Checked(sender As Object, e As RoutedEventArgs) Handles rdbItaliano.Checked
-        Dim myINI As New IniFile2
-        myINI.set_Browser_Programm_Sprache(strBrowserLokalINIPath, "italiano")
+        Dim myINI As New clsINI
+        myINI.Browser_Programm_Sprache(strBrowserLokalINIPath) = "italiano"
         Try
             subSpracheToolTipDialoge()
             subSprache("MaskewpfTinOption")
@@ -730,8 +730,8 @@ Class wpfTinOption
     ''' </summary>
     Private Sub rdbEnglish_Checked(sender As Object, e As RoutedEventArgs) Handles rdbEnglish.Checked
 
-        Dim myINI As New IniFile2
-        myINI.set_Browser_Programm_Sprache(strBrowserLokalINIPath, "english")
+        Dim myINI As New clsINI
+        myINI.Browser_Programm_Sprache(strBrowserLokalINIPath) = "english"
         Try
             subSpracheToolTipDialoge()
             subSprache("MaskewpfTinOption")

@@ -66,19 +66,19 @@ Public Class wpfTinELRelativ
     ''' </summary>
     Private Sub wpfTinPlanRelativ_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
-        Dim objIni As New TinINI.IniFile2
+        Dim objIni As New TinINI.clsINI
 
         '--- Spracheinlesen 
         modSprache.subSprache("MaskewpfTinELRelativ")
 
-        Dim strRelativX As String = objIni.get_Browser_Programm_RelativX(modDeklaration.strBrowserLokalINIPath)
-        Dim strRelativY As String = objIni.get_Browser_Programm_RelativY(modDeklaration.strBrowserLokalINIPath)
+        Dim strRelativX As String = objIni.Browser_Programm_RelativX(modDeklaration.strBrowserLokalINIPath)
+        Dim strRelativY As String = objIni.Browser_Programm_RelativY(modDeklaration.strBrowserLokalINIPath)
 
         ' The default must be set before the sign test, because Substring(0, 1) on an empty string
         ' throws. It is also written back so the next load finds it.
         If strRelativX = "" Then
             strRelativX = "1.5"
-            objIni.set_Browser_Programm_RelativX(modDeklaration.strBrowserLokalINIPath, strRelativX)
+            objIni.Browser_Programm_RelativX(modDeklaration.strBrowserLokalINIPath) = strRelativX
         End If
 
         ' A leading minus moves into the toggle: "-1.5" shows as "1.5" with Tag "0" and the minus
@@ -99,7 +99,7 @@ Public Class wpfTinELRelativ
 
         If strRelativY = "" Then
             strRelativY = "0.8"
-            objIni.set_Browser_Programm_RelativY(modDeklaration.strBrowserLokalINIPath, strRelativY)
+            objIni.Browser_Programm_RelativY(modDeklaration.strBrowserLokalINIPath) = strRelativY
         End If
 
         If strRelativY.Substring(0, 1) = "-" Then
@@ -120,7 +120,7 @@ Public Class wpfTinELRelativ
 
     Private Sub cmdRight_Click(sender As Object, e As RoutedEventArgs) Handles cmdRight.Click
 
-        Dim objINI As New TinINI.IniFile2
+        Dim objINI As New TinINI.clsINI
         Dim strRelativX As String = txtX.Text
         Dim strRelativY As String = txtY.Text
 
@@ -135,8 +135,8 @@ Public Class wpfTinELRelativ
 
         ' The INI gets the text as entered. Only the values passed on below have commas turned
         ' into dots.
-        objINI.set_Browser_Programm_RelativX(modDeklaration.strBrowserLokalINIPath, strRelativX)
-        objINI.set_Browser_Programm_RelativY(modDeklaration.strBrowserLokalINIPath, strRelativY)
+        objINI.Browser_Programm_RelativX(modDeklaration.strBrowserLokalINIPath) = strRelativX
+        objINI.Browser_Programm_RelativY(modDeklaration.strBrowserLokalINIPath) = strRelativY
 
         strRelativX = Replace(strRelativX, ",", ".")
         strRelativY = Replace(strRelativY, ",", ".")

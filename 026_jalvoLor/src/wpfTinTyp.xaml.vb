@@ -37,7 +37,7 @@ Partial Public Class TypeSelectionWindow
 
     Private Sub wpfTinTyp_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
-        Dim objIni As New IniFile2
+        Dim objIni As New clsINI
         Dim intI As Integer
 
 
@@ -106,7 +106,7 @@ Partial Public Class TypeSelectionWindow
         End If
         sender.IsChecked = True
 
-        Dim objIni As New IniFile2
+        Dim objIni As New clsINI
 
         ' Each mode has its own key, so switching modes keeps the other mode's choice.
         If intPaceOnWorkPlaneShow = 2 Then

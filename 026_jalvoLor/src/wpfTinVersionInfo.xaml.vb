@@ -14,7 +14,7 @@ Partial Public Class wpfTinVersionInfo
 
     Private Sub wpfTinVersionInfo_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
 
-        Dim objINI As New IniFile2
+        Dim objINI As New clsINI
         ' Unknown languages fall back to the German text. Only the deutsch case sets the title;
         ' the others keep the title from the XAML.
         Select Case strSprache
