@@ -29,5 +29,10 @@ namespace Autodesk.Revit.DB
         OST_AppearanceAsset = -2900023,
         OST_CableTray = -2900024,
         OST_PipeAccessory = -2900025,
+        OST_RvtLinks = -2902101,
+        OST_PipeSegments = -2902701,
+        OST_DuctInsulations = -2902703,
+        OST_PipeInsulations = -2902704,
+        OST_CableTrayFitting = -2902705,
     }
 }
