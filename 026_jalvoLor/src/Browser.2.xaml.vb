@@ -5,11 +5,7 @@ Imports System.IO
 Partial Public Class SystemSettingsWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents wpfTinELSwitchGroup As Global.jalvoLor.SystemSettingsWindow
-
 #Region "System Tab"
-    Private strSystemFrame As String
-
     ''' <summary>
     ''' Saves the current system setup as an XML template named by txtSystemSave. Values come
     ''' straight from the controls. Each offset row has its own Try blocks, so a failure in one

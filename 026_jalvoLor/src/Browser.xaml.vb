@@ -8,24 +8,6 @@ Imports System.Windows.Controls
 Partial Public Class SystemSettingsWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents cboSystemOffset02H As System.Windows.Controls.ComboBox
-    Friend WithEvents cboSystemOffset02B As System.Windows.Controls.ComboBox
-    Friend WithEvents gridSystemOffset02 As System.Windows.Controls.Grid
-    Friend WithEvents txtSystemOffset03 As System.Windows.Controls.TextBox
-    Friend WithEvents txtSystemYRaster03 As System.Windows.Controls.TextBox
-    Friend WithEvents cboSystemOffset03H As System.Windows.Controls.ComboBox
-    Friend WithEvents cboSystemOffset03B As System.Windows.Controls.ComboBox
-    Friend WithEvents gridSystemOffset03 As System.Windows.Controls.Grid
-    Friend WithEvents txtSystemOffset04 As System.Windows.Controls.TextBox
-    Friend WithEvents txtSystemYRaster04 As System.Windows.Controls.TextBox
-    Friend WithEvents cboSystemOffset04H As System.Windows.Controls.ComboBox
-    Friend WithEvents cboSystemOffset04B As System.Windows.Controls.ComboBox
-    Friend WithEvents gridSystemOffset04 As System.Windows.Controls.Grid
-    Friend WithEvents txtSystemSave As System.Windows.Controls.TextBox
-    Friend WithEvents cmdSystemAdjustmentLeft As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents cmdSystemAdjustmentCenter As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtSystemOffsetDoor As System.Windows.Controls.TextBox
-
     ''' <summary>
     ''' This loads the chosen preset into the window. An empty entry resets all fields.
     ''' "_LastConfig" and "_LastChoose" read files from the local browser folder. Any other name
@@ -37,6 +19,7 @@ Partial Public Class SystemSettingsWindow
         ' Removing the selected item in the delete handler sets the index to -1 and raises this
         ' event again. This line stops that call.
         If cboSystemSearch.SelectedIndex = -1 Then Exit Sub
+        Dim filTemp As FileInfo = Nothing
         ' The name box takes the chosen preset name, so a following save writes back under that
         ' name.
         txtSystemSave.Text = CType(cboSystemSearch.SelectedItem, String)

@@ -9,12 +9,6 @@ Imports System.IO
 Partial Public Class SystemSettingsWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents scrSystemOffset03 As System.Windows.Controls.ScrollViewer
-
-    Friend WithEvents scrSystemOffset04 As System.Windows.Controls.ScrollViewer
-
-    Friend WithEvents scrSystemSymbol As System.Windows.Controls.ScrollViewer
-
     Public Sub New()
         InitializeComponent()
     End Sub

@@ -7,8 +7,6 @@ Imports TinINI
 Partial Public Class SystemSettingsWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents stkSystemSymbole As System.Windows.Controls.StackPanel
-
 #Region "Event Expander öffnen"
     Private Sub subExpanderOpen_Click(sender As Object, e As RoutedEventArgs)
         Try

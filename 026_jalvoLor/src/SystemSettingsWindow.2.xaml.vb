@@ -9,9 +9,6 @@ Imports System.Windows.Media.Imaging
 Partial Public Class SystemSettingsWindow
     Inherits Window
 
-    Friend WithEvents cmdSystemOffset3Copy As Button
-    Friend WithEvents cmdSystemOffset4Copy As Button
-
     ''' <summary>
     ''' Returns False only when the folder is missing. Otherwise it rebuilds all symbol groups,
     ''' ensures the _Config, _Frame and _JunctionBox folders exist, refills the config list and the

@@ -11,18 +11,6 @@ Partial Public Class WpfTinTranslation
     Implements Global.System.Windows.Markup.IComponentConnector
 
 
-    ''' <summary>
-    ''' Adding or removing items raises CollectionChanged, so a control bound to this instance
-    ''' refreshes itself. Assigning a new collection to the property raises no notification of its
-    ''' own, so a control already showing the old instance keeps showing it.
-    ''' </summary>
-    Private Property CollectionFE As ObservableCollection(Of DataPRB)
-    ''' <summary>
-    ''' This collection is separate from CollectionFE and CollectionParaPRB, even though all three
-    ''' hold DataPRB. Clearing or refilling one leaves the other two unchanged.
-    ''' </summary>
-    Private Property CollectionPRB As ObservableCollection(Of DataPRB)
-    Private Property CollectionParaPRB As ObservableCollection(Of DataPRB)
 
     ''' <summary>
     ''' Every control field here is WithEvents, so assigning a new control to one detaches any

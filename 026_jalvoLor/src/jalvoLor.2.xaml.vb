@@ -11,60 +11,6 @@ Imports System.Security
 Partial Public Class SystemSettingsWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents TabELSwitchGroup As System.Windows.Controls.TabControl
-
-    Friend WithEvents TabSettings As System.Windows.Controls.TabItem
-
-    Friend WithEvents lblTabSetting As System.Windows.Controls.TextBlock
-
-    Friend WithEvents grbTabSettingsSystem1 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents chkSystemShow1 As System.Windows.Controls.CheckBox
-
-    Friend WithEvents lblFamilyGroupSystem1 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents cboSystemName1 As System.Windows.Controls.ComboBox
-
-    Friend WithEvents lblSystemText1 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtSystemText1 As System.Windows.Controls.TextBox
-
-    Friend WithEvents grbTabSettingsSystem2 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents chkSystemShow2 As System.Windows.Controls.CheckBox
-
-    Friend WithEvents lblFamilyGroupSystem2 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents cboSystemName2 As System.Windows.Controls.ComboBox
-
-    Friend WithEvents lblSystemText2 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtSystemText2 As System.Windows.Controls.TextBox
-
-    Friend WithEvents grbTabSettingsSystem3 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents chkSystemShow3 As System.Windows.Controls.CheckBox
-
-    Friend WithEvents lblFamilyGroupSystem3 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents cboSystemName3 As System.Windows.Controls.ComboBox
-
-    Friend WithEvents lblSystemText3 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtSystemText3 As System.Windows.Controls.TextBox
-
-    Friend WithEvents grbTabSettingsSystem4 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents chkSystemShow4 As System.Windows.Controls.CheckBox
-
-    Friend WithEvents lblFamilyGroupSystem4 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents cboSystemName4 As System.Windows.Controls.ComboBox
-
-    Friend WithEvents lblSystemText4 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtSystemText4 As System.Windows.Controls.TextBox
-
     Public Sub subInsertSG_Drag()
         Dim objXMLSetting As New TinINI.clsXML
         modDeklaration.filSGSystemLastInsertXML = Nothing

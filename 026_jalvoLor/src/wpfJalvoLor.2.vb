@@ -8,17 +8,6 @@ Imports System.Windows.Media.Imaging
 Partial Public Class wpfJalvoLor
     Inherits System.Windows.Controls.UserControl
 
-    Friend WithEvents RibbonTLP As System.Windows.Controls.Ribbon.Ribbon
-    Friend WithEvents StackPanelAlle As StackPanel
-    Friend WithEvents StackPanelAr As StackPanel
-    Friend WithEvents StackPanelHeizung As StackPanel
-    Friend WithEvents StackPanelLuft As StackPanel
-    Friend WithEvents StackPanelWasser As StackPanel
-    Friend WithEvents StackPanelGas As StackPanel
-    Friend WithEvents StackPanelElektro As StackPanel
-    Friend WithEvents StackPanelRevitFamily As StackPanel
-    Friend WithEvents StackPanelTool As StackPanel
-
     ''' <summary>
     ''' Rebuilds the family tab from the open document. There is one collapsed Expander per distinct
     ''' category name, in sorted order. Each one holds a WrapPanel with one preview button per

@@ -16,6 +16,7 @@ Imports System.Xml
 Imports System.Windows.Media
 Partial Public Class wpfJalvoLor
     Inherits System.Windows.Controls.UserControl
+    Private strSkinSystemColor As String = ""
 
     '----------------------------------------------------------
     '--- Unterprogramme für das dynamische Layout Expander ---
