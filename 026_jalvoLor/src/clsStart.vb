@@ -1689,7 +1689,7 @@ Public Class clsStart
                         ' The keystrokes go out from a new thread so that this handler can
                         ' return first. Revit has to be idle on its own thread to receive
                         ' them.
-                        Dim myThreadPaceOnWorkPlane As New Threading.Thread(AddressOf subPaceOnWorkPlane)
+                        Dim myThreadPaceOnWorkPlane As New System.Threading.Thread(AddressOf subPaceOnWorkPlane)
                         myThreadPaceOnWorkPlane.Start()
 
                     Catch ex As Exception
@@ -1699,7 +1699,7 @@ Public Class clsStart
                 ElseIf bolPaceOnVerticalFace Then
                     bolPaceOnVerticalFace = False
                     Try
-                        Dim myThreadPaceOnFace As New Threading.Thread(AddressOf subbolPaceOnVerticalFace)
+                        Dim myThreadPaceOnFace As New System.Threading.Thread(AddressOf subbolPaceOnVerticalFace)
                         myThreadPaceOnFace.Start()
 
                     Catch ex As Exception
@@ -1711,7 +1711,7 @@ Public Class clsStart
                     ' qualifying change starts another keystroke thread for as long as it
                     ' stays set.
                     Try
-                        Dim myThreadPaceOnFace As New Threading.Thread(AddressOf subPlaceOnFace)
+                        Dim myThreadPaceOnFace As New System.Threading.Thread(AddressOf subPlaceOnFace)
                         myThreadPaceOnFace.Start()
 
                     Catch ex As Exception
