@@ -9,6 +9,8 @@ namespace Autodesk.Revit.UI
         public string Text { get; set; }
         public string ToolTip { get; set; }
         public string LongDescription { get; set; }
+        public ContextualHelp ContextualHelp { get; private set; }
+        public void SetContextualHelp(ContextualHelp contextualHelp) { ContextualHelp = contextualHelp; }
 
         internal abstract RibbonItem Make();
 

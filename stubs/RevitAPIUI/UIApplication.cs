@@ -45,6 +45,26 @@ namespace Autodesk.Revit.UI
         public List<RibbonPanel> GetRibbonPanels() { return Ribbon.Panels(Ribbon.AddInsTab); }
         public List<RibbonPanel> GetRibbonPanels(string tabName) { return Ribbon.Panels(tabName); }
 
+        private static readonly Dictionary<DockablePaneId, DockablePane> panes = new Dictionary<DockablePaneId, DockablePane>();
+
+        /// <summary>Registers a dockable pane (startup only in Revit): the provider sets up its data at once.</summary>
+        internal static void RegisterDockablePane(DockablePaneId id, string title, IDockablePaneProvider provider)
+        {
+            if (panes.ContainsKey(id)) throw new Autodesk.Revit.Exceptions.ArgumentException("A dockable pane with this id is already registered.");
+            provider.SetupDockablePane(new DockablePaneProviderData());
+            panes[id] = new DockablePane(id, title);
+        }
+
+        public DockablePane GetDockablePane(DockablePaneId id)
+        {
+            DockablePane pane;
+            if (!panes.TryGetValue(id, out pane)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("No dockable pane is registered with this id.");
+            return pane;
+        }
+
+        /// <summary>Drag and drop into the model: the drop ends at once, in the active document.</summary>
+        public void DoDragDrop(object dragData, IDropHandler handler) { handler.Execute(ActiveUIDocument, dragData); }
+
         /// <summary>Stand-in only: the host raises Idling after a command; returns the number of handlers.</summary>
         public int RaiseIdling()
         {

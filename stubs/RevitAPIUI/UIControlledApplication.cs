@@ -29,5 +29,7 @@ namespace Autodesk.Revit.UI
         public RibbonPanel CreateRibbonPanel(string tabName, string panelName) { return uiapp.CreateRibbonPanel(tabName, panelName); }
         public List<RibbonPanel> GetRibbonPanels() { return uiapp.GetRibbonPanels(); }
         public List<RibbonPanel> GetRibbonPanels(string tabName) { return uiapp.GetRibbonPanels(tabName); }
+        public void RegisterDockablePane(DockablePaneId id, string title, IDockablePaneProvider provider) { UIApplication.RegisterDockablePane(id, title, provider); }
+        public DockablePane GetDockablePane(DockablePaneId id) { return uiapp.GetDockablePane(id); }
     }
 }

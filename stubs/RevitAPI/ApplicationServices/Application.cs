@@ -17,6 +17,7 @@ namespace Autodesk.Revit.ApplicationServices
         public LanguageType Language { get; set; } = LanguageType.English_USA;
         public string VersionNumber { get; set; } = "2020";
         public string VersionName { get { return "Autodesk Revit " + VersionNumber; } }
+        public string VersionBuild { get { return VersionNumber + "0000_0000(x64)"; } }
         public string Username { get; set; } = Environment.UserName;
         public string SharedParametersFilename { get; set; } = "";
         public Autodesk.Revit.Creation.Application Create { get; private set; }
@@ -35,6 +36,13 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentSavedEventArgs> DocumentSaved;
         public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs;
         public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing;
+        public event EventHandler<DocumentChangedEventArgs> DocumentChanged;
+
+        /// <summary>Stand-in only: raised by a committed transaction that changed the model.</summary>
+        internal void RaiseDocumentChanged(Document d, ICollection<ElementId> added, ICollection<ElementId> modified, ICollection<ElementId> deleted)
+        {
+            if (DocumentChanged != null) DocumentChanged(this, new DocumentChangedEventArgs(d, added, modified, deleted));
+        }
 
         /// <summary>Opens a model file; raises DocumentOpened.</summary>
         public Document OpenDocumentFile(string fileName)

@@ -15,6 +15,7 @@ namespace Autodesk.Revit.ApplicationServices
         public LanguageType Language { get { return app.Language; } }
         public string VersionNumber { get { return app.VersionNumber; } }
         public string VersionName { get { return app.VersionName; } }
+        public string VersionBuild { get { return app.VersionBuild; } }
         public string SharedParametersFilename { get { return app.SharedParametersFilename; } set { app.SharedParametersFilename = value; } }
         public Autodesk.Revit.Creation.Application Create { get { return app.Create; } }
         public DefinitionFile OpenSharedParameterFile() { return app.OpenSharedParameterFile(); }
@@ -24,6 +25,7 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing { add { app.DocumentClosing += value; } remove { app.DocumentClosing -= value; } }
         public event EventHandler<DocumentSavedEventArgs> DocumentSaved { add { app.DocumentSaved += value; } remove { app.DocumentSaved -= value; } }
         public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs { add { app.DocumentSavedAs += value; } remove { app.DocumentSavedAs -= value; } }
+        public event EventHandler<DocumentChangedEventArgs> DocumentChanged { add { app.DocumentChanged += value; } remove { app.DocumentChanged -= value; } }
         public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing { add { app.FailuresProcessing += value; } remove { app.FailuresProcessing -= value; } }
     }
 }

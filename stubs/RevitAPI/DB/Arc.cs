@@ -25,6 +25,7 @@ namespace Autodesk.Revit.DB
         public double Radius { get { return radius; } }
         public XYZ XDirection { get { return xDir; } }
         public XYZ YDirection { get { return yDir; } }
+        public XYZ Normal { get { return xDir.CrossProduct(yDir).Normalize(); } }
 
         internal override XYZ At(double t) { return center + xDir * (radius * Math.Cos(t)) + yDir * (radius * Math.Sin(t)); }
         internal override double LengthBetween(double s, double e) { return radius * Math.Abs(e - s); }

@@ -161,6 +161,8 @@ namespace Autodesk.Revit.DB
             }
             else Restore(t.snapshot);
             transaction = null;
+            if (commit && added.Count + modified.Count + deleted.Count > 0 && Application != null)
+                Application.RaiseDocumentChanged(this, added.Select(i => new ElementId(i)).ToList(), modified.Select(i => new ElementId(i)).ToList(), deleted.Select(i => new ElementId(i)).ToList());
         }
 
         private string Describe()

@@ -89,6 +89,7 @@ namespace Autodesk.Revit.DB
 
         public Parameter get_Parameter(Definition definition) { return parameters.FirstOrDefault(x => x.Definition == definition) ?? LookupParameter(definition.Name); }
         public Parameter LookupParameter(string name) { return parameters.FirstOrDefault(x => x.Definition.Name == name) ?? ComputedParameters().FirstOrDefault(x => x.Definition.Name == name); }
+        public IList<Parameter> GetParameters(string name) { return parameters.Where(x => x.Definition.Name == name).Concat(ComputedParameters().Where(x => x.Definition.Name == name)).ToList(); }
 
         /// <summary>Read-only parameters whose values come from the element itself (type name, family, ...).</summary>
         internal virtual IEnumerable<Parameter> ComputedParameters()
