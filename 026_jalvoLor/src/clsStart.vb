@@ -1707,9 +1707,7 @@ Public Class clsStart
                     End Try
 
                 ElseIf bolPlaceOnFace Then
-                    ' Unlike the two flags above, bolPlaceOnFace is not cleared here. Every
-                    ' qualifying change starts another keystroke thread for as long as it
-                    ' stays set.
+                    bolPlaceOnFace = False
                     Try
                         Dim myThreadPaceOnFace As New System.Threading.Thread(AddressOf subPlaceOnFace)
                         myThreadPaceOnFace.Start()
