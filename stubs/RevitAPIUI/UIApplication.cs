@@ -62,8 +62,13 @@ namespace Autodesk.Revit.UI
             return pane;
         }
 
-        /// <summary>Drag and drop into the model: the drop ends at once, in the active document.</summary>
-        public void DoDragDrop(object dragData, IDropHandler handler) { handler.Execute(ActiveUIDocument, dragData); }
+        /// <summary>Drag and drop into the model (shared, as in Revit): the drop ends at once, in the last activated document.</summary>
+        public static void DoDragDrop(object dragData, IDropHandler handler)
+        {
+            UIDocument d = null;
+            foreach (var v in active.Values) d = v;
+            handler.Execute(d, dragData);
+        }
 
         /// <summary>Stand-in only: the host raises Idling after a command; returns the number of handlers.</summary>
         public int RaiseIdling()

@@ -39,6 +39,12 @@ namespace Autodesk.Revit.UI
         }
 
         public void RefreshActiveView() { }
+
+        /// <summary>Posts the placement of instances of a type; the user places them after the command (printed here).</summary>
+        public void PostRequestForElementTypePlacement(ElementType elementType) { System.Console.WriteLine("[Placement] " + elementType.Name + " posted for placement"); }
+
+        /// <summary>Asks to make the view active after the command (printed here).</summary>
+        public void RequestViewChange(View view) { System.Console.WriteLine("[View] change to " + view.Name + " requested"); }
         public void ShowElements(Element element) { System.Console.WriteLine("[View] shows " + element); }
     }
 }

@@ -13,4 +13,5 @@ namespace Autodesk.Revit.DB
     }
 
     public abstract class ElementQuickFilter : ElementFilter { }
+    public abstract class ElementSlowFilter : ElementFilter { }
 }

@@ -38,6 +38,34 @@ namespace Autodesk.Revit.DB
             return map.Values.Select(c => c.Id).ToList();
         }
 
+        /// <summary>Copies elements from one document into another: a type whose class and name the target already holds is not copied, the target's is used (asked of the options' handler, Abort fails).</summary>
+        public static ICollection<ElementId> CopyElements(Document sourceDocument, ICollection<ElementId> elementsToCopy, Document destinationDocument, Transform transform, CopyPasteOptions options)
+        {
+            var result = new List<ElementId>();
+            foreach (var id in elementsToCopy)
+            {
+                var e = sourceDocument.GetElement(id);
+                var same = e is ElementType ? destinationDocument.elements.Values.FirstOrDefault(d => d.GetType() == e.GetType() && d.Name == e.Name) : null;
+                if (same != null)
+                {
+                    if (options != null && options.handler != null && options.handler.OnDuplicateTypeNamesFound(new DuplicateTypeNamesHandlerArgs()) == DuplicateTypeAction.Abort)
+                        throw new Autodesk.Revit.Exceptions.InvalidOperationException("The copy was aborted: the type name " + e.Name + " is already in use.");
+                    result.Add(same.Id);
+                    continue;
+                }
+                var x = new XElement("Element");
+                e.Save(x);
+                var copy = (Element)System.Activator.CreateInstance(e.GetType(), true);
+                copy.doc = destinationDocument;
+                copy.Load(x);
+                copy.uniqueId = null;
+                if (copy.location is LocationPoint lp) copy.location = new LocationPoint(copy, transform.OfPoint(lp.Point), lp.frame);
+                destinationDocument.Add(copy);
+                result.Add(copy.Id);
+            }
+            return result;
+        }
+
         public static void MoveElement(Document document, ElementId elementToMove, XYZ translation) { document.GetElement(elementToMove).location.Move(translation); }
 
         public static void MoveElements(Document document, ICollection<ElementId> elementsToMove, XYZ translation) { foreach (var id in elementsToMove) MoveElement(document, id, translation); }

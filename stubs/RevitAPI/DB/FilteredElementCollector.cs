@@ -58,6 +58,7 @@ namespace Autodesk.Revit.DB
         public ElementId FirstElementId() { var e = FirstElement(); return e == null ? ElementId.InvalidElementId : e.Id; }
         public int GetElementCount() { return Items().Count(); }
         public IEnumerator<Element> GetEnumerator() { return Items().GetEnumerator(); }
+        public FilteredElementIterator GetElementIterator() { return new FilteredElementIterator(Items().ToList()); }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
         public void Dispose() { }
     }

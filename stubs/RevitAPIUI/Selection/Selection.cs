@@ -61,6 +61,8 @@ namespace Autodesk.Revit.UI.Selection
         public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) { return PickObjects(objectType, selectionFilter, null); }
 
         /// <summary>The point of the next pick (a free point or a point on an element); none left cancels.</summary>
+        public XYZ PickPoint(string statusPrompt) { return PickPoint(ObjectSnapTypes.None, statusPrompt); }
+
         public XYZ PickPoint(ObjectSnapTypes snapSettings, string statusPrompt)
         {
             System.Console.WriteLine("[Pick] " + statusPrompt);
