@@ -133,12 +133,12 @@ Partial Public Class LoadedFamilyDropHandler
                     ' choice was made.
                     modDeklaration.strFamiliyTyp = ""
 
-                    modDeklaration.mywpfTinTyp = New TypeSelectionWindow
+                    modFenster.mywpfTinTyp = New TypeSelectionWindow
                     ' Cursor.Position is in screen pixels, while WPF Left/Top are
                     ' device-independent units. For example, 1920 / 1.5 gives Left 1280.
-                    modDeklaration.mywpfTinTyp.Left = System.Windows.Forms.Cursor.Position.X / modDeklaration.dblDisplayScallX
-                    modDeklaration.mywpfTinTyp.Top = System.Windows.Forms.Cursor.Position.Y / modDeklaration.dblDisplayScallY
-                    modDeklaration.mywpfTinTyp.ShowDialog()
+                    modFenster.mywpfTinTyp.Left = System.Windows.Forms.Cursor.Position.X / modDeklaration.dblDisplayScallX
+                    modFenster.mywpfTinTyp.Top = System.Windows.Forms.Cursor.Position.Y / modDeklaration.dblDisplayScallY
+                    modFenster.mywpfTinTyp.ShowDialog()
                     'Werte aus TinStyle beziehen
                     If modDeklaration.strFamiliyTyp = "" Then
                         Exit Sub

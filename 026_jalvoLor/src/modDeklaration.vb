@@ -16,17 +16,7 @@ Module modDeklaration
 
     'Neu Gefordert für Revit2022 und ErweiterungsFenster
     '---------------------------------------------------
-    Public mywpfJalvoLor As wpfJalvoLor
-    ''' <summary>
-    ''' Each window field holds one reference and stays Nothing until that window is created. Check
-    ''' for Nothing before use.
-    ''' </summary>
-    Public mywpfTinOption As wpfTinOption
-    Public mywpfTinTyp As TypeSelectionWindow
-    Public mywpfTinELAnreihen As ArrangeElementsWindow
-    Public mywpfTinELRelativ As wpfTinELRelativ
     Public myclsTinCommands As clsTinCommands
-    Public mywpfTinELSwitchGroup As SystemSettingsWindow
 
     Public strAnzeigeFamilyTextAndImage As String 'nur textvariable für ImageView
     Public strAnzeigeFamilyTooltip As String 'nur textvariable für ImageView
@@ -102,7 +92,6 @@ Module modDeklaration
 
     'für RFADaten /\
     '--------------------------------------------------
-    Public mywpfTinTranslation As WpfTinTranslation
     ''' <summary>
     ''' These three paths have no initial value and are Nothing until assigned, unlike the ""
     ''' defaults below.
@@ -259,4 +248,22 @@ Module modDeklaration
 
     Public bolFileShortcuts As Boolean = False
 
+End Module
+
+''' <summary>
+''' The window fields of modDeklaration, kept apart: a field of a WPF type stops the module that
+''' holds it from loading where WPF is missing (Mono).
+''' </summary>
+Module modFenster
+    Public mywpfJalvoLor As wpfJalvoLor
+    ''' <summary>
+    ''' Each window field holds one reference and stays Nothing until that window is created. Check
+    ''' for Nothing before use.
+    ''' </summary>
+    Public mywpfTinOption As wpfTinOption
+    Public mywpfTinTyp As TypeSelectionWindow
+    Public mywpfTinELAnreihen As ArrangeElementsWindow
+    Public mywpfTinELRelativ As wpfTinELRelativ
+    Public mywpfTinELSwitchGroup As SystemSettingsWindow
+    Public mywpfTinTranslation As WpfTinTranslation
 End Module
