@@ -435,7 +435,7 @@ Partial Public Class LoadedFamilyDropHandler
                         End If
 
                     Catch ex As Exception
-                        System.Windows.MessageBox.Show(ex.StackTrace)
+                        MsgBox(ex.StackTrace)
                     End Try
 
                     Try
@@ -522,12 +522,7 @@ Partial Public Class LoadedFamilyDropHandler
                         '''  myType Platzierung wählen.
 
                         intPaceOnWorkPlaneShow = intPlacementType
-                        mywpfTinTyp = New TypeSelectionWindow
-                        ' Cursor position is in device pixels and is divided by the display scale
-                        ' for WPF units, e.g. X 1500 at scale 1.5 gives Left 1000.
-                        mywpfTinTyp.Left = System.Windows.Forms.Cursor.Position.X / dblDisplayScallX
-                        mywpfTinTyp.Top = System.Windows.Forms.Cursor.Position.Y / dblDisplayScallY
-                        mywpfTinTyp.ShowDialog()
+                        subTypeSelectionShow()
                         ' Reset once the modal window has closed, so later windows do not inherit
                         ' the work-plane setting.
                         intPaceOnWorkPlaneShow = 0
@@ -656,6 +651,18 @@ Partial Public Class LoadedFamilyDropHandler
 
         End Select
 
+    End Sub
+
+    ''' <summary>
+    ''' Shows the type selection window at the cursor; it sets strFamiliyTyp.
+    ''' </summary>
+    Private Sub subTypeSelectionShow()
+        mywpfTinTyp = New TypeSelectionWindow
+        ' Cursor position is in device pixels and is divided by the display scale
+        ' for WPF units, e.g. X 1500 at scale 1.5 gives Left 1000.
+        mywpfTinTyp.Left = System.Windows.Forms.Cursor.Position.X / dblDisplayScallX
+        mywpfTinTyp.Top = System.Windows.Forms.Cursor.Position.Y / dblDisplayScallY
+        mywpfTinTyp.ShowDialog()
     End Sub
 
 End Class
