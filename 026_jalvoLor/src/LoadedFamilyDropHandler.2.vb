@@ -124,13 +124,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     ' means no offset was entered and the parameter is left
                                     ' alone.
                                     strELAnreihenVersatz = ""
-                                    mywpfTinELRelativ = New wpfTinELRelativ
-                                    ' Cursor.Position is in screen pixels while WPF Left/Top
-                                    ' use scaled units. Dividing by the display scale puts the
-                                    ' dialog at the cursor.
-                                    mywpfTinELRelativ.Left = Cursor.Position.X / dblDisplayScallX
-                                    mywpfTinELRelativ.Top = Cursor.Position.Y / dblDisplayScallY
-                                    mywpfTinELRelativ.ShowDialog()
+                                    subRelativShow()
                                 Catch ex As Exception
                                     Exit Select
                                 End Try
@@ -232,8 +226,7 @@ Partial Public Class LoadedFamilyDropHandler
 
 
                                     Try
-                                        mywpfTinELAnreihen = New ArrangeElementsWindow
-                                        mywpfTinELAnreihen.ShowDialog()
+                                        subAnreihenShow()
                                     Catch ex As Exception
                                         MsgBox(ex.Message)
                                         bolElAnreihenCancel = True
@@ -468,7 +461,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     End If
 
                                 Catch ex As Exception
-                                    System.Windows.MessageBox.Show(ex.StackTrace)
+                                    MsgBox(ex.StackTrace)
                                 End Try
 
                             Else
@@ -493,6 +486,24 @@ Partial Public Class LoadedFamilyDropHandler
             bolFamilyInserting = False
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Shows the relative placement dialog at the cursor; it sets the X/Y offsets.
+    ''' </summary>
+    Private Sub subRelativShow()
+        mywpfTinELRelativ = New wpfTinELRelativ
+        ' Cursor.Position is in screen pixels while WPF Left/Top
+        ' use scaled units. Dividing by the display scale puts the
+        ' dialog at the cursor.
+        mywpfTinELRelativ.Left = Cursor.Position.X / dblDisplayScallX
+        mywpfTinELRelativ.Top = Cursor.Position.Y / dblDisplayScallY
+        mywpfTinELRelativ.ShowDialog()
+    End Sub
+
+    Private Sub subAnreihenShow()
+        mywpfTinELAnreihen = New ArrangeElementsWindow
+        mywpfTinELAnreihen.ShowDialog()
     End Sub
 
 End Class

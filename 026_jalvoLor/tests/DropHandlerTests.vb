@@ -1,5 +1,6 @@
 Imports System.IO
 Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.DB.Structure
 Imports Autodesk.Revit.UI
 Imports Xunit
 Imports jalvoLor
@@ -8,24 +9,48 @@ Imports jalvoLor
 Public Class DropHandlerTests
     Private Shared ReadOnly here As String = Path.GetDirectoryName(GetType(DropHandlerTests).Assembly.Location)
 
-    <Fact>
-    Public Sub FamilyDropLoadsTheTranslatedFamilyRenamesItsTypeAndSetsItsParameters()
+    ' Drops the family Pumpe.prb (metadata Pumpe.xml beside it) on a new model in English.
+    Private Shared Function DropFamily() As UIDocument
         Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jalvoLorDrop" & Guid.NewGuid().ToString("N"))).FullName
         File.Copy(Path.Combine(here, "Pumpe.family.xml"), Path.Combine(dir, "Pumpe.prb"))
         File.Copy(Path.Combine(here, "Pumpe.xml"), Path.Combine(dir, "Pumpe.xml"))
         Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
-        Dim doc = Document.FromXml("<RevitModel title=""drop""/>")
+        Dim uidoc As New UIDocument(Document.FromXml("<RevitModel title=""drop""/>"))
         strSprache = "english"
         strDragCommands = "Family"
         strRFAName = Path.Combine(dir, "Pumpe.prb")
+        Call New LoadedFamilyDropHandler().Execute(uidoc, strRFAName)
+        Return uidoc
+    End Function
 
-        Call New LoadedFamilyDropHandler().Execute(New UIDocument(doc), strRFAName)
-
+    <Fact>
+    Public Sub FamilyDropLoadsTheTranslatedFamilyRenamesItsTypeAndSetsItsParameters()
+        Dim doc = DropFamily().Document
         Dim symbol = New FilteredElementCollector(doc).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Single()
         Assert.Equal("Pump", symbol.Family.Name)
         Assert.Equal("Type 1 EN", symbol.Name)
         Assert.Equal("5 kW (en)", symbol.LookupParameter("Leistung").AsString())
         Assert.Equal("Type 1 EN", strFamiliyTyp)
-        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub CentredPlacementMovesThePlacedInstanceToTheMiddleOfTwoPicks()
+        Dim uidoc = DropFamily()
+        strToolTip6 = "Zentriert"
+        strFamilyArt = strToolTip6
+        Dim placed As FamilyInstance
+        Using t As New Transaction(uidoc.Document, "Place")
+            t.Start()
+            placed = uidoc.Document.Create.NewFamilyInstance(New XYZ(1, 1, 0), New FilteredElementCollector(uidoc.Document).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Single(), StructuralType.NonStructural)
+            t.Commit()
+        End Using
+        _added_element_ids.Add(placed.Id)
+        uidoc.Selection.Picks.Enqueue(New Reference(placed.Id, New XYZ(2, 5, 0)))
+        uidoc.Selection.Picks.Enqueue(New Reference(placed.Id, New XYZ(6, 1, 0)))
+
+        uidoc.Application.RaiseIdling()
+
+        Assert.True(CType(placed.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(4, 3, 0)))
+        Assert.Empty(_added_element_ids)
     End Sub
 End Class
