@@ -585,7 +585,6 @@ Partial Public Class LoadedFamilyDropHandler
                                     Try
                                         bolPlaceOnFace = True
                                         uidoc.PostRequestForElementTypePlacement(myFamilySymbol)
-                                        bolPlaceOnFace = False
                                     Catch
                                     End Try
 
@@ -596,7 +595,6 @@ Partial Public Class LoadedFamilyDropHandler
                                     Try
                                         bolPaceOnVerticalFace = True
                                         uidoc.PostRequestForElementTypePlacement(myFamilySymbol)
-                                        bolPaceOnVerticalFace = False
                                     Catch
                                     End Try
 
@@ -609,7 +607,6 @@ Partial Public Class LoadedFamilyDropHandler
                                     Try
                                         bolPaceOnWorkPlane = True
                                         uidoc.PostRequestForElementTypePlacement(myFamilySymbol)
-                                        bolPaceOnWorkPlane = False
                                     Catch
                                     End Try
 

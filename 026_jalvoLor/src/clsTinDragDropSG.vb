@@ -169,7 +169,6 @@ Public Class clsTinDragDropSG
 								Try
 									bolPaceOnWorkPlane = True
 									uidoc.PostRequestForElementTypePlacement(newFamilySymbol)
-									bolPaceOnWorkPlane = False
 								Catch
 								End Try
 							Else
