@@ -54,6 +54,18 @@ Public Class clsStart
     ''' shortcut setup, then the ribbon and pane, and event handlers come last. Any Cancelled
     ''' return skips all later steps.
     ''' </summary>
+    ''' <summary>
+    ''' Runs one start-up step that needs WPF. Where WPF is missing (Mono) that step fails alone:
+    ''' its error is shown and start-up goes on to the next step.
+    ''' </summary>
+    Private Shared Sub subWpf(schritt As Action)
+        Try
+            schritt()
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
+    End Sub
+
     Function OnStartup(application As Autodesk.Revit.UI.UIControlledApplication) As Autodesk.Revit.UI.Result Implements Autodesk.Revit.UI.IExternalApplication.OnStartup
         Dim mytinINIGlobal As New TinINI.clsINI
 
@@ -542,12 +554,16 @@ Public Class clsStart
                                         If mytinINIGlobal.funIniWertLesen(strBrowserLokalINIPath, "LiveUpdate", "Version") = strURLStatus Then
                                         Else
                                             mytinINIGlobal.subIniWertSchreiben(strBrowserLokalINIPath, "LiveUpdate", "Version", strURLStatus)
+                                            subWpf(Sub()
                                             Dim myDialog As New wpfTinVersionInfo()
                                             myDialog.Show()
+                                                   End Sub)
                                         End If
                                     Else
+                                        subWpf(Sub()
                                         Dim myDialog As New wpfTinVersionInfo()
                                         myDialog.Show()
+                                               End Sub)
                                     End If
                                 End If
                             End If
@@ -700,8 +716,10 @@ Public Class clsStart
             ' Example: a local counter of 3 and a remote counter of 5 shows the family update
             ' dialog. Equal counters, or an unreachable server that leaves "0", show nothing.
             If CDbl(strFamilyVersionsNummer) < CDbl(strURLStatusFamily) Then
+                subWpf(Sub()
                 Dim myDialogFamilyUpdate As New wpfTinFamilyUpdateInfo()
                 myDialogFamilyUpdate.Show()
+                       End Sub)
 
             End If
 
@@ -791,13 +809,15 @@ Public Class clsStart
             Dim myRibbonPannel As Autodesk.Revit.UI.RibbonPanel = rap_UiCotrolledApplication.CreateRibbonPanel("RALDERIO", strProgrammName)
 
             Dim strAssemblyName As String = Assembly.GetExecutingAssembly().Location
-            Dim imgImage As ImageSource = New BitmapImage(New System.Uri("/JalvoLor;component/Images/64-ProjecBrowser.png", UriKind.RelativeOrAbsolute))
-            Dim img16x16Image As ImageSource = New BitmapImage(New System.Uri("/JalvoLor;component/Images/16-ProjecBrowser.png", UriKind.RelativeOrAbsolute))
             ' The last argument must name a command class in this assembly, or the button
             ' fails when clicked.
             Dim mybuttonInstall As New PushButtonData("cmdStartPelleZa", strProgrammName, strAssemblyName, "jalvoLor.PelleZaStart")
+            subWpf(Sub()
+            Dim imgImage As ImageSource = New BitmapImage(New System.Uri("/JalvoLor;component/Images/64-ProjecBrowser.png", UriKind.RelativeOrAbsolute))
+            Dim img16x16Image As ImageSource = New BitmapImage(New System.Uri("/JalvoLor;component/Images/16-ProjecBrowser.png", UriKind.RelativeOrAbsolute))
             mybuttonInstall.LargeImage = imgImage
             mybuttonInstall.Image = img16x16Image
+                   End Sub)
             mybuttonInstall.ToolTip = "Start " & strProgrammName
             ' The help link opens when the user presses F1 over the button.
             mybuttonInstall.SetContextualHelp(New ContextualHelp(ContextualHelpType.Url, "http://www.vendor.example/"))
@@ -805,6 +825,7 @@ Public Class clsStart
 
             ' One browser instance serves as both the dockable pane and the target of the
             ' document handlers.
+            subWpf(Sub()
             mywpfJalvoLor = New wpfJalvoLor()
 
             'Register dockable panel
@@ -819,6 +840,7 @@ Public Class clsStart
             ' startup.
             rdo_dpid = New DockablePaneId(New Guid("{D7C963CE-B7CA-426A-8D51-6E8254D21257}"))
             application.RegisterDockablePane(rdo_dpid, strProgrammName, mywpfJalvoLor)
+                   End Sub)
 
             Try
                 ' An InstallationStart of 0 checks the full licence and any other value checks
@@ -834,7 +856,7 @@ Public Class clsStart
                         ' The pane is already registered at this point. Returning Cancelled
                         ' leaves it with hidden content and skips every event registration
                         ' below.
-                        mywpfJalvoLor.gridMaster.Visibility = Windows.Visibility.Hidden
+                        subWpf(Sub() mywpfJalvoLor.gridMaster.Visibility = Windows.Visibility.Hidden)
 
                         Return Autodesk.Revit.UI.Result.Cancelled
                     Else
@@ -847,13 +869,13 @@ Public Class clsStart
                 Else
                     Dim hasFullLicense = DalroMex.Data.checkFreischaltcode
                     If Not hasFullLicense Then
-                        mywpfJalvoLor.gridMaster.Visibility = Windows.Visibility.Hidden
+                        subWpf(Sub() mywpfJalvoLor.gridMaster.Visibility = Windows.Visibility.Hidden)
                         Return Autodesk.Revit.UI.Result.Cancelled
                     End If
                 End If
             Catch
                 MsgBox("Error #5013 " & "Lizenz")
-                mywpfJalvoLor.gridMaster.Visibility = Windows.Visibility.Hidden
+                subWpf(Sub() mywpfJalvoLor.gridMaster.Visibility = Windows.Visibility.Hidden)
                 Return Autodesk.Revit.UI.Result.Cancelled
 
             End Try
