@@ -293,6 +293,12 @@ namespace RevitHost
         {
             foreach (var form in System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>().ToList())
             {
+                if (form.Modal && form.GetType().Name == "DialogForm") // a folder or file picker: the user cancels it
+                {
+                    Console.WriteLine("[Dialog] " + form.Text + ": cancelled");
+                    form.Close();
+                    continue;
+                }
                 if (!form.Modal || !form.GetType().Name.Contains("MessageBox")) continue;
                 var text = form.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance)
                     .Where(f => f.FieldType == typeof(string)).Select(f => (string)f.GetValue(form)).FirstOrDefault(s => !string.IsNullOrEmpty(s) && s != form.Text);
