@@ -53,4 +53,31 @@ Public Class DropHandlerTests
         Assert.True(CType(placed.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(4, 3, 0)))
         Assert.Empty(_added_element_ids)
     End Sub
+    <Fact>
+    Public Sub SwitchGroupInsertPlacesTheLayoutsCellsAroundThePlacedSymbol()
+        Dim sys = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jalvoLorSG" & Guid.NewGuid().ToString("N"), "Test")).FullName
+        File.Copy(Path.Combine(here, "SwitchGroup.Schalter.family.xml"), Path.Combine(sys, "Schalter.prb"))
+        File.WriteAllText(Path.Combine(sys, "Dose.prb"), "")
+        File.Copy(Path.Combine(here, "SwitchGroup.layout.xml"), Path.Combine(sys, "Last.xml"))
+        Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
+        strSprache = "deutsch"
+        strSGSystemAktuellPath = sys
+        dirSGSystemFrame = New DirectoryInfo(Path.Combine(sys, "_Frame"))
+        filSGSystemLastInsertXML = New FileInfo(Path.Combine(sys, "Last.xml"))
+        Dim uidoc As New UIDocument(Document.FromXml(File.ReadAllText(Path.Combine(here, "SwitchGroup.model.xml"))))
+        Dim anchor = CType(uidoc.Document.GetElement(New ElementId(12)), FamilyInstance)
+
+        Using t As New Transaction(uidoc.Document, "Switch Group")
+            t.Start()
+            Assert.True(New clsTinDragDropSG().funSGSystemInsert(uidoc, anchor))
+            t.Commit()
+        End Using
+
+        Dim schalter = New FilteredElementCollector(uidoc.Document).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance).Single(Function(i) i.Symbol.Family.Name = "Schalter")
+        Assert.True(CType(schalter.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(3, 4, 0)))
+        Assert.StartsWith("ID_", anchor.LookupParameter("tin_SwitchGroup_ID").AsString())
+        Assert.Equal(anchor.LookupParameter("tin_SwitchGroup_ID").AsString(), schalter.LookupParameter("tin_SwitchGroup_ID").AsString())
+        Assert.Equal({1, 0}, {anchor.LookupParameter("2DY_Versatzfaktor").AsInteger(), anchor.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
+        Assert.Equal({2, -1}, {schalter.LookupParameter("2DY_Versatzfaktor").AsInteger(), schalter.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
+    End Sub
 End Class
