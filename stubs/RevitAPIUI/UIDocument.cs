@@ -44,7 +44,11 @@ namespace Autodesk.Revit.UI
         public void PostRequestForElementTypePlacement(ElementType elementType) { System.Console.WriteLine("[Placement] " + elementType.Name + " posted for placement"); }
 
         /// <summary>Asks to make the view active after the command (printed here).</summary>
-        public void RequestViewChange(View view) { System.Console.WriteLine("[View] change to " + view.Name + " requested"); }
+        public void RequestViewChange(View view)
+        {
+            if (view.Document != Document) throw new Autodesk.Revit.Exceptions.ArgumentException("The view is not in this document.", "view");
+            System.Console.WriteLine("[View] change to " + view.Name + " requested");
+        }
         public void ShowElements(Element element) { System.Console.WriteLine("[View] shows " + element); }
     }
 }
