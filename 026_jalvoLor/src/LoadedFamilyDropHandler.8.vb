@@ -303,12 +303,7 @@ Partial Class LoadedFamilyDropHandler
                     System.Array.Sort(arrayTyp)
 
                     strFamiliyTyp = ""
-                    mywpfTinTyp = New TypeSelectionWindow
-
-                    mywpfTinTyp.Left = Windows.Forms.Cursor.Position.X / dblDisplayScallX
-                    mywpfTinTyp.Top = Windows.Forms.Cursor.Position.Y / dblDisplayScallY
-
-                    mywpfTinTyp.ShowDialog()
+                    subTypeSelectionShow()
 
                     If strFamiliyTyp = "" Then
                         Exit Sub
@@ -356,9 +351,9 @@ Partial Class LoadedFamilyDropHandler
                                 End Try
 
                                 t.Commit()
-                                ' The schedule found in the source document is kept as the result,
-                                ' and that also keeps step 3 from running.
-                                myLuftkanal = element
+                                ' The copy in this document is the result; found, it also keeps
+                                ' step 3 from running.
+                                myLuftkanal = New FilteredElementCollector(rap_Document).OfClass(GetType(ViewSchedule)).Cast(Of ViewSchedule).FirstOrDefault(Function(v) v.Name = strFamiliyTyp)
                                 ' Only the first schedule with a matching name is copied.
                                 Exit For
                             End If
@@ -394,7 +389,7 @@ Partial Class LoadedFamilyDropHandler
                                 End Try
 
                                 t.Commit()
-                                myLuftkanal = element
+                                myLuftkanal = New FilteredElementCollector(rap_Document).OfClass(GetType(ViewSchedule)).Cast(Of ViewSchedule).FirstOrDefault(Function(v) v.Name = strFamiliyTyp)
                                 Exit For
                             End If
                             intZaehlerLoesch += 1

@@ -80,4 +80,20 @@ Public Class DropHandlerTests
         Assert.Equal({1, 0}, {anchor.LookupParameter("2DY_Versatzfaktor").AsInteger(), anchor.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
         Assert.Equal({2, -1}, {schalter.LookupParameter("2DY_Versatzfaktor").AsInteger(), schalter.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
     End Sub
+    <Fact>
+    Public Sub ScheduleDropCopiesTheMissingScheduleFromTheDefinitionAndOpensTheCopy()
+        Dim uidoc As New UIDocument(Document.FromXml("<RevitModel title=""project""/>"))
+        DocDefinition = Document.FromXml("<RevitModel title=""definition""><Element id=""5"" class=""ViewSchedule"" name=""01 Bauteile"" /></RevitModel>")
+        rap_Document = uidoc.Document
+        arrayTypBauListAlle = {"01 Bauteile"}
+        strDragCommands = "B-ALLE"
+        Dim console As New StringWriter()
+        System.Console.SetOut(console)
+
+        Call New LoadedFamilyDropHandler().Execute(uidoc, Nothing)
+
+        System.Console.SetOut(New StreamWriter(System.Console.OpenStandardOutput()) With {.AutoFlush = True})
+        Assert.Single(New FilteredElementCollector(uidoc.Document).OfClass(GetType(ViewSchedule)).Where(Function(v) v.Name = "01 Bauteile"))
+        Assert.Contains("[View] change to 01 Bauteile requested", console.ToString())
+    End Sub
 End Class
