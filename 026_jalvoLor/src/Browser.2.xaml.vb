@@ -5,11 +5,7 @@ Imports System.IO
 Partial Public Class SystemSettingsWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents wpfTinELSwitchGroup As Global.jalvoLor.SystemSettingsWindow
-
 #Region "System Tab"
-    Private strSystemFrame As String
-
     ''' <summary>
     ''' Saves the current system setup as an XML template named by txtSystemSave. Values come
     ''' straight from the controls. Each offset row has its own Try blocks, so a failure in one
@@ -22,7 +18,7 @@ Partial Public Class SystemSettingsWindow
         Dim i As Double = 0
         Dim blSystemExist = False
 
-        Dim objXMLFile As New TinINI.XmlValueStore
+        Dim objXMLFile As New TinINI.clsXML
         Dim fiSystemTarget As FileInfo
 
         ' The reserved names are matched in lower case, so "_LastConfig" from the start buttons

@@ -19,7 +19,7 @@ Partial Public Class LoadedFamilyDropHandler
 
 
         Dim status As Boolean = False
-        Dim tiXML As New XmlValueStore
+        Dim tiXML As New clsXML
 
 
         ' Next free slot in arrayTyp. Both the lookup loop and the load loop add to it.
@@ -435,7 +435,7 @@ Partial Public Class LoadedFamilyDropHandler
                         End If
 
                     Catch ex As Exception
-                        System.Windows.MessageBox.Show(ex.StackTrace)
+                        MsgBox(ex.StackTrace)
                     End Try
 
                     Try
@@ -522,12 +522,7 @@ Partial Public Class LoadedFamilyDropHandler
                         '''  myType Platzierung wählen.
 
                         intPaceOnWorkPlaneShow = intPlacementType
-                        mywpfTinTyp = New TypeSelectionWindow
-                        ' Cursor position is in device pixels and is divided by the display scale
-                        ' for WPF units, e.g. X 1500 at scale 1.5 gives Left 1000.
-                        mywpfTinTyp.Left = System.Windows.Forms.Cursor.Position.X / dblDisplayScallX
-                        mywpfTinTyp.Top = System.Windows.Forms.Cursor.Position.Y / dblDisplayScallY
-                        mywpfTinTyp.ShowDialog()
+                        subTypeSelectionShow()
                         ' Reset once the modal window has closed, so later windows do not inherit
                         ' the work-plane setting.
                         intPaceOnWorkPlaneShow = 0
@@ -561,7 +556,7 @@ Partial Public Class LoadedFamilyDropHandler
 
                         If intPlacementType > 0 Then
 
-                            Dim sw As IniFile2 = New IniFile2
+                            Dim sw As clsINI = New clsINI
                             ' The default placement mode comes from the local INI file. Type 2
                             ' families read their own key instead.
                             Dim Placement As String = sw.funIniWertLesen(strBrowserLokalINIPath, "Vorgaben", "Placement")
@@ -590,7 +585,6 @@ Partial Public Class LoadedFamilyDropHandler
                                     Try
                                         bolPlaceOnFace = True
                                         uidoc.PostRequestForElementTypePlacement(myFamilySymbol)
-                                        bolPlaceOnFace = False
                                     Catch
                                     End Try
 
@@ -601,7 +595,6 @@ Partial Public Class LoadedFamilyDropHandler
                                     Try
                                         bolPaceOnVerticalFace = True
                                         uidoc.PostRequestForElementTypePlacement(myFamilySymbol)
-                                        bolPaceOnVerticalFace = False
                                     Catch
                                     End Try
 
@@ -614,7 +607,6 @@ Partial Public Class LoadedFamilyDropHandler
                                     Try
                                         bolPaceOnWorkPlane = True
                                         uidoc.PostRequestForElementTypePlacement(myFamilySymbol)
-                                        bolPaceOnWorkPlane = False
                                     Catch
                                     End Try
 
@@ -656,6 +648,18 @@ Partial Public Class LoadedFamilyDropHandler
 
         End Select
 
+    End Sub
+
+    ''' <summary>
+    ''' Shows the type selection window at the cursor; it sets strFamiliyTyp.
+    ''' </summary>
+    Private Sub subTypeSelectionShow()
+        mywpfTinTyp = New TypeSelectionWindow
+        ' Cursor position is in device pixels and is divided by the display scale
+        ' for WPF units, e.g. X 1500 at scale 1.5 gives Left 1000.
+        mywpfTinTyp.Left = System.Windows.Forms.Cursor.Position.X / dblDisplayScallX
+        mywpfTinTyp.Top = System.Windows.Forms.Cursor.Position.Y / dblDisplayScallY
+        mywpfTinTyp.ShowDialog()
     End Sub
 
 End Class

@@ -24,7 +24,7 @@ Public Class PelleZaStart
             ' The hidden grid marks the first run, so the licence check and event subscriptions
             ' happen only once. After a failed check it stays hidden, so the check runs again on
             ' the next call.
-            If (mywpfJalvoLor.gridMaster.Visibility = Visibility.Hidden) Then ' Nur einmal starten
+            If (mywpfJalvoLor.gridMaster.Visibility = System.Windows.Visibility.Hidden) Then ' Nur einmal starten
 
                 Try
                     Dim WH As New DalroMex.IniFile("VelvaTro.ini")
@@ -54,7 +54,7 @@ Public Class PelleZaStart
                 End Try
 
                 ' Set only after the licence passes, so later calls do not add the handlers twice.
-                mywpfJalvoLor.gridMaster.Visibility = Visibility.Visible ' Die Wpf Browser Komponenten aktivieren
+                mywpfJalvoLor.gridMaster.Visibility = System.Windows.Visibility.Visible ' Die Wpf Browser Komponenten aktivieren
                 ' One instance receives all four events.
                 Dim x As New clsStart
                 AddHandler rap_UiCotrolledApplication.ViewActivated, AddressOf x.Application_ViewActivated

@@ -8,24 +8,13 @@ Imports System.Windows.Media.Imaging
 Partial Public Class wpfJalvoLor
     Inherits System.Windows.Controls.UserControl
 
-    Friend WithEvents RibbonTLP As System.Windows.Controls.Ribbon.Ribbon
-    Friend WithEvents StackPanelAlle As StackPanel
-    Friend WithEvents StackPanelAr As StackPanel
-    Friend WithEvents StackPanelHeizung As StackPanel
-    Friend WithEvents StackPanelLuft As StackPanel
-    Friend WithEvents StackPanelWasser As StackPanel
-    Friend WithEvents StackPanelGas As StackPanel
-    Friend WithEvents StackPanelElektro As StackPanel
-    Friend WithEvents StackPanelRevitFamily As StackPanel
-    Friend WithEvents StackPanelTool As StackPanel
-
     ''' <summary>
     ''' Rebuilds the family tab from the open document. There is one collapsed Expander per distinct
     ''' category name, in sorted order. Each one holds a WrapPanel with one preview button per
     ''' distinct family name in that category.
     ''' </summary>
     Sub subRevitFamilyExpanderLoad()
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
         Try
             ' Any existing groups are dropped first, so repeated loads replace the list rather
             ' than adding to it.
@@ -346,7 +335,7 @@ Partial Public Class wpfJalvoLor
     ''' Tag.
     ''' </summary>
     Private Sub subdynamicExpander_Expanded(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
         Dim exp As Expander = e.Source
         exp.BringIntoView()
         Dim strDateiOption As String = exp.Tag
@@ -496,7 +485,7 @@ Partial Public Class wpfJalvoLor
     ''' </summary>
     Private Sub subconAbsetzArt_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
         strFamilyArt = CType(sender, System.Windows.Controls.MenuItem).Header
         strDragCommands = "Family"
         strRFAName = CType(sender, System.Windows.Controls.MenuItem).Tag
@@ -511,7 +500,7 @@ Partial Public Class wpfJalvoLor
     ''' Drags the family stored in the button's Tag.
     ''' </summary>
     Sub subcmdPrB_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim cINI As New IniFile2
+        Dim cINI As New clsINI
 
         strRFAName = CType(sender, Windows.Controls.Button).Tag
         ' On the Elektro tab with the "AP" browser setting, dir\name.ext is replaced by dir,

@@ -44,6 +44,31 @@ namespace Autodesk.Revit.UI
         public List<RibbonPanel> GetRibbonPanels() { return Ribbon.Panels(Ribbon.AddInsTab); }
         public List<RibbonPanel> GetRibbonPanels(string tabName) { return Ribbon.Panels(tabName); }
 
+        private static readonly Dictionary<DockablePaneId, DockablePane> panes = new Dictionary<DockablePaneId, DockablePane>();
+
+        /// <summary>Registers a dockable pane (startup only in Revit): the provider sets up its data at once.</summary>
+        internal static void RegisterDockablePane(DockablePaneId id, string title, IDockablePaneProvider provider)
+        {
+            if (panes.ContainsKey(id)) throw new Autodesk.Revit.Exceptions.ArgumentException("A dockable pane with this id is already registered.");
+            provider.SetupDockablePane(new DockablePaneProviderData());
+            panes[id] = new DockablePane(id, title);
+        }
+
+        public DockablePane GetDockablePane(DockablePaneId id)
+        {
+            DockablePane pane;
+            if (!panes.TryGetValue(id, out pane)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("No dockable pane is registered with this id.");
+            return pane;
+        }
+
+        /// <summary>Drag and drop into the model (shared, as in Revit): the drop ends at once, in the last activated document.</summary>
+        public static void DoDragDrop(object dragData, IDropHandler handler)
+        {
+            UIDocument d = null;
+            foreach (var v in active.Values) d = v;
+            handler.Execute(d, dragData);
+        }
+
         /// <summary>Stand-in only: the host raises Idling after a command; returns the number of handlers.</summary>
         public int RaiseIdling()
         {

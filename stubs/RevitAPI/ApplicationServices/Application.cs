@@ -18,6 +18,7 @@ namespace Autodesk.Revit.ApplicationServices
         public ProductType Product { get; set; } = ProductType.Revit;
         public string VersionNumber { get; set; } = "2020";
         public string VersionName { get { return "Autodesk Revit " + VersionNumber; } }
+        public string VersionBuild { get { return VersionNumber + "0000_0000(x64)"; } }
         public string Username { get; set; } = Environment.UserName;
         public string SharedParametersFilename { get; set; } = "";
         public Autodesk.Revit.Creation.Application Create { get; private set; }

@@ -15,6 +15,7 @@ namespace Autodesk.Revit.ApplicationServices
         public LanguageType Language { get { return app.Language; } }
         public string VersionNumber { get { return app.VersionNumber; } }
         public string VersionName { get { return app.VersionName; } }
+        public string VersionBuild { get { return app.VersionBuild; } }
         public string SharedParametersFilename { get { return app.SharedParametersFilename; } set { app.SharedParametersFilename = value; } }
         public Autodesk.Revit.Creation.Application Create { get { return app.Create; } }
         public DefinitionFile OpenSharedParameterFile() { return app.OpenSharedParameterFile(); }

@@ -64,5 +64,6 @@ namespace Autodesk.Revit.DB
         FLOOR_PARAM_IS_STRUCTURAL = -1902915,
         FAMILY_TOP_LEVEL_PARAM = -1902916,
         CEILING_OPENING_OFFSET = -1902917,
+        DOOR_BASE_LEVEL_PARAM = -1902710,
     }
 }

@@ -5,5 +5,9 @@ namespace Autodesk.Revit.DB
     {
         INVALID = -1,
         PG_GENERAL = -5000101,
+        PG_TEXT = -5000100,
+        PG_GEOMETRY = -5000104,
+        PG_DATA = -5000102,
+        PG_IDENTITY_DATA = -5000103,
     }
 }

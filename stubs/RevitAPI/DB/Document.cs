@@ -160,7 +160,7 @@ namespace Autodesk.Revit.DB
                 {
                     IsModified = true;
                     ChangeLog.Add("Transaction \"" + t.GetName() + "\": " + Describe());
-                    if (Application != null) Application.Changed(new Autodesk.Revit.DB.Events.DocumentChangedEventArgs(this, added, modified, deleted));
+                    if (Application != null) Application.Changed(new Autodesk.Revit.DB.Events.DocumentChangedEventArgs(this, added.Select(i => new ElementId(i)), modified.Select(i => new ElementId(i)), deleted.Select(i => new ElementId(i))));
                 }
             }
             else Restore(t.snapshot);

@@ -38,11 +38,26 @@ namespace Autodesk.Revit.DB
             return map.Values.Select(c => c.Id).ToList();
         }
 
-        /// <summary>Copies elements into another document (or the same): a view whose name is taken there gets a number, and the
-        /// filters and patterns that it refers to are the target's same-named ones, or are copied along.</summary>
+        /// <summary>Copies elements into another document (or the same). A type whose class and name the target already holds is
+        /// not copied, the target's is used (asked of the options' handler, Abort fails); a view whose name is taken there gets a
+        /// number, and the filters and patterns that it refers to are the target's same-named ones, or are copied along.</summary>
         public static ICollection<ElementId> CopyElements(Document sourceDocument, ICollection<ElementId> elementsToCopy, Document destinationDocument, Transform transform, CopyPasteOptions options)
         {
-            return elementsToCopy.Select(id => CopyInto(sourceDocument.GetElement(id), destinationDocument).Id).ToList();
+            var result = new List<ElementId>();
+            foreach (var id in elementsToCopy)
+            {
+                var e = sourceDocument.GetElement(id);
+                var same = e is ElementType ? destinationDocument.elements.Values.FirstOrDefault(d => d.GetType() == e.GetType() && d.Name == e.Name) : null;
+                if (same != null)
+                {
+                    if (options != null && options.handler != null && options.handler.OnDuplicateTypeNamesFound(new DuplicateTypeNamesHandlerArgs()) == DuplicateTypeAction.Abort)
+                        throw new Autodesk.Revit.Exceptions.InvalidOperationException("The copy was aborted: the type name " + e.Name + " is already in use.");
+                    result.Add(same.Id);
+                    continue;
+                }
+                result.Add(CopyInto(e, destinationDocument, transform ?? Transform.Identity).Id);
+            }
+            return result;
         }
 
         public static ICollection<ElementId> CopyElements(View sourceView, ICollection<ElementId> elementsToCopy, View destinationView, Transform additionalTransform, CopyPasteOptions options)
@@ -50,7 +65,7 @@ namespace Autodesk.Revit.DB
             return CopyElements(sourceView.Document, elementsToCopy, destinationView.Document, additionalTransform, options);
         }
 
-        private static Element CopyInto(Element e, Document target)
+        private static Element CopyInto(Element e, Document target, Transform transform)
         {
             var x = new XElement("Element");
             e.Save(x);
@@ -58,10 +73,11 @@ namespace Autodesk.Revit.DB
             copy.doc = target;
             copy.Load(x);
             copy.uniqueId = null;
+            if (copy.location is LocationPoint lp) copy.location = new LocationPoint(copy, transform.OfPoint(lp.Point), lp.frame);
             if (copy is View v)
             {
                 for (int n = 1; Named(target, typeof(View), copy.name) != null; n++) copy.name = e.name + " " + n;
-                v.MapReferences(id => { var r = e.doc.GetElement(id); return r == null ? id : (Named(target, r.GetType(), r.name) ?? CopyInto(r, target)).Id; });
+                v.MapReferences(id => { var r = e.doc.GetElement(id); return r == null ? id : (Named(target, r.GetType(), r.name) ?? CopyInto(r, target, transform)).Id; });
             }
             return target.Add(copy);
         }

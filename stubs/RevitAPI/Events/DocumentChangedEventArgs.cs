@@ -9,12 +9,12 @@ namespace Autodesk.Revit.DB.Events
         private readonly Document doc;
         private readonly List<ElementId> added, modified, deleted;
 
-        internal DocumentChangedEventArgs(Document doc, IEnumerable<int> added, IEnumerable<int> modified, IEnumerable<int> deleted)
+        public DocumentChangedEventArgs(Document doc, IEnumerable<ElementId> added, IEnumerable<ElementId> modified, IEnumerable<ElementId> deleted)
         {
             this.doc = doc;
-            this.added = added.Select(i => new ElementId(i)).ToList();
-            this.modified = modified.Select(i => new ElementId(i)).ToList();
-            this.deleted = deleted.Select(i => new ElementId(i)).ToList();
+            this.added = added.ToList();
+            this.modified = modified.ToList();
+            this.deleted = deleted.ToList();
         }
 
         public Document GetDocument() { return doc; }

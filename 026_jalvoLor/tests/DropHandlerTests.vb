@@ -1,0 +1,99 @@
+Imports System.IO
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.DB.Structure
+Imports Autodesk.Revit.UI
+Imports Xunit
+Imports jalvoLor
+
+' The browser's drop handlers, called as UIApplication.DoDragDrop calls them (behind the licence check of the start).
+Public Class DropHandlerTests
+    Private Shared ReadOnly here As String = Path.GetDirectoryName(GetType(DropHandlerTests).Assembly.Location)
+
+    ' Drops the family Pumpe.prb (metadata Pumpe.xml beside it) on a new model in English.
+    Private Shared Function DropFamily() As UIDocument
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jalvoLorDrop" & Guid.NewGuid().ToString("N"))).FullName
+        File.Copy(Path.Combine(here, "Pumpe.family.xml"), Path.Combine(dir, "Pumpe.prb"))
+        File.Copy(Path.Combine(here, "Pumpe.xml"), Path.Combine(dir, "Pumpe.xml"))
+        Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
+        Dim uidoc As New UIDocument(Document.FromXml("<RevitModel title=""drop""/>"))
+        strSprache = "english"
+        strDragCommands = "Family"
+        strRFAName = Path.Combine(dir, "Pumpe.prb")
+        Call New LoadedFamilyDropHandler().Execute(uidoc, strRFAName)
+        Return uidoc
+    End Function
+
+    <Fact>
+    Public Sub FamilyDropLoadsTheTranslatedFamilyRenamesItsTypeAndSetsItsParameters()
+        Dim doc = DropFamily().Document
+        Dim symbol = New FilteredElementCollector(doc).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Single()
+        Assert.Equal("Pump", symbol.Family.Name)
+        Assert.Equal("Type 1 EN", symbol.Name)
+        Assert.Equal("5 kW (en)", symbol.LookupParameter("Leistung").AsString())
+        Assert.Equal("Type 1 EN", strFamiliyTyp)
+    End Sub
+
+    <Fact>
+    Public Sub CentredPlacementMovesThePlacedInstanceToTheMiddleOfTwoPicks()
+        Dim uidoc = DropFamily()
+        strToolTip6 = "Zentriert"
+        strFamilyArt = strToolTip6
+        Dim placed As FamilyInstance
+        Using t As New Transaction(uidoc.Document, "Place")
+            t.Start()
+            placed = uidoc.Document.Create.NewFamilyInstance(New XYZ(1, 1, 0), New FilteredElementCollector(uidoc.Document).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Single(), StructuralType.NonStructural)
+            t.Commit()
+        End Using
+        _added_element_ids.Add(placed.Id)
+        uidoc.Selection.Picks.Enqueue(New Reference(placed.Id, New XYZ(2, 5, 0)))
+        uidoc.Selection.Picks.Enqueue(New Reference(placed.Id, New XYZ(6, 1, 0)))
+
+        uidoc.Application.RaiseIdling()
+
+        Assert.True(CType(placed.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(4, 3, 0)))
+        Assert.Empty(_added_element_ids)
+    End Sub
+    <Fact>
+    Public Sub SwitchGroupInsertPlacesTheLayoutsCellsAroundThePlacedSymbol()
+        Dim sys = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jalvoLorSG" & Guid.NewGuid().ToString("N"), "Test")).FullName
+        File.Copy(Path.Combine(here, "SwitchGroup.Schalter.family.xml"), Path.Combine(sys, "Schalter.prb"))
+        File.WriteAllText(Path.Combine(sys, "Dose.prb"), "")
+        File.Copy(Path.Combine(here, "SwitchGroup.layout.xml"), Path.Combine(sys, "Last.xml"))
+        Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
+        strSprache = "deutsch"
+        strSGSystemAktuellPath = sys
+        dirSGSystemFrame = New DirectoryInfo(Path.Combine(sys, "_Frame"))
+        filSGSystemLastInsertXML = New FileInfo(Path.Combine(sys, "Last.xml"))
+        Dim uidoc As New UIDocument(Document.FromXml(File.ReadAllText(Path.Combine(here, "SwitchGroup.model.xml"))))
+        Dim anchor = CType(uidoc.Document.GetElement(New ElementId(12)), FamilyInstance)
+
+        Using t As New Transaction(uidoc.Document, "Switch Group")
+            t.Start()
+            Assert.True(New clsTinDragDropSG().funSGSystemInsert(uidoc, anchor))
+            t.Commit()
+        End Using
+
+        Dim schalter = New FilteredElementCollector(uidoc.Document).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance).Single(Function(i) i.Symbol.Family.Name = "Schalter")
+        Assert.True(CType(schalter.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(3, 4, 0)))
+        Assert.StartsWith("ID_", anchor.LookupParameter("tin_SwitchGroup_ID").AsString())
+        Assert.Equal(anchor.LookupParameter("tin_SwitchGroup_ID").AsString(), schalter.LookupParameter("tin_SwitchGroup_ID").AsString())
+        Assert.Equal({1, 0}, {anchor.LookupParameter("2DY_Versatzfaktor").AsInteger(), anchor.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
+        Assert.Equal({2, -1}, {schalter.LookupParameter("2DY_Versatzfaktor").AsInteger(), schalter.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
+    End Sub
+    <Fact>
+    Public Sub ScheduleDropCopiesTheMissingScheduleFromTheDefinitionAndOpensTheCopy()
+        Dim uidoc As New UIDocument(Document.FromXml("<RevitModel title=""project""/>"))
+        DocDefinition = Document.FromXml("<RevitModel title=""definition""><Element id=""5"" class=""ViewSchedule"" name=""01 Bauteile"" /></RevitModel>")
+        rap_Document = uidoc.Document
+        arrayTypBauListAlle = {"01 Bauteile"}
+        strDragCommands = "B-ALLE"
+        Dim console As New StringWriter()
+        System.Console.SetOut(console)
+
+        Call New LoadedFamilyDropHandler().Execute(uidoc, Nothing)
+
+        System.Console.SetOut(New StreamWriter(System.Console.OpenStandardOutput()) With {.AutoFlush = True})
+        Assert.Single(New FilteredElementCollector(uidoc.Document).OfClass(GetType(ViewSchedule)).Where(Function(v) v.Name = "01 Bauteile"))
+        Assert.Contains("[View] change to 01 Bauteile requested", console.ToString())
+    End Sub
+End Class
