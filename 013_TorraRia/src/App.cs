@@ -14,6 +14,7 @@ using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.UI;
 using EvroTix;
+using FamilyLoader;
 using Application = Autodesk.Revit.ApplicationServices.Application;
 using Color = System.Windows.Media.Color;
 using Image = System.Drawing.Image;
@@ -43,7 +44,10 @@ namespace TorraRia
         public static UIControlledApplication MyUIControlledApplication;
         public ParameterTransferDlg MyForm { get; private set; }
 
-        public static DialogParameterUpdate DialogParameterUpdateForm { get; set; }
+        // Kept as object: a field of a WPF type stops the class loading where WPF is absent (Mono).
+        private static object dialogParameterUpdateForm;
+
+        public static DialogParameterUpdate DialogParameterUpdateForm { get { return (DialogParameterUpdate)dialogParameterUpdateForm; } set { dialogParameterUpdateForm = value; } }
 
         // Revit log4net system for exception logging
         static readonly ILog logger = LogManager.GetLogger(typeof(App));
@@ -206,8 +210,8 @@ namespace TorraRia
                 PushButton loadFamiliesButton = splitButton.AddPushButton(loadFamiliesButtonData);
                 PushButton UpdateFamilyParameterButton = (PushButton)splitButton.AddPushButton(checkFamiliesButtonData);
 
-                loadFamiliesButton.LargeImage = new BitmapImage(new Uri(Path.Combine(ButtonIconsFolder, "images\\Famloader32.png"), UriKind.Absolute));
-                UpdateFamilyParameterButton.LargeImage = new BitmapImage(new Uri(Path.Combine(ButtonIconsFolder, "images\\XML2Family.png"), UriKind.Absolute));
+                SetLargeImage(loadFamiliesButton, "Famloader32.png");
+                SetLargeImage(UpdateFamilyParameterButton, "XML2Family.png");
 
                 // Sets the default face of the split button to the family loader.
                 splitButton.CurrentButton = loadFamiliesButton;
@@ -222,7 +226,7 @@ namespace TorraRia
                 // Create a push button to trigger a command add it
                 PushButton UpdateParameterButton = (PushButton)velvaTroRibbonPanelUpdate.AddItem(updateParameterButtonData);
 
-                UpdateParameterButton.LargeImage = new BitmapImage(new Uri(Path.Combine(ButtonIconsFolder, "images\\CAxParameter.png"), UriKind.Absolute));
+                SetLargeImage(UpdateParameterButton, "CAxParameter.png");
 
                 EvroTix.App.registerPanel();
 
@@ -234,6 +238,40 @@ namespace TorraRia
                 logger.Error("[Terminate] ", ex);
             }
         }
+        /// <summary>
+        /// The button's image from the images folder; where WPF is missing (Mono) the button stays
+        /// without it.
+        /// </summary>
+        private static void SetLargeImage(RibbonButton button, string fileName)
+        {
+            try
+            {
+                SetImage(button, fileName);
+            }
+            catch (Exception ex)
+            {
+                logger.Error("[Image] ", ex);
+            }
+        }
+
+        private static void SetImage(RibbonButton button, string fileName)
+        {
+            button.LargeImage = new BitmapImage(new Uri(Path.Combine(ButtonIconsFolder, "images\\" + fileName), UriKind.Absolute));
+        }
+
+        /// <summary>
+        /// Opens the parameter transfer dialog (modeless) with its own external event on the
+        /// request handler; the dialog asks for the source parameters as it opens.
+        /// </summary>
+        public void ShowForm()
+        {
+            if (MyForm == null || MyForm.IsDisposed)
+            {
+                MyForm = new ParameterTransferDlg(ExternalEvent.Create(RequestHandler.Instance), RequestHandler.Instance);
+                MyForm.Show();
+            }
+        }
+
         /// <summary>
         /// Returns null for any language not listed, e.g. a LanguageType added later.
         /// </summary>

@@ -3,6 +3,7 @@ using Autodesk.Revit.DB.Architecture;
 using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.UI;
 using log4net;
+using FamilyLoader;
 using System;
 using System.Diagnostics;
 using System.IO;

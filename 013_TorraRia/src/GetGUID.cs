@@ -19,13 +19,6 @@ namespace TorraRia
 
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
-            UIApp uiapp = commandData.Application;
-            Document doc = uiapp.ActiveUIDocument.Document;
-
-            List<Type> elemTypes = new List<Type>();
-            elemTypes.Add(typeof(MEPCurve));
-            elemTypes.Add(typeof(SpatialElement));
-
             //Check if license for magicWall is valid. If not add-in will not execute.
             if (!Manager.Instance.IsValidLicense(false))
             {
@@ -33,6 +26,20 @@ namespace TorraRia
                 // but magicWall license is invalid
                 return Result.Cancelled;
             }
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command's work once the licence check has passed.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
+            UIApp uiapp = commandData.Application;
+            Document doc = uiapp.ActiveUIDocument.Document;
+
+            List<Type> elemTypes = new List<Type>();
+            elemTypes.Add(typeof(MEPCurve));
+            elemTypes.Add(typeof(SpatialElement));
             
             // This instance is not used; ObtainData is called statically.
             TorraRia.Data info = new TorraRia.Data();

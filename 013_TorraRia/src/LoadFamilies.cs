@@ -27,16 +27,10 @@ namespace TorraRia
         /// <summary>
         /// Static, so the last folder read from the registry is kept between runs in the session.
         /// </summary>
-        private static string m_family_folder = Path.GetDirectoryName(typeof(LoadFamilies).Assembly.Location);
+        internal static string m_family_folder = Path.GetDirectoryName(typeof(LoadFamilies).Assembly.Location);
 
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
-            //Get the active DB.
-            UIApp uiapp = commandData.Application;
-            UIDocument uidoc = uiapp.ActiveUIDocument;
-            RevitApp app = uiapp.Application;
-            Document doc = uidoc.Document;
-
             //Check if license for magicWall is valid. If not add-in will not execute.
             if (!Manager.Instance.IsValidLicense(false))
             {
@@ -44,6 +38,19 @@ namespace TorraRia
                 // but magicWall license is invalid
                 return Result.Cancelled;
             }
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command's work once the licence check has passed.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
+            //Get the active DB.
+            UIApp uiapp = commandData.Application;
+            UIDocument uidoc = uiapp.ActiveUIDocument;
+            RevitApp app = uiapp.Application;
+            Document doc = uidoc.Document;
 
             try
             {

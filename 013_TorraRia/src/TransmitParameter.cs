@@ -18,8 +18,6 @@ namespace TorraRia
 
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
-            Document doc = commandData.Application.ActiveUIDocument.Document;
-
             //Check if license for magicWall is valid. If not add-in will not execute.
             if (!Manager.Instance.IsValidLicense(false))
             {
@@ -27,6 +25,15 @@ namespace TorraRia
                 // but magicWall license is invalid
                 return Result.Cancelled;
             }
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command's work once the licence check has passed.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
+            Document doc = commandData.Application.ActiveUIDocument.Document;
 
             TorraRia.Data info = new TorraRia.Data();
 
@@ -34,6 +41,7 @@ namespace TorraRia
             if (!(TorraRia.Data.ObtainData(doc)))
                 return Result.Failed;
 
+            App.m_thisApp.ShowForm();
 
 
             return Result.Succeeded;

@@ -11,6 +11,7 @@ using RevitApp = Autodesk.Revit.ApplicationServices.Application;
 using Microsoft.Win32;
 using System.Windows.Forms;
 using DalroMex;
+using FamilyLoader;
 
 namespace TorraRia
 {
@@ -33,11 +34,6 @@ namespace TorraRia
         /// <returns></returns>
         public Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
-            UIApp uiapp = commandData.Application;
-            UIDocument uidoc = uiapp.ActiveUIDocument;
-            RevitApp app = uiapp.Application;
-            Document doc = uidoc.Document;
-
             //Check if license for magicWall is valid. If not add-in will not execute.
             if (!Manager.Instance.IsValidLicense(false))
             {
@@ -45,6 +41,18 @@ namespace TorraRia
                 // but magicWall license is invalid
                 return Result.Cancelled;
             }
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command's work once the licence check has passed.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
+            UIApp uiapp = commandData.Application;
+            UIDocument uidoc = uiapp.ActiveUIDocument;
+            RevitApp app = uiapp.Application;
+            Document doc = uidoc.Document;
 
             try
             {

@@ -12,6 +12,7 @@ using Autodesk.Revit.UI;
 using log4net;
 using Microsoft.Win32;
 using Microsoft.WindowsAPICodePack.Dialogs;
+using TorraRia;
 
 namespace FamilyLoader
 {
@@ -66,10 +67,10 @@ namespace FamilyLoader
             try
             {
                 // Assigning Content replaces the TextBlock named in the XAML with a plain string.
-                this.Button_SelectDirectory.Content = FamilyLoader.Resources.VelvaTro.selectFolder;
-                this.Button_SelectXmlFile.Content = FamilyLoader.Resources.VelvaTro.SelectXMLParameterFile;
-                this.Button_Close.Content = FamilyLoader.Resources.VelvaTro.Close;
-                this.Button_Cancel.Content = FamilyLoader.Resources.VelvaTro.Cancel;
+                this.Button_SelectDirectory.Content = TorraRia.Resources.VelvaTro.selectFolder;
+                this.Button_SelectXmlFile.Content = TorraRia.Resources.VelvaTro.SelectXMLParameterFile;
+                this.Button_Close.Content = TorraRia.Resources.VelvaTro.Close;
+                this.Button_Cancel.Content = TorraRia.Resources.VelvaTro.Cancel;
                 this.Button_Start.Content = "Start";
             }
             catch (Exception ex)

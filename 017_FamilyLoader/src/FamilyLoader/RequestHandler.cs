@@ -11,7 +11,7 @@ using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.UI;
 using FamilyLoader_Utils;
 using log4net;
-using EvroTix;
+using TorraRia;
 using VelvaTro_Utils;
 
 namespace FamilyLoader
@@ -76,7 +76,7 @@ namespace FamilyLoader
         /// </summary>
         public string GetName()
         {
-            return Resources.VelvaTro.RequestHandlerName;
+            return TorraRia.Resources.VelvaTro.RequestHandlerName;
         }
 
         /// <summary>
@@ -121,18 +121,15 @@ namespace FamilyLoader
                         // When BoolValue is true this request does nothing here.
                         if (!request.BoolValue)
                         {
-                            var dialog = request.Dialog as DialogParameterUpdateFamily;
-
                             SetAllFamilyFiles(request.StrValue[0]);
                             StackCount = AllFamilyFiles.Count;
 
-                            dialog.ProgressBar_SelectedXmlFileName.Value = 0;
-                            dialog.ProgressBar_SelectedXmlFileName.Maximum = AllFamilyFiles.Count;
+                            ResetFamilyProgress(request.Dialog, AllFamilyFiles.Count);
                             // Changing the id makes the queued follow-up request process single
                             // files rather than fill the stack again.
                             request.ReqId = RequestId.UpdateFamilyParameter;
                             Request.MakeXRequest(request);
-                            DialogParameterUpdateFamily.MyExEvent.Raise();
+                            RaiseFamilyEvent();
                         }
 
                         break;
@@ -140,8 +137,6 @@ namespace FamilyLoader
                     case RequestId.UpdateFamilyParameter:
                         var uiDoc = uiapp.ActiveUIDocument;
                         var newDoc = uiDoc.Document;
-
-                        var dialogs = request.Dialog as DialogParameterUpdateFamily;
 
                         try
                         {
@@ -221,29 +216,21 @@ namespace FamilyLoader
                                     if (name.Substring(0, 1) == "_")
                                         name = "_" + name;
 
-                                        dialogs.TextBox_logData.Text += name + Environment.NewLine;
-                                        dialogs.TextBox_logData.Refresh();
+                                        LogFamilyFile(request.Dialog, name);
                                         // Short pause after each file so the log box visibly
                                         // updates between events.
                                         Thread.Sleep(200);
 
                                 }
 
-                                // Integer division: Count / StackCount is 0 until the stack is
-                                // empty, so this is 100 or 0, and the next assignment overwrites
-                                // it anyway.
-                                dialogs.ProgressBar_SelectedXmlFileName.Value =
-                                    (1 - AllFamilyFiles.Count / StackCount) * 100;
                                 // Number of files done, e.g. StackCount 40 and 12 left gives 28.
                                 var puffer = StackCount - AllFamilyFiles.Count;
-                                dialogs.ProgressBar_SelectedXmlFileName.Value = puffer;
-                                dialogs.TextBox_InfoText.Text = string.Format(Resources.VelvaTro.MsgUpdate,
-                                    puffer, StackCount);
+                                ShowFamilyProgress(request.Dialog, puffer);
 
                                 // Queue the same request again so the next file is handled in a
                                 // later event, which keeps Revit responsive between files.
                                 Request.MakeXRequest(request);
-                                DialogParameterUpdateFamily.MyExEvent.Raise();
+                                RaiseFamilyEvent();
                             }
                             else
                             {
@@ -358,8 +345,7 @@ namespace FamilyLoader
                                     // Total and progress reset for each pushed element, so the
                                     // last push sets the final total.
                                     StackCount = TupleList.Count;
-                                    App.DialogParameterUpdateForm.ProgressBar.Value = 0;
-                                    App.DialogParameterUpdateForm.ProgressBar.Maximum = TupleList.Count;
+                                    ResetElementProgress(TupleList.Count);
                                 }
                             }
                         }
@@ -379,7 +365,7 @@ namespace FamilyLoader
                         // itself again.
                         request.ReqId = RequestId.UpdateElementParameter;
                         Request.MakeXRequest(request);
-                        DialogParameterUpdate.MyExEvent.Raise();
+                        RaiseElementEvent();
                         break;
 
                     case RequestId.UpdateElementParameter:
@@ -552,23 +538,17 @@ namespace FamilyLoader
                                 }
 
 
-                                // Integer division again; this gives 0 or 100 and is replaced by
-                                // the count on the next line.
-                                App.DialogParameterUpdateForm.ProgressBar.Value =
-                                    (1 - TupleList.Count / StackCount) * 100;
                                 var puffer = StackCount - TupleList.Count;
-                                App.DialogParameterUpdateForm.ProgressBar.Value = puffer;
-                                App.DialogParameterUpdateForm.TextBox_InfoText.Text = string.Format(Resources.VelvaTro.MsgUpdate,
-                                    puffer, StackCount);
+                                ShowElementProgress(puffer);
 
                                 Request.MakeXRequest(request);
-                                DialogParameterUpdate.MyExEvent.Raise();
+                                RaiseElementEvent();
                             }
                             else
                             {
                                 // Stack empty: the batch is finished and the dialog is told it may
                                 // close.
-                                App.DialogParameterUpdateForm.TextBlock_exit.Text = Resources.VelvaTro.Close;
+                                ShowElementsDone();
                             }
                         }
                         catch (Exception ex)
@@ -705,6 +685,69 @@ namespace FamilyLoader
 
             return null;
         }
+
+        #region dialog
+        // The dialogs (WPF) are reached only through these methods: where WPF is missing (Mono) a
+        // call fails and is caught like any other error of the step, and the rest of the handler runs.
+
+        private static void ResetFamilyProgress(object dialog, int count)
+        {
+            var dlg = dialog as DialogParameterUpdateFamily;
+            dlg.ProgressBar_SelectedXmlFileName.Value = 0;
+            dlg.ProgressBar_SelectedXmlFileName.Maximum = count;
+        }
+
+        private static void LogFamilyFile(object dialog, string name)
+        {
+            var dialogs = dialog as DialogParameterUpdateFamily;
+            dialogs.TextBox_logData.Text += name + Environment.NewLine;
+            dialogs.TextBox_logData.Refresh();
+        }
+
+        private static void ShowFamilyProgress(object dialog, int puffer)
+        {
+            var dialogs = dialog as DialogParameterUpdateFamily;
+            // Integer division: Count / StackCount is 0 until the stack is empty, so this is 100
+            // or 0, and the next assignment overwrites it anyway.
+            dialogs.ProgressBar_SelectedXmlFileName.Value =
+                (1 - AllFamilyFiles.Count / StackCount) * 100;
+            dialogs.ProgressBar_SelectedXmlFileName.Value = puffer;
+            dialogs.TextBox_InfoText.Text = string.Format(TorraRia.Resources.VelvaTro.MsgUpdate,
+                puffer, StackCount);
+        }
+
+        private static void RaiseFamilyEvent()
+        {
+            DialogParameterUpdateFamily.MyExEvent.Raise();
+        }
+
+        private static void ResetElementProgress(int count)
+        {
+            App.DialogParameterUpdateForm.ProgressBar.Value = 0;
+            App.DialogParameterUpdateForm.ProgressBar.Maximum = count;
+        }
+
+        private static void ShowElementProgress(int puffer)
+        {
+            // Integer division again; this gives 0 or 100 and is replaced by the count on the
+            // next line.
+            App.DialogParameterUpdateForm.ProgressBar.Value =
+                (1 - TupleList.Count / StackCount) * 100;
+            App.DialogParameterUpdateForm.ProgressBar.Value = puffer;
+            App.DialogParameterUpdateForm.TextBox_InfoText.Text = string.Format(TorraRia.Resources.VelvaTro.MsgUpdate,
+                puffer, StackCount);
+        }
+
+        private static void ShowElementsDone()
+        {
+            App.DialogParameterUpdateForm.TextBlock_exit.Text = TorraRia.Resources.VelvaTro.Close;
+        }
+
+        private static void RaiseElementEvent()
+        {
+            DialogParameterUpdate.MyExEvent.Raise();
+        }
+        #endregion // dialog
 
         private void SetAllFamilyFiles(string family_folder)
         {
