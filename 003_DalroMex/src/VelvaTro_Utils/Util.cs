@@ -85,6 +85,25 @@ namespace VelvaTro_Utils
         }
 
         /// <summary>
+        /// The first element of the given class whose name is the given one, or null.
+        /// </summary>
+        public static Autodesk.Revit.DB.Element FindElementByName(Autodesk.Revit.DB.Document doc, Type targetType, string targetName)
+        {
+            return System.Linq.Enumerable.FirstOrDefault(new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(targetType).ToElements(), e => e.Name.Equals(targetName));
+        }
+
+        /// <summary>
+        /// The document's categories by name.
+        /// </summary>
+        public static System.Collections.Generic.Dictionary<string, Autodesk.Revit.DB.Category> GetAllCategories(Autodesk.Revit.DB.Document doc)
+        {
+            var categories = new System.Collections.Generic.Dictionary<string, Autodesk.Revit.DB.Category>();
+            foreach (Autodesk.Revit.DB.Category c in doc.Settings.Categories)
+                categories[c.Name] = c;
+            return categories;
+        }
+
+        /// <summary>
         /// Loads an image embedded in the calling assembly, e.g. "DalroMex.Resources.x.png", as a
         /// WPF ImageSource (returned as object so that this class loads where WPF is absent).
         /// </summary>
