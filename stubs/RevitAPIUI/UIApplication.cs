@@ -9,12 +9,21 @@ namespace Autodesk.Revit.UI
 {
     public class UIApplication : IDisposable
     {
+        private static readonly Dictionary<Application, UIDocument> active = new Dictionary<Application, UIDocument>();
+        private UIDocument activeUIDocument;
+
         public UIApplication(Application application) { Application = application; }
 
         public Application Application { get; private set; }
+        public void Dispose() { }
 
         /// <summary>The active document (settable here: tests and the host activate one).</summary>
-        public UIDocument ActiveUIDocument { get; set; }
+        public UIDocument ActiveUIDocument
+        {
+            get { UIDocument d; return activeUIDocument ?? (Application != null && active.TryGetValue(Application, out d) ? d : null); }
+            set { activeUIDocument = value; if (Application != null && value != null) active[Application] = value; }
+        }
+
 
         public AddInId ActiveAddInId { get; set; }
 
@@ -36,7 +45,6 @@ namespace Autodesk.Revit.UI
         public List<RibbonPanel> GetRibbonPanels() { return Ribbon.Panels(Ribbon.AddInsTab); }
         public List<RibbonPanel> GetRibbonPanels(string tabName) { return Ribbon.Panels(tabName); }
 
-        public void Dispose() { }
 
         /// <summary>Stand-in only: the host raises Idling after a command; returns the number of handlers.</summary>
         public int RaiseIdling()

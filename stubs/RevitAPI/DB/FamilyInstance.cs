@@ -9,7 +9,6 @@ namespace Autodesk.Revit.DB
     {
         internal bool handFlipped, facingFlipped;
         internal StructuralType structuralType;
-        internal readonly List<XYZ> connectorOrigins = new List<XYZ>();
 
         protected internal FamilyInstance() { }
 
@@ -20,18 +19,38 @@ namespace Autodesk.Revit.DB
         }
 
         public Element Host { get { return doc == null ? null : doc.Lookup(hostId); } }
-        /// <summary>Its connectors: a duct fitting's is a MechanicalFitting; null for a family without connectors.</summary>
+        public bool HandFlipped { get { return handFlipped; } }
+        public bool FacingFlipped { get { return facingFlipped; } }
+
+        public StructuralType StructuralType { get { return structuralType; } }
+
+        /// <summary>The instance's X axis (turned by its rotation), reversed when hand-flipped.</summary>
+        public XYZ HandOrientation { get { var v = GetTransform().BasisX; return handFlipped ? v.Negate() : v; } }
+        /// <summary>The instance's Y axis (turned by its rotation), reversed when facing-flipped.</summary>
+        public XYZ FacingOrientation { get { var v = GetTransform().BasisY; return facingFlipped ? v.Negate() : v; } }
+
+        /// <summary>Where the instance lies along its host's location curve (raw curve parameter).</summary>
+        public double HostParameter
+        {
+            get
+            {
+                var lc = Host == null ? null : Host.Location as LocationCurve;
+                var lp = location as LocationPoint;
+                return lc == null || lp == null ? 0 : lc.Curve.Project(lp.Point).Parameter;
+            }
+        }
+
+        /// <summary>The MEP side of the instance when its symbol defines connectors (a fitting when it is of a fitting category).</summary>
         public MEPModel MEPModel
         {
             get
             {
-                if (connectorOrigins.Count == 0) return null;
-                return categoryId == (int)BuiltInCategory.OST_DuctFitting ? new Autodesk.Revit.DB.Mechanical.MechanicalFitting(this) : new MEPModel(this);
+                var s = Symbol;
+                if (s == null || s.connectorDefs.Count == 0) return null;
+                bool fitting = categoryId == (int)BuiltInCategory.OST_PipeFitting || categoryId == (int)BuiltInCategory.OST_DuctFitting || categoryId == (int)BuiltInCategory.OST_CableTrayFitting;
+                return fitting ? new MechanicalFitting(this) : new MEPModel(this);
             }
         }
-
-        public bool HandFlipped { get { return handFlipped; } }
-        public bool FacingFlipped { get { return facingFlipped; } }
 
         public bool flipHand() { Touch(); handFlipped = !handFlipped; return true; }
         public bool flipFacing() { Touch(); facingFlipped = !facingFlipped; return true; }
@@ -62,7 +81,6 @@ namespace Autodesk.Revit.DB
             if (handFlipped) x.SetAttributeValue("handFlipped", "true");
             if (facingFlipped) x.SetAttributeValue("facingFlipped", "true");
             if (structuralType != StructuralType.NonStructural) x.SetAttributeValue("structuralType", structuralType);
-            foreach (var p in connectorOrigins) x.Add(new XElement("Connector", new XAttribute("origin", ModelXml.Xyz(p))));
         }
 
         internal override void Load(XElement x)
@@ -70,8 +88,6 @@ namespace Autodesk.Revit.DB
             base.Load(x);
             handFlipped = (bool?)x.Attribute("handFlipped") ?? false;
             facingFlipped = (bool?)x.Attribute("facingFlipped") ?? false;
-            connectorOrigins.Clear();
-            foreach (var c in x.Elements("Connector")) connectorOrigins.Add(ModelXml.ParseXyz((string)c.Attribute("origin")));
             structuralType = x.Attribute("structuralType") == null ? StructuralType.NonStructural : (StructuralType)System.Enum.Parse(typeof(StructuralType), (string)x.Attribute("structuralType"));
         }
     }

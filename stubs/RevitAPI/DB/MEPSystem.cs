@@ -1,4 +1,4 @@
-// Stand-in for Revit's MEPSystem: a system element; its members are the elements whose system name (RBS_SYSTEM_NAME_PARAM) is its name.
+// Stand-in for Revit's MEPSystem and MEPSystemType: a system (an element the runs name by its id) and its type.
 using System.Linq;
 
 namespace Autodesk.Revit.DB
@@ -7,6 +7,7 @@ namespace Autodesk.Revit.DB
     {
         protected MEPSystem() { }
 
+        /// <summary>Its members: the elements whose system name (RBS_SYSTEM_NAME_PARAM) is its name.</summary>
         public ElementSet Elements
         {
             get
@@ -19,5 +20,10 @@ namespace Autodesk.Revit.DB
 
         /// <summary>The system's own connectors (none here: its members carry them).</summary>
         public ConnectorManager ConnectorManager { get { return new ConnectorManager(this); } }
+    }
+
+    public class MEPSystemType : ElementType
+    {
+        protected MEPSystemType() { }
     }
 }

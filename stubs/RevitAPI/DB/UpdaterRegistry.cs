@@ -27,7 +27,7 @@ namespace Autodesk.Revit.DB
             entries.Add(new Entry { Updater = updater, Document = document });
         }
 
-        /// <summary>Whether a document edited with the updater opens without it (nothing to check here).</summary>
+        /// <summary>Whether documents saved with the updater's changes open without it silently: nothing to keep here.</summary>
         public static void SetIsUpdaterOptional(UpdaterId id, bool isOptional) { Must(id); }
 
         public static bool IsUpdaterRegistered(UpdaterId id) { return Find(id) != null; }
