@@ -23,6 +23,8 @@ namespace Autodesk.Revit.UI
 
         public event EventHandler<IdlingEventArgs> Idling { add { uiapp.Idling += value; } remove { uiapp.Idling -= value; } }
         public event EventHandler<ViewActivatedEventArgs> ViewActivated { add { uiapp.ViewActivated += value; } remove { uiapp.ViewActivated -= value; } }
+        /// <summary>Revit closing: the host example raises no such event.</summary>
+        public event EventHandler<ApplicationClosingEventArgs> ApplicationClosing;
 
         public void CreateRibbonTab(string tabName) { uiapp.CreateRibbonTab(tabName); }
         public RibbonPanel CreateRibbonPanel(string panelName) { return uiapp.CreateRibbonPanel(panelName); }

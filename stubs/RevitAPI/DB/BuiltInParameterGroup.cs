@@ -5,5 +5,9 @@ namespace Autodesk.Revit.DB
     {
         INVALID = -1,
         PG_GENERAL = -5000101,
+        PG_DATA = -5000100,
+        PG_IDENTITY_DATA = -5000099,
+        PG_GEOMETRY = -5000098,
+        PG_CONSTRAINTS = -5000097,
     }
 }

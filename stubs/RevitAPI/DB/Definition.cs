@@ -5,5 +5,6 @@ namespace Autodesk.Revit.DB
     {
         public string Name { get; internal set; }
         public ParameterType ParameterType { get; internal set; }
+        public BuiltInParameterGroup ParameterGroup { get; internal set; } = BuiltInParameterGroup.INVALID;
     }
 }

@@ -15,6 +15,7 @@ namespace Autodesk.Revit.DB
         internal Transaction transaction;
         internal readonly List<int> added = new List<int>(), modified = new List<int>(), deleted = new List<int>();
         internal readonly Dictionary<int, string> deletedNames = new Dictionary<int, string>();
+        internal readonly List<string> familyChanges = new List<string>();
         private bool loading;
         private Units units = new Units(UnitSystem.Metric);
         private readonly Dictionary<string, InternalDefinition> definitions = new Dictionary<string, InternalDefinition>();
@@ -27,6 +28,7 @@ namespace Autodesk.Revit.DB
             Application = application;
             Settings = new Settings();
             ParameterBindings = new BindingMap(this);
+            FamilyManager = new FamilyManager(this);
             Create = new Autodesk.Revit.Creation.Document(this);
             Title = "Project1";
             PathName = "";
@@ -36,6 +38,11 @@ namespace Autodesk.Revit.DB
         public string Title { get; private set; }
         public string PathName { get; private set; }
         public bool IsFamilyDocument { get; private set; }
+        /// <summary>The family parameters of a family document.</summary>
+        public FamilyManager FamilyManager { get; private set; }
+        /// <summary>Models here are never workshared and are opened for writing.</summary>
+        public bool IsWorkshared { get { return false; } }
+        public bool IsReadOnly { get { return false; } }
         public bool IsLinked { get; internal set; }
         public bool IsModifiable { get { return transaction != null; } }
         public bool IsModified { get; private set; }
@@ -144,7 +151,7 @@ namespace Autodesk.Revit.DB
             if (transaction != null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("Starting a new transaction is not permitted: another transaction is open.");
             transaction = t;
             t.snapshot = ToXElement();
-            added.Clear(); modified.Clear(); deleted.Clear(); deletedNames.Clear();
+            added.Clear(); modified.Clear(); deleted.Clear(); deletedNames.Clear(); familyChanges.Clear();
         }
 
         internal void End(Transaction t, bool commit)
@@ -153,7 +160,7 @@ namespace Autodesk.Revit.DB
             {
                 UpdaterRegistry.Run(this);
                 if (Application != null) Application.ProcessFailures(FailuresAccessor.Duplicates(this, added));
-                if (added.Count + modified.Count + deleted.Count > 0)
+                if (added.Count + modified.Count + deleted.Count + familyChanges.Count > 0)
                 {
                     IsModified = true;
                     ChangeLog.Add("Transaction \"" + t.GetName() + "\": " + Describe());
@@ -171,6 +178,7 @@ namespace Autodesk.Revit.DB
             if (added.Count > 0) parts.Add("added " + string.Join(", ", added.Select(show)));
             if (modified.Count > 0) parts.Add("modified " + string.Join(", ", modified.Select(show)));
             if (deleted.Count > 0) parts.Add("deleted " + string.Join(", ", deleted.Select(i => i + " " + deletedNames[i])));
+            parts.AddRange(familyChanges);
             return string.Join("; ", parts);
         }
 
@@ -262,6 +270,7 @@ namespace Autodesk.Revit.DB
                 x.Add(ex);
             }
             ParameterBindings.Save(x);
+            foreach (var p in FamilyManager.parameters) x.Add(p.Save());
             return x;
         }
 
@@ -293,6 +302,8 @@ namespace Autodesk.Revit.DB
                 nextId = elements.Count == 0 ? 1 : elements.Keys.Max() + 1;
                 if (nextId < 1000 && !IsFamilyDocument) nextId = Math.Max(nextId, 1000);
                 ParameterBindings.Load(x);
+                FamilyManager.parameters.Clear();
+                foreach (var p in x.Elements("FamilyParameter")) FamilyManager.parameters.Add(FamilyParameter.Load(p));
                 if (!IsFamilyDocument && ProjectInformation == null)
                     Add(new ProjectInfo { name = "Project Information" });
             }

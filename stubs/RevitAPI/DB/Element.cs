@@ -39,6 +39,8 @@ namespace Autodesk.Revit.DB
 
         public Category Category { get { return categoryId == -1 || doc == null ? null : doc.Settings.Categories.Lookup(categoryId); } }
         public ElementId LevelId { get { return new ElementId(levelId); } }
+        /// <summary>Elements here are never in groups.</summary>
+        public ElementId GroupId { get { return ElementId.InvalidElementId; } }
 
         internal bool pinned;
         public bool Pinned { get { return pinned; } set { Touch(); pinned = value; } }

@@ -1,4 +1,4 @@
-// Stand-in for Revit's ElementMulticategoryFilter, LogicalAndFilter, BoundingBoxContainsPointFilter and ElementIntersectsElementFilter (elements whose boxes, widened by their runs' sizes, overlap), computed for real.
+// Stand-in for Revit's ElementMulticategoryFilter, LogicalAndFilter, LogicalOrFilter, BoundingBoxContainsPointFilter and ElementIntersectsElementFilter (elements whose boxes, widened by their runs' sizes, overlap), computed for real.
 using System.Collections.Generic;
 using System.Linq;
 
@@ -16,6 +16,13 @@ namespace Autodesk.Revit.DB
         private readonly ElementFilter a, b;
         public LogicalAndFilter(ElementFilter filter1, ElementFilter filter2) { a = filter1; b = filter2; }
         internal override bool Match(Element e) { return a.Passes(e) && b.Passes(e); }
+    }
+
+    public class LogicalOrFilter : ElementFilter
+    {
+        private readonly List<ElementFilter> filters;
+        public LogicalOrFilter(IList<ElementFilter> filters) { this.filters = filters.ToList(); }
+        internal override bool Match(Element e) { return filters.Any(f => f.Passes(e)); }
     }
 
     public class BoundingBoxContainsPointFilter : ElementQuickFilter

@@ -14,6 +14,7 @@ namespace Autodesk.Revit.DB
         public DefinitionGroup OwnerGroup { get; private set; }
         public string Description { get; private set; }
         public bool Visible { get; internal set; } = true;
+        public bool UserModifiable { get; internal set; } = true;
         public BuiltInParameterGroup ParameterGroup { get { return BuiltInParameterGroup.INVALID; } }
     }
 }

@@ -19,6 +19,28 @@ namespace Autodesk.Revit.DB
 
     public static class BuiltInFailures
     {
+        /// <summary>Worksharing editing failures (never raised here: models are not workshared).</summary>
+        public static class EditingFailures
+        {
+            public static FailureDefinitionId CannotBorrowBusyContention { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000001"));
+            public static FailureDefinitionId CannotCheckoutWorksets { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000002"));
+            public static FailureDefinitionId CannotEditDeletedElements { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000003"));
+            public static FailureDefinitionId CannotEditDeletedWorkset { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000004"));
+            public static FailureDefinitionId CannotEditEditingElements { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000005"));
+            public static FailureDefinitionId CannotEditElements { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000006"));
+            public static FailureDefinitionId CannotEditRenamedWorkset { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000007"));
+            public static FailureDefinitionId HaveNoPermissionToEdit { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000008"));
+            public static FailureDefinitionId OutOfDateElements { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000009"));
+            public static FailureDefinitionId OwnedByOther { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000010"));
+            public static FailureDefinitionId OwnElementsOutOfDate { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000011"));
+            public static FailureDefinitionId ReloadBeforeMakeEditable { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000012"));
+            public static FailureDefinitionId ReloadNoGood { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000013"));
+            public static FailureDefinitionId TemporaryChangesOutOfDate { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000014"));
+            public static FailureDefinitionId TemporaryChangesTransparentPermissions { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000015"));
+            public static FailureDefinitionId UnableToMakeSourceWorksetEditable { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000016"));
+            public static FailureDefinitionId WorksetHasChangedInCentralFile { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8001-000000000017"));
+        }
+
         public static class InaccurateFailures
         {
             public static FailureDefinitionId InaccurateSketchLine { get; } = new FailureDefinitionId(new Guid("2b8d0dc5-0000-4000-8000-000000000001"));

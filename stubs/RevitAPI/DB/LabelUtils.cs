@@ -17,6 +17,20 @@ namespace Autodesk.Revit.DB
                 default: return parameter.ToString();
             }
         }
+        /// <summary>A parameter group's name as the property palette shows it (English).</summary>
+        public static string GetLabelFor(BuiltInParameterGroup parameterGroup)
+        {
+            switch (parameterGroup)
+            {
+                case BuiltInParameterGroup.PG_GENERAL: return "General";
+                case BuiltInParameterGroup.PG_DATA: return "Data";
+                case BuiltInParameterGroup.PG_IDENTITY_DATA: return "Identity Data";
+                case BuiltInParameterGroup.PG_GEOMETRY: return "Dimensions";
+                case BuiltInParameterGroup.PG_CONSTRAINTS: return "Constraints";
+                case BuiltInParameterGroup.INVALID: return "Other";
+                default: return parameterGroup.ToString();
+            }
+        }
         public static string GetLabelFor(UnitType unitType) { return unitType.ToString(); }
         public static string GetLabelFor(DisplayUnitType displayUnitType) { return displayUnitType.ToString(); }
         public static string GetLabelFor(UnitSymbolType unitSymbolType) { return unitSymbolType.ToString(); }

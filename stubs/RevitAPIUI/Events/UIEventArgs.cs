@@ -16,6 +16,8 @@ namespace Autodesk.Revit.UI.Events
         public View CurrentActiveView { get; private set; }
     }
 
+    public class ApplicationClosingEventArgs : RevitAPIEventArgs { }
+
     public class TextBoxEnterPressedEventArgs : RevitAPIEventArgs
     {
         public TextBoxEnterPressedEventArgs(Document document) { ActiveDocument = document; }

@@ -1,0 +1,143 @@
+// Stand-in for Revit's FamilyManager and FamilyParameter: the parameters of a family document (name, group, type,
+// instance or type parameter, shared GUID) with the formula or value of the family's type; kept in the family file as
+// <FamilyParameter> rows. Changes need an open transaction and roll back with it.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+using System.Xml.Linq;
+
+namespace Autodesk.Revit.DB
+{
+    public class FamilyParameter
+    {
+        internal FamilyParameter(string name, BuiltInParameterGroup group, ParameterType type, bool isInstance, Guid guid)
+        {
+            Definition = new InternalDefinition(name, BuiltInParameter.INVALID, type) { ParameterGroup = group };
+            IsInstance = isInstance;
+            GUID = guid;
+        }
+
+        public InternalDefinition Definition { get; private set; }
+        public bool IsInstance { get; private set; }
+        public bool IsShared { get { return GUID != Guid.Empty; } }
+        public Guid GUID { get; private set; }
+        public string Formula { get; internal set; }
+        public StorageType StorageType { get { return BindingMap.StorageFor(Definition.ParameterType); } }
+
+        /// <summary>Stand-in only: the value of the family's type (double, int or string; null when unset).</summary>
+        public object Value { get; internal set; }
+
+        internal XElement Save()
+        {
+            var x = new XElement("FamilyParameter", new XAttribute("name", Definition.Name), new XAttribute("group", Definition.ParameterGroup),
+                new XAttribute("type", Definition.ParameterType), new XAttribute("instance", IsInstance));
+            if (IsShared) x.SetAttributeValue("guid", GUID);
+            if (Formula != null) x.SetAttributeValue("formula", Formula);
+            if (Value != null) x.SetAttributeValue("value", Value is double d ? ModelXml.Num(d) : Convert.ToString(Value, CultureInfo.InvariantCulture));
+            return x;
+        }
+
+        internal static FamilyParameter Load(XElement x)
+        {
+            var p = new FamilyParameter((string)x.Attribute("name"),
+                (BuiltInParameterGroup)Enum.Parse(typeof(BuiltInParameterGroup), (string)x.Attribute("group") ?? "PG_GENERAL"),
+                (ParameterType)Enum.Parse(typeof(ParameterType), (string)x.Attribute("type") ?? "Text"),
+                (bool?)x.Attribute("instance") ?? false, x.Attribute("guid") == null ? Guid.Empty : new Guid((string)x.Attribute("guid")));
+            p.Formula = (string)x.Attribute("formula");
+            string v = (string)x.Attribute("value");
+            if (v != null)
+            {
+                switch (p.StorageType)
+                {
+                    case StorageType.Double: p.Value = ModelXml.Num(v); break;
+                    case StorageType.Integer: p.Value = int.Parse(v, CultureInfo.InvariantCulture); break;
+                    default: p.Value = v; break;
+                }
+            }
+            return p;
+        }
+    }
+
+    public class FamilyManager
+    {
+        private readonly Document doc;
+        internal readonly List<FamilyParameter> parameters = new List<FamilyParameter>();
+
+        internal FamilyManager(Document doc) { this.doc = doc; }
+
+        public FamilyParameter get_Parameter(string name) { return parameters.FirstOrDefault(p => p.Definition.Name == name); }
+
+        public FamilyParameter AddParameter(string parameterName, BuiltInParameterGroup parameterGroup, ParameterType parameterType, bool isInstance)
+        {
+            return Add(new FamilyParameter(parameterName, parameterGroup, parameterType, isInstance, Guid.Empty));
+        }
+
+        public FamilyParameter AddParameter(ExternalDefinition familyDefinition, BuiltInParameterGroup parameterGroup, bool isInstance)
+        {
+            if (familyDefinition == null) throw new Autodesk.Revit.Exceptions.ArgumentNullException("familyDefinition");
+            return Add(new FamilyParameter(familyDefinition.Name, parameterGroup, familyDefinition.ParameterType, isInstance, familyDefinition.GUID));
+        }
+
+        /// <summary>Puts a family parameter of the new name in the place of the current one (its value goes with it).</summary>
+        public FamilyParameter ReplaceParameter(FamilyParameter currentParameter, string parameterName, BuiltInParameterGroup parameterGroup, bool isInstance)
+        {
+            return Replace(currentParameter, new FamilyParameter(parameterName, parameterGroup, currentParameter.Definition.ParameterType, isInstance, Guid.Empty));
+        }
+
+        public FamilyParameter ReplaceParameter(FamilyParameter currentParameter, ExternalDefinition familyDefinition, BuiltInParameterGroup parameterGroup, bool isInstance)
+        {
+            return Replace(currentParameter, new FamilyParameter(familyDefinition.Name, parameterGroup, familyDefinition.ParameterType, isInstance, familyDefinition.GUID));
+        }
+
+        public void RemoveParameter(FamilyParameter familyParameter)
+        {
+            Changed("removed family parameter " + familyParameter.Definition.Name);
+            if (!parameters.Remove(familyParameter)) throw new Autodesk.Revit.Exceptions.ArgumentException("The parameter is not a parameter of this family.", "familyParameter");
+        }
+
+        public void Set(FamilyParameter familyParameter, double value) { Put(familyParameter, StorageType.Double, value); }
+        public void Set(FamilyParameter familyParameter, int value) { Put(familyParameter, StorageType.Integer, value); }
+        public void Set(FamilyParameter familyParameter, string value) { Put(familyParameter, StorageType.String, value); }
+
+        public void SetFormula(FamilyParameter familyParameter, string formula)
+        {
+            Changed("family parameter " + familyParameter.Definition.Name + " = " + formula);
+            familyParameter.Formula = string.IsNullOrEmpty(formula) ? null : formula;
+        }
+
+        private FamilyParameter Add(FamilyParameter p)
+        {
+            Changed("added family parameter " + p.Definition.Name);
+            if (get_Parameter(p.Definition.Name) != null)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("The parameter name \"" + p.Definition.Name + "\" is already in use.");
+            parameters.Add(p);
+            return p;
+        }
+
+        private FamilyParameter Replace(FamilyParameter current, FamilyParameter p)
+        {
+            if (get_Parameter(p.Definition.Name) != null && p.Definition.Name != current.Definition.Name)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("The parameter name \"" + p.Definition.Name + "\" is already in use.");
+            Changed("replaced family parameter " + current.Definition.Name + " by " + p.Definition.Name);
+            p.Value = current.Value;
+            p.Formula = current.Formula;
+            parameters[parameters.IndexOf(current)] = p;
+            return p;
+        }
+
+        private void Put(FamilyParameter p, StorageType kind, object value)
+        {
+            if (p.StorageType != kind) throw new Autodesk.Revit.Exceptions.ArgumentException("The value does not fit the parameter's storage type " + p.StorageType + ".", "value");
+            Changed("family parameter " + p.Definition.Name + " = " + Convert.ToString(value, CultureInfo.InvariantCulture));
+            p.Value = value;
+        }
+
+        private void Changed(string what)
+        {
+            if (!doc.IsFamilyDocument) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is not a family document.");
+            doc.RequireTransaction();
+            doc.familyChanges.Add(what);
+        }
+    }
+}
