@@ -68,7 +68,7 @@ namespace TorraRia
             {
                 Definition definition = iterator.Key;
 
-                foreach (Category category in iterator.Current.Categories)
+                foreach (Category category in ((ElementBinding)iterator.Current).Categories)
                 {
                     // Category names compare as displayed, so this match depends on the language
                     // of the host application.

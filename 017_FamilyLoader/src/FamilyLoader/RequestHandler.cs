@@ -11,7 +11,9 @@ using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.UI;
 using FamilyLoader_Utils;
 using log4net;
-using TorraRia;
+using App = TorraRia.App;
+using Data = TorraRia.Data;
+using DialogParameterUpdate = TorraRia.DialogParameterUpdate;
 using VelvaTro_Utils;
 
 namespace FamilyLoader
