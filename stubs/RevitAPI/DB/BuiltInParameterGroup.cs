@@ -9,5 +9,6 @@ namespace Autodesk.Revit.DB
         PG_GEOMETRY = -5000104,
         PG_DATA = -5000102,
         PG_IDENTITY_DATA = -5000103,
+        PG_CONSTRAINTS = -5000097,
     }
 }

@@ -1,9 +1,10 @@
 // Stand-in for Revit's ParameterMap: an element's parameters by name.
+using System.Collections;
 using System.Collections.Generic;
 
 namespace Autodesk.Revit.DB
 {
-    public class ParameterMap
+    public class ParameterMap : IEnumerable
     {
         private readonly Dictionary<string, Parameter> items = new Dictionary<string, Parameter>();
         public int Size { get { return items.Count; } }
@@ -13,5 +14,6 @@ namespace Autodesk.Revit.DB
         public Parameter get_Item(string key) { return items[key]; }
         [System.Runtime.CompilerServices.IndexerName("ItemByName")]
         public Parameter this[string key] { get { return items[key]; } }
+        public IEnumerator GetEnumerator() { return items.Values.GetEnumerator(); }
     }
 }
