@@ -18,6 +18,8 @@ namespace Autodesk.Revit.DB
         private bool loading;
         private Units units = new Units(UnitSystem.Metric);
         private readonly Dictionary<string, InternalDefinition> definitions = new Dictionary<string, InternalDefinition>();
+        internal readonly List<FamilyParameter> familyParameters = new List<FamilyParameter>();
+        internal readonly List<string> familyChanges = new List<string>();
 
         /// <summary>Stand-in only: one line per committed transaction and its changes, for the host to print.</summary>
         public List<string> ChangeLog { get; } = new List<string>();
@@ -41,6 +43,8 @@ namespace Autodesk.Revit.DB
         public Settings Settings { get; private set; }
         public BindingMap ParameterBindings { get; private set; }
         public Autodesk.Revit.Creation.Document Create { get; private set; }
+        /// <summary>The parameters of a family document (null in a project).</summary>
+        public FamilyManager FamilyManager { get { return IsFamilyDocument ? new FamilyManager(this) : null; } }
 
         public ProjectInfo ProjectInformation
         {
@@ -142,7 +146,7 @@ namespace Autodesk.Revit.DB
             if (transaction != null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("Starting a new transaction is not permitted: another transaction is open.");
             transaction = t;
             t.snapshot = ToXElement();
-            added.Clear(); modified.Clear(); deleted.Clear(); deletedNames.Clear();
+            added.Clear(); modified.Clear(); deleted.Clear(); deletedNames.Clear(); familyChanges.Clear();
         }
 
         internal void End(Transaction t, bool commit)
@@ -150,7 +154,7 @@ namespace Autodesk.Revit.DB
             if (commit)
             {
                 UpdaterRegistry.Run(this);
-                if (added.Count + modified.Count + deleted.Count > 0)
+                if (added.Count + modified.Count + deleted.Count + familyChanges.Count > 0)
                 {
                     IsModified = true;
                     ChangeLog.Add("Transaction \"" + t.GetName() + "\": " + Describe());
@@ -161,6 +165,11 @@ namespace Autodesk.Revit.DB
             transaction = null;
         }
 
+        internal void FamilyChanged(string change)
+        {
+            if (!loading) familyChanges.Add(change);
+        }
+
         private string Describe()
         {
             Func<int, string> show = i => { var e = Lookup(i); return e == null ? i.ToString() : e.ToString(); };
@@ -168,6 +177,7 @@ namespace Autodesk.Revit.DB
             if (added.Count > 0) parts.Add("added " + string.Join(", ", added.Select(show)));
             if (modified.Count > 0) parts.Add("modified " + string.Join(", ", modified.Select(show)));
             if (deleted.Count > 0) parts.Add("deleted " + string.Join(", ", deleted.Select(i => i + " " + deletedNames[i])));
+            if (familyChanges.Count > 0) parts.Add("family parameters: " + string.Join(", ", familyChanges));
             return string.Join("; ", parts);
         }
 
@@ -209,6 +219,59 @@ namespace Autodesk.Revit.DB
             Save();
         }
 
+        /// <summary>Opens the family of a project as a family document: the family and its symbols.</summary>
+        public Document EditFamily(Family loadedFamily)
+        {
+            if (IsFamilyDocument) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is a family document.");
+            var x = new XElement("RevitModel", new XAttribute("title", loadedFamily.Name), new XAttribute("family", "true"));
+            foreach (var e in elements.Values.Where(e => e == loadedFamily || (e is FamilySymbol s && s.familyId == loadedFamily.id)))
+            {
+                var ex = new XElement("Element");
+                e.Save(ex);
+                x.Add(ex);
+            }
+            var d = new Document(Application);
+            d.Read(x);
+            // Its parameters: the user parameters that the family's symbols (type) and instances carry here.
+            foreach (var e in elements.Values.Where(e => (e is FamilySymbol s && s.familyId == loadedFamily.id) || (e is FamilyInstance i && i.Symbol != null && i.Symbol.familyId == loadedFamily.id)))
+                foreach (var p in e.parameters.Where(p => p.BuiltIn == BuiltInParameter.INVALID && d.familyParameters.All(f => f.Definition.Name != p.Definition.Name)))
+                    d.familyParameters.Add(new FamilyParameter(p.Definition.Name, p.Definition.ParameterGroup, p.Definition.ParameterType, e is FamilyInstance, p.guid) { value = p.value });
+            return d;
+        }
+
+        /// <summary>
+        /// Loads this family document into a project, over the family of that name that the options let it replace:
+        /// the family's instances and symbols get the instance and type parameters that they lack (type values when
+        /// the options overwrite them).
+        /// </summary>
+        public Family LoadFamily(Document targetDocument, IFamilyLoadOptions familyLoadOptions)
+        {
+            if (!IsFamilyDocument) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is not a family document.");
+            if (targetDocument.IsModifiable) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The target document is modifiable (a transaction is open).");
+            var source = elements.Values.OfType<Family>().FirstOrDefault();
+            string name = source == null ? Title : source.Name;
+            var family = targetDocument.elements.Values.OfType<Family>().FirstOrDefault(f => f.Name == name);
+            if (family == null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("This stand-in reloads only a family that the project holds: " + name + ".");
+            var members = targetDocument.elements.Values.Where(e => (e is FamilySymbol s && s.familyId == family.id) || (e is FamilyInstance i && i.Symbol != null && i.Symbol.familyId == family.id)).ToList();
+            bool overwrite;
+            if (!familyLoadOptions.OnFamilyFound(members.OfType<FamilyInstance>().Any(), out overwrite)) return family;
+            using (var t = new Transaction(targetDocument, "Load Family " + name))
+            {
+                t.Start();
+                foreach (var fp in familyParameters)
+                    foreach (var e in members.Where(e => (e is FamilyInstance) == fp.IsInstance))
+                    {
+                        var p = e.parameters.FirstOrDefault(q => q.Definition.Name == fp.Definition.Name);
+                        if (p != null && (fp.IsInstance || !overwrite || fp.value == null)) continue;
+                        e.Touch();
+                        if (p == null) e.parameters.Add(p = new Parameter(e, targetDocument.DefinitionFor(fp.Definition.Name, fp.guid, fp.Definition.ParameterType), fp.StorageType, fp.value) { guid = fp.guid });
+                        else p.value = fp.value;
+                    }
+                t.Commit();
+            }
+            return family;
+        }
+
         public bool Close() { return Close(true); }
 
         public bool Close(bool saveModified)
@@ -234,6 +297,7 @@ namespace Autodesk.Revit.DB
                 e.Save(ex);
                 x.Add(ex);
             }
+            foreach (var p in familyParameters) x.Add(p.Save());
             ParameterBindings.Save(x);
             return x;
         }
@@ -263,6 +327,8 @@ namespace Autodesk.Revit.DB
                     elements[e.id] = e;
                 }
                 foreach (var e in old.Values) if (!elements.ContainsKey(e.id)) e.doc = null;
+                familyParameters.Clear();
+                familyParameters.AddRange(x.Elements("FamilyParameter").Select(FamilyParameter.Load));
                 nextId = elements.Count == 0 ? 1 : elements.Keys.Max() + 1;
                 if (nextId < 1000 && !IsFamilyDocument) nextId = Math.Max(nextId, 1000);
                 ParameterBindings.Load(x);
