@@ -5,5 +5,10 @@ namespace Autodesk.Revit.DB
     {
         INVALID = -1,
         PG_GENERAL = -5000101,
+        PG_CONSTRAINTS = -5000000,
+        PG_GEOMETRY = -5000105,
+        PG_IDENTITY_DATA = -5000100,
+        PG_DATA = -5000112,
+        PG_TEXT = -5000123,
     }
 }

@@ -62,6 +62,24 @@ namespace Autodesk.Revit.DB
             return null;
         }
 
+        /// <summary>Angles show in degrees, lengths in millimetres, other doubles as stored.</summary>
+        public DisplayUnitType DisplayUnitType
+        {
+            get
+            {
+                if (storage != StorageType.Double) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The parameter does not hold a number.");
+                return definition.ParameterType == ParameterType.Angle ? DisplayUnitType.DUT_DECIMAL_DEGREES : definition.ParameterType == ParameterType.Length ? DisplayUnitType.DUT_MILLIMETERS : DisplayUnitType.DUT_GENERAL;
+            }
+        }
+
+        /// <summary>Sets a number given in the parameter's display unit (current culture's digits).</summary>
+        public bool SetValueString(string valueString)
+        {
+            double v;
+            if (storage != StorageType.Double || !double.TryParse(valueString, NumberStyles.Float, CultureInfo.CurrentCulture, out v)) return false;
+            return Set(UnitUtils.ConvertToInternalUnits(v, DisplayUnitType));
+        }
+
         public bool Set(double v) { return Put(StorageType.Double, v); }
         public bool Set(int v) { return Put(StorageType.Integer, v); }
         public bool Set(string v) { return Put(StorageType.String, v); }
