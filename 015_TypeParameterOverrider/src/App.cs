@@ -3,7 +3,6 @@ using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using Autodesk.Revit.UI;
-using Type_Parameter_Overrider.Resources;
 
 namespace Type_Parameter_Overrider
 {
@@ -49,12 +48,12 @@ namespace Type_Parameter_Overrider
             }
 
             RibbonPanel panel = application.CreateRibbonPanel(TabName, PanelName);
-            SplitButton splitButton = panel.AddItem(new SplitButtonData("TypeParameterOverrider", VelvaTro.RibbonTabName)) as SplitButton;
+            SplitButton splitButton = panel.AddItem(new SplitButtonData("TypeParameterOverrider", Resources.VelvaTro.RibbonTabName)) as SplitButton;
 
-            PushButtonData overriderData = new PushButtonData("TypeAndParametersOverrider", VelvaTro.PushButtonText, AddInPath, typeof(CmdTypeAndParametersOverrider).FullName);
-            overriderData.ToolTip = VelvaTro.PushButtonToolTip;
-            PushButtonData importData = new PushButtonData("ImportFamilyParameters", VelvaTro.ImportFamilyParameters, AddInPath, typeof(CmdImportFamilyParameters).FullName);
-            importData.ToolTip = VelvaTro.ImportFamilyParameters;
+            PushButtonData overriderData = new PushButtonData("TypeAndParametersOverrider", Resources.VelvaTro.PushButtonText, AddInPath, typeof(CmdTypeAndParametersOverrider).FullName);
+            overriderData.ToolTip = Resources.VelvaTro.PushButtonToolTip;
+            PushButtonData importData = new PushButtonData("ImportFamilyParameters", Resources.VelvaTro.ImportFamilyParameters, AddInPath, typeof(CmdImportFamilyParameters).FullName);
+            importData.ToolTip = Resources.VelvaTro.ImportFamilyParameters;
 
             PushButton overriderButton = splitButton.AddPushButton(overriderData);
             PushButton importButton = splitButton.AddPushButton(importData);

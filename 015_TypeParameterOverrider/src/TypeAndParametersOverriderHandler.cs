@@ -5,7 +5,6 @@ using System.Windows.Forms;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using Type_Parameter_Overrider.Forms;
-using Type_Parameter_Overrider.Resources;
 
 namespace Type_Parameter_Overrider
 {
@@ -45,23 +44,23 @@ namespace Type_Parameter_Overrider
             switch (request)
             {
                 case OverriderRequest.SelectReferenceElement:
-                    form.onReferenceElementSelected(this, new EventObject(Pick(operations, VelvaTro.SelectReferenceElement, VelvaTro.ErrorReferenceElementCanNotBeSelected)));
+                    form.onReferenceElementSelected(this, new EventObject(Pick(operations, Resources.VelvaTro.SelectReferenceElement, Resources.VelvaTro.ErrorReferenceElementCanNotBeSelected)));
                     break;
                 case OverriderRequest.SelectTargetElement:
-                    form.onTargetElementSelected(this, new EventObject(Pick(operations, VelvaTro.SelectTargetElement, VelvaTro.ErrorTargetElementCanNotBeSelected)));
+                    form.onTargetElementSelected(this, new EventObject(Pick(operations, Resources.VelvaTro.SelectTargetElement, Resources.VelvaTro.ErrorTargetElementCanNotBeSelected)));
                     break;
                 case OverriderRequest.SelectMultipleTargetElements:
                     List<Element> targets = null;
                     try
                     {
-                        targets = operations.GetSelectedElementsOfFamilyOf(form.TargetElement, VelvaTro.SelectMoreTargetElements);
+                        targets = operations.GetSelectedElementsOfFamilyOf(form.TargetElement, Resources.VelvaTro.SelectMoreTargetElements);
                     }
                     catch (Autodesk.Revit.Exceptions.OperationCanceledException)
                     {
                     }
                     catch (Exception ex)
                     {
-                        ShowError(VelvaTro.PleaseSelectOtherTargetElements, ex);
+                        ShowError(Resources.VelvaTro.PleaseSelectOtherTargetElements, ex);
                     }
                     form.onMultipleTargetElementsSelected(this, new EventObject(targets));
                     break;
@@ -120,7 +119,7 @@ namespace Type_Parameter_Overrider
                 }
                 catch (Exception ex)
                 {
-                    ShowError(VelvaTro.ErrorTransferringParametersToTargetElement, ex);
+                    ShowError(Resources.VelvaTro.ErrorTransferringParametersToTargetElement, ex);
                     if (replaceType)
                         form.onElementsTypeCanNotBeChanged(this, EventArgs.Empty);
                     else
@@ -138,7 +137,7 @@ namespace Type_Parameter_Overrider
         private static void ShowError(string text, Exception ex)
         {
             Trace.WriteLine(string.Format("{0} - {1}", DateTime.Now, ex));
-            MessageBox.Show(text + "\n" + ex.Message, VelvaTro.ErrorTitle, MessageBoxButtons.OK, MessageBoxIcon.Error);
+            MessageBox.Show(text + "\n" + ex.Message, Resources.VelvaTro.ErrorTitle, MessageBoxButtons.OK, MessageBoxIcon.Error);
         }
     }
 }
