@@ -57,7 +57,11 @@ namespace Autodesk.Revit.ApplicationServices
 
         internal void Closing(Document d)
         {
-            if (DocumentClosing != null) DocumentClosing(this, new DocumentClosingEventArgs(d));
+            if (DocumentClosing != null)
+                foreach (EventHandler<DocumentClosingEventArgs> h in DocumentClosing.GetInvocationList())
+                    // as Revit does: a handler's exception stays with its add-in and the document closes
+                    try { h(this, new DocumentClosingEventArgs(d)); }
+                    catch (Exception ex) { Console.WriteLine("[Event] " + h.Method.DeclaringType + "." + h.Method.Name + " failed: " + ex.GetType().Name + ": " + ex.Message); }
             documents.Remove(d);
         }
     }
