@@ -128,5 +128,52 @@ namespace Transitions
 
 
         }
+
+        /// <summary>
+        /// Picks two ducts (or other runs that the ChannelSelectionFilter lets through) and joins
+        /// their facing open ends in one transaction. Esc cancels; a join that fails leaves the
+        /// model as it was and reports why.
+        /// </summary>
+        public static Result JoinPicked(ExternalCommandData commandData, ref string message, string transactionName, Action<Document, Connector[]> join)
+        {
+            UIDocument uidoc = commandData.Application.ActiveUIDocument;
+            Document doc = uidoc.Document;
+            try
+            {
+                Element first = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickFirstDuct));
+                Element second = doc.GetElement(uidoc.Selection.PickObject(ObjectType.Element, new ChannelSelectionFilter(doc), Resources.VelvaTro.PickSecondDuct));
+                Connector[] ends = FacingEnds(first as MEPCurve, second as MEPCurve);
+                using (Transaction t = new Transaction(doc, transactionName))
+                {
+                    t.Start();
+                    join(doc, ends);
+                    t.Commit();
+                }
+                return Result.Succeeded;
+            }
+            catch (Autodesk.Revit.Exceptions.OperationCanceledException) { return Result.Cancelled; }
+            catch (Exception e)
+            {
+                message = e.Message;
+                return Result.Failed;
+            }
+        }
+
+        /// <summary>
+        /// The pair of unconnected end connectors, one of each curve, that lie closest together.
+        /// </summary>
+        public static Connector[] FacingEnds(MEPCurve a, MEPCurve b)
+        {
+            if (a == null || b == null || a.Id == b.Id)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException(Resources.VelvaTro.PickSecondDuct);
+            Connector[] best = null;
+            foreach (Connector ca in a.ConnectorManager.UnusedConnectors)
+                foreach (Connector cb in b.ConnectorManager.UnusedConnectors)
+                    if (best == null || ca.Origin.DistanceTo(cb.Origin) < best[0].Origin.DistanceTo(best[1].Origin))
+                        best = new[] { ca, cb };
+            if (best == null)
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException(Resources.VelvaTro.PickSecondDuct);
+            return best;
+        }
     }
 }

@@ -44,7 +44,7 @@ namespace MivaRia
                 var docGuidString = "GUID_project_identifier";
                 var docGuid = Guid.Empty;
                 // get Guid for the referencing the valid data
-                DalroMex.NamedGuidStorage.Get(doc, docGuidString, ref docGuid, true);
+                DalroMex.NamedGuidStorage.Get(doc, docGuidString, out docGuid, true);
                 // when document from te current Revit opens then view opening data
                 Data.ObtainData(doc);
 
@@ -146,7 +146,7 @@ namespace MivaRia
                     var docGuidString = "GUID_project_identifier";
                     var docGuid = Guid.Empty;
                     // get Guid for the referencing the valid data
-                    DalroMex.NamedGuidStorage.Get(doc, docGuidString, ref docGuid, true);
+                    DalroMex.NamedGuidStorage.Get(doc, docGuidString, out docGuid, true);
                     // when document from te current Revit opens then view opening data
                     Data.ObtainData(doc);
 
@@ -267,7 +267,7 @@ namespace MivaRia
                     {
                         var docGuid = Guid.Empty;
                         // Speicherung der Project Id für die spätere Zuordung der projektspezifischen Openings Parameter
-                        DalroMex.NamedGuidStorage.Get(doc, "GUID_project_identifier", ref docGuid, true);
+                        DalroMex.NamedGuidStorage.Get(doc, "GUID_project_identifier", out docGuid, true);
 
                         FilteredElementCollector collector = new FilteredElementCollector(doc);
                         collector.WhereElementIsNotElementType();
@@ -327,7 +327,7 @@ namespace MivaRia
                         var docGuidString = "GUID_project_identifier";
                         var docGuid = Guid.Empty;
                         // Speicherung der Project Id für die spätere Zuordung der projektspezifischen Openings Parameter
-                        DalroMex.NamedGuidStorage.Get(doc, docGuidString, ref docGuid, true);
+                        DalroMex.NamedGuidStorage.Get(doc, docGuidString, out docGuid, true);
                         // Drops this project's entry from the shared reference map once the
                         // document closes.
                         App.IdReference.Remove(docGuid);
@@ -349,7 +349,7 @@ namespace MivaRia
                                 }
 
                                 // Straight is stored as 0 and every other opening type as 1.
-                                subkey.SetValue("openingSelectionType", Data.OpeningSelectionType.Equals(Data.OpeningType.Straight) ? 0 : 1, RegistryValueKind.DWord);
+                                subkey.SetValue("openingSelectionType", Data.OpeningSelectionType.Equals(Data.OpeningType.RevitOpening) ? 0 : 1, RegistryValueKind.DWord);
                                 subkey.SetValue("openingCommonType", Data.OpeningCommonType, RegistryValueKind.DWord);
                                 // Booleans are stored as DWord 1 or 0. Offsets, heights and level
                                 // names are stored as strings.

@@ -21,6 +21,19 @@ namespace MivaRia
 
         public Autodesk.Revit.UI.Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements)
         {
+            // An invalid licence cancels the command before the model is read or any setting is
+            // saved.
+            var valid = Manager.Instance.IsValidLicense(false);
+            if (!valid)
+                return Result.Cancelled;
+            return Run(commandData);
+        }
+
+        /// <summary>
+        /// The command after the licence check.
+        /// </summary>
+        internal Result Run(ExternalCommandData commandData)
+        {
             // Configured on every run, before the first log call, so this command's messages
             // follow the settings in App.LogConfigFilePath.
             log4net.Config.XmlConfigurator.Configure(new FileInfo(App.LogConfigFilePath));
@@ -28,12 +41,6 @@ namespace MivaRia
 
             var uiDoc = commandData.Application.ActiveUIDocument;
             var doc = uiDoc.Document;
-
-            // An invalid licence cancels the command before the model is read or any setting is
-            // saved.
-            var valid = Manager.Instance.IsValidLicense(false);
-            if (!valid)
-                return Result.Cancelled;
 
             string RegistrypathCfgApp = @"SOFTWARE\RALDERIO\REVIT\2019\Openings\Parameter";
 
@@ -76,7 +83,7 @@ namespace MivaRia
                             rkApp.SetValue("decimalSymbolType", Data.Doc.GetUnits().DecimalSymbol.ToString());
                         }
                         // Individual is stored as 0 and any other selection type as 1.
-                        rkApp.SetValue("openingSelectionType", Data.OpeningSelectionType == OpeningSelectionType.Individual ? 0 : 1, RegistryValueKind.DWord);
+                        rkApp.SetValue("openingSelectionType", Data.OpeningSelectionType == Data.OpeningType.RevitOpening ? 0 : 1, RegistryValueKind.DWord);
                         rkApp.SetValue("openingCommonType", Data.OpeningCommonType, RegistryValueKind.DWord);
                         //wall door
                         rkApp.SetValue("autoupdate", Data.Autoupdate ? 1 : 0, RegistryValueKind.DWord);

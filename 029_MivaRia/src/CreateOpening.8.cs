@@ -6,11 +6,9 @@ using System.Windows.Forms;
 using Autodesk.Revit.Attributes;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
-using Autodesk.Revit.DB.Structure.StructuralSections;
 using Autodesk.Revit.Exceptions;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
-using EvroTix.Filters;
 using DalroMex;
 using MivaRia.Resources;
 using VelvaTro_Utils;
@@ -20,8 +18,8 @@ using Element = Autodesk.Revit.DB.Element;
 using Face = Autodesk.Revit.DB.Face;
 using Line = Autodesk.Revit.DB.Line;
 using Plane = Autodesk.Revit.DB.Plane;
-using Point = Autodesk.Revit.DB.Point;
 using Util = VelvaTro_Utils.Util;
+using SOLNENIA;
 
 namespace MivaRia
 {
@@ -43,7 +41,7 @@ namespace MivaRia
                 Plane plane = Plane.CreateByOriginAndBasis(new XYZ(0, 0, startLevel.Elevation), XYZ.BasisX, XYZ.BasisY);
 
                 ISelectionFilter selFilter = new ChannelSelectionFilter(doc);
-                var refList = sel.PickObjects(ObjectType.Element, selFilter, VelvaTro.SelectChannels);
+                var refList = sel.PickObjects(ObjectType.Element, selFilter, Resources.VelvaTro.SelectChannels);
 
                 // Bounding box in the rotated plane frame. With type 1 it grows over all channels;
                 // with type 0 it is reset after each one.

@@ -21,10 +21,15 @@ namespace Autodesk.Revit.UI
         {
             if (items.Any(i => i.Name == itemData.Name)) throw new Autodesk.Revit.Exceptions.ArgumentException("The panel already has an item named \"" + itemData.Name + "\".", "itemData");
             var item = itemData.Make();
+            if (item is SplitButton split) split.source = source;
             items.Add(item);
             source.Items.Add(item.Mirror());
             return item;
         }
+
+        /// <summary>Two or three items stacked in one column; here added one after the other.</summary>
+        public IList<RibbonItem> AddStackedItems(RibbonItemData item1, RibbonItemData item2) { return new List<RibbonItem> { AddItem(item1), AddItem(item2) }; }
+        public IList<RibbonItem> AddStackedItems(RibbonItemData item1, RibbonItemData item2, RibbonItemData item3) { return new List<RibbonItem> { AddItem(item1), AddItem(item2), AddItem(item3) }; }
 
         public IList<RibbonItem> GetItems() { return items.ToList(); }
     }

@@ -36,6 +36,7 @@ namespace Autodesk.Revit.UI
         }
 
         public void RefreshActiveView() { }
+        public void ShowElements(Element element) { System.Console.WriteLine("[View] shows " + element); }
 
         /// <summary>One open window: the active view's.</summary>
         public IList<UIView> GetOpenUIViews()

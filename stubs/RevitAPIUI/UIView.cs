@@ -13,6 +13,7 @@ namespace Autodesk.Revit.UI
 
         public ElementId ViewId { get; private set; }
 
+        public void ZoomOut(double zoomFactor) { System.Console.WriteLine("[View] zoom out " + zoomFactor); }
         public Rectangle GetWindowRectangle() { return new Rectangle(0, 0, 800, 600); }
 
         /// <summary>Lower left and upper right corner of the shown part of the model.</summary>

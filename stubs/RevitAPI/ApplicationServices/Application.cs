@@ -15,15 +15,27 @@ namespace Autodesk.Revit.ApplicationServices
 
         /// <summary>The session language (settable here: the host takes it from its command line).</summary>
         public LanguageType Language { get; set; } = LanguageType.English_USA;
+        public ProductType Product { get; set; } = ProductType.Revit;
         public string VersionNumber { get; set; } = "2020";
         public string VersionName { get { return "Autodesk Revit " + VersionNumber; } }
         public string Username { get; set; } = Environment.UserName;
         public string SharedParametersFilename { get; set; } = "";
         public Autodesk.Revit.Creation.Application Create { get; private set; }
+        public double AngleTolerance { get { return System.Math.PI / 1800; } }
+        public double VertexTolerance { get { return 0.0005233832795; } }
+
+        /// <summary>The open documents, linked models included.</summary>
+        public DocumentSet Documents
+        {
+            get { var set = new DocumentSet(); foreach (var d in documents) set.Insert(d); return set; }
+        }
 
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
         public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
+        public event EventHandler<DocumentSavedEventArgs> DocumentSaved;
+        public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs;
+        public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing;
         public event EventHandler<DocumentChangedEventArgs> DocumentChanged;
 
         /// <summary>Opens a model file; raises DocumentOpened.</summary>
@@ -31,6 +43,8 @@ namespace Autodesk.Revit.ApplicationServices
         {
             var d = Document.Open(fileName, this);
             documents.Add(d);
+            // its linked models open with it
+            foreach (var link in new FilteredElementCollector(d).OfClass(typeof(RevitLinkInstance))) ((RevitLinkInstance)link).GetLinkDocument();
             if (DocumentOpened != null) DocumentOpened(this, new DocumentOpenedEventArgs(d));
             return d;
         }
@@ -48,6 +62,20 @@ namespace Autodesk.Revit.ApplicationServices
         {
             if (string.IsNullOrEmpty(SharedParametersFilename) || !System.IO.File.Exists(SharedParametersFilename)) return null;
             return new DefinitionFile(SharedParametersFilename);
+        }
+
+        internal void Saved(Document d, bool savedAs)
+        {
+            if (savedAs) { if (DocumentSavedAs != null) DocumentSavedAs(this, new DocumentSavedAsEventArgs(d)); }
+            else if (DocumentSaved != null) DocumentSaved(this, new DocumentSavedEventArgs(d));
+        }
+
+        /// <summary>Hands the commit's warnings to the FailuresProcessing handlers; what they leave undeleted is printed.</summary>
+        internal void ProcessFailures(List<FailureMessageAccessor> failures)
+        {
+            if (failures.Count == 0) return;
+            if (FailuresProcessing != null) FailuresProcessing(this, new FailuresProcessingEventArgs(new FailuresAccessor(failures)));
+            foreach (var f in failures) Console.WriteLine("[Warning] duplicate instances: " + string.Join(", ", f.GetFailingElementIds()));
         }
 
         internal void Changed(DocumentChangedEventArgs args)

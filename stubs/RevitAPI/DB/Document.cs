@@ -38,6 +38,7 @@ namespace Autodesk.Revit.DB
         public string Title { get; private set; }
         public string PathName { get; private set; }
         public bool IsFamilyDocument { get; private set; }
+        public bool IsLinked { get; internal set; }
         public bool IsModifiable { get { return transaction != null; } }
         public bool IsModified { get; private set; }
         public Settings Settings { get; private set; }
@@ -65,6 +66,7 @@ namespace Autodesk.Revit.DB
         }
 
         public Element GetElement(ElementId id) { return id == null ? null : Lookup(id.IntegerValue); }
+        public Element GetElement(string uniqueId) { return uniqueId == null ? null : elements.Values.FirstOrDefault(e => e.uniqueId == uniqueId); }
         public Element GetElement(Reference reference) { return reference == null ? null : GetElement(reference.ElementId); }
 
         /// <summary>Adds a new element (a creation method's work); it needs an open transaction.</summary>
@@ -112,6 +114,7 @@ namespace Autodesk.Revit.DB
                     if (!gone.Contains(e.id) && (e.hostId == i || e.typeId == i || (e is FamilySymbol fs && fs.familyId == i)))
                         todo.Enqueue(e.id);
             }
+            foreach (var e in elements.Values) foreach (var en in e.entities.Values) en.Forget(gone);
             foreach (int i in gone)
             {
                 var e = elements[i];
@@ -128,6 +131,8 @@ namespace Autodesk.Revit.DB
         public void Regenerate() { }
 
         public Units GetUnits() { return units; }
+        public void SetUnits(Units units) { RequireTransaction(); this.units = units; }
+        public ProjectLocation ActiveProjectLocation { get { return new ProjectLocation(); } }
 
         // ---- shared definitions of the parameters that bindings give elements ----
 
@@ -154,6 +159,7 @@ namespace Autodesk.Revit.DB
             if (commit)
             {
                 UpdaterRegistry.Run(this);
+                if (Application != null) Application.ProcessFailures(FailuresAccessor.Duplicates(this, added));
                 if (added.Count + modified.Count + deleted.Count + familyChanges.Count > 0)
                 {
                     IsModified = true;
@@ -209,6 +215,7 @@ namespace Autodesk.Revit.DB
             if (string.IsNullOrEmpty(PathName)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document has not been saved yet: use SaveAs.");
             ToXElement().Save(PathName);
             IsModified = false;
+            if (Application != null) Application.Saved(this, false);
             return true;
         }
 
@@ -217,6 +224,13 @@ namespace Autodesk.Revit.DB
             PathName = Path.GetFullPath(filepath);
             Title = Path.GetFileNameWithoutExtension(filepath);
             Save();
+        }
+
+        public void SaveAs(string filepath, SaveAsOptions options)
+        {
+            if (File.Exists(filepath) && (options == null || !options.OverwriteExistingFile))
+                throw new Autodesk.Revit.Exceptions.InvalidOperationException("The file " + filepath + " already exists.");
+            SaveAs(filepath);
         }
 
         /// <summary>Opens the family of a project as a family document: the family and its symbols.</summary>

@@ -27,10 +27,21 @@ namespace Autodesk.Revit.DB
             return t;
         }
 
+        /// <summary>The reflection in the plane: v - 2((v - origin)·n)n.</summary>
+        public static Transform CreateReflection(Plane plane)
+        {
+            XYZ n = plane.Normal.Normalize();
+            Func<XYZ, XYZ> refl = v => v.Subtract(n.Multiply(2 * v.DotProduct(n)));
+            var t = new Transform { BasisX = refl(XYZ.BasisX), BasisY = refl(XYZ.BasisY), BasisZ = refl(XYZ.BasisZ) };
+            t.Origin = n.Multiply(2 * plane.Origin.DotProduct(n));
+            return t;
+        }
+
         public XYZ Origin { get; set; }
         public XYZ BasisX { get; set; }
         public XYZ BasisY { get; set; }
         public XYZ BasisZ { get; set; }
+        public XYZ get_Basis(int index) { return index == 0 ? BasisX : index == 1 ? BasisY : BasisZ; }
         public double Scale { get { return BasisX.GetLength(); } }
         public bool IsIdentity
         {
@@ -39,6 +50,20 @@ namespace Autodesk.Revit.DB
 
         public XYZ OfVector(XYZ v) { return BasisX.Multiply(v.X).Add(BasisY.Multiply(v.Y)).Add(BasisZ.Multiply(v.Z)); }
         public XYZ OfPoint(XYZ p) { return Origin.Add(OfVector(p)); }
+
+        public double Determinant { get { return BasisX.DotProduct(BasisY.CrossProduct(BasisZ)); } }
+
+        public Transform Inverse
+        {
+            get
+            {
+                double d = Determinant;
+                XYZ r0 = BasisY.CrossProduct(BasisZ) / d, r1 = BasisZ.CrossProduct(BasisX) / d, r2 = BasisX.CrossProduct(BasisY) / d;
+                var t = new Transform { BasisX = new XYZ(r0.X, r1.X, r2.X), BasisY = new XYZ(r0.Y, r1.Y, r2.Y), BasisZ = new XYZ(r0.Z, r1.Z, r2.Z) };
+                t.Origin = t.OfVector(Origin).Negate();
+                return t;
+            }
+        }
 
         public Transform Multiply(Transform right)
         {

@@ -21,5 +21,6 @@ namespace Autodesk.Revit.DB
 
         public static double ConvertFromInternalUnits(double value, DisplayUnitType displayUnit) { return value * Factor(displayUnit); }
         public static double ConvertToInternalUnits(double value, DisplayUnitType displayUnit) { return value / Factor(displayUnit); }
+        public static System.Collections.Generic.IList<UnitType> GetValidUnitTypes() { return (UnitType[])System.Enum.GetValues(typeof(UnitType)); }
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for Revit's Wall: a location line on a level with a wall type; height, offsets and mark as parameters.
+// Stand-in for Revit's Wall: a location line on a level with a wall type; height, offsets and mark as parameters (the height follows the levels once the top is constrained to one).
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml.Linq;
@@ -60,6 +60,39 @@ namespace Autodesk.Revit.DB
                 XYZ o = new XYZ(d.Y, -d.X, 0).Normalize();
                 return flipped ? o.Negate() : o;
             }
+        }
+
+        /// <summary>The wall's solid: a box along a straight location line, its width across it, from the base level (and base offset) up by the unconnected height.</summary>
+        public override GeometryElement get_Geometry(Options options)
+        {
+            var l = (location as LocationCurve)?.Curve as Line;
+            if (l == null) return base.get_Geometry(options);
+            var level = doc == null ? null : doc.Lookup(levelId) as Level;
+            double z = (level == null ? 0 : level.Elevation) + (get_Parameter(BuiltInParameter.WALL_BASE_OFFSET)?.AsDouble() ?? 0);
+            double h = get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM)?.AsDouble() ?? 10;
+            XYZ side = XYZ.BasisZ.CrossProduct(l.Direction).Normalize() * (Width / 2), lift = new XYZ(0, 0, z - l.GetEndPoint(0).Z);
+            XYZ a = l.GetEndPoint(0) + lift, b = l.GetEndPoint(1) + new XYZ(0, 0, z - l.GetEndPoint(1).Z);
+            var list = new List<GeometryObject> { Solid.Extrude(new List<XYZ> { a - side, b - side, b + side, a + side }, XYZ.BasisZ, h) };
+            list.AddRange(geometry);
+            return new GeometryElement(list);
+        }
+
+        /// <summary>A top constraint set to a level makes the unconnected height that of the levels: top level and top offset less base level and base offset.</summary>
+        internal override void ParameterChanged(Parameter p)
+        {
+            var bip = p.BuiltIn;
+            if (bip != BuiltInParameter.WALL_HEIGHT_TYPE && bip != BuiltInParameter.WALL_TOP_OFFSET && bip != BuiltInParameter.WALL_BASE_OFFSET && bip != BuiltInParameter.WALL_BASE_CONSTRAINT) return;
+            var top = doc.Lookup(get_Parameter(BuiltInParameter.WALL_HEIGHT_TYPE)?.AsElementId().IntegerValue ?? -1) as Level;
+            var bottom = doc.Lookup(get_Parameter(BuiltInParameter.WALL_BASE_CONSTRAINT)?.AsElementId().IntegerValue ?? levelId) as Level;
+            var height = get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM);
+            if (top == null || height == null) return;
+            height.value = top.Elevation + (get_Parameter(BuiltInParameter.WALL_TOP_OFFSET)?.AsDouble() ?? 0) - (bottom == null ? 0 : bottom.Elevation) - (get_Parameter(BuiltInParameter.WALL_BASE_OFFSET)?.AsDouble() ?? 0);
+        }
+
+        /// <summary>The elements hosted by this wall (windows, doors, openings).</summary>
+        public IList<ElementId> FindInserts(bool addRectOpenings, bool includeShadows, bool includeEmbeddedWalls, bool includeSharedEmbeddedInserts)
+        {
+            return doc.elements.Values.Where(e => e.hostId == id).Select(e => e.Id).ToList();
         }
 
         internal override IEnumerable<Parameter> ComputedParameters()

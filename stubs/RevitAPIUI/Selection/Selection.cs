@@ -22,7 +22,7 @@ namespace Autodesk.Revit.UI.Selection
                 var r = Picks.Dequeue();
                 var e = uidoc.Document.GetElement(r.ElementId);
                 if (e == null) { System.Console.WriteLine("[Pick] no element " + r.ElementId + ": skipped"); continue; }
-                if (filter != null && (!filter.AllowElement(e) || (r.GlobalPoint != null && type != ObjectType.Element && !filter.AllowReference(r, r.GlobalPoint))))
+                if (filter != null && (!filter.AllowElement(e) || ((r.GlobalPoint != null || type == ObjectType.LinkedElement || r.LinkedElementId.IntegerValue != -1) && type != ObjectType.Element && !filter.AllowReference(r, r.GlobalPoint))))
                 {
                     System.Console.WriteLine("[Pick] " + e + " refused by the selection filter");
                     continue;
@@ -42,31 +42,50 @@ namespace Autodesk.Revit.UI.Selection
             return b == null ? XYZ.Zero : (b.Min + b.Max) / 2;
         }
 
+        /// <summary>Several picks: the queued picks up to a finish mark (a pick of no element: the host's --pick finish or a free point) or the queue's end; picks the filter refuses are skipped; none queued cancels.</summary>
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt)
+        {
+            if (Picks.Count == 0) { System.Console.WriteLine("[Pick] cancelled (no more picks)"); throw new Autodesk.Revit.Exceptions.OperationCanceledException(); }
+            var list = new List<Reference>();
+            while (Picks.Count > 0 && Picks.Peek().ElementId.IntegerValue != -1)
+            {
+                try { list.Add(Next(objectType, selectionFilter, statusPrompt)); }
+                catch (Autodesk.Revit.Exceptions.OperationCanceledException) { break; }
+            }
+            if (Picks.Count > 0) { Picks.Dequeue(); System.Console.WriteLine("[Pick] finish"); }
+            return list;
+        }
+
+        public IList<Reference> PickObjects(ObjectType objectType) { return PickObjects(objectType, null, null); }
+        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) { return PickObjects(objectType, null, statusPrompt); }
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) { return PickObjects(objectType, selectionFilter, null); }
+
+        /// <summary>The point of the next pick (a free point or a point on an element); none left cancels.</summary>
+        public XYZ PickPoint(ObjectSnapTypes snapSettings, string statusPrompt)
+        {
+            System.Console.WriteLine("[Pick] " + statusPrompt);
+            if (Picks.Count == 0 || Picks.Peek().GlobalPoint == null)
+            {
+                System.Console.WriteLine("[Pick] cancelled (no point)");
+                throw new Autodesk.Revit.Exceptions.OperationCanceledException();
+            }
+            var p = Picks.Dequeue().GlobalPoint;
+            System.Console.WriteLine("[Pick] -> " + p);
+            return p;
+        }
+
         private List<ElementId> selected = new List<ElementId>();
 
+        /// <summary>The ids of the selected elements (set by SetElementIds or, in the host, by the picks).</summary>
         public ICollection<ElementId> GetElementIds() { return selected.Where(i => uidoc.Document.GetElement(i) != null).ToList(); }
+        public void SetElementIds(ICollection<ElementId> elementIds) { selected = new List<ElementId>(elementIds); }
 
-        public void SetElementIds(ICollection<ElementId> elementIds)
-        {
-            selected = elementIds.ToList();
-            System.Console.WriteLine("[Selection] " + string.Join(", ", selected));
-        }
+        public XYZ PickPoint() { return PickPoint(null); }
+        public XYZ PickPoint(string statusPrompt) { return PickPoint(ObjectSnapTypes.None, statusPrompt ?? "point"); }
 
         public Reference PickObject(ObjectType objectType) { return Next(objectType, null, null); }
         public Reference PickObject(ObjectType objectType, string statusPrompt) { return Next(objectType, null, statusPrompt); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) { return Next(objectType, selectionFilter, null); }
         public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) { return Next(objectType, selectionFilter, statusPrompt); }
-
-        /// <summary>Several picks: every queued pick that the filter allows, until the queue is empty (the user's Finish); none cancels.</summary>
-        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt)
-        {
-            var picked = new List<Reference> { Next(objectType, selectionFilter, statusPrompt) };
-            while (Picks.Count > 0)
-            {
-                try { picked.Add(Next(objectType, selectionFilter, statusPrompt)); }
-                catch (Autodesk.Revit.Exceptions.OperationCanceledException) { break; }
-            }
-            return picked;
-        }
     }
 }
