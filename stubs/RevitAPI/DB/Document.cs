@@ -244,7 +244,44 @@ namespace Autodesk.Revit.DB
             }
             var d = new Document(Application);
             d.Read(x);
+            // Its parameters: the user parameters that the family's symbols (type) and instances carry here.
+            foreach (var e in elements.Values.Where(e => (e is FamilySymbol s && s.familyId == loadedFamily.id) || (e is FamilyInstance i && i.Symbol != null && i.Symbol.familyId == loadedFamily.id)))
+                foreach (var p in e.parameters.Where(p => p.BuiltIn == BuiltInParameter.INVALID && d.FamilyManager.parameters.All(f => f.Definition.Name != p.Definition.Name)))
+                    d.FamilyManager.parameters.Add(new FamilyParameter(p.Definition.Name, p.Definition.ParameterGroup, p.Definition.ParameterType, e is FamilyInstance, p.guid) { Value = p.value });
             return d;
+        }
+
+        /// <summary>
+        /// Loads this family document into a project, over the family of that name that the options let it replace:
+        /// the family's instances and symbols get the instance and type parameters that they lack (type values when
+        /// the options overwrite them).
+        /// </summary>
+        public Family LoadFamily(Document targetDocument, IFamilyLoadOptions familyLoadOptions)
+        {
+            if (!IsFamilyDocument) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is not a family document.");
+            if (targetDocument.IsModifiable) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The target document is modifiable (a transaction is open).");
+            var source = elements.Values.OfType<Family>().FirstOrDefault();
+            string name = source == null ? Title : source.Name;
+            var family = targetDocument.elements.Values.OfType<Family>().FirstOrDefault(f => f.Name == name);
+            if (family == null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("This stand-in reloads only a family that the project holds: " + name + ".");
+            var members = targetDocument.elements.Values.Where(e => (e is FamilySymbol s && s.familyId == family.id) || (e is FamilyInstance i && i.Symbol != null && i.Symbol.familyId == family.id)).ToList();
+            bool overwrite;
+            if (!familyLoadOptions.OnFamilyFound(members.OfType<FamilyInstance>().Any(), out overwrite)) return family;
+            using (var t = new Transaction(targetDocument, "Load Family " + name))
+            {
+                t.Start();
+                foreach (var fp in FamilyManager.parameters)
+                    foreach (var e in members.Where(e => (e is FamilyInstance) == fp.IsInstance))
+                    {
+                        var p = e.parameters.FirstOrDefault(q => q.Definition.Name == fp.Definition.Name);
+                        if (p != null && (fp.IsInstance || !overwrite || fp.Value == null)) continue;
+                        e.Touch();
+                        if (p == null) e.parameters.Add(p = new Parameter(e, targetDocument.DefinitionFor(fp.Definition.Name, fp.GUID, fp.Definition.ParameterType), fp.StorageType, fp.Value) { guid = fp.GUID });
+                        else p.value = fp.Value;
+                    }
+                t.Commit();
+            }
+            return family;
         }
 
         public bool Close() { return Close(true); }

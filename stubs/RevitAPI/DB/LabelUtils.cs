@@ -1,4 +1,4 @@
-// Stand-in for Revit's LabelUtils and UnitSymbolType: the user-visible name of a built-in parameter (the name its elements give it here); labels of unit enums are their names.
+// Stand-in for Revit's LabelUtils and UnitSymbolType: the user-visible name of a built-in parameter (the name its elements give it here) and of a parameter group (English labels); labels of unit enums are their names.
 namespace Autodesk.Revit.DB
 {
     public enum UnitSymbolType { UST_NONE, UST_M, UST_CM, UST_MM, UST_FOOT_SINGLE_QUOTE, UST_INCH_DOUBLE_QUOTE }
@@ -28,6 +28,7 @@ namespace Autodesk.Revit.DB
                 case BuiltInParameterGroup.PG_GEOMETRY: return "Dimensions";
                 case BuiltInParameterGroup.PG_CONSTRAINTS: return "Constraints";
                 case BuiltInParameterGroup.INVALID: return "Other";
+                case BuiltInParameterGroup.PG_TEXT: return "Text";
                 default: return parameterGroup.ToString();
             }
         }
