@@ -18,12 +18,7 @@ namespace Autodesk.Revit.DB
             foreach (var id in elementsToCopy)
             {
                 var e = document.GetElement(id);
-                var x = new XElement("Element");
-                e.Save(x);
-                var copy = (Element)System.Activator.CreateInstance(e.GetType(), true);
-                copy.doc = document;
-                copy.Load(x);
-                copy.uniqueId = null;
+                var copy = Clone(e, document);
                 if (copy.location is LocationPoint lp) copy.location = new LocationPoint(copy, lp.Point, lp.frame);
                 if (copy.location is LocationCurve lc) copy.location = new LocationCurve(copy, lc.Curve);
                 document.Add(copy);
@@ -65,7 +60,8 @@ namespace Autodesk.Revit.DB
             return CopyElements(sourceView.Document, elementsToCopy, destinationView.Document, additionalTransform, options);
         }
 
-        private static Element CopyInto(Element e, Document target, Transform transform)
+        /// <summary>The element saved and loaded for the target document, not yet added.</summary>
+        private static Element Clone(Element e, Document target)
         {
             var x = new XElement("Element");
             e.Save(x);
@@ -73,6 +69,12 @@ namespace Autodesk.Revit.DB
             copy.doc = target;
             copy.Load(x);
             copy.uniqueId = null;
+            return copy;
+        }
+
+        private static Element CopyInto(Element e, Document target, Transform transform)
+        {
+            var copy = Clone(e, target);
             if (copy.location is LocationPoint lp) copy.location = new LocationPoint(copy, transform.OfPoint(lp.Point), lp.frame);
             if (copy is View v)
             {
