@@ -116,23 +116,6 @@ namespace VelvaTro_Utils
         }
 
         /// <summary>
-        /// The plane coordinates (along XVec and YVec from Origin) of a point projected into the plane.
-        /// </summary>
-        public static UV ProjectInto(this Plane plane, XYZ p)
-        {
-            XYZ v = p - plane.Origin;
-            return new UV(v.DotProduct(plane.XVec), v.DotProduct(plane.YVec));
-        }
-
-        /// <summary>
-        /// Distance of a point from the plane, positive on the side its normal points to.
-        /// </summary>
-        public static double SignedDistanceTo(this Plane plane, XYZ p)
-        {
-            return plane.Normal.DotProduct(p - plane.Origin);
-        }
-
-        /// <summary>
         /// "s" for every count other than one, e.g. "1 element", "2 elements".
         /// </summary>
         public static string PluralSuffix(int n)

@@ -25,14 +25,6 @@ namespace Autodesk.Revit.DB
         public XYZ XVec { get; private set; }
         public XYZ YVec { get; private set; }
 
-        /// <summary>The point of the plane nearest to p.</summary>
-        public XYZ ProjectOnto(XYZ p) { return p - Normal * SignedDistanceTo(p); }
-        /// <summary>The plane coordinates (along XVec and YVec from Origin) of p projected into the plane.</summary>
-        public UV ProjectInto(XYZ p) { XYZ v = p - Origin; return new UV(v.DotProduct(XVec), v.DotProduct(YVec)); }
-        /// <summary>Distance of p from the plane, positive on the side the normal points to.</summary>
-        public double SignedDistanceTo(XYZ p) { return Normal.DotProduct(p - Origin); }
-        public XYZ Evaluate(UV uv) { return Origin + XVec * uv.U + YVec * uv.V; }
-
         internal override GeometryObject Transformed(Transform t)
         {
             return new Plane { Origin = t.OfPoint(Origin), Normal = t.OfVector(Normal).Normalize(), XVec = t.OfVector(XVec).Normalize(), YVec = t.OfVector(YVec).Normalize() };
