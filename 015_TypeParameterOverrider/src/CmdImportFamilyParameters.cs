@@ -219,7 +219,7 @@ namespace Type_Parameter_Overrider
 													// A new group takes the groupName label, so the
 													// definition lands in a group named like the Revit
 													// parameter group.
-													lep_group = shared_file.Groups.Create(group);
+													lep_group = shared_file.Groups.get_Item(group) ?? shared_file.Groups.Create(group);
 												}
 												// Guid.Empty is passed as the guid argument, and the
 												// cast gives null when the helper returns something

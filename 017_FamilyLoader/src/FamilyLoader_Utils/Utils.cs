@@ -213,7 +213,7 @@ namespace FamilyLoader_Utils
                                             {
                                                 // With no existing definition, a new shared group is
                                                 // named after the parameter group label.
-                                                dg = df.Groups.Create(parGroupStr);
+                                                dg = df.Groups.get_Item(parGroupStr) ?? df.Groups.Create(parGroupStr);
 
                                             }
                                             // Guid.Empty is passed, so the GUID choice is left to

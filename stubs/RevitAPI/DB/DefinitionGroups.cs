@@ -18,6 +18,7 @@ namespace Autodesk.Revit.DB
 
         public DefinitionGroup Create(string name)
         {
+            if (get_Item(name) != null) throw new Autodesk.Revit.Exceptions.ArgumentException("A group named " + name + " exists already.");
             var g = new DefinitionGroup(name) { id = (items.Count + 1).ToString(), file = file };
             items.Add(g);
             file.Save();
