@@ -190,7 +190,7 @@ namespace Type_Parameter_Overrider.Tests
         }
 
         [Fact]
-        public void Import_rules_of_overwriteValue_isFormula_isTypeParameter_and_a_missing_shared_file()
+        public void Import_rules_of_overwriteValue_isFormula_isTypeParameter_a_missing_shared_file_and_an_existing_shared_group()
         {
             RevitApplication app;
             string shared;
@@ -200,6 +200,7 @@ namespace Type_Parameter_Overrider.Tests
   <FamilyParameter type=""Length"" groupName=""Nowhere"" name=""Depth"" value=""1"" isFormula=""false"" isTypeParameter=""false"" isSharedParameter=""false"" />
   <FamilyParameter type=""Integer"" groupName=""Other"" name=""Count"" value=""1"" isFormula=""false"" isTypeParameter=""False"" isSharedParameter=""false"" />
   <FamilyParameter type=""Text"" groupName=""Data"" name=""Maker"" value=""ACME"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""true"" sharedParameterFile=""/no/such/file.txt"" />
+  <FamilyParameter type=""Text"" groupName=""Data"" name=""Supplier"" value=""BCME"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""true"" sharedParameterFile=""{shared}"" />
 </FamilyParameterList>", true, out app, out shared);
 
             // overwriteValue other than "true" keeps the value; a formula replaces it.
@@ -214,6 +215,11 @@ namespace Type_Parameter_Overrider.Tests
             Assert.NotNull(Row(family, "Maker").Attribute("guid"));
             Assert.Contains("\tMaker\t", File.ReadAllText(shared));
             Assert.Equal(shared, app.SharedParametersFilename);
+            // The next new definition goes into the group of that name that is there now.
+            string[] lines = File.ReadAllLines(shared);
+            string data = lines.Single(l => l.StartsWith("GROUP\t") && l.EndsWith("\tData")).Split('\t')[1];
+            Assert.Equal(new[] { "Maker", "Supplier" }, lines.Where(l => l.StartsWith("PARAM\t") && l.Split('\t')[5] == data).Select(l => l.Split('\t')[2]));
+            Assert.NotNull(Row(family, "Supplier").Attribute("guid"));
         }
     }
 }
