@@ -364,7 +364,7 @@ namespace Autodesk.Revit.DB
 
         public bool LoadFamily(string filename) { Family f; return LoadFamily(filename, out f); }
 
-        /// <summary>Loads the Family and its FamilySymbols from a family file (a model file with family="true").</summary>
+        /// <summary>Loads the Family and its FamilySymbols from a family file (a model file with family="true"), named after the file.</summary>
         public bool LoadFamily(string filename, out Family family)
         {
             RequireTransaction();
@@ -372,7 +372,7 @@ namespace Autodesk.Revit.DB
             if (!File.Exists(filename)) return false;
             var x = XElement.Load(filename);
             var fx = x.Elements("Element").FirstOrDefault(e => (string)e.Attribute("class") == "Family");
-            string fname = fx == null ? Path.GetFileNameWithoutExtension(filename) : (string)fx.Attribute("name");
+            string fname = Path.GetFileNameWithoutExtension(filename); // as Revit: the family takes the file's name
             if (elements.Values.OfType<Family>().Any(f => f.Name == fname)) return false;
             family = Add(new Family());
             if (fx != null) { var keep = family.id; family.Load(fx); family.id = keep; }
