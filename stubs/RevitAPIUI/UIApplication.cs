@@ -34,7 +34,7 @@ namespace Autodesk.Revit.UI
         {
             var d = Application.OpenDocumentFile(fileName);
             ActiveUIDocument = new UIDocument(d) { uiapp = this };
-            if (ViewActivated != null) ViewActivated(this, new ViewActivatedEventArgs(d, null, ActiveUIDocument.ActiveView));
+            Application.Raise(ViewActivated, this, new ViewActivatedEventArgs(d, null, ActiveUIDocument.ActiveView));
             return ActiveUIDocument;
         }
 
@@ -74,7 +74,7 @@ namespace Autodesk.Revit.UI
         {
             var handlers = Idling;
             if (handlers == null) return 0;
-            handlers(this, new IdlingEventArgs());
+            Application.Raise(handlers, this, new IdlingEventArgs());
             return handlers.GetInvocationList().Length;
         }
     }

@@ -4,6 +4,8 @@ using System.Collections.Generic;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Events;
 
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("RevitAPIUI")] // UIApplication raises its events with Raise
+
 namespace Autodesk.Revit.ApplicationServices
 {
     public class Application
@@ -46,7 +48,7 @@ namespace Autodesk.Revit.ApplicationServices
             documents.Add(d);
             // its linked models open with it
             foreach (var link in new FilteredElementCollector(d).OfClass(typeof(RevitLinkInstance))) ((RevitLinkInstance)link).GetLinkDocument();
-            if (DocumentOpened != null) DocumentOpened(this, new DocumentOpenedEventArgs(d));
+            Raise(DocumentOpened, this, new DocumentOpenedEventArgs(d));
             return d;
         }
 
@@ -55,7 +57,7 @@ namespace Autodesk.Revit.ApplicationServices
         {
             var d = System.IO.File.Exists(templateFileName ?? "") ? Document.Open(templateFileName, this) : Document.FromXml("<RevitModel/>", this);
             documents.Add(d);
-            if (DocumentCreated != null) DocumentCreated(this, new DocumentCreatedEventArgs(d));
+            Raise(DocumentCreated, this, new DocumentCreatedEventArgs(d));
             return d;
         }
 
@@ -67,31 +69,36 @@ namespace Autodesk.Revit.ApplicationServices
 
         internal void Saved(Document d, bool savedAs)
         {
-            if (savedAs) { if (DocumentSavedAs != null) DocumentSavedAs(this, new DocumentSavedAsEventArgs(d)); }
-            else if (DocumentSaved != null) DocumentSaved(this, new DocumentSavedEventArgs(d));
+            if (savedAs) Raise(DocumentSavedAs, this, new DocumentSavedAsEventArgs(d));
+            else Raise(DocumentSaved, this, new DocumentSavedEventArgs(d));
         }
 
         /// <summary>Hands the commit's warnings to the FailuresProcessing handlers; what they leave undeleted is printed.</summary>
         internal void ProcessFailures(List<FailureMessageAccessor> failures)
         {
             if (failures.Count == 0) return;
-            if (FailuresProcessing != null) FailuresProcessing(this, new FailuresProcessingEventArgs(new FailuresAccessor(failures)));
+            Raise(FailuresProcessing, this, new FailuresProcessingEventArgs(new FailuresAccessor(failures)));
             foreach (var f in failures) Console.WriteLine("[Warning] duplicate instances: " + string.Join(", ", f.GetFailingElementIds()));
         }
 
         internal void Changed(DocumentChangedEventArgs args)
         {
-            if (DocumentChanged != null) DocumentChanged(this, args);
+            Raise(DocumentChanged, this, args);
         }
 
         internal void Closing(Document d)
         {
-            if (DocumentClosing != null)
-                foreach (EventHandler<DocumentClosingEventArgs> h in DocumentClosing.GetInvocationList())
-                    // as Revit does: a handler's exception stays with its add-in and the document closes
-                    try { h(this, new DocumentClosingEventArgs(d)); }
-                    catch (Exception ex) { Console.WriteLine("[Event] " + h.Method.DeclaringType + "." + h.Method.Name + " failed: " + ex.GetType().Name + ": " + ex.Message); }
+            Raise(DocumentClosing, this, new DocumentClosingEventArgs(d));
             documents.Remove(d);
+        }
+
+        /// <summary>Raises an event as Revit does: a handler's exception stays with its add-in (printed) and the other handlers and the caller go on.</summary>
+        internal static void Raise<T>(EventHandler<T> handlers, object sender, T args)
+        {
+            if (handlers == null) return;
+            foreach (EventHandler<T> h in handlers.GetInvocationList())
+                try { h(sender, args); }
+                catch (Exception ex) { Console.WriteLine("[Event] " + h.Method.DeclaringType + "." + h.Method.Name + " failed: " + ex.GetType().Name + ": " + ex.Message); }
         }
     }
 }
