@@ -61,7 +61,7 @@ namespace Autodesk.Revit.DB
                 if (Applies(binding, e) && e.get_Parameter(def) == null)
                 {
                     e.Touch();
-                    e.parameters.Add(new Parameter(e, def, storage, storage == StorageType.String ? "" : null) { guid = GuidOf(key) });
+                    e.parameters.Add(new Parameter(e, def, storage, null) { guid = GuidOf(key) });
                 }
         }
 
@@ -125,7 +125,7 @@ namespace Autodesk.Revit.DB
                 var storage = StorageFor(ptype);
                 foreach (var e in doc.elements.Values)
                     if (Applies(b, e) && !e.parameters.Any(p => p.definition == def))
-                        e.parameters.Add(new Parameter(e, def, storage, storage == StorageType.String ? "" : null) { guid = guid });
+                        e.parameters.Add(new Parameter(e, def, storage, null) { guid = guid });
             }
         }
     }

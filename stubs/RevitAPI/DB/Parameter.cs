@@ -138,7 +138,6 @@ namespace Autodesk.Revit.DB
                     case StorageType.ElementId: value = new ElementId(int.Parse(v, CultureInfo.InvariantCulture)); break;
                     default: value = v; break;
                 }
-            else if (storage == StorageType.String) value = "";
             return new Parameter(owner, def, storage, value) { guid = guid, readOnly = (bool?)x.Attribute("readonly") ?? false };
         }
     }
