@@ -22,14 +22,10 @@ namespace Autodesk.Revit.DB
         {
             switch (parameterGroup)
             {
-                case BuiltInParameterGroup.PG_GENERAL: return "General";
-                case BuiltInParameterGroup.PG_DATA: return "Data";
-                case BuiltInParameterGroup.PG_IDENTITY_DATA: return "Identity Data";
                 case BuiltInParameterGroup.PG_GEOMETRY: return "Dimensions";
-                case BuiltInParameterGroup.PG_CONSTRAINTS: return "Constraints";
+                case BuiltInParameterGroup.PG_MATERIALS: return "Materials and Finishes";
                 case BuiltInParameterGroup.INVALID: return "Other";
-                case BuiltInParameterGroup.PG_TEXT: return "Text";
-                default: return parameterGroup.ToString();
+                default: return System.Globalization.CultureInfo.InvariantCulture.TextInfo.ToTitleCase(parameterGroup.ToString().Substring(3).Replace('_', ' ').ToLowerInvariant()); // PG_IDENTITY_DATA: "Identity Data"
             }
         }
         public static string GetLabelFor(UnitType unitType) { return unitType.ToString(); }
