@@ -78,8 +78,13 @@ namespace Autodesk.Revit.DB
         public void ChangeTypeId(ElementId typeId)
         {
             Touch();
+            int old = this.typeId;
             this.typeId = typeId.IntegerValue;
+            TypeChanged(old);
         }
+
+        /// <summary>Called after the element's type changed.</summary>
+        internal virtual void TypeChanged(int oldTypeId) { }
 
         public ParameterSet Parameters
         {

@@ -1,5 +1,6 @@
 // Stand-in for Revit's FamilyInstance: a placed family symbol, optionally hosted, with hand/facing flips.
 using System.Collections.Generic;
+using System.Linq;
 using System.Xml.Linq;
 using Autodesk.Revit.DB.Structure;
 
@@ -50,6 +51,18 @@ namespace Autodesk.Revit.DB
                 bool fitting = categoryId == (int)BuiltInCategory.OST_PipeFitting || categoryId == (int)BuiltInCategory.OST_DuctFitting || categoryId == (int)BuiltInCategory.OST_CableTrayFitting;
                 return fitting ? new MechanicalFitting(this) : new MEPModel(this);
             }
+        }
+
+        /// <summary>A type of another family brings that family's instance parameters (those its other instances carry; unset here) in place of the old family's; built-in and project parameters stay.</summary>
+        internal override void TypeChanged(int oldTypeId)
+        {
+            var s = Symbol;
+            if (s == null || !(doc.Lookup(oldTypeId) is FamilySymbol old) || old.familyId == s.familyId) return;
+            var own = doc.elements.Values.OfType<FamilyInstance>().Where(i => i != this && i.Symbol != null && i.Symbol.familyId == s.familyId)
+                .SelectMany(i => i.parameters).Where(p => p.BuiltIn == BuiltInParameter.INVALID).ToList();
+            parameters.RemoveAll(p => p.BuiltIn == BuiltInParameter.INVALID && !doc.ParameterBindings.Contains(p.Definition) && own.All(o => o.Definition.Name != p.Definition.Name));
+            foreach (var o in own.Where(o => parameters.All(p => p.Definition.Name != o.Definition.Name)))
+                parameters.Add(new Parameter(this, o.definition, o.storage, null) { guid = o.guid });
         }
 
         public bool flipHand() { Touch(); handFlipped = !handFlipped; return true; }
