@@ -136,6 +136,27 @@ namespace Type_Parameter_Overrider.Tests
         }
 
         [Fact]
+        public void With_more_targets_the_questions_and_the_confirmation_of_a_replace_of_several_parameters_give_their_counts()
+        {
+            TypeAndParametersOverriderForm form = Show(100, 101, 102);
+            Click(form, "bReference");
+            Click(form, "bTarget");
+            Click(form, "bMultipleTargets");
+            SelectRow(form, "Comments");
+            Click(form, "bReplaceOnlyParams");
+            Assert.Contains(messages, m => m.Contains("The parameter was overridden in 2 target elements"));
+
+            foreach (DataGridViewRow row in Grid(form).Rows)
+                row.Selected = new[] { "Comments", "Fire Rating" }.Contains((string)row.Cells["Reference Parameter"].Value);
+            Click(form, "bReplace");
+
+            Assert.Contains(messages, m => m.Contains("Parameters were overridden in 2 target elements"));
+            Assert.Equal(41, ((FamilyInstance)doc.GetElement(new ElementId(102))).Symbol.Id.IntegerValue);
+            Assert.Equal("EI30", Value(102, "Fire Rating"));
+            Assert.Contains(messages, m => m.Contains("4 parameters were overridden"));
+        }
+
+        [Fact]
         public void A_cancelled_pick_shows_the_form_again_without_a_reference_and_a_target_of_another_category_is_refused()
         {
             TypeAndParametersOverriderForm form = Show(103, 100);
