@@ -219,6 +219,7 @@ namespace Type_Parameter_Overrider.Tests
   <FamilyParameter type=""Length"" groupName=""Dimensions"" name=""Width"" value=""4"" isFormula=""false"" overwriteValue=""false"" />
   <FamilyParameter type=""Text"" groupName=""Identity Data"" name=""Mark"" value=""&quot;M&quot;"" isFormula=""true"" overwriteValue=""true"" />
   <FamilyParameter type=""Length"" groupName=""Nowhere"" name=""Depth"" value=""1"" isFormula=""false"" isTypeParameter=""false"" isSharedParameter=""false"" />
+  <FamilyParameter type=""Length"" groupName=""Construction"" name=""Leaf Thickness"" value=""0.2"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""false"" />
   <FamilyParameter type=""Integer"" groupName=""Other"" name=""Count"" value=""1"" isFormula=""false"" isTypeParameter=""False"" isSharedParameter=""false"" />
   <FamilyParameter type=""Text"" groupName=""Data"" name=""Maker"" value=""ACME"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""true"" sharedParameterFile=""/no/such/file.txt"" />
   <FamilyParameter type=""Text"" groupName=""Data"" name=""Supplier"" value=""BCME"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""true"" sharedParameterFile=""{shared}"" />
@@ -227,7 +228,8 @@ namespace Type_Parameter_Overrider.Tests
             // overwriteValue other than "true" keeps the value; a formula replaces it.
             Assert.Equal("2.9", (string)Row(family, "Width").Attribute("value"));
             Assert.Equal("\"M\"", (string)Row(family, "Mark").Attribute("formula"));
-            // A group label that is not known skips the row.
+            // A row's group is found by its label; a label that is not known skips the row.
+            Assert.Equal("PG_CONSTRUCTION", (string)Row(family, "Leaf Thickness").Attribute("group"));
             Assert.Null(Row(family, "Depth"));
             // Only the exact "false" makes an instance parameter.
             Assert.Equal("false", (string)Row(family, "Count").Attribute("instance"));
