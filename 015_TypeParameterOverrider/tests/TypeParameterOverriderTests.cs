@@ -136,6 +136,27 @@ namespace Type_Parameter_Overrider.Tests
         }
 
         [Fact]
+        public void With_more_targets_the_questions_and_the_confirmation_of_a_replace_of_several_parameters_give_their_counts()
+        {
+            TypeAndParametersOverriderForm form = Show(100, 101, 102);
+            Click(form, "bReference");
+            Click(form, "bTarget");
+            Click(form, "bMultipleTargets");
+            SelectRow(form, "Comments");
+            Click(form, "bReplaceOnlyParams");
+            Assert.Contains(messages, m => m.Contains("The parameter was overridden in 2 target elements"));
+
+            foreach (DataGridViewRow row in Grid(form).Rows)
+                row.Selected = new[] { "Comments", "Fire Rating" }.Contains((string)row.Cells["Reference Parameter"].Value);
+            Click(form, "bReplace");
+
+            Assert.Contains(messages, m => m.Contains("Parameters were overridden in 2 target elements"));
+            Assert.Equal(41, ((FamilyInstance)doc.GetElement(new ElementId(102))).Symbol.Id.IntegerValue);
+            Assert.Equal("EI30", Value(102, "Fire Rating"));
+            Assert.Contains(messages, m => m.Contains("4 parameters were overridden"));
+        }
+
+        [Fact]
         public void A_cancelled_pick_shows_the_form_again_without_a_reference_and_a_target_of_another_category_is_refused()
         {
             TypeAndParametersOverriderForm form = Show(103, 100);
@@ -190,7 +211,7 @@ namespace Type_Parameter_Overrider.Tests
         }
 
         [Fact]
-        public void Import_rules_of_overwriteValue_isFormula_isTypeParameter_and_a_missing_shared_file()
+        public void Import_rules_of_overwriteValue_isFormula_isTypeParameter_a_missing_shared_file_and_an_existing_shared_group()
         {
             RevitApplication app;
             string shared;
@@ -198,14 +219,17 @@ namespace Type_Parameter_Overrider.Tests
   <FamilyParameter type=""Length"" groupName=""Dimensions"" name=""Width"" value=""4"" isFormula=""false"" overwriteValue=""false"" />
   <FamilyParameter type=""Text"" groupName=""Identity Data"" name=""Mark"" value=""&quot;M&quot;"" isFormula=""true"" overwriteValue=""true"" />
   <FamilyParameter type=""Length"" groupName=""Nowhere"" name=""Depth"" value=""1"" isFormula=""false"" isTypeParameter=""false"" isSharedParameter=""false"" />
+  <FamilyParameter type=""Length"" groupName=""Construction"" name=""Leaf Thickness"" value=""0.2"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""false"" />
   <FamilyParameter type=""Integer"" groupName=""Other"" name=""Count"" value=""1"" isFormula=""false"" isTypeParameter=""False"" isSharedParameter=""false"" />
   <FamilyParameter type=""Text"" groupName=""Data"" name=""Maker"" value=""ACME"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""true"" sharedParameterFile=""/no/such/file.txt"" />
+  <FamilyParameter type=""Text"" groupName=""Data"" name=""Supplier"" value=""BCME"" isFormula=""false"" isTypeParameter=""true"" isSharedParameter=""true"" sharedParameterFile=""{shared}"" />
 </FamilyParameterList>", true, out app, out shared);
 
             // overwriteValue other than "true" keeps the value; a formula replaces it.
             Assert.Equal("2.9", (string)Row(family, "Width").Attribute("value"));
             Assert.Equal("\"M\"", (string)Row(family, "Mark").Attribute("formula"));
-            // A group label that is not known skips the row.
+            // A row's group is found by its label; a label that is not known skips the row.
+            Assert.Equal("PG_CONSTRUCTION", (string)Row(family, "Leaf Thickness").Attribute("group"));
             Assert.Null(Row(family, "Depth"));
             // Only the exact "false" makes an instance parameter.
             Assert.Equal("false", (string)Row(family, "Count").Attribute("instance"));
@@ -214,6 +238,11 @@ namespace Type_Parameter_Overrider.Tests
             Assert.NotNull(Row(family, "Maker").Attribute("guid"));
             Assert.Contains("\tMaker\t", File.ReadAllText(shared));
             Assert.Equal(shared, app.SharedParametersFilename);
+            // The next new definition goes into the group of that name that is there now.
+            string[] lines = File.ReadAllLines(shared);
+            string data = lines.Single(l => l.StartsWith("GROUP\t") && l.EndsWith("\tData")).Split('\t')[1];
+            Assert.Equal(new[] { "Maker", "Supplier" }, lines.Where(l => l.StartsWith("PARAM\t") && l.Split('\t')[5] == data).Select(l => l.Split('\t')[2]));
+            Assert.NotNull(Row(family, "Supplier").Attribute("guid"));
         }
     }
 }
