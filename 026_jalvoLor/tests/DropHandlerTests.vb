@@ -2,8 +2,12 @@ Imports System.IO
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Structure
 Imports Autodesk.Revit.UI
+Imports TinINI
 Imports Xunit
 Imports jalvoLor
+
+' Every test class here sets 026's shared module fields (language, texts, placement flags): one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ' The browser's drop handlers, called as UIApplication.DoDragDrop calls them (behind the licence check of the start).
 Public Class DropHandlerTests
@@ -23,6 +27,30 @@ Public Class DropHandlerTests
         Return uidoc
     End Function
 
+    ' The user's language in a new local INI; the texts then come from the language files shipped beside jalvoLor.dll.
+    Private Shared Sub UseLanguage(language As String)
+        strBrowserLokalINIPath = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jalvoLorIni" & Guid.NewGuid().ToString("N"))).FullName, "ProjektBoxLokal.ini")
+        Dim ini As New clsINI
+        ini.Browser_Programm_Sprache(strBrowserLokalINIPath) = language
+        modSprache.subSpracheToolTipDialoge()
+    End Sub
+
+    ' Places an instance of the dropped type as Revit's placement does, queues the picks and lets the Idling handler run.
+    Private Shared Function PlaceAndIdle(uidoc As UIDocument, ParamArray picks As XYZ()) As FamilyInstance
+        Dim placed As FamilyInstance
+        Using t As New Transaction(uidoc.Document, "Place")
+            t.Start()
+            placed = uidoc.Document.Create.NewFamilyInstance(New XYZ(1, 1, 0), New FilteredElementCollector(uidoc.Document).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Single(), StructuralType.NonStructural)
+            t.Commit()
+        End Using
+        _added_element_ids.Add(placed.Id)
+        For Each p In picks
+            uidoc.Selection.Picks.Enqueue(New Reference(placed.Id, p))
+        Next
+        uidoc.Application.RaiseIdling()
+        Return placed
+    End Function
+
     <Fact>
     Public Sub FamilyDropLoadsTheTranslatedFamilyRenamesItsTypeAndSetsItsParameters()
         Dim doc = DropFamily().Document
@@ -35,22 +63,35 @@ Public Class DropHandlerTests
 
     <Fact>
     Public Sub CentredPlacementMovesThePlacedInstanceToTheMiddleOfTwoPicks()
-        Dim uidoc = DropFamily()
-        strToolTip6 = "Zentriert"
+        UseLanguage("deutsch")
         strFamilyArt = strToolTip6
-        Dim placed As FamilyInstance
-        Using t As New Transaction(uidoc.Document, "Place")
-            t.Start()
-            placed = uidoc.Document.Create.NewFamilyInstance(New XYZ(1, 1, 0), New FilteredElementCollector(uidoc.Document).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Single(), StructuralType.NonStructural)
-            t.Commit()
-        End Using
-        _added_element_ids.Add(placed.Id)
-        uidoc.Selection.Picks.Enqueue(New Reference(placed.Id, New XYZ(2, 5, 0)))
-        uidoc.Selection.Picks.Enqueue(New Reference(placed.Id, New XYZ(6, 1, 0)))
-
-        uidoc.Application.RaiseIdling()
+        Dim placed = PlaceAndIdle(DropFamily(), New XYZ(2, 5, 0), New XYZ(6, 1, 0))
 
         Assert.True(CType(placed.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(4, 3, 0)))
+        Assert.Empty(_added_element_ids)
+    End Sub
+
+    ' A plain button drop clears strFamilyArt (subcmdPrB_Click); the context menu's modes are its headers, the texts
+    ' ToolTip 5, 6 and 12. Each language file must hold them, distinct, or "" takes the first mode, Relativ.
+    <Theory>
+    <InlineData("deutsch", "Relativ", "Nicht gefunden!")>
+    <InlineData("francaise", "Relatif", "Introuvable !")>
+    <InlineData("italiano", "Relativo", "Non trovato!")>
+    <InlineData("english", "Relative", "Not found!")>
+    Public Sub PlainButtonDropTakesItsOwnModeInEachLanguage(language As String, relative As String, notFound As String)
+        UseLanguage(language)
+        Assert.Equal({relative, notFound}, {strToolTip5, strDialog3})
+        ' the three modes differ from each other and from a plain drop's ""
+        Assert.Equal(4, {strToolTip5, strToolTip6, strToolTip12, ""}.Distinct().Count())
+
+        strFamilyArt = ""
+        bolEscape = False
+        Dim uidoc = DropFamily()
+        Assert.False(bolEscape)
+        Dim placed = PlaceAndIdle(uidoc, New XYZ(9, 9, 0))
+
+        Assert.Single(uidoc.Selection.Picks)
+        Assert.True(CType(placed.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(1, 1, 0)))
         Assert.Empty(_added_element_ids)
     End Sub
     <Fact>
