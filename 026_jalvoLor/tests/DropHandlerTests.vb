@@ -51,9 +51,14 @@ Public Class DropHandlerTests
         Return placed
     End Function
 
+    ' Pumpe.prb holds the family "Pumpe"; in English it is copied to ...\PRB\Pump.rfa, and Revit names a loaded family
+    ' after its file, so the drop finds "Pump".
     <Fact>
     Public Sub FamilyDropLoadsTheTranslatedFamilyRenamesItsTypeAndSetsItsParameters()
+        Dim copy = Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB", "Pump.rfa")
+        File.Delete(copy)
         Dim doc = DropFamily().Document
+        Assert.True(File.Exists(copy))
         Dim symbol = New FilteredElementCollector(doc).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Single()
         Assert.Equal("Pump", symbol.Family.Name)
         Assert.Equal("Type 1 EN", symbol.Name)
