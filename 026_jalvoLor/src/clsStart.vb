@@ -74,7 +74,8 @@ Public Class clsStart
         strBrowserLocalPath = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & strTrennzeichen & strProjectBoxName & "\RV20" & strProjectBoxVersionNummer
         strBrowserLokalINIPath = strBrowserLocalPath & strTrennzeichen & "ProjektBoxLokal.ini"
 
-        subSpracheBestimmen()
+        ' The language and its messages: the folder checks below show strDialog19, 20, 21 and 2.
+        subSpracheToolTipDialoge()
 
         Dim strFamilienVerzeichnis As String = ""
         Dim strVorlagenVerzeichnis As String = ""
