@@ -84,12 +84,13 @@ namespace MivaRia
 
             XmlConfigurator.Configure(new FileInfo(App.LogConfigFilePath));
 
+            // The families are loaded first, so that a project's first run finds and picks them.
+            Data.LoadWallandFamilies(doc);
+
             if (!Data.ObtainData(commandData))
             {
                 return Result.Failed;
             }
-
-            Data.LoadWallandFamilies(doc);
 
             // Failure to build the id reference list is only traced, and the command continues.
             try

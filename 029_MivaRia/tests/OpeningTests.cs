@@ -134,6 +134,19 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void First_run_on_a_project_without_the_opening_families_loads_them_and_makes_the_opening()
+        {
+            Open();
+            using (Transaction t = new Transaction(doc, "no opening families"))
+            {
+                t.Start();
+                doc.Delete(new[] { 50, 51, 52, 53, 54, 55 }.Select(i => new ElementId(i)).ToList());
+                t.Commit();
+            }
+            Assert.Equal("_HLSE_CAx WD_Bezug_UKD_OKB", OpeningAroundDuct40().Symbol.Family.Name);
+        }
+
+        [Fact]
         public void Common_opening_for_two_ducts_spans_both()
         {
             Open();
