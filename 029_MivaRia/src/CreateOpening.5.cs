@@ -210,10 +210,7 @@ namespace MivaRia
 					UV pointLoc = new UV(minX, minY) + 0.5 * (new UV(maxX, maxY) - new UV(minX, minY));
 					XYZ extendedPointLoc = wallPlane.Evaluate(pointLoc) + param * 0.5 * xyFace.FaceNormal;
 
-					// The opening's rectangle in the wall's front plane, corners 0 and 2 opposite.
-					List<XYZ> segmentPoints = new List<XYZ>();
-					foreach (UV corner in new[] { new UV(-1, -1), new UV(1, -1), new UV(1, 1), new UV(-1, 1) })
-						segmentPoints.Add(wallPlane.Evaluate(pointLoc + new UV(corner.U * openingWidth / 2, corner.V * openingHeight / 2)));
+					List<XYZ> segmentPoints = GetRectangleCorners(wallPlane, pointLoc, openingWidth, openingHeight);
 
 					// A native Revit opening is only made when the wall is in this document and
 					// not in a link.
@@ -253,9 +250,17 @@ namespace MivaRia
 
 						channelIdList_Float.Add(el_row.Item3);
 
-						// One opening is made per channel. el is overwritten each time, so only
-						// the last created opening is returned.
-						el = CreateWallHlsOpening(uidoc, channelIdList_Float, el_row.Item2, wallEl, tranLink, cellingLevel, openingWidth, openingHeight, param);
+						// One opening is made per channel, of the type chosen as above. el is
+						// overwritten each time, so only the last created opening is returned.
+						if (Data.OpeningSelectionType == Data.OpeningType.RevitOpening && !Data.LinkedWalls)
+						{
+							UV pointLoc = new UV(el_row.Item1[0], el_row.Item1[2]) + 0.5 * (new UV(el_row.Item1[1], el_row.Item1[3]) - new UV(el_row.Item1[0], el_row.Item1[2]));
+							el = CreateRevitOpening(uidoc, wallEl, channelIdList_Float, GetRectangleCorners(wallPlane, pointLoc, openingWidth, openingHeight));
+						}
+						else if (Data.OpeningSelectionType == Data.OpeningType.HlsOpening || Data.LinkedWalls)
+						{
+							el = CreateWallHlsOpening(uidoc, channelIdList_Float, el_row.Item2, wallEl, tranLink, cellingLevel, openingWidth, openingHeight, param);
+						}
 					}
 				}
 				catch (Exception x)
@@ -269,6 +274,17 @@ namespace MivaRia
 			}
 
 			return el;
+		}
+
+		/// <summary>
+		/// The corners of an opening's rectangle around pointLoc in the wall's front plane, corners 0 and 2 opposite.
+		/// </summary>
+		private static List<XYZ> GetRectangleCorners(Plane wallPlane, UV pointLoc, double width, double height)
+		{
+			List<XYZ> corners = new List<XYZ>();
+			foreach (UV corner in new[] { new UV(-1, -1), new UV(1, -1), new UV(1, 1), new UV(-1, 1) })
+				corners.Add(wallPlane.Evaluate(pointLoc + new UV(corner.U * width / 2, corner.V * height / 2)));
+			return corners;
 		}
 
 		/// <summary>
@@ -341,66 +357,62 @@ namespace MivaRia
 					}
 				}
 
-				if (Data.OpeningSelectionType == Data.OpeningType.HlsOpening)
+				// The grouping needs at least one host with a crossing. Points are ordered along the
+				// first channel's axis so that groups are built in order along the channel.
+				Reference firstKey = wallFloorChannelDict.Keys.First();
+				Line lineRef = GetReferenceLine(doc, wallFloorChannelDict[firstKey].m_channels.First().m_r);
+				List<XYZ> kvpIntersectionKeys = kvpIntersectionCount.Keys.ToList();
+
+				kvpIntersectionKeys.Sort((a, b) => lineRef.Project(a).Parameter.CompareTo(lineRef.Project(b).Parameter));
+				List<XYZ> kvpIntersectionKeysFinished = new List<XYZ>(kvpIntersectionKeys);
+
+				bool firstFl = false;
+				foreach (var kvp in kvpIntersectionKeys)
 				{
-					// The grouping only happens for Hls openings and needs at least one host with
-					// a crossing. Points are ordered along the first channel's axis so that groups
-					// are built in order along the channel.
-					Reference firstKey = wallFloorChannelDict.Keys.First();
-					Line lineRef = GetReferenceLine(doc, wallFloorChannelDict[firstKey].m_channels.First().m_r);
-					List<XYZ> kvpIntersectionKeys = kvpIntersectionCount.Keys.ToList();
-
-					kvpIntersectionKeys.Sort((a, b) => lineRef.Project(a).Parameter.CompareTo(lineRef.Project(b).Parameter));
-					List<XYZ> kvpIntersectionKeysFinished = new List<XYZ>(kvpIntersectionKeys);
-
-					bool firstFl = false;
-					foreach (var kvp in kvpIntersectionKeys)
+					// A point shared by two hosts adds both of them to the current group,
+					// which relies on a group already having been opened by an earlier single
+					// point.
+					if (kvpIntersectionCount[kvp].Count > 1)
 					{
-						// A point shared by two hosts adds both of them to the current group,
-						// which relies on a group already having been opened by an earlier single
-						// point.
-						if (kvpIntersectionCount[kvp].Count > 1)
+						Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
+						if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
 						{
-							Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
-							if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
-							{
-								ElementId refEid = doc.GetElement(refKVP).Id;
-								wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][0].Item2);
-							}
+							ElementId refEid = doc.GetElement(refKVP).Id;
+							wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][0].Item2);
+						}
 
-							refKVP = kvpIntersectionCount[kvp].Last().Item2;
-							if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
-							{
-								ElementId refEid = doc.GetElement(refKVP).Id;
-								wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][1].Item2);
-							}
+						refKVP = kvpIntersectionCount[kvp].Last().Item2;
+						if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
+						{
+							ElementId refEid = doc.GetElement(refKVP).Id;
+							wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][1].Item2);
+						}
+					}
+					else
+					{
+						// Single points alternate. The first one opens a new group keyed by
+						// that point, and the next one closes it by adding its host to the
+						// same group.
+						if (!firstFl)
+						{
+							Tuple<XYZ, List<Reference>> wallTuple = new Tuple<XYZ, List<Reference>>(kvp, new List<Reference>());
+							Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
+							wallTuple.Item2.Add(refKVP);
+							wallFloorGroupList.Add(wallTuple);
+							ElementId refEid = doc.GetElement(refKVP).Id;
+							firstFl = true;
 						}
 						else
 						{
-							// Single points alternate. The first one opens a new group keyed by
-							// that point, and the next one closes it by adding its host to the
-							// same group.
-							if (!firstFl)
+							Reference refKVP = kvpIntersectionCount[kvp].Last().Item2;
+
+							if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
 							{
-								Tuple<XYZ, List<Reference>> wallTuple = new Tuple<XYZ, List<Reference>>(kvp, new List<Reference>());
-								Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
-								wallTuple.Item2.Add(refKVP);
-								wallFloorGroupList.Add(wallTuple);
+								wallFloorGroupList.Last().Item2.Add(refKVP);
 								ElementId refEid = doc.GetElement(refKVP).Id;
-								firstFl = true;
 							}
-							else
-							{
-								Reference refKVP = kvpIntersectionCount[kvp].Last().Item2;
 
-								if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
-								{
-									wallFloorGroupList.Last().Item2.Add(refKVP);
-									ElementId refEid = doc.GetElement(refKVP).Id;
-								}
-
-								firstFl = false;
-							}
+							firstFl = false;
 						}
 					}
 				}

@@ -159,6 +159,34 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void Revit_openings_in_the_wall_one_per_duct_or_one_common_hold_their_channels()
+        {
+            Open();
+            Data.OpeningSelectionType = Data.OpeningType.RevitOpening;
+            Picks(31, null, 40, 41, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            List<Opening> openings = new FilteredElementCollector(doc).OfClass(typeof(Opening)).Cast<Opening>().ToList();
+            Assert.Equal(new[] { 40, 41 }, openings.SelectMany(o => Channels(o)).Select(i => i.IntegerValue).OrderBy(i => i));
+            foreach (Opening opening in openings)
+            {
+                Assert.Equal(31, opening.Host.Id.IntegerValue);
+                // The rectangle (400 x 150 mm) is centred on its duct's axis.
+                XYZ middle = (opening.BoundaryRect[0] + opening.BoundaryRect[1]) / 2;
+                Assert.Equal(Channels(opening).Single().IntegerValue == 40 ? 10 : 20, middle.X, 6);
+                Assert.Equal(5, middle.Z, 6);
+                Assert.Equal(400, Math.Round(Math.Abs(opening.BoundaryRect[1].X - opening.BoundaryRect[0].X) * 304.8));
+            }
+
+            Data.OpeningCommonType = (int)ApplicationMode.Magic;
+            Picks(31, null, 40, 41, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            Opening common = new FilteredElementCollector(doc).OfClass(typeof(Opening)).Cast<Opening>().Single(o => !openings.Any(p => p.Id == o.Id));
+            Assert.Equal(new[] { 40, 41 }, Channels(common).Select(i => i.IntegerValue).OrderBy(i => i));
+            Assert.Equal(15, (common.BoundaryRect[0] + common.BoundaryRect[1]).X / 2, 6);
+            Assert.Empty(Openings());
+        }
+
+        [Fact]
         public void Add_channel_to_an_opening_and_remove_it_again()
         {
             Open();
