@@ -1,4 +1,5 @@
 // Stand-in for Revit's HostObjAttributes: a host type with a compound structure.
+using System.Collections.Generic;
 using System.Linq;
 using System.Xml.Linq;
 
@@ -29,6 +30,8 @@ namespace Autodesk.Revit.DB
             base.Load(x);
             var s = x.Element("CompoundStructure");
             structure = s == null ? null : CompoundStructure.Load(s);
+            if (structure == null && x.Attribute("width") != null)
+                structure = CompoundStructure.CreateSimpleCompoundStructure(new List<CompoundStructureLayer> { new CompoundStructureLayer(ModelXml.Num((string)x.Attribute("width")), MaterialFunctionAssignment.Structure, ElementId.InvalidElementId) });
         }
     }
 }

@@ -34,8 +34,6 @@ namespace Autodesk.Revit.DB
         {
             base.Load(x);
             kind = x.Attribute("kind") == null ? WallKind.Basic : (WallKind)Enum.Parse(typeof(WallKind), (string)x.Attribute("kind"), true);
-            if (structure == null && x.Attribute("width") != null)
-                structure = CompoundStructure.CreateSimpleCompoundStructure(new List<CompoundStructureLayer> { new CompoundStructureLayer(ModelXml.Num((string)x.Attribute("width")), MaterialFunctionAssignment.Structure, ElementId.InvalidElementId) });
         }
     }
 }
