@@ -282,6 +282,25 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void Opening_in_a_picked_floor_around_the_duct_through_it()
+        {
+            Open();
+            Picks(36, null, 45, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            FamilyInstance opening = Openings().Single();
+            Assert.Equal("_HLSE_CAx DD_Bezug_UKD_OKB", opening.Symbol.Family.Name);
+            Assert.True(new XYZ(5, 10, 10).IsAlmostEqualTo(Point(opening), 1e-6), Point(opening).ToString());
+            Assert.Equal(new[] { 45 }, Channels(opening).Select(i => i.IntegerValue));
+
+            Data.OpeningSelectionType = Data.OpeningType.RevitOpening;
+            Picks(36, null, 45, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            Opening revitOpening = new FilteredElementCollector(doc).OfClass(typeof(Opening)).Cast<Opening>().Single();
+            Assert.Equal(36, revitOpening.Host.Id.IntegerValue);
+            Assert.Equal(new[] { 45 }, Channels(revitOpening).Select(i => i.IntegerValue));
+        }
+
+        [Fact]
         public void Opening_a_project_gives_it_a_guid_moves_channel_lists_to_the_new_schema_and_lists_the_references()
         {
             Open();
