@@ -134,6 +134,19 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void First_run_on_a_project_without_the_opening_families_loads_them_and_makes_the_opening()
+        {
+            Open();
+            using (Transaction t = new Transaction(doc, "no opening families"))
+            {
+                t.Start();
+                doc.Delete(new[] { 50, 51, 52, 53, 54, 55 }.Select(i => new ElementId(i)).ToList());
+                t.Commit();
+            }
+            Assert.Equal("_HLSE_CAx WD_Bezug_UKD_OKB", OpeningAroundDuct40().Symbol.Family.Name);
+        }
+
+        [Fact]
         public void Common_opening_for_two_ducts_spans_both()
         {
             Open();
@@ -143,6 +156,34 @@ namespace MivaRia.Tests
             FamilyInstance opening = Openings().Single();
             Assert.Equal(new[] { 40, 41 }, Channels(opening).Select(i => i.IntegerValue).OrderBy(i => i));
             Assert.Equal(15, Point(opening).X, 6);
+        }
+
+        [Fact]
+        public void Revit_openings_in_the_wall_one_per_duct_or_one_common_hold_their_channels()
+        {
+            Open();
+            Data.OpeningSelectionType = Data.OpeningType.RevitOpening;
+            Picks(31, null, 40, 41, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            List<Opening> openings = new FilteredElementCollector(doc).OfClass(typeof(Opening)).Cast<Opening>().ToList();
+            Assert.Equal(new[] { 40, 41 }, openings.SelectMany(o => Channels(o)).Select(i => i.IntegerValue).OrderBy(i => i));
+            foreach (Opening opening in openings)
+            {
+                Assert.Equal(31, opening.Host.Id.IntegerValue);
+                // The rectangle (400 x 150 mm) is centred on its duct's axis.
+                XYZ middle = (opening.BoundaryRect[0] + opening.BoundaryRect[1]) / 2;
+                Assert.Equal(Channels(opening).Single().IntegerValue == 40 ? 10 : 20, middle.X, 6);
+                Assert.Equal(5, middle.Z, 6);
+                Assert.Equal(400, Math.Round(Math.Abs(opening.BoundaryRect[1].X - opening.BoundaryRect[0].X) * 304.8));
+            }
+
+            Data.OpeningCommonType = (int)ApplicationMode.Magic;
+            Picks(31, null, 40, 41, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            Opening common = new FilteredElementCollector(doc).OfClass(typeof(Opening)).Cast<Opening>().Single(o => !openings.Any(p => p.Id == o.Id));
+            Assert.Equal(new[] { 40, 41 }, Channels(common).Select(i => i.IntegerValue).OrderBy(i => i));
+            Assert.Equal(15, (common.BoundaryRect[0] + common.BoundaryRect[1]).X / 2, 6);
+            Assert.Empty(Openings());
         }
 
         [Fact]
@@ -238,6 +279,25 @@ namespace MivaRia.Tests
             Picks(43, null);
             Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
             Assert.Equal(2, Openings().Count);
+        }
+
+        [Fact]
+        public void Opening_in_a_picked_floor_around_the_duct_through_it()
+        {
+            Open();
+            Picks(36, null, 45, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            FamilyInstance opening = Openings().Single();
+            Assert.Equal("_HLSE_CAx DD_Bezug_UKD_OKB", opening.Symbol.Family.Name);
+            Assert.True(new XYZ(5, 10, 10).IsAlmostEqualTo(Point(opening), 1e-6), Point(opening).ToString());
+            Assert.Equal(new[] { 45 }, Channels(opening).Select(i => i.IntegerValue));
+
+            Data.OpeningSelectionType = Data.OpeningType.RevitOpening;
+            Picks(36, null, 45, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            Opening revitOpening = new FilteredElementCollector(doc).OfClass(typeof(Opening)).Cast<Opening>().Single();
+            Assert.Equal(36, revitOpening.Host.Id.IntegerValue);
+            Assert.Equal(new[] { 45 }, Channels(revitOpening).Select(i => i.IntegerValue));
         }
 
         [Fact]
