@@ -14,10 +14,10 @@ namespace TorraRia
     public class DialogShowStatus : Form
     {
         private readonly Document m_doc;
-        internal readonly ProgressBar ProgressBar = new ProgressBar { Dock = DockStyle.Top };
-        internal readonly Label TextBox_InfoText = new Label { Dock = DockStyle.Top, AutoSize = true };
-        internal readonly TextBox TextBox_logData = new TextBox { Dock = DockStyle.Fill, Multiline = true, ReadOnly = true, ScrollBars = ScrollBars.Vertical };
-        private readonly Button m_button_close = new Button { Dock = DockStyle.Bottom };
+        internal readonly ProgressBar ProgressBar = new ProgressBar { Name = "ProgressBar", Dock = DockStyle.Top };
+        internal readonly Label TextBox_InfoText = new Label { Name = "TextBox_InfoText", Dock = DockStyle.Top, AutoSize = true };
+        internal readonly TextBox TextBox_logData = new TextBox { Name = "TextBox_logData", Dock = DockStyle.Fill, Multiline = true, ReadOnly = true, ScrollBars = ScrollBars.Vertical };
+        private readonly Button m_button_close = new Button { Name = "m_button_close", Dock = DockStyle.Bottom };
 
         public DialogShowStatus(Document doc)
         {

@@ -17,10 +17,10 @@ namespace TorraRia
     {
         private readonly ExternalEvent m_exEvent;
         private readonly RequestHandler m_handler;
-        internal readonly CheckedListBox ListBox_parameter = new CheckedListBox { Dock = DockStyle.Fill, CheckOnClick = true };
-        internal readonly Button Button_read = new Button { AutoSize = true };
-        internal readonly Button Button_transfer = new Button { AutoSize = true };
-        internal readonly Button Button_close = new Button { AutoSize = true };
+        internal readonly CheckedListBox ListBox_parameter = new CheckedListBox { Name = "ListBox_parameter", Dock = DockStyle.Fill, CheckOnClick = true };
+        internal readonly Button Button_read = new Button { Name = "Button_read", AutoSize = true };
+        internal readonly Button Button_transfer = new Button { Name = "Button_transfer", AutoSize = true };
+        internal readonly Button Button_close = new Button { Name = "Button_close", AutoSize = true };
 
         public ParameterTransferDlg(ExternalEvent exEvent, RequestHandler handler)
         {

@@ -82,36 +82,47 @@ namespace TorraRia.Tests
             Assert.Equal("TorraRia.UpdateParameter", ((PushButton)panels.Single(p => p.Name == "UpdateParameter").GetItems().Single()).ClassName);
 
             // The licence manager's message (a modal form) is closed as it shows.
+            ClosingModalForms(() =>
+            {
+                string message = "";
+                foreach (IExternalCommand c in new IExternalCommand[] { new LoadFamilies(), new UpdateFamilyParameter(), new UpdateParameter(), new GetGUID(), new TransmitParameter() })
+                    Assert.Equal(Result.Cancelled, c.Execute(data, ref message, new ElementSet()));
+            });
+            Assert.Empty(doc.ChangeLog);
+        }
+
+        /// <summary>Runs the action, closing each modal form once it shows (when the application is idle).</summary>
+        static void ClosingModalForms(Action action)
+        {
             EventHandler close = (s, e) =>
             {
                 foreach (Form form in System.Windows.Forms.Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
                     form.Close();
             };
             System.Windows.Forms.Application.Idle += close;
-            try
-            {
-                string message = "";
-                foreach (IExternalCommand c in new IExternalCommand[] { new LoadFamilies(), new UpdateFamilyParameter(), new UpdateParameter(), new GetGUID(), new TransmitParameter() })
-                    Assert.Equal(Result.Cancelled, c.Execute(data, ref message, new ElementSet()));
-            }
+            try { action(); }
             finally { System.Windows.Forms.Application.Idle -= close; }
-            Assert.Empty(doc.ChangeLog);
         }
 
         [Fact]
-        public void Load_families_loads_each_family_file_of_the_folder_once()
+        public void Load_families_loads_each_family_file_of_the_folder_chosen_in_the_update_dialog_once()
         {
-            Open();
+            ExternalCommandData data = Open();
+            new App().OnStartup(new UIControlledApplication(uiapp));   // creates the key the folder is kept under
             string dir = TempDir();
             Family(Path.Combine(dir, "Halter.rfa"), "Halter");
             Family(Path.Combine(dir, "Stützen", "Stütze.rfa"), "Stütze");
             File.WriteAllText(Path.Combine(dir, "liesmich.txt"), "");
-            LoadFamilies.m_family_folder = dir;
-            using (DialogShowStatus dialog = new DialogShowStatus(doc))
+            // the folder chosen in 017's family update dialog, kept as its folder button keeps it
+            FamilyLoader_Utils.Utils.KeepFamilyFolder(dir);
+            try
             {
-                Assert.Equal(2, dialog.LoadAll());
-                Assert.Equal(0, dialog.LoadAll());
+                // the status dialog loads the families as it shows
+                ClosingModalForms(() => Assert.Equal(Result.Succeeded, new LoadFamilies().Run(data)));
             }
+            finally { Microsoft.Win32.Registry.CurrentUser.OpenSubKey(FamilyLoader_Utils.Utils.ParameterKey, true).DeleteValue("fromPath"); }
+            using (DialogShowStatus dialog = new DialogShowStatus(doc))
+                Assert.Equal(0, dialog.LoadAll());
             var families = new FilteredElementCollector(doc).OfClass(typeof(Family)).Select(f => f.Name).OrderBy(n => n, StringComparer.Ordinal);
             Assert.Equal(new[] { "Halter", "Stütze", "_OBRILIX_CAx WD_Bezug_UKD_OKB" }, families);
             Assert.Equal(2, new FilteredElementCollector(doc).OfClass(typeof(FamilySymbol)).Count(s => ((FamilySymbol)s).Family.Name != "_OBRILIX_CAx WD_Bezug_UKD_OKB"));
@@ -141,6 +152,10 @@ namespace TorraRia.Tests
                 Assert.All(new[] { "CAx_Breite", "CAx_Faktor", "CAx_Kennung" }, n => Assert.NotNull(fm.get_Parameter(n)));
                 Assert.Equal("RALDERIO", fm.get_Parameter("CAx_Hersteller").Value);
             }
+            // CAx_Kennung's definition went into the shared file's existing group "Data" (no second group)
+            string[] rows = File.ReadAllLines(shared);
+            Assert.Equal(new[] { "GROUP\t1\tData" }, rows.Where(r => r.StartsWith("GROUP\t")));
+            Assert.Equal("1", rows.Single(r => r.StartsWith("PARAM\t") && r.Split('\t')[2] == "CAx_Kennung").Split('\t')[5]);
         }
 
         [Fact]
@@ -209,7 +224,7 @@ namespace TorraRia.Tests
 
                 uiapp.ActiveUIDocument.Selection.SetElementIds(new List<ElementId> { new ElementId(11), new ElementId(12) });
                 dlg.ListBox_parameter.SetItemChecked(listed.IndexOf("Comments"), true);
-                dlg.Button_transfer.PerformClick();
+                ((Button)dlg.Controls.Find("Button_transfer", true).Single()).PerformClick();   // by name, as the host's --click
                 ExternalEvent.RunPending(uiapp);
             }
             finally { dlg.Close(); }

@@ -105,7 +105,7 @@ namespace FamilyLoader
             try
             {
                 CenterWindow();
-                string subkey = @"SOFTWARE\RALDERIO\REVIT\2020\FamilyLoader\Parameter";
+                string subkey = FamilyLoader_Utils.Utils.ParameterKey;
                 // OpenSubKey returns null when the key does not exist. In that case nothing is
                 // read or written back, and the picker starts at whatever Family_folder already
                 // holds, which is empty on first use.
@@ -162,12 +162,9 @@ namespace FamilyLoader
                 // The progress bar is reset after every selection, so it never shows progress from
                 // an earlier run.
                 this.ProgressBar_SelectedXmlFileName.Value = 0;
-                if (key != null)
-                {
-                    // This writes back the current Family_folder even after a cancel, so the
-                    // derived default is saved as fromPath.
-                    key.SetValue("fromPath", Family_folder, RegistryValueKind.String);
-                }
+                // This writes back the current Family_folder even after a cancel, so the derived
+                // default is saved as fromPath, where LoadFamilies reads it.
+                FamilyLoader_Utils.Utils.KeepFamilyFolder(Family_folder);
             }
             catch (Exception ex)
             {
@@ -189,7 +186,7 @@ namespace FamilyLoader
             try
             {
 
-                string subkey = @"SOFTWARE\RALDERIO\REVIT\2020\FamilyLoader\Parameter";
+                string subkey = FamilyLoader_Utils.Utils.ParameterKey;
                 RegistryKey key = Registry.CurrentUser.OpenSubKey(subkey, true);
                 string initial_folder = Path.GetDirectoryName(typeof(App).Assembly.Location);
                 if (key != null)

@@ -689,8 +689,13 @@ namespace FamilyLoader
         }
 
         #region dialog
-        // The dialogs (WPF) are reached only through these methods: where WPF is missing (Mono) a
-        // call fails and is caught like any other error of the step, and the rest of the handler runs.
+        // The dialogs (WPF) are reached only through these methods, and each step of a batch raises
+        // the next one through its dialog's ExternalEvent (RaiseFamilyEvent, RaiseElementEvent).
+        // Where WPF is missing (Mono) a step's first call here fails and is caught like any other
+        // error of the step: the step ends there and raises no next step, so the batch stops after
+        // its first element or family. UpdateFamilyParameters lists the files and UpdateFamilyParameter
+        // updates one family per request; UpdateElementParameters lists only the first element
+        // (ResetElementProgress runs in its loop), which one UpdateElementParameter updates.
 
         private static void ResetFamilyProgress(object dialog, int count)
         {

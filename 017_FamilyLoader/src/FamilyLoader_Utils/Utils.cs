@@ -14,6 +14,7 @@ using VelvaTro;
 using VelvaTro_Utils;
 
 using System.Xml.Linq;
+using Microsoft.Win32;
 
 using Autodesk.Revit.DB.ExtensibleStorage;
 
@@ -21,6 +22,23 @@ namespace FamilyLoader_Utils
 {
     class Utils
     {
+        /// <summary>
+        /// The key that 013's start-up creates; LoadFamilies reads the family folder ("fromPath") from it.
+        /// </summary>
+        internal const string ParameterKey = @"SOFTWARE\RALDERIO\REVIT\2019\FamilyLoader\Parameter";
+
+        /// <summary>
+        /// Keeps the folder chosen in the update dialog as "fromPath" under ParameterKey; where the
+        /// key does not exist nothing is kept.
+        /// </summary>
+        static public void KeepFamilyFolder(string family_folder)
+        {
+            RegistryKey key = Registry.CurrentUser.OpenSubKey(ParameterKey, true);
+            if (key != null)
+            {
+                key.SetValue("fromPath", family_folder, RegistryValueKind.String);
+            }
+        }
 
         /// <summary>
         /// Reads &lt;FamilyParameterList&gt; children from the XML file and, per element, either
