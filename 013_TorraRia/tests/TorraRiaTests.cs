@@ -132,6 +132,8 @@ namespace TorraRia.Tests
         public void Update_family_parameters_changes_each_family_of_the_folder_and_deletes_the_backups()
         {
             Open();
+            // As the host loads every add-in: 003's DocumentOpened handler throws on family documents.
+            new DalroMex.App().OnStartup(new UIControlledApplication(uiapp));
             string dir = TempDir(), shared = Path.Combine(dir, "shared.txt");
             string xml = ParameterFile(TempDir(), shared);
             Family(Path.Combine(dir, "Halter.prb"), "Halter");
