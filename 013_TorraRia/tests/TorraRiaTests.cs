@@ -195,7 +195,7 @@ namespace TorraRia.Tests
         }
 
         [Fact]
-        public void Update_element_parameters_writes_the_CAx_parameters_of_the_selected_duct()
+        public void Update_element_parameters_writes_the_CAx_parameters_of_the_selected_element()
         {
             Open(10);
             Request(RequestId.UpdateElementParameters);
@@ -207,6 +207,14 @@ namespace TorraRia.Tests
             Assert.Equal(10, duct.LookupParameter("CAx_Ebenenhöhenwert").AsDouble());
             Assert.Equal(2.5, duct.LookupParameter("CAx_Versatzhöhe_Bauteil").AsDouble());
             Assert.Equal(10 * (2 * 1 + 2 * 0.5), duct.LookupParameter("CAx_KA-Fläche").AsDouble(), 9);
+
+            // a pipe on UG: its unset trade takes the default, and UG's unset reference gives way to the level name
+            uiapp.ActiveUIDocument.Selection.SetElementIds(new List<ElementId> { new ElementId(30) });
+            Request(RequestId.UpdateElementParameters);
+            Request(RequestId.UpdateElementParameter);
+            Element pipe = doc.GetElement(new ElementId(30));
+            Assert.Equal("HLS", pipe.LookupParameter("CAx_Gewerk").AsString());
+            Assert.Equal("UG", pipe.LookupParameter("CAx_Trassenbezugsebene").AsString());
         }
 
         [Fact]
