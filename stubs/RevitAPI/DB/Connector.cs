@@ -74,7 +74,7 @@ namespace Autodesk.Revit.DB
         {
             get
             {
-                if (owner is MEPCurve) return owner is Pipe ? ConnectorProfileType.Round : ConnectorProfileType.Rectangular;
+                if (owner is MEPCurve) return owner is Pipe || owner.get_Parameter(BuiltInParameter.RBS_CURVE_DIAMETER_PARAM) != null ? ConnectorProfileType.Round : ConnectorProfileType.Rectangular;
                 return Attr("shape") == null ? ConnectorProfileType.Round : (ConnectorProfileType)Enum.Parse(typeof(ConnectorProfileType), Attr("shape"));
             }
         }
@@ -88,7 +88,7 @@ namespace Autodesk.Revit.DB
             return owner.LookupParameter(Attr(attr))?.AsDouble() ?? 0;
         }
 
-        public double Radius { get { return owner is MEPCurve ? Size(BuiltInParameter.RBS_PIPE_DIAMETER_PARAM, null) / 2 : Size(0, "radius"); } }
+        public double Radius { get { return owner is MEPCurve ? Size(owner is Pipe ? BuiltInParameter.RBS_PIPE_DIAMETER_PARAM : BuiltInParameter.RBS_CURVE_DIAMETER_PARAM, null) / 2 : Size(0, "radius"); } }
         public double Width { get { return Size(BuiltInParameter.RBS_CURVE_WIDTH_PARAM, "width"); } }
         public double Height { get { return Size(BuiltInParameter.RBS_CURVE_HEIGHT_PARAM, "height"); } }
 

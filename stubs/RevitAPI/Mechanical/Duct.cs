@@ -1,4 +1,4 @@
-// Stand-in for Revit's Autodesk.Revit.DB.Mechanical.Duct: Create draws a straight rectangular run of a duct type on a level (width and height 0 until set).
+// Stand-in for Revit's Autodesk.Revit.DB.Mechanical.Duct: Create draws a straight run of a duct type on a level, round (diameter) or rectangular (width, height) as the type's shape (sizes 0 until set).
 namespace Autodesk.Revit.DB.Mechanical
 {
     public class Duct : MEPCurve
@@ -14,8 +14,12 @@ namespace Autodesk.Revit.DB.Mechanical
             var duct = document.Add(new Duct { typeId = type.id, levelId = levelId.IntegerValue, name = type.Name });
             duct.location = new LocationCurve(duct, Line.CreateBound(startPoint, endPoint));
             duct.AddBuiltIn(BuiltInParameter.RBS_DUCT_SYSTEM_TYPE_PARAM, "System Type", StorageType.ElementId, systemTypeId);
-            duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_WIDTH_PARAM, "Width", StorageType.Double, 0.0);
-            duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_HEIGHT_PARAM, "Height", StorageType.Double, 0.0);
+            if (type.shape == ConnectorProfileType.Round) duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_DIAMETER_PARAM, "Diameter", StorageType.Double, 0.0);
+            else
+            {
+                duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_WIDTH_PARAM, "Width", StorageType.Double, 0.0);
+                duct.AddBuiltIn(BuiltInParameter.RBS_CURVE_HEIGHT_PARAM, "Height", StorageType.Double, 0.0);
+            }
             return duct;
         }
     }
