@@ -14,10 +14,11 @@ namespace Autodesk.Revit.UI.Selection
         /// <summary>Stand-in only: the user's next picks (element id, with the picked point for a point pick).</summary>
         public Queue<Reference> Picks { get; } = new Queue<Reference>();
 
-        private Reference Next(ObjectType type, ISelectionFilter filter, string prompt)
+        /// <summary>The next pick that the filter takes; toMark: within a multiple pick, which ends at its finish mark.</summary>
+        private Reference Next(ObjectType type, ISelectionFilter filter, string prompt, bool toMark = false)
         {
             System.Console.WriteLine("[Pick] " + (prompt ?? type.ToString()));
-            while (Picks.Count > 0)
+            while (Picks.Count > 0 && !(toMark && Picks.Peek().ElementId.IntegerValue == -1))
             {
                 var r = Picks.Dequeue();
                 var e = uidoc.Document.GetElement(r.ElementId);
@@ -32,7 +33,7 @@ namespace Autodesk.Revit.UI.Selection
                 System.Console.WriteLine("[Pick] -> " + e + (r.GlobalPoint == null ? "" : " at " + r.GlobalPoint));
                 return r;
             }
-            System.Console.WriteLine("[Pick] cancelled (no more picks)");
+            if (Picks.Count == 0) System.Console.WriteLine("[Pick] cancelled (no more picks)");
             throw new Autodesk.Revit.Exceptions.OperationCanceledException();
         }
 
@@ -49,7 +50,7 @@ namespace Autodesk.Revit.UI.Selection
             var list = new List<Reference>();
             while (Picks.Count > 0 && Picks.Peek().ElementId.IntegerValue != -1)
             {
-                try { list.Add(Next(objectType, selectionFilter, statusPrompt)); }
+                try { list.Add(Next(objectType, selectionFilter, statusPrompt, true)); }
                 catch (Autodesk.Revit.Exceptions.OperationCanceledException) { break; }
             }
             if (Picks.Count > 0) { Picks.Dequeue(); System.Console.WriteLine("[Pick] finish"); }
