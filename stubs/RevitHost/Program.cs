@@ -34,6 +34,7 @@ namespace RevitHost
             var picks = new List<string>();
             var answers = new List<string>();
             var clicks = new List<string>();
+            var selection = new List<ElementId>();
             var app = new Application();
             try
             {
@@ -48,6 +49,7 @@ namespace RevitHost
                         case "--picks": picks.AddRange(File.ReadAllLines(next()).Select(l => l.Trim()).Where(l => l.Length > 0 && !l.StartsWith("#"))); break;
                         case "--answer": answers.Add(next()); break;
                         case "--click": clicks.Add(next()); break;
+                        case "--select": selection.AddRange(next().Split(',').Select(s => new ElementId(int.Parse(s)))); break;
                         case "--shared-parameters": app.SharedParametersFilename = Path.GetFullPath(next()); break;
                         case "--language": app.Language = (LanguageType)Enum.Parse(typeof(LanguageType), next(), true); break;
                         case "--save-as": saveAs = next(); break;
@@ -111,7 +113,7 @@ namespace RevitHost
                 }
             }
 
-            // 3. the model, the picks
+            // 3. the model, the picks, the selection
             UIDocument uidoc;
             try
             {
@@ -124,6 +126,8 @@ namespace RevitHost
             }
             Console.WriteLine("[Model] " + uidoc.Document.PathName + ": " + new FilteredElementCollector(uidoc.Document).GetElementCount() + " elements");
             foreach (var p in picks) uidoc.Selection.Picks.Enqueue(ParsePick(p));
+            uidoc.Selection.SetElementIds(selection);
+            if (selection.Count > 0) Console.WriteLine("[Selection] " + string.Join(", ", uidoc.Selection.GetElementIds().Select(i => uidoc.Document.GetElement(i))));
 
             // 4. the command or macro
             Result outcome = Result.Succeeded;

@@ -77,7 +77,7 @@ namespace Autodesk.Revit.UI.Selection
 
         private List<ElementId> selected = new List<ElementId>();
 
-        /// <summary>The ids of the selected elements (set by SetElementIds or, in the host, by the picks).</summary>
+        /// <summary>The ids of the selected elements (set by SetElementIds or, in the host, by --select).</summary>
         public ICollection<ElementId> GetElementIds() { return selected.Where(i => uidoc.Document.GetElement(i) != null).ToList(); }
         public void SetElementIds(ICollection<ElementId> elementIds) { selected = new List<ElementId>(elementIds); }
 
