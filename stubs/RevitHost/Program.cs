@@ -26,6 +26,10 @@ namespace RevitHost
             public IExternalApplication Instance;
         }
 
+        /// <summary>The user's clicks (--click), in order; the next one acts on an open form.</summary>
+        private static readonly List<string> clicks = new List<string>();
+        private static int clicked;
+
         [STAThread]
         private static int Main(string[] args)
         {
@@ -33,7 +37,6 @@ namespace RevitHost
             bool save = true;
             var picks = new List<string>();
             var answers = new List<string>();
-            var clicks = new List<string>();
             var selection = new List<ElementId>();
             var app = new Application();
             try
@@ -146,7 +149,6 @@ namespace RevitHost
             }
 
             // 5. external events and Idling, until nothing more is raised; then the user's next click on an open form
-            int clicked = 0;
             for (int round = 0; round < 10 + clicks.Count; round++)
             {
                 int n = ExternalEvent.RunPending(uiapp);
@@ -287,21 +289,34 @@ namespace RevitHost
             catch (Exception) { return null; }
         }
 
-        /// <summary>The user's click on a control of an open form: "name" presses a button, "name=value" picks the item (or types the text).</summary>
-        private static int Click(string spec)
+        /// <summary>The user's click on a control of an open form (of the form given): "name" presses a button (ticks or clears a check box), "name=value" picks the item (or types the text).</summary>
+        private static int Click(string spec, System.Windows.Forms.Form form = null)
         {
             int eq = spec.IndexOf('=');
             string name = eq < 0 ? spec : spec.Substring(0, eq);
-            var control = System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>()
-                .SelectMany(f => f.Controls.Find(name, true)).FirstOrDefault();
+            var control = (form == null ? System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>() : new[] { form })
+                .Select(f => Find(f, name)).FirstOrDefault(c => c != null);
             Console.WriteLine("[Click] " + spec + (control == null ? ": no such control on an open form" : ""));
             if (control is System.Windows.Forms.ComboBox cb && eq >= 0 && cb.FindStringExact(spec.Substring(eq + 1)) >= 0) cb.SelectedIndex = cb.FindStringExact(spec.Substring(eq + 1));
             else if (control != null && eq >= 0) control.Text = spec.Substring(eq + 1);
             else if (control is System.Windows.Forms.IButtonControl b) b.PerformClick();
+            else if (control is System.Windows.Forms.CheckBox box) box.Checked = !box.Checked;
             return 1;
         }
 
-        /// <summary>Answers a WinForms message box that a command shows (the user's click): prints it and presses its default button.</summary>
+        /// <summary>The control of the form that a click names: by its name, else by its text (a button "OK" that has no name).</summary>
+        private static System.Windows.Forms.Control Find(System.Windows.Forms.Control form, string name)
+        {
+            var all = All(form).ToList();
+            return all.FirstOrDefault(c => c.Name == name) ?? all.FirstOrDefault(c => c.Text == name);
+        }
+
+        private static IEnumerable<System.Windows.Forms.Control> All(System.Windows.Forms.Control c)
+        {
+            return c.Controls.Cast<System.Windows.Forms.Control>().SelectMany(x => new[] { x }.Concat(All(x)));
+        }
+
+        /// <summary>Answers a WinForms modal form that a command shows (the user's click): a message box is printed and its default button pressed; a folder or file picker is cancelled; a part's own form takes the next --click, or is printed and closed.</summary>
         private static void AnswerMessageBoxes(object sender, EventArgs e)
         {
             foreach (var form in System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>().ToList())
@@ -312,7 +327,13 @@ namespace RevitHost
                     form.Close();
                     continue;
                 }
-                if (!form.Modal || !form.GetType().Name.Contains("MessageBox")) continue;
+                if (!form.Modal) continue;
+                if (!form.GetType().Name.Contains("MessageBox")) // a part's own modal form: the next click acts on it, or it is closed
+                {
+                    if (clicked < clicks.Count && Find(form, clicks[clicked].Split('=')[0]) != null) Click(clicks[clicked++], form);
+                    else { Console.WriteLine("[Form] " + form.Text + " (" + form.GetType().Name + "): " + string.Join(" ", form.Controls.Cast<System.Windows.Forms.Control>().Select(c => c.Text)) + ": closed, no click answers it"); form.Close(); }
+                    continue;
+                }
                 var text = form.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance)
                     .Where(f => f.FieldType == typeof(string)).Select(f => (string)f.GetValue(form)).FirstOrDefault(s => !string.IsNullOrEmpty(s) && s != form.Text);
                 Console.WriteLine("[MessageBox] " + form.Text + ": " + text);
