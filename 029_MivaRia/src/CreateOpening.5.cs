@@ -357,62 +357,65 @@ namespace MivaRia
 					}
 				}
 
-				// The grouping needs at least one host with a crossing. Points are ordered along the
-				// first channel's axis so that groups are built in order along the channel.
-				Reference firstKey = wallFloorChannelDict.Keys.First();
-				Line lineRef = GetReferenceLine(doc, wallFloorChannelDict[firstKey].m_channels.First().m_r);
-				List<XYZ> kvpIntersectionKeys = kvpIntersectionCount.Keys.ToList();
-
-				kvpIntersectionKeys.Sort((a, b) => lineRef.Project(a).Parameter.CompareTo(lineRef.Project(b).Parameter));
-				List<XYZ> kvpIntersectionKeysFinished = new List<XYZ>(kvpIntersectionKeys);
-
-				bool firstFl = false;
-				foreach (var kvp in kvpIntersectionKeys)
 				{
-					// A point shared by two hosts adds both of them to the current group,
-					// which relies on a group already having been opened by an earlier single
-					// point.
-					if (kvpIntersectionCount[kvp].Count > 1)
-					{
-						Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
-						if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
-						{
-							ElementId refEid = doc.GetElement(refKVP).Id;
-							wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][0].Item2);
-						}
+					// The grouping, for every opening type, needs at least one host with
+					// a crossing. Points are ordered along the first channel's axis so that groups
+					// are built in order along the channel.
+					Reference firstKey = wallFloorChannelDict.Keys.First();
+					Line lineRef = GetReferenceLine(doc, wallFloorChannelDict[firstKey].m_channels.First().m_r);
+					List<XYZ> kvpIntersectionKeys = kvpIntersectionCount.Keys.ToList();
 
-						refKVP = kvpIntersectionCount[kvp].Last().Item2;
-						if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
-						{
-							ElementId refEid = doc.GetElement(refKVP).Id;
-							wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][1].Item2);
-						}
-					}
-					else
+					kvpIntersectionKeys.Sort((a, b) => lineRef.Project(a).Parameter.CompareTo(lineRef.Project(b).Parameter));
+					List<XYZ> kvpIntersectionKeysFinished = new List<XYZ>(kvpIntersectionKeys);
+
+					bool firstFl = false;
+					foreach (var kvp in kvpIntersectionKeys)
 					{
-						// Single points alternate. The first one opens a new group keyed by
-						// that point, and the next one closes it by adding its host to the
-						// same group.
-						if (!firstFl)
+						// A point shared by two hosts adds both of them to the current group,
+						// which relies on a group already having been opened by an earlier single
+						// point.
+						if (kvpIntersectionCount[kvp].Count > 1)
 						{
-							Tuple<XYZ, List<Reference>> wallTuple = new Tuple<XYZ, List<Reference>>(kvp, new List<Reference>());
 							Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
-							wallTuple.Item2.Add(refKVP);
-							wallFloorGroupList.Add(wallTuple);
-							ElementId refEid = doc.GetElement(refKVP).Id;
-							firstFl = true;
+							if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
+							{
+								ElementId refEid = doc.GetElement(refKVP).Id;
+								wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][0].Item2);
+							}
+
+							refKVP = kvpIntersectionCount[kvp].Last().Item2;
+							if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
+							{
+								ElementId refEid = doc.GetElement(refKVP).Id;
+								wallFloorGroupList.Last().Item2.Add(kvpIntersectionCount[kvp][1].Item2);
+							}
 						}
 						else
 						{
-							Reference refKVP = kvpIntersectionCount[kvp].Last().Item2;
-
-							if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
+							// Single points alternate. The first one opens a new group keyed by
+							// that point, and the next one closes it by adding its host to the
+							// same group.
+							if (!firstFl)
 							{
-								wallFloorGroupList.Last().Item2.Add(refKVP);
+								Tuple<XYZ, List<Reference>> wallTuple = new Tuple<XYZ, List<Reference>>(kvp, new List<Reference>());
+								Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
+								wallTuple.Item2.Add(refKVP);
+								wallFloorGroupList.Add(wallTuple);
 								ElementId refEid = doc.GetElement(refKVP).Id;
+								firstFl = true;
 							}
+							else
+							{
+								Reference refKVP = kvpIntersectionCount[kvp].Last().Item2;
 
-							firstFl = false;
+								if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
+								{
+									wallFloorGroupList.Last().Item2.Add(refKVP);
+									ElementId refEid = doc.GetElement(refKVP).Id;
+								}
+
+								firstFl = false;
+							}
 						}
 					}
 				}
