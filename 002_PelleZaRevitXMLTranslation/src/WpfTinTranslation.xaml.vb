@@ -218,6 +218,7 @@ Public Class WpfTinTranslation
                 ' This blank row is what import treats as the end of a file block.
                 _Zeile = _Zeile + 1
             Next
+            If _p > 0 Then MsgBox(_p & " file(s) could not be read completely.")
 
             xlSheet.Range(xlSheet.Cells(1, 1), xlSheet.Cells(1, 5)).Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Yellow)
             ' Colouring runs to _Zeile, which already includes the blank row after the last
@@ -273,9 +274,9 @@ Public Class WpfTinTranslation
         Dim xNL As XmlNode
         Dim _ClsXML As ClsXML = New ClsXML
         xlApp = CreateObject("Excel.Application")
-        xlBook = xlApp.Workbooks.Open(Me.TxtExcelFolder.Text)
-        xlSheet = xlBook.Worksheets(1)
         Try
+            xlBook = xlApp.Workbooks.Open(Me.TxtExcelFolder.Text)
+            xlSheet = xlBook.Worksheets(1)
             xlUsedRange = xlSheet.UsedRange
             ' Value of a multi-cell range is a 1-based 2D array, indexed (row, column).
             _tabelleninhalt = xlUsedRange.Value
@@ -407,6 +408,9 @@ Public Class WpfTinTranslation
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            xlApp.Workbooks.Close()
+            xlApp.Quit()
+            ReleaseObject(xlApp)
         End Try
 
         xlSheet = Nothing
