@@ -81,13 +81,17 @@ Partial Public Class SystemSettingsWindow
                 ' Example: row 1 YRasterCor 2, height 4 gives YRaster 2 and total 6. Row 2
                 ' YRasterCor 1 then gives 6 + 1 + 0.5 = 7.5. With frame "X" it would be 7. The
                 ' test is on i = 0, not on the row number. CDbl uses the current culture and
-                ' raises on non-numeric text. This conversion is outside any Try, so the rest of
-                ' the save is skipped.
-                If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster01.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster01.Text) Else i = i + CDbl(txtSystemYRaster01.Text) + 0.5
-                objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset1", "YRaster", CStr(i))
-                ' The row height carries forward, so each later row's YRaster starts above this
-                ' row.
-                i = i + CDbl(cboSystemOffset01H.Text)
+                ' raises on non-numeric text. On failure the message is shown and the rest of
+                ' the save goes on.
+                Try
+                    If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster01.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster01.Text) Else i = i + CDbl(txtSystemYRaster01.Text) + 0.5
+                    objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset1", "YRaster", CStr(i))
+                    ' The row height carries forward, so each later row's YRaster starts above this
+                    ' row.
+                    i = i + CDbl(cboSystemOffset01H.Text)
+                Catch err As Exception
+                    MsgBox(err.Message)
+                End Try
             End If
         End If
 
@@ -133,9 +137,13 @@ Partial Public Class SystemSettingsWindow
         ' i is not reset, so row 2 continues the total left by row 1.
         If txtSystemOffset02.Text <> "" Then
             If txtSystemYRaster02.Text <> "" Then
-                If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster02.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster02.Text) Else i = i + CDbl(txtSystemYRaster02.Text) + 0.5
-                objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset2", "YRaster", CStr(i))
-                i = i + CDbl(cboSystemOffset02H.Text)
+                Try
+                    If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster02.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster02.Text) Else i = i + CDbl(txtSystemYRaster02.Text) + 0.5
+                    objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset2", "YRaster", CStr(i))
+                    i = i + CDbl(cboSystemOffset02H.Text)
+                Catch err As Exception
+                    MsgBox(err.Message)
+                End Try
             End If
         End If
         Try
@@ -170,9 +178,13 @@ Partial Public Class SystemSettingsWindow
         objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset3", "YRasterCor", txtSystemYRaster03.Text)
         If txtSystemOffset03.Text <> "" Then
             If txtSystemYRaster03.Text <> "" Then
-                If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster03.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster03.Text) Else i = i + CDbl(txtSystemYRaster03.Text) + 0.5
-                objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset3", "YRaster", CStr(i))
-                i = i + CDbl(cboSystemOffset03H.Text)
+                Try
+                    If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster03.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster03.Text) Else i = i + CDbl(txtSystemYRaster03.Text) + 0.5
+                    objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset3", "YRaster", CStr(i))
+                    i = i + CDbl(cboSystemOffset03H.Text)
+                Catch err As Exception
+                    MsgBox(err.Message)
+                End Try
             End If
         End If
         Try
@@ -208,9 +220,13 @@ Partial Public Class SystemSettingsWindow
         objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset4", "YRasterCor", txtSystemYRaster04.Text)
         If txtSystemOffset04.Text <> "" Then
             If txtSystemYRaster04.Text <> "" Then
-                If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster04.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster04.Text) Else i = i + CDbl(txtSystemYRaster04.Text) + 0.5
-                objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset4", "YRaster", CStr(i))
-                i = i + CDbl(cboSystemOffset04H.Text)
+                Try
+                    If strSystemFrame = "X" Then i = i + CDbl(txtSystemYRaster04.Text) Else If i = 0 Then i = i + CDbl(txtSystemYRaster04.Text) Else i = i + CDbl(txtSystemYRaster04.Text) + 0.5
+                    objXMLFile.funXMLWertSchreiben(fiSystemTarget.FullName, "Offset4", "YRaster", CStr(i))
+                    i = i + CDbl(cboSystemOffset04H.Text)
+                Catch err As Exception
+                    MsgBox(err.Message)
+                End Try
             End If
         End If
         Try
