@@ -101,6 +101,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     ElementTransformUtils.CopyElements(DocDefinition, CopyList, rap_Document, Transform.Identity, cppo)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    tran4.RollBack()
                                     Exit Sub
                                 End Try
                                 tran4.Commit()
@@ -141,6 +142,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     ElementTransformUtils.CopyElements(DocFirmaTemplate, CopyList, rap_Document, Transform.Identity, cppo)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    tran4.RollBack()
                                     Exit Sub
                                 End Try
                                 tran4.Commit()
@@ -237,6 +239,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     ElementTransformUtils.CopyElements(DocDefinition, CopyList, rap_Document, Transform.Identity, cppo)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    tran4.RollBack()
                                     Exit Sub
                                 End Try
                                 tran4.Commit()
@@ -278,6 +281,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     ElementTransformUtils.CopyElements(DocFirmaTemplate, CopyList, rap_Document, Transform.Identity, cppo)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    tran4.RollBack()
                                     Exit Sub
                                 End Try
                                 tran4.Commit()
