@@ -30,7 +30,8 @@ Partial Class wpfJalvoLor
             ' Tag holds the document path; Process.Start opens it with the program registered for
             ' its file type.
             Process.Start(mymnu.Tag)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
