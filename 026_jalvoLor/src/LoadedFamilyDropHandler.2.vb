@@ -39,7 +39,7 @@ Partial Public Class LoadedFamilyDropHandler
                                             connectorInhalt = connectorInhalt & vbLf & "Origin.X: " & cc.Origin.X
 
 
-                                            connectorInhalt = connectorInhalt & vbLf & "Connection type is: " & cc.Origin.Y
+                                            connectorInhalt = connectorInhalt & vbLf & "Origin.Y: " & cc.Origin.Y
                                         End If
                                     End If
                                 End While
@@ -66,6 +66,7 @@ Partial Public Class LoadedFamilyDropHandler
                     lstTinElement_ids.Add(element_id.IntegerValue)
                 Next
 
+                Dim TransactionW As Transaction = Nothing
                 Try
                     Dim uiApp As UIApplication = CType(sender, UIApplication)
                     Dim uiDoc As UIDocument = uiApp.ActiveUIDocument
@@ -80,7 +81,7 @@ Partial Public Class LoadedFamilyDropHandler
 
                     ' The transaction is named after the palette entry, with a fixed name when
                     ' none is set.
-                    Dim TransactionW As New Transaction(uiDoc.Document)
+                    TransactionW = New Transaction(uiDoc.Document)
                     If strFamilyArt = "" Then
                         TransactionW.Start("Add Projektparameter")
                     Else
@@ -100,11 +101,15 @@ Partial Public Class LoadedFamilyDropHandler
                             Continue For
                         End If
                         locPoint = TryCast(famElement.Location, LocationPoint)
-                        XYZ_place = locPoint.Point
+                        If locPoint IsNot Nothing Then
+                            XYZ_place = locPoint.Point
+                        End If
                         dblOldMoveX = 0
                         dblOldMoveY = 0
 
-                        Dim strPaletteName As String = strFamilyArt
+                        ' An element without a point location (line-based) stays where it was
+                        ' drawn; only its parameters are set.
+                        Dim strPaletteName As String = If(locPoint Is Nothing, "", strFamilyArt)
                         Select Case strPaletteName
 
                             Case strToolTip5
@@ -136,7 +141,7 @@ Partial Public Class LoadedFamilyDropHandler
                                         Dim par As Parameter = famElement.Parameter(parameterName)
                                         If par IsNot Nothing AndAlso par.IsReadOnly = False Then
                                             strELAnreihenVersatz = Replace(strELAnreihenVersatz, ",", ".")
-                                            par.SetValueString(CDbl(strELAnreihenVersatz))
+                                            par.SetValueString(Double.Parse(strELAnreihenVersatz, System.Globalization.CultureInfo.InvariantCulture))
                                         End If
                                     Catch ex As Exception
                                         MsgBox(ex.Message)
@@ -172,7 +177,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     pickPoint1 = uiDoc.Selection.PickPoint("Click first Point")
                                     pickPoint2 = uiDoc.Selection.PickPoint("Click second Point")
                                 Catch ex As Exception
-                                    Exit Sub
+                                    Exit Select
                                 End Try
                                 pickPoint = pickPoint1
 
@@ -440,8 +445,9 @@ Partial Public Class LoadedFamilyDropHandler
                                                 lstParametersNotFound.Add(New clsTinCommands_.SetParameters With {.GUID = New Guid(xmlParameter.Item(U).Item("Guid").InnerText), .Name = xmlParameter.Item(U).Item("Name").InnerText, .Value = xmlParameter.Item(U).Item(strIdentiryValue).InnerText})
                                             Next
 
-                                            ' If no type matched, the list is Nothing, Count
-                                            ' throws, and the parameters are not set.
+                                            ' If no type matched, the list is Nothing and only
+                                            ' the common parameters are set.
+                                            If xmlTypeParametersList IsNot Nothing Then
                                             For U As Integer = 0 To xmlTypeParametersList.Count - 1
                                                 ' A faulty type entry is skipped on its own, and the
                                                 ' remaining entries are still added.
@@ -451,6 +457,7 @@ Partial Public Class LoadedFamilyDropHandler
 
                                                 End Try
                                             Next
+                                            End If
 
 
                                             clsTinCommands_.funSetParameters(uiDoc.Document, famElement, lstParametersNotFound)
@@ -480,6 +487,14 @@ Partial Public Class LoadedFamilyDropHandler
                     ' elements again.
                     _added_element_ids.Clear()
                 Catch ex As Exception
+                    If TransactionW IsNot Nothing Then
+                        If TransactionW.HasStarted() AndAlso Not TransactionW.HasEnded() Then
+                            TransactionW.RollBack()
+                        End If
+                        TransactionW.Dispose()
+                    End If
+                    _added_element_ids.Clear()
+                    MsgBox(ex.Message)
                 End Try
             End If
             ' Reset even when no ids were collected, so a drop is handled only once.

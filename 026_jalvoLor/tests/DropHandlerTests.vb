@@ -76,6 +76,18 @@ Public Class DropHandlerTests
         Assert.Empty(_added_element_ids)
     End Sub
 
+    ' Esc at the first pick: the instance stays where it was placed and the drop's handling ends (its transaction committed).
+    <Fact>
+    Public Sub CancelledCentredPlacementKeepsThePlacedInstanceAndEndsTheDrop()
+        UseLanguage("deutsch")
+        strFamilyArt = strToolTip6
+        Dim placed = PlaceAndIdle(DropFamily())
+
+        Assert.True(CType(placed.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(1, 1, 0)))
+        Assert.Empty(_added_element_ids)
+        Assert.False(bolFamilyInserting)
+    End Sub
+
     ' A plain button drop clears strFamilyArt (subcmdPrB_Click); the context menu's modes are its headers, the texts
     ' ToolTip 5, 6 and 12. Each language file must hold them, distinct, or "" takes the first mode, Relativ.
     <Theory>
