@@ -175,9 +175,11 @@ Partial Public Class LoadedFamilyDropHandler
                                     ElementTransformUtils.CopyElements(DocDefinition, ElementTypes, rap_Document, Transform.Identity, idOptions)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    instransUi.RollBack()
+                                    Exit Sub
                                 End Try
-                                ' Commit runs even after a failed copy, because the Catch only
-                                ' shows the message.
+                                ' Commit runs only after a successful copy, because a failed copy
+                                ' is rolled back in the Catch.
                                 instransUi.Commit()
                                 Exit For
                             End If
@@ -186,25 +188,24 @@ Partial Public Class LoadedFamilyDropHandler
 
 
                         ' The project is searched again by name to find the copied type.
+                        colCopyCB = New FilteredElementCollector(uidoc.Document)
+                        colCopyCB.OfClass(GetType(ConduitType))
                         For Each C As ConduitType In colCopyCB
                             If C.Name = strFamiliyTyp Then
                                 _ipt = C
                                 Exit For
                             End If
                         Next
-                        uidoc.PostRequestForElementTypePlacement(_ipt)
 
-                    Else
-                        MsgBox(strDialog3)
                     End If
 
                 End If
 
-                ' This runs only if the previous attempt left _ipt as Nothing.
+                ' The company template is tried only if the previous attempt left _ipt as Nothing.
                 If _ipt Is Nothing Then
 
-                    If Not DocDefinition Is Nothing Then
-                        Dim colCopyCBDef As New FilteredElementCollector(DocDefinition)
+                    If Not DocFirmaTemplate Is Nothing Then
+                        Dim colCopyCBDef As New FilteredElementCollector(DocFirmaTemplate)
                         colCopyCBDef.OfClass(GetType(ConduitType))
                         Dim lastRow As Integer = 0
 
@@ -213,7 +214,7 @@ Partial Public Class LoadedFamilyDropHandler
                                 Dim coduitType As Element = colCopyCBDef.ElementAt(lastRow)
 
                                 'Kopie Element Typen nach rap davor entfernen
-                                Dim fCol As New FilteredElementCollector(DocDefinition)
+                                Dim fCol As New FilteredElementCollector(DocFirmaTemplate)
                                 Dim ElementTypes As ICollection(Of ElementId) = fCol.OfClass(GetType(ConduitType)).ToElementIds
 
                                 'alle Elemente clearen
@@ -226,9 +227,11 @@ Partial Public Class LoadedFamilyDropHandler
                                 Try
                                     Dim idOptions As New CopyPasteOptions
                                     idOptions.SetDuplicateTypeNamesHandler(New CustomCopyHandler())
-                                    ElementTransformUtils.CopyElements(DocDefinition, ElementTypes, rap_Document, Transform.Identity, idOptions)
+                                    ElementTransformUtils.CopyElements(DocFirmaTemplate, ElementTypes, rap_Document, Transform.Identity, idOptions)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    instransUi.RollBack()
+                                    Exit Sub
                                 End Try
                                 instransUi.Commit()
                                 Exit For
@@ -237,16 +240,15 @@ Partial Public Class LoadedFamilyDropHandler
                         Next
 
 
+                        colCopyCB = New FilteredElementCollector(uidoc.Document)
+                        colCopyCB.OfClass(GetType(ConduitType))
                         For Each C As ConduitType In colCopyCB
                             If C.Name = strFamiliyTyp Then
                                 _ipt = C
                                 Exit For
                             End If
                         Next
-                        uidoc.PostRequestForElementTypePlacement(_ipt)
 
-                    Else
-                        MsgBox(strDialog3)
                     End If
 
                 End If
