@@ -225,7 +225,6 @@ Partial Public Class LoadedFamilyDropHandler
                             End If
                         Next
 
-                        uidoc.PostRequestForElementTypePlacement(eKabeltyp)
                     Else
                         MsgBox(strDialog3)
                     End If
@@ -290,7 +289,6 @@ Partial Public Class LoadedFamilyDropHandler
                             End If
                         Next
 
-                        uidoc.PostRequestForElementTypePlacement(eKabeltyp)
                     Else
                         MsgBox(strDialog3)
                     End If
@@ -322,7 +320,11 @@ Partial Public Class LoadedFamilyDropHandler
             Else
                 ' Reached only when no wire type name was found in any source.
                 eKabeltyp = collectorTypTyp.FirstElement()
-                uidoc.PostRequestForElementTypePlacement(eKabeltyp)
+                If eKabeltyp IsNot Nothing Then
+                    uidoc.PostRequestForElementTypePlacement(eKabeltyp)
+                Else
+                    MsgBox(strDialog3)
+                End If
             End If
 
 
