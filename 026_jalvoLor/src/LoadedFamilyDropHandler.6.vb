@@ -181,7 +181,7 @@ Partial Public Class LoadedFamilyDropHandler
                         Next
                         ' The project is searched by name again so that the type just copied is
                         ' picked up.
-                        For Each ele1 As Autodesk.Revit.DB.Plumbing.PipeType In colListe1
+                        For Each ele1 As Autodesk.Revit.DB.Plumbing.PipeType In New FilteredElementCollector(uidoc.Document).OfClass(GetType(Autodesk.Revit.DB.Plumbing.PipeType))
                             If ele1.Name = strFamiliyTyp Then
                                 objPipeType = ele1
                                 Exit For
@@ -218,7 +218,7 @@ Partial Public Class LoadedFamilyDropHandler
                             End If
                             count += 1
                         Next
-                        For Each ele2 As Autodesk.Revit.DB.Plumbing.PipeType In colListe1
+                        For Each ele2 As Autodesk.Revit.DB.Plumbing.PipeType In New FilteredElementCollector(uidoc.Document).OfClass(GetType(Autodesk.Revit.DB.Plumbing.PipeType))
                             If ele2.Name = strFamiliyTyp Then
                                 objPipeType = ele2
                                 Exit For
@@ -235,7 +235,11 @@ Partial Public Class LoadedFamilyDropHandler
                 End If
             Else
                 objPipeType = colListe1.FirstElement
-                uidoc.PostRequestForElementTypePlacement(objPipeType)
+                If objPipeType IsNot Nothing Then
+                    uidoc.PostRequestForElementTypePlacement(objPipeType)
+                Else
+                    MsgBox(strDialog3)
+                End If
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
