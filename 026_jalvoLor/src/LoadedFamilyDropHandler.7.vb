@@ -189,7 +189,7 @@ Partial Public Class LoadedFamilyDropHandler
 
                 Else
                     uidoc.PostRequestForElementTypePlacement(ptsType)
-
+                    Exit Sub
                 End If
 
                 ' The company template is tried only when the definition template did not yield
