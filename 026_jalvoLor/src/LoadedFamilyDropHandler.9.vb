@@ -47,6 +47,7 @@ Partial Public Class LoadedFamilyDropHandler
             myStringBuilder.AppendLine(String.Format("{0} instance{1} of type {2}.", count, postfix, pType.Name))
         Next
 
+        MsgBox(myStringBuilder.ToString())
         Return Autodesk.Revit.UI.Result.Succeeded
 
     End Function
@@ -78,7 +79,10 @@ Partial Public Class LoadedFamilyDropHandler
         End Try
 
         ' get Location
-        Dim lp As Autodesk.Revit.DB.LocationPoint = fI.Location
+        Dim lp As Autodesk.Revit.DB.LocationPoint = TryCast(fI.Location, Autodesk.Revit.DB.LocationPoint)
+        If lp Is Nothing Then
+            Exit Sub
+        End If
         ' Every copy vector is measured from this location of the source instance.
         Dim p1 As Autodesk.Revit.DB.XYZ = lp.Point
         Dim dxWall As Double = 0
@@ -362,6 +366,7 @@ AnfangElAnreihen:
                                     Autodesk.Revit.DB.ElementTransformUtils.CopyElements(DocDefinition, copyIDs, rap_Document, Autodesk.Revit.DB.Transform.Identity, oCopyPasteOptions)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    tPasteType.RollBack()
                                     Exit Sub
                                 End Try
                                 tPasteType.Commit()
@@ -394,6 +399,8 @@ AnfangElAnreihen:
                                     Autodesk.Revit.DB.ElementTransformUtils.CopyElements(DocFirmaTemplate, copyIDs, rap_Document, Autodesk.Revit.DB.Transform.Identity, oCopyPasteOptions)
                                 Catch ex As Exception
                                     MsgBox(ex.Message)
+                                    tPasteType.RollBack()
+                                    Exit Sub
                                 End Try
                                 tPasteType.Commit()
                                 bolInsert2 = True
