@@ -667,7 +667,13 @@ Public Class LoadedTranslationDropHandler
                             Dim pt As XYZ = New XYZ(0, 0, 0)
                             ' A temporary non-structural instance at the origin, used only to read
                             ' parameter values.
-                            Dim InsertFamily = uidoc.Document.Create.NewFamilyInstance(pt, typeInstance, Autodesk.Revit.DB.Structure.StructuralType.NonStructural)
+                            Dim InsertFamily As FamilyInstance = Nothing
+                            Try
+                                InsertFamily = uidoc.Document.Create.NewFamilyInstance(pt, typeInstance, Autodesk.Revit.DB.Structure.StructuralType.NonStructural)
+                            Catch
+                                tranData.RollBack()
+                                Continue For
+                            End Try
                             '####################################################
                             tranData.Commit()
                             Dim Typob = strFamilyXML.FindeType(typeInstance.Name)
@@ -679,13 +685,13 @@ Public Class LoadedTranslationDropHandler
                                 If strSprache = "deutsch" And p.Sprache = "" Then
                                     p.Sprache = clsTinCommands_.funParameterRead(InsertFamily, (New Guid(p.Guid)))
                                 End If
-                                If strSprache = "francaise" And p.Sprache = "" Then
+                                If strSprache = "francaise" And p.Sprache1 = "" Then
                                     p.Sprache1 = clsTinCommands_.funParameterRead(InsertFamily, (New Guid(p.Guid)))
                                 End If
-                                If strSprache = "italiano" And p.Sprache = "" Then
+                                If strSprache = "italiano" And p.Sprache2 = "" Then
                                     p.Sprache2 = clsTinCommands_.funParameterRead(InsertFamily, (New Guid(p.Guid)))
                                 End If
-                                If strSprache = "english" And p.Sprache = "" Then
+                                If strSprache = "english" And p.Sprache3 = "" Then
                                     p.Sprache3 = clsTinCommands_.funParameterRead(InsertFamily, (New Guid(p.Guid)))
                                 End If
 
