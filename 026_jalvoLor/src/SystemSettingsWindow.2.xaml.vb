@@ -297,6 +297,8 @@ Partial Public Class SystemSettingsWindow
 
                             Dim ms As New System.IO.MemoryStream '' Objekt aus der Klasse MemoryStream erzeugen
                             b2.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+                            b2.Dispose()
+                            BitmapImg.Dispose()
                             Dim imgBMP As New BitmapImage
                             imgBMP.BeginInit()
                             imgBMP.StreamSource = New System.IO.MemoryStream(ms.ToArray())
@@ -492,11 +494,11 @@ Partial Public Class SystemSettingsWindow
                         strSystemFrame = Path.GetFileName(strDatei(i))
                         button.IsChecked = True
                     End If
-                    ' With no saved frame, the first file is checked and written at once. Later
+                    ' With no saved frame (empty or "X"), the first file is checked and written at once. Later
                     ' reads then return its name, so only one file is picked. For example, with
                     ' A.prb and B.prb and an empty setting, A is checked and saved and B stays
                     ' unchecked.
-                    If XMLClass.funXMLWertLesen(strSGSystemAktuellPath & strTrennzeichen & "System.xml", "Setting", "SystemFrame").Trim = "" Then
+                    If XMLClass.funXMLWertLesen(strSGSystemAktuellPath & strTrennzeichen & "System.xml", "Setting", "SystemFrame").Trim = "" Or XMLClass.funXMLWertLesen(strSGSystemAktuellPath & strTrennzeichen & "System.xml", "Setting", "SystemFrame").Trim = "X" Then
                         strSystemFrame = Path.GetFileName(strDatei(i))
                         button.IsChecked = True
                         XMLClass.funXMLWertSchreiben(strSGSystemAktuellPath & strTrennzeichen & "System.xml", "Setting", "SystemFrame", strSystemFrame)
