@@ -61,7 +61,8 @@ Partial Public Class WpfTinTranslation
             For Each suchfile In Directory.GetDirectories(TxtFEStartFolder.Text, "*", SearchOption.AllDirectories)
                 CollectionFE.Add(New DataPRB With {.Name = suchfile})
             Next
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
     End Sub
@@ -103,6 +104,9 @@ Partial Public Class WpfTinTranslation
         If LstFESelect.SelectedItems.Count > 0 Then
             ' Removes just the first selected entry per click.
             LstFESelect.Items.Remove(LstFESelect.SelectedItems.Item(0))
+        End If
+        If LstFESelect.Items.Count = 0 Then
+            CmdFEToExcel.Visibility = Windows.Visibility.Hidden
         End If
     End Sub
 
