@@ -144,7 +144,7 @@ Partial Public Class WpfTinTranslation
 
                                 xmlDoc.Save(Path)
                             Catch ex As Exception
-
+                                iCount = iCount + 1
                             End Try
                         Else
 
@@ -153,7 +153,7 @@ Partial Public Class WpfTinTranslation
                                 ' The existing Folder element is matched by child position, not by
                                 ' name: children 0 to 3 are taken as Name, Name1, Name2 and Name3.
                                 ' If a Folder has fewer than four children this throws, the catch
-                                ' below swallows it, and that family's row stays partly blank.
+                                ' below counts it as an error, and that family's row stays partly blank.
                                 xmlFolderNodes(m).ChildNodes(0).InnerText = aName
                                 xmlFolderNodes(m).ChildNodes(1).InnerText = aName1
                                 xmlFolderNodes(m).ChildNodes(2).InnerText = aName2
@@ -185,7 +185,7 @@ Partial Public Class WpfTinTranslation
                             Next
                         End If
                     Catch ex As Exception
-
+                        iCount = iCount + 1
                     End Try
                 Else
                     xmlDoc.PrependChild(xmlDoc.CreateXmlDeclaration("1.0", "utf-8", "yes"))
@@ -247,7 +247,7 @@ Partial Public Class WpfTinTranslation
                         xmlWItem3 = Nothing
                         xmlDoc.Save(Path)
                     Catch ex As Exception
-
+                        iCount = iCount + 1
                     End Try
                 End If
 
