@@ -35,9 +35,9 @@ Partial Public Class WpfTinTranslation
         ' The Excel object is late-bound through COM, so Excel must be installed, and the members
         ' are resolved at run time.
         Excel = CreateObject("Excel.Application")
-        wb = Excel.Workbooks.Open(TxtEFExcelFolder.Text)
-        sheet = wb.Worksheets(1)
         Try
+            wb = Excel.Workbooks.Open(TxtEFExcelFolder.Text)
+            sheet = wb.Worksheets(1)
             sheetvals = sheet.UsedRange
             vals = sheetvals.Value
             Excel.Visible = True
@@ -127,18 +127,23 @@ Partial Public Class WpfTinTranslation
                 Next
 
             End If
-            Excel.UserControl = True
-            Excel.Workbooks.Close()
-            Excel.Quit()
-
-            ' The COM references are released from the innermost to the outermost: sheet, then
-            ' workbook, then application.
-            ReleaseObject(sheet)
-            ReleaseObject(wb)
-            ReleaseObject(Excel)
 
         Catch ex As Exception
             MsgBox(ex.Message)
+        End Try
+
+        Try
+            Excel.UserControl = True
+            Excel.Workbooks.Close()
+            Excel.Quit()
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        Finally
+            ' The COM references are released from the innermost to the outermost: sheet, then
+            ' workbook, then application.
+            If sheet IsNot Nothing Then ReleaseObject(sheet)
+            If wb IsNot Nothing Then ReleaseObject(wb)
+            ReleaseObject(Excel)
         End Try
 
         sheet = Nothing
