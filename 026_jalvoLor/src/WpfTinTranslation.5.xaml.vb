@@ -13,8 +13,8 @@ Partial Public Class WpfTinTranslation
         LblFamilyfromExcelError.Text = "Import gestartet"
 
         Dim xlApp As Object
-        Dim xlWorkBook As Object
-        Dim xlWorkSheet As Object
+        Dim xlWorkBook As Object = Nothing
+        Dim xlWorkSheet As Object = Nothing
         Dim xlUsedRange As Object
         Dim xlaryContent(,) As Object = Nothing
 
@@ -30,11 +30,11 @@ Partial Public Class WpfTinTranslation
 
         'Öffnen
         xlApp = CreateObject("Excel.Application")
-        xlWorkBook = xlApp.Workbooks.Open(TxtExcelFolder.Text)
-        xlWorkSheet = xlWorkBook.Worksheets(1)
 
         Dim bErfolg As Boolean = True
         Try
+            xlWorkBook = xlApp.Workbooks.Open(TxtExcelFolder.Text)
+            xlWorkSheet = xlWorkBook.Worksheets(1)
             xlUsedRange = xlWorkSheet.UsedRange
             xlaryContent = xlUsedRange.Value
             xlApp.Visible = True
@@ -56,6 +56,7 @@ Partial Public Class WpfTinTranslation
                         If Not xlaryContent(xI, 2) Is Nothing Then
                             xmlDocFamily = New System.Xml.XmlDocument
                             xlpath = xlaryContent(xI, 2)
+                            bTyp = False
 
                             ' An existing file is kept as it is. Otherwise a skeleton is saved
                             ' first, with root tinRevit and a Family whose Name is the file name
@@ -132,7 +133,7 @@ Partial Public Class WpfTinTranslation
                         If bDatei Then
                             ' bTyp clears the existing Typ elements only on the first Type Name
                             ' row of a block, so the Typ elements appended by later rows survive.
-                            ' Only an empty column 1 cell resets it; a Path Name row does not.
+                            ' An empty column 1 cell or a Path Name row resets it.
                             If bTyp = False Then
                                 bTyp = True
                                 If chkImportExcelTypDel.IsChecked Then
@@ -245,11 +246,12 @@ Partial Public Class WpfTinTranslation
                                     Dim xmlNodeTyp As XmlNode
                                     xmlList = xmlRoot.SelectNodes("Typ")
                                     For Each xmlNodeTyp In xmlList
-                                        ' Column 7 is compared with the first child of each Typ,
-                                        ' which is ID for a Typ appended in delete mode. With no
+                                        ' Column 7 holds the Typ's Name, as the export writes it, and
+                                        ' is compared with the Name of each Typ, or with its first
+                                        ' child if it has no Name. With no
                                         ' match, xmlRoot stays the document root and the parameter
                                         ' is kept at family level.
-                                        If xmlNodeTyp.ChildNodes.Item(0).InnerText = xlaryContent(xI, 7) Then
+                                        If If(xmlNodeTyp.Item("Name"), xmlNodeTyp.ChildNodes.Item(0)).InnerText = xlaryContent(xI, 7) Then
                                             xmlRoot = xmlNodeTyp
                                             Exit For
                                         End If
@@ -314,19 +316,19 @@ Partial Public Class WpfTinTranslation
                 Next
             End If
 
-            ' Reached only when no exception occurred; otherwise Excel is left running and
-            ' visible. The sheet, workbook and application are released in that order.
-            xlApp.UserControl = True
-            xlApp.Workbooks.Close()
-            xlApp.Quit()
-            ReleaseObject(xlWorkSheet)
-            ReleaseObject(xlWorkBook)
-            ReleaseObject(xlApp)
-
         Catch ex As Exception
             bErfolg = False
             LblFamilyfromExcelError.Text = "Import fehlgeschlagen"
             MsgBox(ex.Message)
+        Finally
+            ' Runs whether or not an exception occurred. The sheet, workbook and application
+            ' are released in that order.
+            xlApp.UserControl = True
+            xlApp.Workbooks.Close()
+            xlApp.Quit()
+            If xlWorkSheet IsNot Nothing Then ReleaseObject(xlWorkSheet)
+            If xlWorkBook IsNot Nothing Then ReleaseObject(xlWorkBook)
+            ReleaseObject(xlApp)
         End Try
 
         xlWorkSheet = Nothing
