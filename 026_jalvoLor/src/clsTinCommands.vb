@@ -277,6 +277,7 @@ Public Class clsTinCommands
         ' Encoding.Default reads the text in the system ANSI code page.
         XMLInputFile = New IO.StreamReader(strTXTPath, System.Text.Encoding.Default)
 
+        Try
         Do
             strInputLine = XMLInputFile.ReadLine()
 
@@ -312,7 +313,7 @@ Public Class clsTinCommands
                 If PO = -1 Then Exit Do
 
                 ' TEM = Wert extrahieren
-                strTemp = strInputLine.Substring(1, PO - 1).Trim
+                strTemp = strInputLine.Substring(1, Math.Max(PO - 1, 0)).Trim
 
                 ' Wert aus Gesamtzeile streichen
                 strInputLine = strInputLine.Substring(PO + 1, strInputLine.Length - PO - 1)
@@ -356,7 +357,9 @@ NextInputLine:
 
         XMLDoc.Save(strXMLPath)
 
-        XMLInputFile.Close()
+        Finally
+            XMLInputFile.Close()
+        End Try
 
         Try
             ' The source text file is deleted after a successful conversion, so the input is
@@ -825,7 +828,11 @@ NextInputLine:
             Case StorageType.ElementId
                 Dim m_Levelparameterid As ElementId = myPara.AsElementId
                 Dim m_Level As Element = activeDoc.GetElement(m_Levelparameterid)
-                strTemp = m_Level.Name
+                If m_Level Is Nothing Then
+                    strTemp = ""
+                Else
+                    strTemp = m_Level.Name
+                End If
             Case Else
                 strTemp = myPara.AsString
         End Select
