@@ -182,6 +182,13 @@ Public Class clsTinCommands_
                     parameter.Set(val.ToString & "")
                     Return True
                 Case Else
+                    If parameter.StorageType = StorageType.String Then
+                        parameter.Set(val.ToString & "")
+                        Return True
+                    End If
+                    If parameter.Definition.ParameterType = ParameterType.Area OrElse parameter.Definition.ParameterType = ParameterType.Volume Then
+                        Return parameter.SetValueString(val)
+                    End If
                     parameter.Set(Decimal.Parse(val.ToString))
                     Return True
             End Select
