@@ -56,9 +56,9 @@ Partial Public Class SystemSettingsWindow
                 btnBorder.Background = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HFF, &HFF, &HFF))
                 btnBorder.BorderBrush = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HC7, &H70, &H70))
 
-                ' The tag mixes both counts: with 3 rows and 2 columns, the cell at row 1, column
-                ' 1 gets 1 * 2 + 1 * 3 = 5.
-                btnBorder.Tag = column * gridSystemOffset03.ColumnDefinitions.Count + row * gridSystemOffset03.RowDefinitions.Count
+                ' The tag numbers cells row by row: with 3 rows and 2 columns, the cell at row 1,
+                ' column 1 gets 1 * 2 + 1 = 3.
+                btnBorder.Tag = row * gridSystemOffset03.ColumnDefinitions.Count + column
                 gridSystemOffset03.Children.Add(btnBorder)
                 Grid.SetRow(btnBorder, row)
                 Grid.SetColumn(btnBorder, column)
@@ -109,7 +109,7 @@ Partial Public Class SystemSettingsWindow
                 btnBorder.Background = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HFF, &HFF, &HFF))
                 btnBorder.BorderBrush = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HC7, &H70, &H70))
 
-                btnBorder.Tag = column * gridSystemOffset03.ColumnDefinitions.Count + row * gridSystemOffset03.RowDefinitions.Count
+                btnBorder.Tag = row * gridSystemOffset03.ColumnDefinitions.Count + column
                 gridSystemOffset03.Children.Add(btnBorder)
                 Grid.SetRow(btnBorder, row)
                 Grid.SetColumn(btnBorder, column)
@@ -159,7 +159,7 @@ Partial Public Class SystemSettingsWindow
                 btnBorder.Background = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HFF, &HFF, &HFF))
                 btnBorder.BorderBrush = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HC7, &H70, &H70))
 
-                btnBorder.Tag = column * gridSystemOffset04.ColumnDefinitions.Count + row * gridSystemOffset04.RowDefinitions.Count
+                btnBorder.Tag = row * gridSystemOffset04.ColumnDefinitions.Count + column
                 gridSystemOffset04.Children.Add(btnBorder)
                 Grid.SetRow(btnBorder, row)
                 Grid.SetColumn(btnBorder, column)
@@ -207,7 +207,7 @@ Partial Public Class SystemSettingsWindow
                 btnBorder.Background = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HFF, &HFF, &HFF))
                 btnBorder.BorderBrush = New SolidColorBrush(System.Windows.Media.Color.FromRgb(&HC7, &H70, &H70))
 
-                btnBorder.Tag = column * gridSystemOffset04.ColumnDefinitions.Count + row * gridSystemOffset04.RowDefinitions.Count
+                btnBorder.Tag = row * gridSystemOffset04.ColumnDefinitions.Count + column
                 gridSystemOffset04.Children.Add(btnBorder)
                 Grid.SetRow(btnBorder, row)
                 Grid.SetColumn(btnBorder, column)
