@@ -56,6 +56,7 @@ Partial Public Class wpfJalvoLor
         Next
         ' Sorting gives an alphabetical group order, independent of the order in which the
         ' collector returns the symbols.
+        If arrayCat Is Nothing Then Exit Sub
         Array.Sort(arrayCat)
 
         For i As Integer = 0 To arrayCat.Length - 1
@@ -148,7 +149,7 @@ Partial Public Class wpfJalvoLor
             ' The collector is walked again for each category, and only symbols whose category
             ' name matches the current group are kept.
             For Each e As Autodesk.Revit.DB.FamilySymbol In colFamilien
-                If arrayCat(i) = e.Category.Name Then
+                If Not e.Category Is Nothing AndAlso arrayCat(i) = e.Category.Name Then
                     ' Only the first symbol seen for a family creates a button. Its name, preview
                     ' and family name become that button's content and Tag.
                     If arrayTitleFamily Is Nothing Then
@@ -193,10 +194,9 @@ Partial Public Class wpfJalvoLor
                                 intArrayTyp += 1
                                 boolFamTyp = True
                             Else
-                                ' Collection stops at the first non-matching symbol after a match.
-                                ' Only the first consecutive run of this family's types ends up in
-                                ' the list.
-                                If boolFamTyp = True Then Exit For
+                                ' Symbols of other families are passed over, so this family's types
+                                ' are listed even when they are not consecutive.
+                                If boolFamTyp = True Then Continue For
                             End If
                         Next
                     End If
@@ -248,10 +248,13 @@ Partial Public Class wpfJalvoLor
                             Dim bm3 As New System.Drawing.Bitmap(bm)
                             Dim ms As New IO.MemoryStream()
                             bm3.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+                            bm3.Dispose()
+                            bm.Dispose()
 
                             Dim b3 As New BitmapImage()
                             b3.BeginInit()
                             b3.StreamSource = New IO.MemoryStream(ms.ToArray)
+                            ms.Dispose()
                             b3.EndInit()
                             imgFamilyPreview.Source = b3
 
@@ -313,7 +316,7 @@ Partial Public Class wpfJalvoLor
         Dim expandertmp As Expander
 
         Try
-            For i As Integer = 0 To StackPanelTool.Children.Count - 1
+            For i As Integer = StackPanelTool.Children.Count - 1 To 0 Step -1
                 Try
                     ' Children that are not Expanders fail this assignment and are skipped by the
                     ' inner Try.
