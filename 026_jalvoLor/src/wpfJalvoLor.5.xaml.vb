@@ -199,10 +199,18 @@ Partial Public Class wpfJalvoLor
                 arrayTypWallListAr(i) = strRow
                 i = i + 1
             Next
-        Catch
-            ' Any error stops processing. Tooltips and arrays keep only what was filled before
-            ' the failure, and a list passed as Nothing also ends here.
-            MsgBox("Error 2056")
+        Catch ex As Exception
+            ' Any error stops processing. Tooltips and arrays are put back to their empty
+            ' state so no partly filled result remains, and a list passed as Nothing also ends here.
+            ribSaSystem.ToolTip = ""
+            ribLuSystem.ToolTip = ""
+            ribHzSystem.ToolTip = ""
+            arrayTypWallListAr = Nothing
+            arrayTypSystemListAlle = Nothing
+            arrayTypSystemListHz = Nothing
+            arrayTypSystemListLu = Nothing
+            arrayTypSystemListSa = Nothing
+            MsgBox("Error 2056" & vbCrLf & ex.Message)
         End Try
 
 
