@@ -345,13 +345,12 @@ Partial Public Class wpfJalvoLor
                         Dim file_prb As String = IO.Path.GetDirectoryName(myFile.FullName) & strTrennzeichen & IO.Path.GetFileNameWithoutExtension(myFile.Name) & ".prb"
                         If IO.File.Exists(file_prb) Then
                             Try
-                                ' The old .prb is deleted first because File.Move fails when the
-                                ' target exists, so the .rfa always replaces it. If the delete
-                                ' succeeds but the move fails, neither file is left under the .prb
-                                ' name. Only *.prb is listed below, so that family then does not
-                                ' show until a later rename succeeds.
-                                IO.File.Delete(file_prb)
-                                IO.File.Move(myFile.FullName, file_prb)
+                                ' The .rfa is copied over the old .prb first and only then
+                                ' deleted, so the .rfa always replaces it. If the copy fails, the
+                                ' old .prb stays; if only the delete fails, the .rfa stays and is
+                                ' copied again on a later load.
+                                IO.File.Copy(myFile.FullName, file_prb, True)
+                                IO.File.Delete(myFile.FullName)
                             Catch
                             End Try
                         Else
@@ -547,10 +546,12 @@ Partial Public Class wpfJalvoLor
                                 ' The thumbnail is drawn into a new Bitmap and saved as PNG into
                                 ' memory. WPF then decodes from a stream over a ToArray copy of
                                 ' those bytes, not from the GDI+ bitmap.
-                                Dim myBitmap As System.Drawing.Bitmap = myStorage.ThumbnailImage.GetPreviewAsImage()
-                                Dim myBitmap2 As New System.Drawing.Bitmap(myBitmap)
                                 Dim stream As New MemoryStream()
-                                myBitmap2.Save(stream, ImageFormat.Png)
+                                Using myBitmap As System.Drawing.Bitmap = myStorage.ThumbnailImage.GetPreviewAsImage()
+                                    Using myBitmap2 As New System.Drawing.Bitmap(myBitmap)
+                                        myBitmap2.Save(stream, ImageFormat.Png)
+                                    End Using
+                                End Using
                                 Dim bmp As New BitmapImage()
                                 bmp.BeginInit()
                                 bmp.StreamSource = New MemoryStream(stream.ToArray())
@@ -800,10 +801,12 @@ Partial Public Class wpfJalvoLor
                                         Dim myImage As New Image
 
                                         myButton.Width = strButtonSize
-                                        Dim myBitmap As System.Drawing.Bitmap = myStorage.ThumbnailImage.GetPreviewAsImage()
-                                        Dim myBitmap2 As New System.Drawing.Bitmap(myBitmap)
                                         Dim stream As New MemoryStream()
-                                        myBitmap2.Save(stream, ImageFormat.Png)
+                                        Using myBitmap As System.Drawing.Bitmap = myStorage.ThumbnailImage.GetPreviewAsImage()
+                                            Using myBitmap2 As New System.Drawing.Bitmap(myBitmap)
+                                                myBitmap2.Save(stream, ImageFormat.Png)
+                                            End Using
+                                        End Using
                                         Dim bmp As New BitmapImage()
                                         bmp.BeginInit()
                                         bmp.StreamSource = New MemoryStream(stream.ToArray())
@@ -1267,10 +1270,12 @@ Partial Public Class wpfJalvoLor
                                             ' This fixed width also stays on the text fallback in
                                             ' the Catch below.
                                             myButton.Width = 64
-                                            Dim myBitmap As System.Drawing.Bitmap = myStorage.ThumbnailImage.GetPreviewAsImage()
-                                            Dim myBitmap2 As New System.Drawing.Bitmap(myBitmap)
                                             Dim stream As New MemoryStream()
-                                            myBitmap2.Save(stream, ImageFormat.Png)
+                                            Using myBitmap As System.Drawing.Bitmap = myStorage.ThumbnailImage.GetPreviewAsImage()
+                                                Using myBitmap2 As New System.Drawing.Bitmap(myBitmap)
+                                                    myBitmap2.Save(stream, ImageFormat.Png)
+                                                End Using
+                                            End Using
                                             Dim bmp As New BitmapImage()
                                             bmp.BeginInit()
                                             bmp.StreamSource = New MemoryStream(stream.ToArray())
