@@ -360,7 +360,7 @@ Partial Public Class wpfJalvoLor
     AddHandler exp.Expanded, AddressOf subdynamicExpander_Expanded
 
 
-    ' Any failure in the search is swallowed, for example a missing family folder. Buttons already
+    ' Any failure in the search is shown as a message, for example a missing family folder. Buttons already
     ' added stay, and the rest are skipped.
     Try
       ' The search is recursive. An empty search text gives the pattern "**.prb", which lists
@@ -445,6 +445,9 @@ Partial Public Class wpfJalvoLor
               bImage.BeginInit()
               bImage.StreamSource = New System.IO.MemoryStream(ms.ToArray)
               bImage.EndInit()
+              ms.Dispose()
+              bmp.Dispose()
+              bmpThumb.Dispose()
 
               imgThumb.Source = bImage
               cmdPrb.Content = imgThumb
@@ -457,6 +460,8 @@ Partial Public Class wpfJalvoLor
               cmdPrb.Content = System.IO.Path.GetFileNameWithoutExtension(fi.Name)
             End Try
           End If
+          Dim objStorageDisposable = TryCast(CObj(objStorage), IDisposable)
+          If objStorageDisposable IsNot Nothing Then objStorageDisposable.Dispose()
         End If
 
         ' Each button gets its own context menu with no items, coloured with the same gradient as
@@ -478,8 +483,8 @@ Partial Public Class wpfJalvoLor
         wp.Children.Add(cmdPrb)
 
       Next
-    Catch
-
+    Catch ex As System.Exception
+      MsgBox(ex.Message)
     End Try
   End Sub
   Private Sub ribRevitFamilyAktuell_Click(sender As Object, e As RoutedEventArgs) Handles ribRevitFamilyAktuell.Click
