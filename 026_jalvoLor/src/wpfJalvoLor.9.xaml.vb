@@ -163,8 +163,9 @@ Partial Public Class wpfJalvoLor
 
             End If
 
-        Catch
+        Catch exL As Exception
             msgAntwort = "Nein"
+            MsgBox(exL.Message)
 
         End Try
 
@@ -221,9 +222,13 @@ Partial Public Class wpfJalvoLor
                     strURLStatusFamily = myXML.funXMLWertLesen(My.Computer.FileSystem.SpecialDirectories.Temp & "\PRB\" & strURLAppFileNameXML, "Status", "Counter").Trim
                 End If
 
+            Else
+                MsgBox("Die Versionsdatei konnte nicht heruntergeladen werden!!!")
+                Exit Sub
             End If
         Catch exL As Exception
             MsgBox(exL.Message)
+            Exit Sub
         End Try
 
         If CDbl(strFamilyVersionsNummer) >= CDbl(strURLStatusFamily) Then
