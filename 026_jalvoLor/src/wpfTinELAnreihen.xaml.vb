@@ -277,11 +277,11 @@ Public Class ArrangeElementsWindow
             End If
             txtWandAbstandX.Text = Replace(txtWandAbstandX.Text, ",", ".")
             strWandAbstandXStart = (Val(txtWandAbstandX.Text) / 304.8).ToString
-            dblELAnreihenAbstandXStart = Val(strWandAbstandXStart)
+            dblELAnreihenAbstandXStart = Val(txtWandAbstandX.Text) / 304.8
 
             txtWandAbstandY.Text = Replace(txtWandAbstandY.Text, ",", ".")
             strWandAbstandYStart = (Val(txtWandAbstandY.Text) / 304.8).ToString
-            dblELAnreihenAbstandYStart = Val(strWandAbstandYStart)
+            dblELAnreihenAbstandYStart = Val(txtWandAbstandY.Text) / 304.8
 
             ' The two wall distances are fixed, so the rest of the edge is split into columns
             ' minus one gaps. Example: a 12 ft edge with a 1 ft wall distance and 3 columns gives
@@ -320,10 +320,10 @@ Public Class ArrangeElementsWindow
             strDistanceY = (Val(txtSymAbstandY.Text.Trim) / 304.8).ToString
             strWandAbstandXStart = (Val(txtWandAbstandX.Text.Trim) / 304.8).ToString
             strWandAbstandYStart = (Val(txtWandAbstandY.Text.Trim) / 304.8).ToString
-            dblELAnreihenAbstandXStart = Val(strWandAbstandXStart)
-            dblELAnreihenAbstandYStart = Val(strWandAbstandYStart)
-            dblAbstandX = Val(strDistanceX)
-            dblAbstandY = Val(strDistanceY)
+            dblELAnreihenAbstandXStart = Val(txtWandAbstandX.Text.Trim) / 304.8
+            dblELAnreihenAbstandYStart = Val(txtWandAbstandY.Text.Trim) / 304.8
+            dblAbstandX = Val(txtSymAbstandX.Text.Trim) / 304.8
+            dblAbstandY = Val(txtSymAbstandY.Text.Trim) / 304.8
             p14Temp = myclsTinCommands.funEndPunktausPunktPunktDistance(pickPoint1, pickPoint4, dblELAnreihenAbstandYStart)
             p23Temp = myclsTinCommands.funEndPunktausPunktPunktDistance(pickPoint2, pickPoint3, dblELAnreihenAbstandYStart)
             pStartmitAbstand = myclsTinCommands.funEndPunktausPunktPunktDistance(p14Temp, p23Temp, dblELAnreihenAbstandXStart)
@@ -356,10 +356,10 @@ Public Class ArrangeElementsWindow
             Dim dblRaumYMax As Double = 0
             Dim dblZeileMaxX As Double = 0
             Dim dblZeileMaxY As Double = 0
-            Dim dblSymAbstandX As Double = (Val(txtSymAbstandX.Text.Trim) / 304.8).ToString
-            Dim dblSymAbstandY As Double = (Val(txtSymAbstandY.Text.Trim) / 304.8).ToString
-            Dim dblWandAbstandX As Double = (Val(txtWandAbstandX.Text.Trim) / 304.8).ToString
-            Dim dblWandAbstandY As Double = (Val(txtWandAbstandY.Text.Trim) / 304.8).ToString
+            Dim dblSymAbstandX As Double = Val(Replace(txtSymAbstandX.Text.Trim, ",", ".")) / 304.8
+            Dim dblSymAbstandY As Double = Val(Replace(txtSymAbstandY.Text.Trim, ",", ".")) / 304.8
+            Dim dblWandAbstandX As Double = Val(Replace(txtWandAbstandX.Text.Trim, ",", ".")) / 304.8
+            Dim dblWandAbstandY As Double = Val(Replace(txtWandAbstandY.Text.Trim, ",", ".")) / 304.8
             Dim dblRaumX As Double = pickPoint1.DistanceTo(pickPoint2)
             Dim dblRaumY As Double = pickPoint2.DistanceTo(pickPoint3)
             Try
@@ -375,7 +375,7 @@ Public Class ArrangeElementsWindow
                     txtSpaltenX.Text = dblZeileMaxX + 1
                 Else
                     'nur aufgerundet
-                    txtSpaltenX.Text = (dblZeileMaxX + 2)
+                    txtSpaltenX.Text = (dblZeileMaxX + 1)
                 End If
             Catch ex As Exception
                 txtSpaltenX.Text = "0"
@@ -391,7 +391,7 @@ Public Class ArrangeElementsWindow
                     txtZeilenY.Text = (dblZeileMaxY + 1)
                 Else
                     'nur aufgerundet
-                    txtZeilenY.Text = (dblZeileMaxY + 2)
+                    txtZeilenY.Text = (dblZeileMaxY + 1)
                 End If
             Catch ex As Exception
                 txtZeilenY.Text = "0"
@@ -566,6 +566,9 @@ Public Class ArrangeElementsWindow
             dblELAnreihenAbstandY = Math.Round(pickPoint2.DistanceTo(pickPoint3) * 304.8, 4)
         Catch ex As Exception
             MsgBox(ex.Message)
+            bolElAnreihenPunktSelect = True
+            Me.Close()
+            Exit Sub
         End Try
 
         'Weiter gehts
