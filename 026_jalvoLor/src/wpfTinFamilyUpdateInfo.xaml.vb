@@ -69,6 +69,12 @@ Public Class wpfTinFamilyUpdateInfo
         ' while the window is open.
         dt.IsEnabled = True
 
+        ' Stop the timer and unhook it once the window has closed, whichever way it closed.
+        AddHandler Me.Closed, Sub(s As Object, a As EventArgs)
+                                  dt.Stop()
+                                  RemoveHandler dt.Tick, AddressOf dt_Tick
+                              End Sub
+
     End Sub
 
     Sub dt_Tick(ByVal sender As Object, ByVal e As EventArgs)
