@@ -27,12 +27,12 @@ Partial Public Class wpfTinVersionInfo
                 lblText3.Content = "aktualisieren Sie die Software Bitte unter:"
                 lblText4.Content = "Tools > Support > LiveUpdate"
             Case "francaise"
-                lblText1.Content = "Una nuova versione disponibile: Attuale: Build " & strVersionsNummer & " Nuovo: Build " & strURLStatus
+                lblText1.Content = "Nouvelle version disponible : Actuelle : Build " & strVersionsNummer & " Nouvelle : Build " & strURLStatus
                 lblText2.Content = "Um neue Funktionen und Verbesserungen zu nutzen,"
                 lblText3.Content = "aktualisieren Sie die Software Bitte unter:"
                 lblText4.Content = "Tools > Support > LiveUpdate"
             Case "italiano"
-                lblText1.Content = "Neue Version verfügbar: Aktuell: Build " & strVersionsNummer & " Neu: Build " & strURLStatus
+                lblText1.Content = "Una nuova versione disponibile: Attuale: Build " & strVersionsNummer & " Nuovo: Build " & strURLStatus
                 lblText2.Content = "Um neue Funktionen und Verbesserungen zu nutzen,"
                 lblText3.Content = "aktualisieren Sie die Software Bitte unter:"
                 lblText4.Content = "Tools > Support > LiveUpdate"
@@ -50,6 +50,10 @@ Partial Public Class wpfTinVersionInfo
         AddHandler minuteTimer.Tick, AddressOf Me.dt_Tick
         minuteTimer.Interval = TimeSpan.FromMilliseconds(8000)
         minuteTimer.IsEnabled = True
+        AddHandler Me.Closed, Sub(s, a)
+                                  minuteTimer.Stop()
+                                  RemoveHandler minuteTimer.Tick, AddressOf Me.dt_Tick
+                              End Sub
 
     End Sub
 
