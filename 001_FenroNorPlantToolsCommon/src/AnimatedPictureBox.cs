@@ -85,5 +85,16 @@ namespace FenroNor.PlantToolsCommon
             }
             base.OnPaint(e);
         }
+
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing && m_timer != null)
+            {
+                m_timer.Stop();
+                m_timer.Dispose();
+                m_timer = null;
+            }
+            base.Dispose(disposing);
+        }
     }
 }
