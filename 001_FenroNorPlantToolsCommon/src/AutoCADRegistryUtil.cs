@@ -130,7 +130,7 @@ namespace FenroNor.PlantToolsCommon
 						else
 						{
 							// search for another one configured
-							RegistryKey profilesBaseKey = Registry.CurrentUser.OpenSubKey(keyForSearch, false);
+							using (RegistryKey profilesBaseKey = Registry.CurrentUser.OpenSubKey(keyForSearch, false))
 							if (profilesBaseKey != null)
 							{
 								foreach (string s in profilesBaseKey.GetSubKeyNames())
