@@ -135,12 +135,14 @@ namespace FenroNor.PlantToolsCommon
 					case 91:
 						return AutoCADVersion.v2017;
 					case 92:
-						// Only minors 0 and 1 map, so version 92 with any other minor throws
+						// Only minors 0, 1 and 2 map, so version 92 with any other minor throws
 						// below.
 						if(actualVersionMinor == 0)
 							return AutoCADVersion.v2018;
 						if (actualVersionMinor == 1)
 							return AutoCADVersion.v2019;
+						if (actualVersionMinor == 2)
+							return AutoCADVersion.v2020;
 						break;
 				}
 			}

@@ -26,6 +26,7 @@ namespace FenroNor.PlantToolsCommon.Tests
             Assert.Throws<NotSupportedException>(() => AutoCADVersionHelper.GetVersionFromMajor(new Version(16, 0)));
             Assert.Equal(AutoCADVersion.v2009, AutoCADVersionHelper.GetProjectVersion("1", null));
             Assert.Equal(AutoCADVersion.v2019, AutoCADVersionHelper.GetProjectVersion("92", "1"));
+            Assert.Equal(AutoCADVersion.v2020, AutoCADVersionHelper.GetProjectVersion("92", "2"));
             Assert.Throws<NotSupportedException>(() => AutoCADVersionHelper.GetProjectVersion("x", null));
             Assert.True(AutoCADVersionHelper.IsProjectVersionSupported(AutoCADVersion.v2020, "92"));
             Assert.False(AutoCADVersionHelper.IsProjectVersionSupported(AutoCADVersion.v2017, "92"));
