@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using FenroNor.PlantToolsCommon.Sort;
 
 namespace FenroNor.PlantToolsCommon
@@ -117,7 +118,7 @@ namespace FenroNor.PlantToolsCommon
                 if (value != null && value != DBNull.Value)
                 {
                     double intValue = (double) value;
-                    filter = string.Format("(([{0}] IS NOT NULL) AND ([{0}]={1}))", fieldName, intValue);
+                    filter = string.Format("(([{0}] IS NOT NULL) AND ([{0}]={1}))", fieldName, intValue.ToString("R", CultureInfo.InvariantCulture));
                 }
                 else
                 {
@@ -147,7 +148,7 @@ namespace FenroNor.PlantToolsCommon
             }
             else
             {
-                if (value == null)
+                if (value == null || value == DBNull.Value)
                 {
                     filter = string.Format("([{0}] IS NULL)", fieldName);
                 }
@@ -229,8 +230,8 @@ namespace FenroNor.PlantToolsCommon
                 {
                     double doubleValue = (double) value;
                     filter = filterBySelection
-                                 ? string.Format("([{0}]={1})", fieldName, doubleValue)
-                                 : string.Format("([{0}]<>{1})", fieldName, doubleValue);
+                                 ? string.Format("([{0}]={1})", fieldName, doubleValue.ToString("R", CultureInfo.InvariantCulture))
+                                 : string.Format("([{0}]<>{1})", fieldName, doubleValue.ToString("R", CultureInfo.InvariantCulture));
                 }
             }
             else if (valueType == typeof(bool))

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
+using System.Globalization;
 using System.IO;
 using System.Security.Cryptography;
 using System.Text;
@@ -189,6 +190,18 @@ namespace FenroNor.PlantToolsCommon.Tests
             Assert.Equal("(IsNullOrEmpty([Tag]))", FilterUtils.CreateFilterFromValueForDevExpress(typeof(string), "Tag", "", true));
             Assert.Equal("(IsNull(Size, " + int.MinValue + ") > 3)", FilterUtils.CreateFilterFromUserInput(typeof(int), "Size", "> 3"));
             Assert.Equal("(a) OR (b)", FilterUtils.CombineFilters("a", "b", "OR"));
+            Assert.Equal("([Date] IS NULL)", FilterUtils.CreateFilterFromValue(typeof(DateTime), "Date", DBNull.Value, true));
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            try
+            {
+                CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+                Assert.Equal("(([Length] IS NOT NULL) AND ([Length]=1.5))", FilterUtils.CreateFilterFromValue(typeof(double), "Length", 1.5, true));
+                Assert.Equal("([Length]<>1.5)", FilterUtils.CreateFilterFromValueForDevExpress(typeof(double), "Length", 1.5, false));
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
             Assert.Equal("b", FilterUtils.CombineFilters(null, "b"));
         }
 
