@@ -41,15 +41,28 @@ namespace FenroNor.PlantToolsCommon
             // bitmap so the file can be overwritten or deleted once this returns.
             using (Bitmap sourceImage = new Bitmap(path))
             {
-                // The copy keeps the source size and pixel format, so drawing 1:1 at Point.Empty
-                // reproduces every pixel.
-                image = new Bitmap(sourceImage.Width, sourceImage.Height, sourceImage.PixelFormat);
-                using (Graphics graphics = Graphics.FromImage(image))
+                // The copy keeps the source size, resolution and pixel format, so drawing 1:1 at
+                // Point.Empty reproduces every pixel. Indexed formats are copied as 32bpp ARGB,
+                // because a graphics object cannot be created for them.
+                PixelFormat format = (sourceImage.PixelFormat & PixelFormat.Indexed) != 0
+                    ? PixelFormat.Format32bppArgb
+                    : sourceImage.PixelFormat;
+                image = new Bitmap(sourceImage.Width, sourceImage.Height, format);
+                try
                 {
-                    graphics.DrawImage(sourceImage, Point.Empty);
-                    // Flush commits all pending drawing to the copy before the graphics is
-                    // disposed.
-                    graphics.Flush();
+                    image.SetResolution(sourceImage.HorizontalResolution, sourceImage.VerticalResolution);
+                    using (Graphics graphics = Graphics.FromImage(image))
+                    {
+                        graphics.DrawImage(sourceImage, Point.Empty);
+                        // Flush commits all pending drawing to the copy before the graphics is
+                        // disposed.
+                        graphics.Flush();
+                    }
+                }
+                catch
+                {
+                    image.Dispose();
+                    throw;
                 }
             }
 

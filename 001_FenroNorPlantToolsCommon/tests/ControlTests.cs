@@ -122,6 +122,12 @@ namespace FenroNor.PlantToolsCommon.Tests
                 Image loaded = ImageProcessing.LoadImageSafeMode(file);
                 File.Delete(file);
                 Assert.Equal(new Size(10, 4), loaded.Size);
+
+                // A GIF loads with a palette (indexed) pixel format.
+                a.Save(file, System.Drawing.Imaging.ImageFormat.Gif);
+                loaded = ImageProcessing.LoadImageSafeMode(file);
+                File.Delete(file);
+                Assert.Equal(new Size(10, 4), loaded.Size);
             }
         }
 
