@@ -11,6 +11,7 @@ namespace FenroNor.PlantToolsCommon
     {
         private static readonly ILog Log = LogManager.GetLogger(typeof(InvokeHelper));
         private static InvokeHelper _instance;
+        private static readonly object SyncRoot = new object();
         private Control _control;
 
         /// <summary>
@@ -30,11 +31,14 @@ namespace FenroNor.PlantToolsCommon
         {
             get
             {
-                if (_instance == null)
+                lock (SyncRoot)
                 {
-                    _instance = new InvokeHelper();
+                    if (_instance == null)
+                    {
+                        _instance = new InvokeHelper();
+                    }
+                    return _instance;
                 }
-                return _instance;
             }
         }
 
@@ -87,14 +91,18 @@ namespace FenroNor.PlantToolsCommon
         /// </summary>
         private void Initialize()
         {
-            if (_control == null)
+            lock (SyncRoot)
             {
-                _control = new System.Windows.Forms.Control();
-                if (!_control.IsHandleCreated)
+                if (_control == null)
                 {
-                    // CreateControl forces creation of the window handle. BeginInvoke throws on a
-                    // control without one.
-                    _control.CreateControl();
+                    Control control = new System.Windows.Forms.Control();
+                    if (!control.IsHandleCreated)
+                    {
+                        // CreateControl forces creation of the window handle. BeginInvoke throws on a
+                        // control without one.
+                        control.CreateControl();
+                    }
+                    _control = control;
                 }
             }
         }
