@@ -131,10 +131,10 @@ namespace FenroNor.PlantToolsCommon
 				// find saved setting in the application's MRUProjects registry key
 				string belvoViaToolsSubkeyPath = AutoCADRegistryUtil.CurrentUserSoftwareKey + AutoCADRegistryUtil.RegPathDivider +
 														FenroNorKey + AutoCADRegistryUtil.RegPathDivider + PlantToolsKey + AutoCADRegistryUtil.RegPathDivider + appName;
-				RegistryKey belvoViaToolsSubKey = Registry.CurrentUser.OpenSubKey(belvoViaToolsSubkeyPath);
+				using (RegistryKey belvoViaToolsSubKey = Registry.CurrentUser.OpenSubKey(belvoViaToolsSubkeyPath))
 				if (belvoViaToolsSubKey != null)
 				{
-					RegistryKey mruProjectsSubKey = belvoViaToolsSubKey.OpenSubKey("MRUProjects");
+					using (RegistryKey mruProjectsSubKey = belvoViaToolsSubKey.OpenSubKey("MRUProjects"))
 					if (mruProjectsSubKey != null)
 					{
 						// Values are named after the enum member text, such as "v2015", so
@@ -194,10 +194,10 @@ namespace FenroNor.PlantToolsCommon
 			{
 				// Must build the same path as the reader in MostRecentlyUsedProjects.
 				string belvoViaToolsSubkeyPath = AutoCADRegistryUtil.CurrentUserSoftwareKey + AutoCADRegistryUtil.RegPathDivider + FenroNorKey + AutoCADRegistryUtil.RegPathDivider + PlantToolsKey + AutoCADRegistryUtil.RegPathDivider + appName;
-				RegistryKey belvoViaToolsSubKey = Registry.CurrentUser.CreateSubKey(belvoViaToolsSubkeyPath);
+				using (RegistryKey belvoViaToolsSubKey = Registry.CurrentUser.CreateSubKey(belvoViaToolsSubkeyPath))
 				if (belvoViaToolsSubKey != null)
 				{
-					RegistryKey mruProjectsSubKey = belvoViaToolsSubKey.CreateSubKey("MRUProjects");
+					using (RegistryKey mruProjectsSubKey = belvoViaToolsSubKey.CreateSubKey("MRUProjects"))
 					if (mruProjectsSubKey != null)
 					{
 						string value = string.Empty;
