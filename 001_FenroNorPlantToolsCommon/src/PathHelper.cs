@@ -324,7 +324,7 @@ namespace FenroNor.PlantToolsCommon
             string[] pathParts = GetPathComponents(path);
 
             string returntPath = "";
-            for (int i = 0; i < pathParts.Length - 1; i++)
+            for (int i = 0; pathParts != null && i < pathParts.Length - 1; i++)
             {
                 string pathPart = pathParts[i];
                 // Path.Combine("C:", "a") gives the drive-relative "C:a", so a drive part needs
