@@ -195,7 +195,7 @@ namespace FenroNor.PlantToolsCommon
             } while (hasCounterVariable && isCounterPath == true);
 
             // check if the path is valid
-            string path = Path.GetDirectoryName(solvedPath);
+            string path = Path.GetDirectoryName(solvedPath) ?? string.Empty;
 
             foreach (char c in m_invalidPathChars)
             {
