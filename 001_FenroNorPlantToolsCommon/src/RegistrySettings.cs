@@ -45,10 +45,10 @@ namespace FenroNor.PlantToolsCommon
                 s = s.Trim(new char[] { '\\', '/' });
                 s = s + @"\" + appName;
 
-                var rkAppKey = Registry.CurrentUser.CreateSubKey(s);
+                using (var rkAppKey = Registry.CurrentUser.CreateSubKey(s))
                 if (rkAppKey != null)
                 {
-                    var rkFormKey = rkAppKey.CreateSubKey(formAlias);
+                    using (var rkFormKey = rkAppKey.CreateSubKey(formAlias))
                     if (rkFormKey != null)
                     {
                         rkFormKey.SetValue(Width, form.Width);
@@ -81,10 +81,10 @@ namespace FenroNor.PlantToolsCommon
                 s = s.Trim(new char[] { '\\', '/' });
                 s = s + @"\" + appName;
 
-                RegistryKey rkAppKey = Registry.CurrentUser.OpenSubKey(s);
+                using (RegistryKey rkAppKey = Registry.CurrentUser.OpenSubKey(s))
                 if (rkAppKey != null)
                 {
-                    RegistryKey rkFormKey = rkAppKey.OpenSubKey(formAlias);
+                    using (RegistryKey rkFormKey = rkAppKey.OpenSubKey(formAlias))
                     if (rkFormKey != null)
                     {
                         object widthObj = rkFormKey.GetValue(Width, null);
@@ -174,18 +174,21 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                var targetKey = Registry.CurrentUser.CreateSubKey(s).CreateSubKey(formAlias).CreateSubKey(splitterAlias);
-
-                targetKey.SetValue(SplitterDistance, splitter.SplitterDistance);
-                // The container length along the split axis is stored too, so a load can tell
-                // whether the distance was saved at the same size.
-                if (splitter.Orientation == Orientation.Vertical)
+                using (var appKey = Registry.CurrentUser.CreateSubKey(s))
+                using (var formKey = appKey.CreateSubKey(formAlias))
+                using (var targetKey = formKey.CreateSubKey(splitterAlias))
                 {
-                    targetKey.SetValue(SplitterTotalLength, splitter.Width);
-                }
-                else
-                {
-                    targetKey.SetValue(SplitterTotalLength, splitter.Height);
+                    targetKey.SetValue(SplitterDistance, splitter.SplitterDistance);
+                    // The container length along the split axis is stored too, so a load can tell
+                    // whether the distance was saved at the same size.
+                    if (splitter.Orientation == Orientation.Vertical)
+                    {
+                        targetKey.SetValue(SplitterTotalLength, splitter.Width);
+                    }
+                    else
+                    {
+                        targetKey.SetValue(SplitterTotalLength, splitter.Height);
+                    }
                 }
              }
             catch (Exception ex)
@@ -213,13 +216,13 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s);
+                using (RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s))
                 if (rootKey != null)
                 {
-                    RegistryKey formKey = rootKey.OpenSubKey(formAlias);
+                    using (RegistryKey formKey = rootKey.OpenSubKey(formAlias))
                     if (formKey != null)
                     {
-                        RegistryKey splitterKey = formKey.OpenSubKey(splitterAlias);
+                        using (RegistryKey splitterKey = formKey.OpenSubKey(splitterAlias))
                         if (splitterKey != null)
                         {
                             object sdObj = splitterKey.GetValue(SplitterDistance, null);
@@ -286,16 +289,20 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                var targetKey = Registry.CurrentUser.CreateSubKey(s).CreateSubKey(formAlias).CreateSubKey(listViewAlias);
-                // Column widths are stored as values named "0", "1" and so on, with the count
-                // stored beside them. Stale higher-numbered values from an earlier, wider layout
-                // are not removed.
-                targetKey.SetValue(ColumnCount, listView.Columns.Count);
-
-                for(int n = 0; n < listView.Columns.Count; n++)
+                using (var appKey = Registry.CurrentUser.CreateSubKey(s))
+                using (var formKey = appKey.CreateSubKey(formAlias))
+                using (var targetKey = formKey.CreateSubKey(listViewAlias))
                 {
-                    ColumnHeader header = listView.Columns[n];
-                    targetKey.SetValue(n.ToString(), header.Width);
+                    // Column widths are stored as values named "0", "1" and so on, with the count
+                    // stored beside them. Stale higher-numbered values from an earlier, wider layout
+                    // are not removed.
+                    targetKey.SetValue(ColumnCount, listView.Columns.Count);
+
+                    for(int n = 0; n < listView.Columns.Count; n++)
+                    {
+                        ColumnHeader header = listView.Columns[n];
+                        targetKey.SetValue(n.ToString(), header.Width);
+                    }
                 }
             }
             catch (Exception ex)
@@ -309,13 +316,13 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s);
+                using (RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s))
                 if (rootKey != null)
                 {
-                    RegistryKey formKey = rootKey.OpenSubKey(formAlias);
+                    using (RegistryKey formKey = rootKey.OpenSubKey(formAlias))
                     if (formKey != null)
                     {
-                        RegistryKey listViewKey = formKey.OpenSubKey(listViewAlias);
+                        using (RegistryKey listViewKey = formKey.OpenSubKey(listViewAlias))
                         if (listViewKey != null)
                         {
                             object columnCountObj = listViewKey.GetValue(ColumnCount, null);
@@ -358,15 +365,19 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                var targetKey = Registry.CurrentUser.CreateSubKey(s).CreateSubKey(formAlias).CreateSubKey(gridViewAlias);
-                // Uses the same layout as the ListView save: a count followed by widths named by
-                // column index in Columns order.
-                targetKey.SetValue(ColumnCount, dgv.Columns.Count);
-
-                for (int n = 0; n < dgv.Columns.Count; n++)
+                using (var appKey = Registry.CurrentUser.CreateSubKey(s))
+                using (var formKey = appKey.CreateSubKey(formAlias))
+                using (var targetKey = formKey.CreateSubKey(gridViewAlias))
                 {
-                    DataGridViewColumn col = dgv.Columns[n];
-                    targetKey.SetValue(n.ToString(), col.Width);
+                    // Uses the same layout as the ListView save: a count followed by widths named by
+                    // column index in Columns order.
+                    targetKey.SetValue(ColumnCount, dgv.Columns.Count);
+
+                    for (int n = 0; n < dgv.Columns.Count; n++)
+                    {
+                        DataGridViewColumn col = dgv.Columns[n];
+                        targetKey.SetValue(n.ToString(), col.Width);
+                    }
                 }
             }
             catch (Exception ex)
@@ -431,10 +442,10 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s);
+                using (RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s))
                 if (rootKey != null)
                 {
-                    RegistryKey targetKey = rootKey.OpenSubKey(key);
+                    using (RegistryKey targetKey = rootKey.OpenSubKey(key))
                     if (targetKey != null)
                     {
                         return targetKey.GetValue(name, null);
@@ -458,8 +469,11 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                var targetKey = Registry.CurrentUser.CreateSubKey(s).CreateSubKey(key);
-                targetKey.SetValue(name, value);
+                using (var appKey = Registry.CurrentUser.CreateSubKey(s))
+                using (var targetKey = appKey.CreateSubKey(key))
+                {
+                    targetKey.SetValue(name, value);
+                }
             }
             catch (Exception ex)
             {
