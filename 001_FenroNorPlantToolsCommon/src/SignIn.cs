@@ -10,21 +10,23 @@ namespace FenroNor.PlantToolsCommon
         /// </summary>
         public bool Do(string projectName, ref string user, ref string password)
         {
-            SignInForm signInForm = new SignInForm(projectName, user, password);
-            // A newly constructed form has no parent or owner here, so it is always centered on
-            // the screen.
-            if (signInForm.Parent == null || signInForm.Owner == null)
+            using (SignInForm signInForm = new SignInForm(projectName, user, password))
             {
-                signInForm.StartPosition = FormStartPosition.CenterScreen;
-            }
+                // A newly constructed form has no parent or owner here, so it is always centered on
+                // the screen.
+                if (signInForm.Parent == null || signInForm.Owner == null)
+                {
+                    signInForm.StartPosition = FormStartPosition.CenterScreen;
+                }
 
-            if (signInForm.ShowDialog() == DialogResult.OK)
-            {
-                user = signInForm.User;
-                password = signInForm.Password;
-                return true;
+                if (signInForm.ShowDialog() == DialogResult.OK)
+                {
+                    user = signInForm.User;
+                    password = signInForm.Password;
+                    return true;
+                }
+                return false;
             }
-            return false;
         }
     }
 }
