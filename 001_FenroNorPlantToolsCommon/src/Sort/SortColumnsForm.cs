@@ -88,28 +88,28 @@ namespace FenroNor.PlantToolsCommon.Sort {
         }
 
         void SetVisualStyle() {
-            m_addLevelBtn.ImageList = new ImageList();
+            m_addLevelBtn.ImageList = new ImageList(components);
             m_addLevelBtn.ImageList.Images.Add(PlantToolsCommon.NewImage);
             m_addLevelBtn.ImageList.TransparentColor = System.Drawing.Color.White;
             m_addLevelBtn.ImageAlign = System.Drawing.ContentAlignment.TopLeft;
             m_addLevelBtn.ImageIndex = 0;
             m_addLevelBtn.ImageList.ImageSize = PlantToolsCommon.NewImage.Size;
 
-            m_deleteLevelBtn.ImageList = new ImageList();
+            m_deleteLevelBtn.ImageList = new ImageList(components);
             m_deleteLevelBtn.ImageList.Images.Add(PlantToolsCommon.DeleteImage);
             m_deleteLevelBtn.ImageList.TransparentColor = System.Drawing.Color.White;
             m_deleteLevelBtn.ImageAlign = System.Drawing.ContentAlignment.TopLeft;
             m_deleteLevelBtn.ImageIndex = 0;
             m_deleteLevelBtn.ImageList.ImageSize = PlantToolsCommon.DeleteImage.Size;
 
-            m_upBtn.ImageList = new ImageList();
+            m_upBtn.ImageList = new ImageList(components);
             m_upBtn.ImageList.Images.Add(PlantToolsCommon.UpImage);
             m_upBtn.ImageList.TransparentColor = System.Drawing.Color.White;
             m_upBtn.ImageAlign = System.Drawing.ContentAlignment.MiddleCenter;
             m_upBtn.ImageIndex = 0;
             m_upBtn.ImageList.ImageSize = PlantToolsCommon.UpImage.Size;
 
-            m_downBtn.ImageList = new ImageList();
+            m_downBtn.ImageList = new ImageList(components);
             m_downBtn.ImageList.Images.Add(PlantToolsCommon.DownImage);
             m_downBtn.ImageList.TransparentColor = System.Drawing.Color.White;
             m_downBtn.ImageAlign = System.Drawing.ContentAlignment.MiddleCenter;
@@ -264,6 +264,7 @@ namespace FenroNor.PlantToolsCommon.Sort {
         }
 
         void InitializeComponent() {
+            this.components = new System.ComponentModel.Container();
             this.m_dataGridView = new DataGridView();
             this.m_bottomTableLayoutPanel = new DBufferedTableLayoutPanel();
             this.m_okBtn = new Button();
