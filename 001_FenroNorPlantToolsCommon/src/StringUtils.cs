@@ -184,7 +184,8 @@ namespace FenroNor.PlantToolsCommon
 
         /// <summary>
         /// With allowNegative a standard "nN" format string comes back; otherwise the mask is built
-        /// character by character from the culture's separators and group sizes.
+        /// character by character from the culture's group sizes, using the format placeholders
+        /// '.' and ',' that are shown with the culture's separators.
         /// </summary>
         public static string GetNumberMaskString(bool allowNegative = true, int numberDecimalDigits = -1)
         {
@@ -212,7 +213,7 @@ namespace FenroNor.PlantToolsCommon
                 {
                     format.Add('0');
                 }
-                format.AddRange(cultInfo.NumberFormat.NumberDecimalSeparator.ToList<char>());
+                format.Add('.');
             }
 
             // Positive character number (excluding the mask, because the mask does not display numeric value and the the any characters added in the input)
@@ -238,7 +239,7 @@ namespace FenroNor.PlantToolsCommon
                 {
                     if (nbGrouped == nbGrouping)
                     {
-                        format.AddRange(cultInfo.NumberFormat.NumberGroupSeparator.ToList<char>());
+                        format.Add(',');
                         nbGrouped = 0;
                         if (grpSizes.Count > 0)
                         {

@@ -133,6 +133,16 @@ namespace FenroNor.PlantToolsCommon.Tests
             Assert.Equal("a;b", StringUtils.Concatenate(new StringCollection { "a", "b" }, ';'));
             Assert.True("Plant Tools".Contains("TOOLS", StringComparison.OrdinalIgnoreCase));
             Assert.Equal("n2", StringUtils.GetNumberMaskString(true, 2));
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            try
+            {
+                CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+                Assert.Equal("1.234,50", 1234.5.ToString(StringUtils.GetNumberMaskString(false, 2)));
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
         }
 
         [Fact]
