@@ -59,10 +59,10 @@ namespace FenroNor.PlantToolsCommon
                 }
 
                 m_started = true;
-            }
 
-            // Get a reference to the current synchronization context.
-            m_asynOp = AsyncOperationManager.CreateOperation(new object());
+                // Get a reference to the current synchronization context.
+                m_asynOp = AsyncOperationManager.CreateOperation(new object());
+            }
 
             // One-shot: the period is infinite, so Start must be called again for each further
             // tick.
@@ -77,9 +77,18 @@ namespace FenroNor.PlantToolsCommon
             // The timer is disarmed first, but a callback already in progress can still post
             // Elapsed.
             m_timer.Change(Timeout.Infinite, Timeout.Infinite);
+            AsyncOperation op;
             lock (m_janitor)
             {
                 m_started = false;
+                op = m_asynOp;
+                m_asynOp = null;
+            }
+
+            // Completes an operation left pending when the timer did not fire.
+            if (op != null)
+            {
+                op.OperationCompleted();
             }
         }
 
@@ -94,21 +103,26 @@ namespace FenroNor.PlantToolsCommon
         private void OnTimerCallback(Object sender)
         {
             // Mark the timer has stop.
+            AsyncOperation op;
             lock (m_janitor)
             {
                 // Cleared before posting so an Elapsed handler can call Start again for the next
                 // tick.
                 m_started = false;
+                op = m_asynOp;
+                // An operation can be completed only once, so the reference is dropped; a second
+                // completion throws and the empty catch swallows it.
+                m_asynOp = null;
             }
 
             // Notify the owner the elapsed event has occured.
             try
             {
                 // Executes in the thread on which the AsyncOperationManager.CreateOperation (within the Start method) was called. 
-                m_asynOp.PostOperationCompleted(this.NotifyElapsedEvent, null);
-                // An operation can be completed only once, so the reference is dropped; a second
-                // completion throws and the empty catch swallows it.
-                m_asynOp = null;
+                if (op != null)
+                {
+                    op.PostOperationCompleted(this.NotifyElapsedEvent, null);
+                }
             }
             catch { }
         }
