@@ -155,6 +155,7 @@ namespace FenroNor.PlantToolsCommon
                 }
                 CheckBoxRenderer.DrawCheckBox(g, new Point(2, 2), checkboxState);
                 g.Save();
+                g.Dispose();
                 m_ilStateImages.Images.Add(bmp);
 
                 // Tri-state ends up enabled by default, matching the DefaultValue(true) attribute
