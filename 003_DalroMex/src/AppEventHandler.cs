@@ -102,6 +102,7 @@ namespace DalroMex
         public static void AppEvent_DocumentOpened_Handler(object sender, EventArgs args)
         {
             RegistryKey ospr_data = Registry.CurrentUser.OpenSubKey("SOFTWARE\\RALDERIO\\REVIT\\2020\\MagicWall\\Parameter");
+            if (ospr_data != null) ospr_data.Close();
 
             RevitAPIPostDocEventArgs revitAPIPostDocEventArgs = (RevitAPIPostDocEventArgs)args;
             if (revitAPIPostDocEventArgs != null)
@@ -131,12 +132,14 @@ namespace DalroMex
         public static void AppEvent_DocumentClosing_Handler(object sender, EventArgs args)
         {
             //レジストリに保存
-            RegistryKey ospr_data = Registry.CurrentUser.OpenSubKey("SOFTWARE\\RALDERIO\\REVIT\\2020\\MagicWall\\Parameter");
+            using (RegistryKey ospr_data = Registry.CurrentUser.OpenSubKey("SOFTWARE\\RALDERIO\\REVIT\\2020\\MagicWall\\Parameter"))
+            {
             // Settings are saved only when the key already exists from an earlier install or run.
             if (ospr_data != null)
             {
                 //デフォルトで「Current User」に対して「書き込み」権限が無い。
-                RegistryKey writableKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\\RALDERIO\\REVIT\\2020\\MagicWall\\Parameter");
+                using (RegistryKey writableKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\\RALDERIO\\REVIT\\2020\\MagicWall\\Parameter"))
+                {
                 Data data = new Data();
 
                 RevitAPIPreDocEventArgs revitAPIPreDocEventArgs = (RevitAPIPreDocEventArgs)args;
@@ -176,6 +179,8 @@ namespace DalroMex
 
                 writableKey.SetValue("insideWall", Data.InsideWall ? 1 : 0 , RegistryValueKind.DWord);
                 writableKey.SetValue("outsideWall", Data.OutsideWall ? 1 : 0 , RegistryValueKind.DWord);
+                }
+            }
             }
         }
 
