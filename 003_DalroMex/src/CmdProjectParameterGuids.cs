@@ -80,7 +80,7 @@ namespace DalroMex
                                         Definition = definition,
                                         FamilySymbol = symbol,
                                         Parameter = parameter,
-                                        IsTypeParameter = false,
+                                        IsTypeParameter = true,
                                         firstGUID = parameter.GUID.ToString(),
                                         secondGUID = definition.GUID.ToString()
                                     });

@@ -308,7 +308,7 @@ namespace DalroMex.Tests
             Assert.Equal(Result.Succeeded, new CmdProjectParameterGuids().Execute(data, ref message, new ElementSet()));
             string[] rows = System.Windows.Forms.Clipboard.GetText().Trim().Split('\n');
             Assert.Equal(2, rows.Length);
-            Assert.Equal("Drehflügel 1-flg - Variabel\t885 x 2010\tFire Rating\tFalse\tTrue\t11111111-2222-3333-4444-555555555555\taaaaaaaa-bbbb-cccc-dddd-eeeeeeeeeeee", rows[1].TrimEnd('\r'));
+            Assert.Equal("Drehflügel 1-flg - Variabel\t885 x 2010\tFire Rating\tTrue\tTrue\t11111111-2222-3333-4444-555555555555\taaaaaaaa-bbbb-cccc-dddd-eeeeeeeeeeee", rows[1].TrimEnd('\r'));
             Assert.Contains(TaskDialog.Shown, s => s.Contains("Ergebnisse sind im Clipboard"));
 
             // Same GUID in the file: nothing to report. No file: the header alone.
