@@ -172,14 +172,14 @@ namespace DalroMex
         List<LevelListItem> combolist = new List<LevelListItem>();
         foreach (LevelListItem levelListItem in Data.LevelList)
         {
+          // The break comes before the index is recorded, so a stop name matching the start level
+          // itself is not selected.
+          if (levelListItem.Name == Data.StartLevelName) break; // Abbruch bei der aktuellen Ebene, falls die falsche Reihenfolge von Start und Stop Ebene eingegebene wurde
           if (levelListItem.Name == Data.StopLevelName)
           {
             indexTmp = index;
           }
           index++;
-          // The index is recorded before this break, so a stop name matching the start level
-          // itself gives an index equal to combolist.Count.
-          if (levelListItem.Name == Data.StartLevelName) break; // Abbruch bei der aktuellen Ebene, falls die falsche Reihenfolge von Start und Stop Ebene eingegebene wurde
           combolist.Add(levelListItem);
         }
         ComboBox_stopLevel.ItemsSource = combolist;
@@ -549,9 +549,11 @@ namespace DalroMex
 
             // Registry values are written only when the key already exists. CreateSubKey then
             // opens that existing key for writing.
-            if ((Registry.CurrentUser.OpenSubKey(subkey)) != null)
+            using (RegistryKey existingKey = Registry.CurrentUser.OpenSubKey(subkey))
+            if (existingKey != null)
             {
-                RegistryKey regkey = Registry.CurrentUser.CreateSubKey(subkey);
+              using (RegistryKey regkey = Registry.CurrentUser.CreateSubKey(subkey))
+              {
                 regkey.SetValue("decimalSymbolType", Data.Doc.GetUnits().DecimalSymbol.ToString());
 
                 regkey.SetValue("wallSelectionType", Data.WallSelectionType);
@@ -575,12 +577,14 @@ namespace DalroMex
                 // The flags are stored as DWORD values 1 or 0 rather than as strings.
                 regkey.SetValue("insideWall", Data.InsideWall ? 1 : 0, RegistryValueKind.DWord);
                 regkey.SetValue("outsideWall", Data.OutsideWall ? 1 : 0, RegistryValueKind.DWord);
+              }
             }
             // These are detached so that later selection changes during closing do not run the
             // handlers.
             ComboBox_startLevel.SelectionChanged -= ComboBox_startLevel_SelectionChanged;
             ComboBox_doorFamily.SelectionChanged -= ComboBox_doorFamily_SelectionChanged;
             ComboBox_windowFamily.SelectionChanged -= ComboBox_windowFamily_SelectionChanged;
+            DialogResult = true;
       }
       catch (Exception ex)
       {
@@ -590,7 +594,6 @@ namespace DalroMex
         System.Diagnostics.Trace.Unindent();
         System.Diagnostics.Trace.Flush();
       }
-      DialogResult = true;
     }
 
     private void Window_ContentRendered(object sender, EventArgs e)
@@ -633,6 +636,7 @@ namespace DalroMex
             List<LevelListItem> combolist = new List<LevelListItem>();
             foreach (LevelListItem levelListItem in cB.ItemsSource)
             {
+              if (levelListItem.Name == stB) break; // Abbruch bei der aktuellen Ebene, falls der User Start- und Stopp Level vertauscht 
               // The lookup indexes Data.LevelList by position, so it assumes that list is in the
               // same order as cB.ItemsSource.
               if (Data.LevelList[index].Name == Data.StopLevelName)
@@ -640,7 +644,6 @@ namespace DalroMex
                 indexTmp = index;
               }
               index++;
-              if (levelListItem.Name == stB) break; // Abbruch bei der aktuellen Ebene, falls der User Start- und Stopp Level vertauscht 
               combolist.Add(levelListItem);
             }
             ComboBox_stopLevel.ItemsSource = combolist;
