@@ -57,13 +57,13 @@ namespace DalroMex
                 return Result.Cancelled;
             }
 
-            return Run(commandData);
+            return Run(commandData, ref message);
         }
 
         /// <summary>
         /// The command after the licence check.
         /// </summary>
-        internal Result Run(ExternalCommandData commandData)
+        internal Result Run(ExternalCommandData commandData, ref string message)
         {
             UIDocument revitUiDoc = commandData.Application.ActiveUIDocument;
             Document revitDoc = revitUiDoc.Document;
@@ -259,6 +259,11 @@ namespace DalroMex
 
                             if (symbol == null)
                             {
+                                if (doorFamily == null)
+                                {
+                                    message = string.Format("Door family \"{0}\" is not loaded in the project.", familyName);
+                                    return Result.Failed;
+                                }
                                 FamilySymbol familyType = null;
                                 foreach (ElementId id in doorFamily.GetFamilySymbolIds())
                                 {
@@ -268,7 +273,9 @@ namespace DalroMex
                                 // The fallback duplicates the family's first type under the
                                 // width-based name. Duplicate throws if that name already exists,
                                 // and the catch cancels the command.
+                                transaction.Start("Duplicate Door Type");
                                 symbol = familyType.Duplicate(TypeName) as FamilySymbol;
+                                transaction.Commit();
                             }
                         }
                     }
@@ -314,8 +321,12 @@ namespace DalroMex
                     transaction.Start("Change Door Parameter");
 
                     Parameter doorSill = door.get_Parameter((BuiltInParameter)(-1001362));
-                    door.LookupParameter("Fußbodenaufbau").Set(Data.DoorFloorHeight);
-                    if (Data.DoorHeight == 0)
+                    Parameter floorBuildUp = door.LookupParameter("Fußbodenaufbau");
+                    if (floorBuildUp != null)
+                    {
+                        floorBuildUp.Set(Data.DoorFloorHeight);
+                    }
+                    if (Data.DoorHeight <= 0)
                     {
                         // The sill value is the configured head offset plus the door height. The
                         // family height is used when no height is configured.

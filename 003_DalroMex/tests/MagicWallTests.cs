@@ -183,6 +183,22 @@ namespace DalroMex.Tests
         }
 
         [Fact]
+        public void CreateDoor_of_a_configured_type_without_the_floor_parameter_and_a_negative_height()
+        {
+            ExternalCommandData data = Open(new Reference(new ElementId(31), null), Pick(60, 5, 0.2), Pick(60, 8, 0.2));
+            Data.DoorsFamilySymbol = doc.GetElement(new ElementId(41)) as FamilySymbol;
+            Data.DoorSelectionType = 0;
+            Data.DoorHeight = -1;
+            Data.DoorHeadheight = 0.1;
+            Assert.Equal(Result.Succeeded, new CreateDoor().Run(data, ref message));
+
+            // "Holztür 1" has no Fußbodenaufbau; a negative height keeps the family's 6.5 ft.
+            FamilyInstance door = Added<FamilyInstance>();
+            Assert.Equal(41, door.Symbol.Id.IntegerValue);
+            Assert.Equal(6.6, door.get_Parameter((BuiltInParameter)(-1001362)).AsDouble(), 6);
+        }
+
+        [Fact]
         public void CreateWindow_on_a_centre_line_sets_the_type_height_and_the_sill()
         {
             ExternalCommandData data = Open(new Reference(new ElementId(31), null), Pick(60, 11, 0.3));
