@@ -27,13 +27,13 @@ namespace DalroMex
                 return Result.Cancelled;
             }
 
-            return Run(commandData);
+            return Run(commandData, ref message);
         }
 
         /// <summary>
         /// The command after the licence check.
         /// </summary>
-        internal Result Run(ExternalCommandData commandData)
+        internal Result Run(ExternalCommandData commandData, ref string message)
         {
             UIApplication uiapp = commandData.Application;
             UIDocument uidoc = uiapp.ActiveUIDocument;
@@ -312,8 +312,8 @@ namespace DalroMex
 
                         // A nonzero height on a single level becomes an unconnected height, and a
                         // negative height is ignored. Across two levels it becomes a top offset
-                        // above the stop level. A zero height attaches the wall top to the stop
-                        // level.
+                        // above the stop level. A zero height across two levels attaches the wall
+                        // top to the stop level.
                         if (!Util.IsZero(Math.Abs(Data.WallHeight)))
                         {
                             if (startLevel.Id == stopLevel.Id)
@@ -329,7 +329,7 @@ namespace DalroMex
                                 wall.get_Parameter(BuiltInParameter.WALL_TOP_OFFSET).Set(Data.WallHeight);
                             }
                         }
-                        else
+                        else if (startLevel.Id != stopLevel.Id)
                         {
                             wall.get_Parameter(BuiltInParameter.WALL_HEIGHT_TYPE).Set(stopLevel.Id);
                         }
@@ -350,7 +350,8 @@ namespace DalroMex
                         t.RollBack();
                     }
 
-                    return Result.Cancelled;
+                    message = e.Message;
+                    return Result.Failed;
                 }
 
                 return Result.Succeeded;

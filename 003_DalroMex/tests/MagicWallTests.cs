@@ -22,6 +22,7 @@ namespace DalroMex.Tests
         static readonly string Source = Path.Combine(Dir, "..", "..", "..");
 
         Document doc;
+        string message;
 
         /// <summary>
         /// Opens the test model with the given picks, resets the settings that Data keeps between
@@ -96,7 +97,7 @@ namespace DalroMex.Tests
         {
             ExternalCommandData data = Open(Pick(60, 5, 20), Pick(60, 6, 20.5));
             Data.WallSelectionType = 0;
-            Assert.Equal(Result.Succeeded, new CreateWall().Run(data));
+            Assert.Equal(Result.Succeeded, new CreateWall().Run(data, ref message));
 
             Wall wall = Added<Wall>();
             Curve c = (wall.Location as LocationCurve).Curve;
@@ -117,7 +118,7 @@ namespace DalroMex.Tests
             Data.WallSelectionType = 1;
             Data.StartLevelName = Data.StopLevelName = "EG";
             Data.WallHeight = 3;
-            Assert.Equal(Result.Succeeded, new CreateWall().Run(data));
+            Assert.Equal(Result.Succeeded, new CreateWall().Run(data, ref message));
 
             Wall wall = Added<Wall>();
             Curve c = (wall.Location as LocationCurve).Curve;
@@ -128,13 +129,24 @@ namespace DalroMex.Tests
         }
 
         [Fact]
+        public void CreateWall_on_one_level_without_a_height_keeps_its_unconnected_height()
+        {
+            ExternalCommandData data = Open(Pick(60, 1, 20), Pick(60, 9, 20), Pick(60, 3, 20.5));
+            Data.WallSelectionType = 1;
+            Data.StartLevelName = Data.StopLevelName = "EG";
+            Assert.Equal(Result.Succeeded, new CreateWall().Run(data, ref message));
+            // The top is not attached to the base level, which would give a wall of no height.
+            Assert.NotEqual(0, Added<Wall>().get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble(), 6);
+        }
+
+        [Fact]
         public void CreateWall_between_two_concentric_arcs_and_a_missing_pick_cancels()
         {
             ExternalCommandData data = Open(Pick(61, 10 * Math.Cos(0.7), 40 + 10 * Math.Sin(0.7)), Pick(61, 10.5 * Math.Cos(0.3), 40 + 10.5 * Math.Sin(0.3)));
             Data.WallSelectionType = 0;
             Data.OutsideWall = true;
             Data.InsideWall = false;
-            Assert.Equal(Result.Succeeded, new CreateWall().Run(data));
+            Assert.Equal(Result.Succeeded, new CreateWall().Run(data, ref message));
             Wall wall = Added<Wall>();
             Arc arc = (wall.Location as LocationCurve).Curve as Arc;
             Assert.Equal(10.25, arc.Radius, 6);
@@ -143,7 +155,7 @@ namespace DalroMex.Tests
 
             // The second pick is missing (Esc): nothing is created.
             data = Open(Pick(60, 5, 20));
-            Assert.Equal(Result.Cancelled, new CreateWall().Run(data));
+            Assert.Equal(Result.Cancelled, new CreateWall().Run(data, ref message));
             Assert.DoesNotContain(new FilteredElementCollector(doc).OfClass(typeof(Wall)).ToElements(), e => e.Id.IntegerValue >= 1000);
         }
 
@@ -155,7 +167,7 @@ namespace DalroMex.Tests
             Data.DoorHeight = 7;
             Data.DoorHeadheight = 0.1;
             Data.DoorFloorHeight = 0.2;
-            Assert.Equal(Result.Succeeded, new CreateDoor().Run(data));
+            Assert.Equal(Result.Succeeded, new CreateDoor().Run(data, ref message));
 
             FamilyInstance door = Added<FamilyInstance>();
             Assert.Equal(43, door.Symbol.Id.IntegerValue);
@@ -175,7 +187,7 @@ namespace DalroMex.Tests
         {
             ExternalCommandData data = Open(new Reference(new ElementId(31), null), Pick(62, 20 + 3 * Math.Cos(-0.8), 3 * Math.Sin(-0.8)));
             Data.DoorSelectionType = 1;
-            Assert.Equal(Result.Succeeded, new CreateDoor().Run(data));
+            Assert.Equal(Result.Succeeded, new CreateDoor().Run(data, ref message));
             FamilyInstance door = Added<FamilyInstance>();
             Assert.True((door.Location as LocationPoint).Point.IsAlmostEqualTo(new XYZ(21.5, 0, 0)));
             Assert.Equal(3, door.get_Parameter(BuiltInParameter.FAMILY_WIDTH_PARAM).AsDouble(), 6);
