@@ -321,7 +321,7 @@ namespace DalroMex
         {
             // The status bar is located by its Win32 class name. Nothing happens when it is
             // absent.
-            IntPtr hwndStatus = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr hwndStatus = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             if (hwndStatus != IntPtr.Zero)
             {
                 SetWindowText(hwndStatus, text);
