@@ -60,9 +60,9 @@ namespace DalroMex
         // Allow any reference that is not a face
         public bool AllowReference(Reference refer, XYZ pos)
         {
-            // Compares the runtime type of the Reference object itself, so this only refuses
-            // references whose type is exactly Face.
-            if (refer.GetType() != typeof(Face))
+            // Checks the kind of geometry the reference points to, so references to surfaces
+            // (faces) are refused.
+            if (refer.ElementReferenceType != ElementReferenceType.REFERENCE_TYPE_SURFACE)
                 return (true);
             else
                 return (false);
