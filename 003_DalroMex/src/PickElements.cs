@@ -353,7 +353,16 @@ namespace DalroMex
                             // pick 2 feet from vertex 3 and 5 feet from vertex 4 returns vertex 3.
                             while (num2 < coordinates.Count - 1)
                             {
-                                Line line2 = Line.CreateBound(coordinates[num2], coordinates[num2 + 1]);
+                                Line line2 = null;
+                                try
+                                {
+                                    line2 = Line.CreateBound(coordinates[num2], coordinates[num2 + 1]);
+                                }
+                                catch (Exception)
+                                {
+                                    num2++;
+                                    continue;
+                                }
                                 IntersectionResult intersectionResult2 = line2.Project(r.GlobalPoint);
                                 if (intersectionResult2.Distance < 0.000001)
                                 {
