@@ -279,6 +279,21 @@ namespace DalroMex.Tests
         }
 
         [Fact]
+        public void A_failed_statement_is_rolled_back_and_a_column_can_be_cleared()
+        {
+            Open();
+            global::VelvaTro.DatabaseHelper db = new global::VelvaTro.DatabaseHelper(App.ConfigDBFilePath);
+            db.Insert("MagicWallParameter", new Dictionary<string, object> { ["projectGuid"] = "p1", ["MaterialName"] = "Beton" }, false);
+            Assert.Equal(-1, db.Execute("INSERT INTO NoSuchTable VALUES (1)"));
+            Assert.Equal(1, db.Execute("UPDATE MagicWallParameter SET WallHeight = 3 WHERE projectGuid = 'p1'"));
+            // The update is committed, so it outlives the connection.
+            global::VelvaTro.DatabaseHelper.Connection.Close();
+            Assert.Equal(3.0, db.ExecuteScalar<double>("SELECT WallHeight FROM MagicWallParameter WHERE projectGuid = 'p1'"));
+            Assert.Equal(1, db.Update("MagicWallParameter", new Dictionary<string, object> { ["MaterialName"] = null }, "projectGuid", "p1"));
+            Assert.Null(db.ExecuteScalar<string>("SELECT MaterialName FROM MagicWallParameter WHERE projectGuid = 'p1'"));
+        }
+
+        [Fact]
         public void Document_events_keep_the_project_guid_and_load_and_save_the_settings()
         {
             ExternalCommandData data = Open();

@@ -25,8 +25,7 @@ namespace VelvaTro
         static DbDataAdapter m_Adapter = null;
         /// <summary>
         /// Created on first access from the factory registered for ActiveDbSchema. If that fails,
-        /// the error is only traced and null is returned, so callers see a NullReferenceException
-        /// rather than the original error.
+        /// the error is traced and then rethrown to the caller.
         /// </summary>
         public static IDbConnection Connection
         {
@@ -44,6 +43,7 @@ namespace VelvaTro
                     Trace.WriteLine($"{DateTime.Now} - {ex.Message}");
                     Trace.WriteLine($"{ex.StackTrace}");
                     Trace.Flush();
+                    throw;
                 }
                 return m_Connection;
             }
@@ -197,9 +197,11 @@ namespace VelvaTro
                 {
                     Connection.Open();
                 }
-                var tran = Connection.BeginTransaction();
-                ret = Connection.Execute(sqlCommand);
-                tran.Commit();
+                using (var tran = Connection.BeginTransaction())
+                {
+                    ret = Connection.Execute(sqlCommand);
+                    tran.Commit();
+                }
             }
             catch (Exception ex)
             {
@@ -218,11 +220,13 @@ namespace VelvaTro
                 {
                     Connection.Open();
                 }
-                var tran = Connection.BeginTransaction();
-                var cmd = Connection.CreateCommand();
-                cmd.CommandText = sqlCommand;
-                ret = cmd.ExecuteNonQuery();
-                tran.Commit();
+                using (var tran = Connection.BeginTransaction())
+                using (var cmd = Connection.CreateCommand())
+                {
+                    cmd.CommandText = sqlCommand;
+                    ret = cmd.ExecuteNonQuery();
+                    tran.Commit();
+                }
             }
             catch (Exception ex)
             {
@@ -390,7 +394,10 @@ namespace VelvaTro
             var par = new DynamicParameters();
             foreach (var keyValue in dicData)
             {
-                SqlMapper.GetTypeMap(keyValue.Value.GetType());
+                if (keyValue.Value != null)
+                {
+                    SqlMapper.GetTypeMap(keyValue.Value.GetType());
+                }
                 par.Add("v"+keyValue.Key, keyValue.Value);
             }
             foreach (var keyValue in dicCond)
