@@ -130,16 +130,29 @@ namespace ViewTemplate_Add_In.Tests
         {
             OpenExternal();
             Choose("Mechanical Plan", new[] { "Ducts", "Walls" }, "Structural Plan", "Architectural Plan");
-            // Walls on the first target; Ducts (copied for the first) and Walls on the second: each time the one of this file
-            Action<Form> replace = f => Click(f, "bReplace");
-            var dialogs = Run("bApply", replace, replace, replace);
-            Assert.Equal(new[] { "CommunicationForm: Caution", "CommunicationForm: Caution", "CommunicationForm: Caution",
+            // Walls on the first target only: the one of this file, reused with the copied Ducts for the second
+            var dialogs = Run("bApply", f => Click(f, "bReplace"));
+            Assert.Equal(new[] { "CommunicationForm: Caution",
                 "ConfirmationForm: ApplyFiltersReport: Architectural Plan: 1 / 2\r\nApplyFiltersReport: Structural Plan: 2 / 2".Replace("\r\n", Environment.NewLine) }, dialogs);
             View target = Template("Structural Plan");
             Assert.Equal("Ducts (hidden), Walls", Filters(target));
             Assert.Equal(new ElementId(20), target.GetFilters().Last());
             Assert.Equal("LinePatternElement Dot", Pattern(target.GetFilterOverrides(new ElementId(20)).ProjectionLinePatternId));
             Assert.Equal(1, new FilteredElementCollector(doc).OfClass(typeof(FilterElement)).Count(f => f.Name == "Ducts"));
+        }
+
+        [Fact]
+        public void Apply_copies_an_external_filter_whose_id_is_taken_here()
+        {
+            // the external Ducts filter gets the id of this file's Structural Plan
+            string file = Path.Combine(Path.GetTempPath(), "external-ids.xml");
+            File.WriteAllText(file, File.ReadAllText(External).Replace("\"510\"", "\"11\""));
+            form.SelectExternalFile(file);
+            ExternalEvent.RunPending(uiapp);
+            Choose("Mechanical Plan", new[] { "Ducts" }, "Structural Plan");
+            Run("bApply");
+            File.Delete(file);
+            Assert.Equal("Ducts (hidden)", Filters(Template("Structural Plan")));
         }
         string Templates()
         {

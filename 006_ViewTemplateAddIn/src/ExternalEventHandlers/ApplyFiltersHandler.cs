@@ -44,6 +44,8 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
                     // Each entry holds three strings: the target view name, the count of newly
                     // applied filters and the count of filters processed.
                     var result = new System.Collections.Generic.List<string[]>();
+                    // Filters resolved in this document, reused for every target view
+                    var copiedFilters = new System.Collections.Generic.Dictionary<ElementId, FilterElement>();
 
                     // For each target view
                     foreach (View targetView in TemplatesForm.TargetViews)
@@ -70,9 +72,13 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
 
                             #region If an external file is being used: Get the filter in this document, rename it in this document or clone it and make it visible in this document
 
-                            // If the id does not resolve in this document, the filter comes from
+                            // A filter already resolved for an earlier target view is reused.
+                            // If the filter does not belong to this document, it comes from
                             // the external file and must be copied or matched by name first.
-                            if (revitOperations.GetElementbyElementId(inputFilter.Id) == null)
+                            if (copiedFilters.TryGetValue(inputFilter.Id, out filterToBeApplied))
+                            {
+                            }
+                            else if (revitOperations.GetElementbyElementId(inputFilter.Id) == null || inputFilter.Document.Equals(TemplatesForm.ExternalFileDocument))
                             {
                                 // If the filter is in the external file
                                 if (TemplatesForm.ExternalFileDocument != null)
@@ -84,15 +90,15 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
                                     // copied.
                                     if (equalFilter != null)
                                     {
-                                        CommunicationForm filterCommunicationForm = new CommunicationForm(inputFilter);
+                                        using (CommunicationForm filterCommunicationForm = new CommunicationForm(inputFilter))
+                                        {
                                         filterCommunicationForm.Icon = TemplatesForm.Icon;
                                         filterCommunicationForm.StartPosition = FormStartPosition.CenterScreen;
                                         filterCommunicationForm.ComminucationText = string.Format(VelvaTro.FilterInFileCommunication, inputFilter.Name);
                                         filterCommunicationForm.ShowDialog();
 
-                                        // The action chosen here applies only to this filter on
-                                        // this target view, so with several target views the same
-                                        // question can be asked again.
+                                        // The action chosen here applies to this filter; unless it
+                                        // is skipped, its result is reused for later target views.
                                         switch (filterCommunicationForm.Action)
                                         {
                                             case DialogResultAction.Replace:
@@ -156,6 +162,7 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
                                             default:
                                                 continue;
                                         }
+                                        }
                                     }
                                     // If there is not an equal filter in this document
                                     else
@@ -186,6 +193,8 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
                             }
 
                             #endregion
+
+                            copiedFilters[inputFilter.Id] = filterToBeApplied;
 
                             // Check if the filter is being applied before applying it
                             if (!targetView.IsFilterApplied(filterToBeApplied.Id))
