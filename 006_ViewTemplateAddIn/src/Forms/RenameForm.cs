@@ -6,6 +6,8 @@ namespace ViewTemplate_Add_In.Forms
 {
     public partial class RenameForm : Form
     {
+        private ToolTip renameToolTip;
+
         public string CurrentName
         {
             set
@@ -25,6 +27,14 @@ namespace ViewTemplate_Add_In.Forms
 
             setControlsTexes();
 
+            Disposed += (s, e) =>
+            {
+                if (renameToolTip != null)
+                {
+                    renameToolTip.Dispose();
+                }
+            };
+
             if (text != null)
             {
                 // Makes room for the notice row: the designer minimum height of 140 becomes 159.
@@ -32,6 +42,11 @@ namespace ViewTemplate_Add_In.Forms
                 // A Percent row takes whatever height is left after the Absolute rows of 32, 26
                 // and 35.
                 tlpBase.RowStyles.Insert(0, new RowStyle(SizeType.Percent, 100));
+                tlpBase.RowCount++;
+                foreach (Control control in tlpBase.Controls)
+                {
+                    tlpBase.SetRow(control, tlpBase.GetRow(control) + 1);
+                }
 
                 var label = new Label()
                 {
@@ -70,12 +85,15 @@ namespace ViewTemplate_Add_In.Forms
             // The warning tooltip appears again on every change while the input stays invalid.
             if (!boxContainsNoSpecialCharacters)
             {
-                var toolTip = new ToolTip
+                if (renameToolTip == null)
                 {
-                    ToolTipTitle = VelvaTro.Caution,
-                    ToolTipIcon = ToolTipIcon.Warning
-                };
-                toolTip.Show(VelvaTro.ToolTipRename, tbNewName);
+                    renameToolTip = new ToolTip
+                    {
+                        ToolTipTitle = VelvaTro.Caution,
+                        ToolTipIcon = ToolTipIcon.Warning
+                    };
+                }
+                renameToolTip.Show(VelvaTro.ToolTipRename, tbNewName);
             }
         }
 
