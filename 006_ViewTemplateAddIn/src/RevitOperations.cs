@@ -431,7 +431,7 @@ namespace ViewTemplate_Add_In
         }
 
         /// <summary>
-        /// Resolves a fill pattern in three steps, cheapest first: the same id in this document,
+        /// Resolves a fill pattern in three steps, cheapest first: the same id if the source is this document,
         /// then an element with the same name, then a copy from the source. It throws with the
         /// given message if all three fail.
         /// </summary>
@@ -439,9 +439,9 @@ namespace ViewTemplate_Add_In
                                                             ElementId elementId,
                                                             string exceptionMessage)
         {
-            // The same integer id can belong to an unrelated element here. The type check below
-            // only guards against a different element class.
-            FillPatternElement returnValue = this.GetElementbyElementId(elementId) as FillPatternElement;
+            // The same integer id can belong to an unrelated element here, so the id is only used
+            // directly when the source is this document.
+            FillPatternElement returnValue = externalSourceDocument.Equals(this.doc) ? this.GetElementbyElementId(elementId) as FillPatternElement : null;
             if (returnValue != null)
                 return returnValue;
 
@@ -475,7 +475,7 @@ namespace ViewTemplate_Add_In
                                                             ElementId elementId,
                                                             string exceptionMessage)
         {
-            LinePatternElement returnValue = this.GetElementbyElementId(elementId) as LinePatternElement;
+            LinePatternElement returnValue = externalSourceDocument.Equals(this.doc) ? this.GetElementbyElementId(elementId) as LinePatternElement : null;
             if (returnValue != null)
                 return returnValue;
 
