@@ -34,7 +34,11 @@ namespace Transitions
 
 			// The German category name is matched as text in addition to the built-in ids, so the
 			// outcome depends on the language the categories are shown in. An element without a
-			// category throws here.
+			// category is rejected.
+			if (elem.Category == null)
+			{
+				return false;
+			}
 			if (elem.Category.Name.ToString() == "Luftkanalformteile" || elem.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctAccessory
 				|| elem.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctFitting || elem.Category.Id.IntegerValue == (int)BuiltInCategory.OST_MechanicalEquipment
 				|| elem.Category.Id.IntegerValue == (int)BuiltInCategory.OST_PipeAccessory || elem.Category.Id.IntegerValue == (int)BuiltInCategory.OST_PipeFitting
