@@ -41,6 +41,7 @@ namespace Transitions
 				// If the key is missing, rk is null and this line throws; the catch then logs the
 				// error and the command still returns Succeeded.
 				log.DebugFormat("RegistryKey: {0}", rk.Name);
+				rk.Dispose();
 				// Only a false result from ObtainData makes the command report Failed.
 				if (!Data.ObtainData(commandData)) { return Result.Failed; }
 			}
