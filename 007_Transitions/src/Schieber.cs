@@ -374,7 +374,7 @@ namespace Transitions
 		//
 		void btnBH_Click(object sender, EventArgs e)
 		{
-            if (CultureInfo.CurrentCulture.Name == "de-DE")
+            if (CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator == ",")
             {
                 if (boxSpeed.Text == "" || boxVL.Text == "" || boxSpeed.Text.Contains(".") || boxVL.Text.Contains("."))
                 {
@@ -404,6 +404,7 @@ namespace Transitions
 				    {
 				      System.Windows.Forms.MessageBox.Show(VelvaTro.ErrorCorrectSymbolDeKeyboard,
 				      VelvaTro.ErrorTitle, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Hand);
+				      return;
 				    }
 				    // Height is checked, so the user's height in mm is kept and the width is
 				    // derived from the area.
@@ -481,9 +482,9 @@ namespace Transitions
                 }
             }
 
-            // This block and the de-DE block above test opposite conditions, so exactly one runs
+            // This block and the decimal-comma block above test opposite conditions, so exactly one runs
             // per click. Here the comma is the rejected separator.
-            if (CultureInfo.CurrentCulture.Name != "de-DE")
+            if (CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator != ",")
             {
                 if (boxSpeed.Text == "" || boxVL.Text == "" || boxSpeed.Text.Contains(",") || boxVL.Text.Contains(","))
                 {
@@ -500,7 +501,7 @@ namespace Transitions
 				    {
 				      Area = AreaRechner((float)Convert.ToDouble(boxVL.Text), (float)Convert.ToDouble(boxSpeed.Text));
 				      boxFlaeche.Text = String.Format("{0:0.000}", Area);
-				      // Converts m³/h to L/s, the same as in the de-DE block.
+				      // Converts m³/h to L/s, the same as in the decimal-comma block.
 				      VLL = (((float)Convert.ToDouble(boxVL.Text) * 1000) / 3600);
 				      boxVLL.Text = String.Format("{0:0}", VLL);
 				    }
@@ -508,6 +509,7 @@ namespace Transitions
 				    {
 				      System.Windows.Forms.MessageBox.Show(VelvaTro.ErrorCorrectSymbolEnKeyboard,
 				      VelvaTro.ErrorTitle, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Hand);
+				      return;
 				    }
 				    if (Laenge.Checked == true)
 				    {
@@ -522,7 +524,7 @@ namespace Transitions
 				        try
 				        {
 				          double l = Convert.ToDouble(boxLaenge.Text);
-				          // Same mm-to-metre round trip as in the de-DE block.
+				          // Same mm-to-metre round trip as in the decimal-comma block.
 				          double b = LaenBrei(Area, "l", l / 1000, 0);
 				          b = b * 1000;
 				          boxBreite.Text = String.Format("{0:0}", b);
@@ -588,7 +590,7 @@ namespace Transitions
 		{
 		    // This is the reverse calculation. The dimensions give the area, and then either speed
 		    // or flow is derived, depending on radVL.
-		    if (CultureInfo.CurrentCulture.Name == "de-DE")
+		    if (CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator == ",")
 		    {
 		        int n = 1;
 		        #region if ((Durchmesser.Checked == true || Breite.Checked == true) & n == 1)
@@ -623,8 +625,8 @@ namespace Transitions
 		                    float d = (float)Math.Sqrt(area * 4 / Math.PI) * 1000;
 		                    boxFlaeche.Text = String.Format("{0:0.000}", area);
 		                    boxDurchmesser.Text = String.Format("{0:0}", d);
-		                    // radVL checked means flow was entered and speed is derived. Passing 1
-		                    // as the speed tells VolstromRechner to take that branch.
+		                    // radVL checked means flow was entered and speed is derived. The 1 passed
+		                    // as the speed is only a placeholder.
 		                    if (radVL.Checked == true)
 		                    {
 		                        float Speed = VolstromRechner(area, 1, (float)Convert.ToDouble(boxVL.Text));
@@ -633,7 +635,7 @@ namespace Transitions
 		                    }
 		                    else if (radVL.Checked == false)
 		                    {
-		                        // Passing 1 as the flow while giving a real speed makes
+		                        // With radVL unchecked, passing a real speed makes
 		                        // VolstromRechner compute flow from speed × area. The result is in
 		                        // m³/h, despite the variable name.
 		                        float Speed = VolstromRechner(area, (float)Convert.ToDouble(boxSpeed.Text), 1);
@@ -706,9 +708,9 @@ namespace Transitions
 		        #endregion
 		    }
         
-            // This block and the de-DE block above are complementary; here a comma is refused
+            // This block and the decimal-comma block above are complementary; here a comma is refused
             // because the culture parses "." as the decimal point.
-            if (CultureInfo.CurrentCulture.Name != "de-DE")
+            if (CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator != ",")
             {
                 int n = 1;
                 #region if ((Durchmesser.Checked == true || Breite.Checked == true) & n == 1)
@@ -972,9 +974,9 @@ namespace Transitions
 		float VolstromRechner(float fläche, float speed, float volumenstrom)
 		{
 		    float Volumenstrom;
-		    // Because the branch is chosen by comparing speed to 1, callers signal "derive speed"
-		    // by passing 1 as speed.
-		    if (speed == 1)
+		    // The branch follows radVL: with flow as the input the speed is derived, otherwise
+		    // the flow is derived from the speed.
+		    if (radVL.Checked == true)
 		    {
 		        Volumenstrom = (volumenstrom / 3600) / fläche;
 		    }

@@ -197,6 +197,14 @@ namespace Transitions.Tests
         }
 
         [Fact]
+        public void Calculator_follows_the_cultures_decimal_comma_stops_on_text_and_takes_a_speed_of_one()
+        {
+            Assert.Equal("0,200", Calculate("de-AT", "btnBH_Click", new[] { "Breite" }, "boxVL", "1800", "boxSpeed", "2,5", "boxBreite", "400")("boxFlaeche"));
+            Assert.Equal("", Calculate("en-US", "btnBH_Click", new string[0], "boxVL", "abc", "boxSpeed", "4")("boxBreite"));
+            Assert.Equal("452", Calculate("en-US", "btnVL_Click", new[] { "radVLS", "radgesch", "Durchmesser" }, "boxDurchmesser", "400", "boxSpeed", "1")("boxVL"));
+        }
+
+        [Fact]
         public void Calculator_refuses_the_other_keyboards_decimal_separator()
         {
             Shown.Clear();
