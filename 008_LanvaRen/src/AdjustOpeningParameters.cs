@@ -143,9 +143,9 @@ namespace LanvaRen
                     if (rowAttributes["ID_Number"] != System.DBNull.Value) dataItemPasted.ID_Number = (System.Int64)rowAttributes["ID_Number"];
                     if (rowAttributes["ExportedUniqueId"] != System.DBNull.Value) dataItemPasted.ExportedUniqueId = rowAttributes["ExportedUniqueId"].ToString();
                     if (rowAttributes["ImportedUniqueId"] != System.DBNull.Value) dataItemPasted.ImportedUniqueId = rowAttributes["ImportedUniqueId"].ToString();
-                    if (rowAttributes["CategoryName"] != System.DBNull.Value) dataItemPasted.FamilyName = rowAttributes["FamilyName"].ToString();
+                    if (rowAttributes["CategoryName"] != System.DBNull.Value) dataItemPasted.CategoryName = rowAttributes["CategoryName"].ToString();
                     if (rowAttributes["FamilyName"] != System.DBNull.Value) dataItemPasted.FamilyName = rowAttributes["FamilyName"].ToString();
-                    if (rowAttributes["FamilySymbolName"] != System.DBNull.Value) dataItemPasted.FamilyName = rowAttributes["FamilyName"].ToString();
+                    if (rowAttributes["FamilySymbolName"] != System.DBNull.Value) dataItemPasted.FamilySymbolName = rowAttributes["FamilySymbolName"].ToString();
 
                     foreach (KeyValuePair<string, string> paraKeyValue in App.DbParamNamesNonGeoDict)
                     {
@@ -235,6 +235,7 @@ namespace LanvaRen
             }
             catch (Exception ex)
             {
+                this.SetInfoText(ex.Message);
                 Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
                 Trace.Indent();
                 Trace.WriteLine(ex.StackTrace);
