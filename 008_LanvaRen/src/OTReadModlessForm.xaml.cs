@@ -483,7 +483,7 @@ namespace LanvaRen
                                     dataRow.Level = (Double)item["Par_Ebene_H"];
                                 }
 
-                                if(!m_levels.ContainsKey(dataRow.Level))
+                                if(item["Par_Ebene_B"] != System.DBNull.Value && item["Par_Ebene_H"] != System.DBNull.Value && !m_levels.ContainsKey(dataRow.Level))
                                 {
                                     m_levels.Add(dataRow.Level, dataRow.LevelName_B);
                                 }
@@ -1248,6 +1248,9 @@ namespace LanvaRen
             }
             catch (Exception ex)
             {
+                DataGrid_Openings.Items.Clear();
+                App.OpeningsList.Clear();
+                SetInfoText(ex.Message);
                 Trace.WriteLine(String.Format("[{0}]:{1}", DateTime.Now, ex.Message));
                 Trace.Indent();
                 Trace.WriteLine(ex.StackTrace);
