@@ -217,7 +217,7 @@ namespace LanvaRen
                                        if (SelectByUniqueId(sqlite_cmd, query_Openings + " WHERE ImportedUniqueId LIKE @uniqueId", element.UniqueId).Rows.Count > 0)
                                        {
                                           // da Import, muss zurückgeschrieben werden
-                                          App.FieldIdx = TransferIndex.ExportIdx;
+                                          App.FieldIdx = TransferIndex.ImportIdx;
                                        }
                                     }
                                     else
@@ -277,10 +277,10 @@ namespace LanvaRen
                                     }
                                     else if (App.FieldIdx == TransferIndex.ImportIdx)
                                     {
-                                       myOpeningObject.ParaDict["ImportedUniqueId"] = (Object)(myOpeningObject.ExportedUniqueId = (string)element.UniqueId);
-                                       myOpeningObject.ParaDict["ExportedUniqueId"] = (Object)app["ImportedUniqueId"].ToString();  // Export ist der SmartBear, daher wird dieser gewinnen!
+                                       myOpeningObject.ParaDict["ImportedUniqueId"] = (Object)(myOpeningObject.ImportedUniqueId = (string)element.UniqueId);
+                                       myOpeningObject.ParaDict["ExportedUniqueId"] = (Object)(myOpeningObject.ExportedUniqueId = app["ExportedUniqueId"].ToString());  // Export ist der SmartBear, daher wird dieser gewinnen!
                                        myOpeningObject.DataDict["ImportedUniqueId"] = (Object)element.UniqueId;
-                                       myOpeningObject.DataDict["ExportedUniqueId"] = (Object)app["ImportedUniqueId"].ToString();
+                                       myOpeningObject.DataDict["ExportedUniqueId"] = (Object)app["ExportedUniqueId"].ToString();
                                     }
                                     else
                                     {
@@ -335,7 +335,7 @@ namespace LanvaRen
                                              {
                                                 myOpeningObject.DataDict[entry.Value] = (Object)(0);
                                              }
-                                             if (myOpeningObject.DataDict[entry.Value] != myOpeningObject.ParaDict[entry.Value])
+                                             if (!Object.Equals(myOpeningObject.DataDict[entry.Value], myOpeningObject.ParaDict[entry.Value]))
                                                 isDataNew = true;
                                           }
                                           else if (st == StorageType.Double)
@@ -353,7 +353,7 @@ namespace LanvaRen
                                                 myOpeningObject.DataDict[entry.Value] = (Object)(0.0);
                                              }
 
-                                             if (Util.IsEqual((double)myOpeningObject.DataDict[entry.Value], (double)myOpeningObject.ParaDict[entry.Value]))
+                                             if (!Util.IsEqual((double)myOpeningObject.DataDict[entry.Value], (double)myOpeningObject.ParaDict[entry.Value]))
                                                 isDataNew = true;
                                           }
                                           else if (st == StorageType.ElementId)
@@ -371,7 +371,7 @@ namespace LanvaRen
                                                 myOpeningObject.DataDict[entry.Value] = (Object)(string.Empty);
                                              }
 
-                                             if (Object.Equals(myOpeningObject.DataDict[entry.Value], myOpeningObject.ParaDict[entry.Value]))
+                                             if (!Object.Equals(myOpeningObject.DataDict[entry.Value], myOpeningObject.ParaDict[entry.Value]))
                                                 isDataNew = true;
                                           }
                                        }
