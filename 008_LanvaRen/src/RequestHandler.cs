@@ -431,7 +431,13 @@ namespace LanvaRen
                     case RequestId.ImportElement:
                         {
 
-                            if (App.CancelImport) break;
+                            if (App.CancelImport)
+                            {
+                                App.CancelImport = false;
+                                app.FailuresProcessing -= FailuresProcessor;
+                                App.ThisApp.addSelectionChangedEvent();
+                                break;
+                            }
 
                             try
                             {
@@ -1183,11 +1189,12 @@ namespace LanvaRen
 
                         }
 
-                        if (familyNames.Any())
-                        {
-                            Util.InfoMsg(VelvaTro.FamiliesNotFound, VelvaTro.FamiliesNotFoundMsg);
+                    }
 
-                        }
+                    if (familyNames.Any())
+                    {
+                        Util.InfoMsg(VelvaTro.FamiliesNotFound, VelvaTro.FamiliesNotFoundMsg);
+
                     }
                 }
             }
@@ -1305,6 +1312,7 @@ namespace LanvaRen
                                                               "(Category, FamilyName, RevitFamily) " +
                                                               "VALUES (@category, @fName, @rFamily)";
                                             cmd.Prepare();
+                                            cmd.Parameters.Clear();
                                             cmd.Parameters.AddWithValue("@category", catName);
                                             cmd.Parameters.AddWithValue("@fName", famName);
                                             // The blob is declared with its exact byte length.
@@ -2202,7 +2210,7 @@ namespace LanvaRen
                             // normal height
                             if ((param = retElement.LookupParameter("WS Höhe")) != null)
                             {
-                                Double value = (dataItem.DataDict["Par_WsHoehewert"] as Double?) ?? 0d;
+                                Double value = (dataItem.DataDict["Par_WsHoehe"] as Double?) ?? 0d;
                                 param.Set(value);
                             }
 
@@ -2717,14 +2725,14 @@ namespace LanvaRen
 
                                 // Otherwise those comment columns are written back with the
                                 // model's values. A column is added only where the model value
-                                // equals the stored one.
+                                // differs from the stored one.
                                 if (dataItem.LastWrite < dataItem.LastRead)
                                 {
                                     Parameter paramX = retElement.LookupParameter("CAx_Architekt_Kommentar");
                                     if (paramX != null)
                                     {
                                         String value = dataItem.DataDict["Par_Architekt_Kommentar"].ToString();
-                                        if (paramX.AsString().Equals(value))
+                                        if (!value.Equals(paramX.AsString()))
                                         {
                                             cmd.CommandText += ", Par_Architekt_Kommentar=@archComm";
                                             cmd.Parameters.AddWithValue("@archComm", paramX.AsString());
@@ -2735,7 +2743,7 @@ namespace LanvaRen
                                     if (paramX != null)
                                     {
                                         String value = dataItem.DataDict["Par_Architekt_WWW_Verweis"].ToString();
-                                        if (paramX.AsString().Equals(value))
+                                        if (!value.Equals(paramX.AsString()))
                                         {
                                             cmd.CommandText += ", Par_Architekt_WWW_Verweis=@archWeb";
                                             cmd.Parameters.AddWithValue("@archWeb", paramX.AsString());
@@ -2746,7 +2754,7 @@ namespace LanvaRen
                                     if (paramX != null)
                                     {
                                         String value = dataItem.DataDict["Par_Tragwerk_Kommentar"].ToString();
-                                        if (paramX.AsString().Equals(value))
+                                        if (!value.Equals(paramX.AsString()))
                                         {
                                             cmd.CommandText += ", Par_Tragwerk_Kommentar=@structComm";
                                             cmd.Parameters.AddWithValue("@structComm", paramX.AsString());
@@ -2756,7 +2764,7 @@ namespace LanvaRen
                                     if (paramX != null)
                                     {
                                         String value = dataItem.DataDict["Par_Tragwerk_WWW_Verweis"].ToString();
-                                        if (paramX.AsString().Equals(value))
+                                        if (!value.Equals(paramX.AsString()))
                                         {
                                             cmd.CommandText += ", Par_Tragwerk_WWW_Verweis=@structWeb";
                                             cmd.Parameters.AddWithValue("@structWeb", paramX.AsString());
