@@ -73,7 +73,7 @@ namespace AlroZa
                 try
                 {
                     // Any failure to map the host language falls back to German.
-                    Data.Language = LanguageCode(lt);
+                    Data.Language = LanguageCode(lt) ?? new CultureInfo("de-DE");
                 }
                 catch (Exception )
                 {
@@ -81,7 +81,7 @@ namespace AlroZa
                 }
 
                 // Resource lookups on this thread follow the host language. An unmapped language
-                // returns null from LanguageCode, and null is then assigned here.
+                // has already fallen back to German above.
                 Thread.CurrentThread.CurrentUICulture = Data.Language;
 
                 App.MyApp = this;
@@ -163,7 +163,7 @@ namespace AlroZa
             {
 
                 // GetRibbonPanels throws when the tab is missing, and the catch creates the tab.
-                // When the tab has to be created, no panel or button is added on this start.
+                // When the tab has to be created, the panel and button are added right after.
                 var panels = application.GetRibbonPanels("RALDERIO");
                 foreach (RibbonPanel panel in panels)
                 {
@@ -182,12 +182,12 @@ namespace AlroZa
             }
             try
             {
-                // Non-short-circuit & is used, but both sides are plain bools, so the outcome
-                // matches &&.
-                if (raldeRioState == true & raldeRioCreated == true)
+                // Non-short-circuit | is used, but both sides are plain bools, so the outcome
+                // matches ||.
+                if (raldeRioState == true | raldeRioCreated == false)
                 {
-                    // The panel is added to the shared tab only when a panel named like the tab
-                    // already exists there.
+                    // The panel is added to the shared tab whether or not a panel named like the
+                    // tab already exists there.
                     RibbonPanel ribbonPanel = application.CreateRibbonPanel("RALDERIO", VelvaTro.RibbonTabName);
                     ribbonPanel.Enabled = true;
                     ribbonPanel.Visible = true;
@@ -448,10 +448,10 @@ namespace AlroZa
 
             UIDocument uidoc = uiapp.ActiveUIDocument;
 
-            // Unhooks itself once no document is active or the tooltip has been disposed, so the
+            // Unhooks itself once no document is active or the tooltip has been disposed or cleared, so the
             // handler stops firing after the tooltip closes without going through
             // CloseTooltipForm.
-            if (uidoc == null || TooltipForm.IsDisposed)
+            if (uidoc == null || TooltipForm == null || TooltipForm.IsDisposed)
             {
                 uiapp.Idling -= new EventHandler<IdlingEventArgs>(IdlingHandler);
                 return;
@@ -483,10 +483,14 @@ namespace AlroZa
                     XYZ topRight = corners[1];
                     XYZ diagonal = topRight - bottomLeft;
 
-                    // Projection and ray casting always use the view named "{3D}", not the active
-                    // view. If no such view exists, view3d is null and the direction reads below
-                    // throw.
-                    View3D view3d = GetView3d(doc);
+                    // Projection and ray casting use the view named "{3D}", or the active view when
+                    // it is 3D and no such view exists. Without either, hit testing is skipped.
+                    View3D view3d = GetView3d(doc) ?? uidoc.ActiveView as View3D;
+                    if (view3d == null)
+                    {
+                        rc = null;
+                        return;
+                    }
 
                     XYZ right = view3d.RightDirection;
                     XYZ up = view3d.UpDirection;
