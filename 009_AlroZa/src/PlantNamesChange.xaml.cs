@@ -177,7 +177,7 @@ namespace AlroZa
                         exchangeRequest.DnValue = NewPlantName;
                         exchangeRequest.Refresh = setItemsSource;
                         // EnValue is set only when old and new names differ. When they are equal,
-                        // only a message is shown and the request is still sent without EnValue.
+                        // only a message is shown and no request is sent.
                         if (OldPlantName != string.Empty)
                         {
                             if (!OldPlantName.Equals(NewPlantName))
@@ -188,6 +188,7 @@ namespace AlroZa
                             {
                                 Util.InfoMsg("Fehleingabe", "Quell- und Zielname sind gleich",
                                     System.Windows.Forms.MessageBoxButtons.OK);
+                                return;
                             }
                         }
                     }
