@@ -206,9 +206,8 @@ namespace AlroZa
             ExchangeRequest extRequest = new ExchangeRequest();
             extRequest.ReqId = RequestId.ManuSetPosNumber;
             extRequest.DnValue = this.TextBox_posNumber.Text;
-            // This reads the automatic tab's checkbox; CheckBox_overwriteByhand is not read
-            // anywhere.
-            extRequest.FnValue = (bool)this.CheckBox_overwritePosNr.IsChecked ? "true" : "false";
+            // This reads the manual tab's own checkbox.
+            extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
             extRequest.Refresh = incrementSelectionIndex;
 
             MakeRequest(extRequest);
@@ -226,7 +225,7 @@ namespace AlroZa
             }
             else
             {
-              if (!(bool)CheckBox_overwritePosNr.IsChecked)
+              if (!(bool)CheckBox_overwriteByhand.IsChecked)
               {
                 Util.InfoMsg("Fehleingabe", "Die StartNummer existiert zwar auch in der Auswahl, darf aber nicht überschrieben werden.");
               }
@@ -235,7 +234,7 @@ namespace AlroZa
                 ExchangeRequest extRequest = new ExchangeRequest();
                 extRequest.ReqId = RequestId.ManuSetPosNumber;
                 extRequest.DnValue = this.TextBox_posNumber.Text;
-                extRequest.FnValue = (bool)this.CheckBox_overwritePosNr.IsChecked ? "true" : "false";
+                extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
                 extRequest.Refresh = incrementSelectionIndex;
 
                 MakeRequest(extRequest);
@@ -498,7 +497,7 @@ namespace AlroZa
                     ExchangeRequest extRequest = new ExchangeRequest();
                     extRequest.ReqId = RequestId.ManuSetPosNumber;
                     extRequest.DnValue = this.TextBox_posNumber.Text;
-                    extRequest.FnValue = (bool)this.CheckBox_overwritePosNr.IsChecked ? "true" : "false";
+                    extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
                     extRequest.Refresh = incrementSelectionIndex;
 
                     MakeRequest(extRequest);
@@ -516,7 +515,7 @@ namespace AlroZa
                     }
                     else
                     {
-                      if (!(bool)CheckBox_overwritePosNr.IsChecked)
+                      if (!(bool)CheckBox_overwriteByhand.IsChecked)
                       {
                         Util.InfoMsg("Fehleingabe", "Die StartNummer existiert zwar auch in der Auswahl, darf aber nicht überschrieben werden.");
                       }
@@ -525,7 +524,7 @@ namespace AlroZa
                         ExchangeRequest extRequest = new ExchangeRequest();
                         extRequest.ReqId = RequestId.ManuSetPosNumber;
                         extRequest.DnValue = this.TextBox_posNumber.Text;
-                        extRequest.FnValue = (bool)this.CheckBox_overwritePosNr.IsChecked ? "true" : "false";
+                        extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
                         extRequest.Refresh = incrementSelectionIndex;
 
                         MakeRequest(extRequest);
