@@ -21,20 +21,23 @@ namespace AlroZa
     {
         /// <summary>
         /// Orders position numbers by numeric value rather than by text, so "10" sorts after "9".
-        /// Both values are padded to at least four integer digits and up to three decimals, then
-        /// compared as strings: "3" becomes "0003", "12.5" becomes "0012.5", and "0003" &lt;
-        /// "0012.5". Text that is not a number throws from double.Parse.
+        /// Values that parse as numbers are compared by value. Text that is not a number sorts
+        /// after all numbers and is compared ordinally among itself.
         /// </summary>
         public class PosNrComparer : System.Collections.Generic.IComparer<string>
         {
             public int Compare(string x, string y)
             {
-                // Two inputs with the same numeric value, such as "3.10" and "3.1", format to the
-                // same string and compare equal. A SortedSet using this comparer therefore keeps
+                // Two inputs with the same numeric value, such as "3.10" and "3.1", compare
+                // equal. A SortedSet using this comparer therefore keeps
                 // only the first of them.
-                var xStr = string.Format(CultureInfo.InvariantCulture, "{0:0000.###}", double.Parse(x, CultureInfo.InvariantCulture));
-                var yStr = string.Format(CultureInfo.InvariantCulture, "{0:0000.###}", double.Parse(y, CultureInfo.InvariantCulture));
-                return xStr.CompareTo(yStr);
+                bool xNum = double.TryParse(x, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double xVal);
+                bool yNum = double.TryParse(y, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double yVal);
+                if (xNum && yNum)
+                    return xVal.CompareTo(yVal);
+                if (xNum != yNum)
+                    return xNum ? -1 : 1;
+                return string.CompareOrdinal(x, y);
             }
         }
 
@@ -179,7 +182,7 @@ namespace AlroZa
                         abbrevItems.Sort();
                         ComboBox_selectAbbreviation.ItemsSource = abbrevItems;
                         // set selectedIndex of combobox to the first item
-                        if (!systemAbbrevs.Any() || systemAbbrevs.Count > 1)
+                        if (!systemAbbrevs.Any() || systemAbbrevs.Count > 1 || !abbrevItems.Contains(systemAbbrevs.First()))
                         {
                             ComboBox_selectAbbreviation.SelectedIndex = 0;
                         }
@@ -763,7 +766,7 @@ namespace AlroZa
                 }
                 else
                 {
-                    System.Windows.Forms.MessageBox.Show("Elemente in Liste wählen", "Es wurde kein Elemente in der Liste gewählt.");
+                    System.Windows.Forms.MessageBox.Show("Es wurde kein Elemente in der Liste gewählt.", "Elemente in Liste wählen");
                 }
             }
             catch (Exception ex)
