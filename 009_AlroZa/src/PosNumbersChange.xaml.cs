@@ -39,7 +39,7 @@ namespace AlroZa
       try
       {
         // The tooltip form is closed while this dialog is open. Cancel reopens it when the tooltip
-        // checkbox is enabled.
+        // checkbox is checked.
         var request = new ExchangeRequest { ReqId = RequestId.CloseTooltipForm };
         MakeRequest(request);
       }
@@ -57,9 +57,9 @@ namespace AlroZa
     {
       try
       {
-        // The tooltip is recreated only when the checkbox is enabled. The parent controls are
+        // The tooltip is recreated only when the checkbox is checked. The parent controls are
         // restored and the dialog closed even if this request fails.
-        if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+        if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
         {
           var request = new ExchangeRequest { ReqId = RequestId.CreateTooltipForm };
           MakeRequest(request);
