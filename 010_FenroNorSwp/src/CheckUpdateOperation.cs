@@ -76,6 +76,7 @@ namespace FenroNor.Swp
                 if (e.Response != null)
                 {
                     var httpResponse = e.Response as HttpWebResponse;
+                    response = httpResponse;
                     if (httpResponse != null)
                     {
                         if (httpResponse.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
