@@ -219,7 +219,7 @@ namespace FenroNor.Swp
             {
                 asyncOp.Post(onProgressDelegate, new ProgressInfo(length, 0));
 
-                using (var fileStream = new FileStream(localFile, FileMode.OpenOrCreate, FileAccess.Write))
+                using (var fileStream = new FileStream(localFile, FileMode.Create, FileAccess.Write))
                 using (var binaryWriter = new BinaryWriter(fileStream))
                 using (var binaryReader = new BinaryReader(response.GetResponseStream()))
                 {
@@ -239,10 +239,10 @@ namespace FenroNor.Swp
 
                             eof = (receivedBytes == length) || read == 0;
 
-                            if (receivedBytes > lastProgressTick * progressTick &&
-                                receivedBytes < (lastProgressTick + 1) * progressTick)
+                            if (progressTick > 0 &&
+                                receivedBytes >= (lastProgressTick + 1) * progressTick)
                             {
-                                ++lastProgressTick;
+                                lastProgressTick = (int)(receivedBytes / progressTick);
                                 asyncOp.Post(onProgressDelegate, new ProgressInfo(length, receivedBytes));
                             }
                         }

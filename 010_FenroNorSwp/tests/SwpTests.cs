@@ -158,6 +158,25 @@ public class SwpTests : IDisposable
     }
 
     [Fact]
+    public void AutoUpdate_Download_ReplacesTheFileOfAnEarlierLargerDownload()
+    {
+        string file = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "SwpTestsProdUpdate.exe");
+        Directory.CreateDirectory(Path.GetDirectoryName(file));
+        File.WriteAllText(file, "an earlier update");
+        // the server answers OK with an empty file
+        using (var server = new RefusingListener(200))
+        {
+            OperationCompletedEventArgs done = null;
+            var op = new DownloadOperation(server.Url, null, "SwpTestsProd");
+            op.OperationCompleted += (s, e) => done = e;
+            op.Start(new DownloadServerRequest(null, "SwpTestsProd", new Version(1, 0), new Version(1, 1), false));
+            Assert.Equal(file, ((DownloadServerResponse)WaitFor(() => done, d => d != null)?.ServerResponse)?.FileName);
+            Assert.Equal(0, new FileInfo(file).Length);
+        }
+        File.Delete(file);
+    }
+
+    [Fact]
     public void MasterNetworkLicenseAdmin_RefusesWithoutActivatedLicence()
     {
         var communicator = new MasterNetworkLicensePTSCommunicator("http://127.0.0.1:1/", Path.Combine(dir, "license.lic"), null);
