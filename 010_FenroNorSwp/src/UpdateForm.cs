@@ -247,6 +247,11 @@ namespace FenroNor.Swp
 				m_components.Dispose();
 			}
 
+			if (disposing)
+			{
+				m_manager.StateChangedEvent -= new StateChangedEventHandler(m_manager_StateChangedEvent);
+			}
+
 			base.Dispose(disposing);
 		}
 
