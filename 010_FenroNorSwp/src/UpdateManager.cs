@@ -623,7 +623,7 @@ namespace FenroNor.Swp
             }
             else
             {
-              lang = Thread.CurrentThread.CurrentUICulture.Name;
+              lang = Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName;
             }
             if (String.IsNullOrEmpty(lang) || ((lang != "en") && (lang != "de")))
               lang = "en";
