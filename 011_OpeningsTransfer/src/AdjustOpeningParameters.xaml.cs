@@ -221,6 +221,7 @@ namespace OpeningsTransfer
                             {
                                 int dbValue = (int)dbDataDict[kvp1.Value];
                                 int prValue = (int)projectDataDict[kvp1.Value];
+                                item.Basis_Bauteil_Tragend = dbValue == 1 ? true : false;
                                 if (dbValue != prValue)
                                 {
                                     if (modified) {
