@@ -203,9 +203,8 @@ namespace OpeningsTransfer
             LgType = application.ControlledApplication.Language;
             try
             {
-                // LanguageCode returns null for languages it does not list, so Data.Language can
-                // end up null here without an exception.
-                Data.Language = LanguageCode(LgType);
+                // LanguageCode returns null for languages it does not list; German is used then.
+                Data.Language = LanguageCode(LgType) ?? new CultureInfo("de-DE");
             }
             catch (Exception)
             {
@@ -247,7 +246,7 @@ namespace OpeningsTransfer
             //get current UI language code:
             try
             {
-                Data.Language = LanguageCode(lt);
+                Data.Language = LanguageCode(lt) ?? new CultureInfo("de-DE");
             }
             catch (Exception)
             {
@@ -317,6 +316,11 @@ namespace OpeningsTransfer
             if (MyOTWriteForm != null && MyOTWriteForm.IsVisible)
             {
                 MyOTWriteForm.Close();
+            }
+            // Close adjust-parameters form if it is open
+            if (MyOTXchangeForm != null)
+            {
+                MyOTXchangeForm.Close();
             }
             return Result.Succeeded;
         }
@@ -473,6 +477,7 @@ namespace OpeningsTransfer
                 Trace.WriteLine(ex.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
+                throw;
             }
         }
 

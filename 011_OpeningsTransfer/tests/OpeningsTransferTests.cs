@@ -30,7 +30,12 @@ namespace OpeningsTransfer.Tests
             Document doc = Document.FromXml(File.ReadAllText(Path.Combine(Source, model)), application);
             uiapp = new UIApplication(application) { ActiveUIDocument = new UIDocument(doc) };
             if (App.ThisApp == null)
-                Assert.Equal(Result.Succeeded, new App().OnStartup(new UIControlledApplication(uiapp)));
+            {
+                // the shared tab that EvroTix, loaded before, makes in Revit
+                var uicapp = new UIControlledApplication(uiapp);
+                uicapp.CreateRibbonTab("RALDERIO");
+                Assert.Equal(Result.Succeeded, new App().OnStartup(uicapp));
+            }
             if (!answering)
             {
                 System.Windows.Forms.Application.Idle += (s, e) =>
