@@ -174,16 +174,16 @@ namespace OpeningsTransfer
         }
 
         /// <summary>
-        /// The last segment of each provider name after the final dot is tested, but the connection
-        /// name is what gets added. The Contains check compares against names, so it does not
-        /// remove repeated providers. Entries with an empty provider segment, such as a trailing
-        /// dot, are skipped.
+        /// The list holds connection names, one for each provider: the last segment of each provider
+        /// name after the final dot is tested, and a connection whose provider was seen is left out.
+        /// Entries with an empty provider segment, such as a trailing dot, are skipped.
         /// </summary>
         public static List<string> ProviderList
         {
             get
             {
                 List<string> ProviderNameList = new List<string>();
+                List<string> providerTypes = new List<string>();
                 ConnectionStringSettingsCollection configSettings = null;
                 if (m_config == null)
                 {
@@ -197,8 +197,9 @@ namespace OpeningsTransfer
                 {
                     string[] tmp = conn.ProviderName.Split('.');
                     string provider = tmp[tmp.Length - 1];
-                    if (!ProviderNameList.Contains(provider) && provider != string.Empty)
+                    if (!providerTypes.Contains(provider) && provider != string.Empty)
                     {
+                        providerTypes.Add(provider);
                         ProviderNameList.Add(conn.Name);
                     }
                 }
