@@ -31,10 +31,10 @@ namespace OpeningsTransfer
             // Returns Cancelled without opening any window when the license check fails.
             if (!Manager.Instance.IsValidLicense(false))
                 return Result.Cancelled;
-            return Run(commandData);
+            return Run(commandData, ref message);
         }
 
-        internal Result Run(ExternalCommandData commandData)
+        internal Result Run(ExternalCommandData commandData, ref string message)
         {
             UIApplication uiApp = commandData.Application;
             UIDocument uiDoc = uiApp.ActiveUIDocument;
@@ -49,7 +49,7 @@ namespace OpeningsTransfer
                     using (ElementClassFilter levelFilter = new ElementClassFilter(typeof(Level)))
                     {
                         // Levels are added in order of rising elevation. Two levels with the same
-                        // name make Add throw, which the catch below only traces.
+                        // name make Add throw, which the catch below reports as a failure.
                         foreach (Level lvl in
                             levelCollector.WherePasses(levelFilter).Cast<Level>().OrderBy(
                             e => e.Elevation))
@@ -72,6 +72,8 @@ namespace OpeningsTransfer
                 Trace.WriteLine(ex.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
+                message = ex.Message;
+                return Result.Failed;
             }
             finally
             {
@@ -90,7 +92,7 @@ namespace OpeningsTransfer
                 }
             }
 
-            // Returns Succeeded even when the body threw; the error only reaches the trace output.
+            // Returns Succeeded when the body completed; an exception returns Failed with its message.
             return Result.Succeeded;
         }
     }
