@@ -1,3 +1,4 @@
+using System.ComponentModel;
 using System.IO;
 using System.Reflection;
 using System.Runtime.InteropServices;
@@ -7,7 +8,7 @@ namespace OpeningsTransfer
 {
     public class NativeMethods
     {
-        [DllImport("kernel32", CharSet = CharSet.Unicode)]
+        [DllImport("kernel32", CharSet = CharSet.Unicode, SetLastError = true)]
         internal static extern int WritePrivateProfileString(string section, string key, string val, string filePath);
 
         [DllImport("kernel32", CharSet = CharSet.Unicode)]
@@ -30,8 +31,10 @@ namespace OpeningsTransfer
 
         public void IniWriteValue(string Section, string Key, string Value)
         {
-            // A zero return signals failure, but the result is ignored.
+            // A zero return signals failure.
             int num = WritePrivateProfileString(Section, Key, Value, this.path);
+            if (num == 0)
+                throw new Win32Exception(Marshal.GetLastWin32Error());
         }
 
         public string IniReadValue(string Section, string Key)
