@@ -204,7 +204,7 @@ namespace OpeningsTransfer
                 Title  = "RALDERIO Revit" + VelvaTro.RibbonTabName + " - Export";
 
                 CheckBox_notInDb.Content          = VelvaTro.notInDb;
-                CheckBox_ModifiedExtern.Content   = VelvaTro.ElementModifiedIntern;
+                CheckBox_ModifiedExtern.Content   = VelvaTro.ElementModifiedExtern;
                 CheckBox_match.Content            = VelvaTro.match;
                 CheckBox_notInProject.Content     = VelvaTro.notInProject;
                 CheckBox_inStructural.Content     = VelvaTro.inStructural;

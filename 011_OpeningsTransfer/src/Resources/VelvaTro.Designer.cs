@@ -71,6 +71,15 @@ namespace OpeningsTransfer.Resources {
         }
 
         /// <summary>
+        ///   Looks up a localized string similar to Modified externally.
+        /// </summary>
+        internal static string ElementModifiedExtern {
+            get {
+                return ResourceManager.GetString("ElementModifiedExtern", resourceCulture);
+            }
+        }
+
+        /// <summary>
         ///   Looks up a localized string similar to Modified in project.
         /// </summary>
         internal static string ElementModifiedIntern {
