@@ -321,12 +321,13 @@ namespace OpeningsTransfer
         }
       }
 
-      // Unlike the constructor, this list is left ascending, and only the first name per elevation
+      // As in the constructor, this list is sorted descending, and every name per elevation
       // is added.
       var sorted_keys = Levels.Keys.ToList();
 
       // The list must be sorted before building the view collection
       sorted_keys.Sort();
+      sorted_keys.Reverse();
 
       // The handler is detached while items are re-selected. Otherwise each SelectedItems.Add
       // would raise SelectionChanged and overwrite SelectedLevels with a partial selection while
@@ -335,11 +336,14 @@ namespace OpeningsTransfer
 
       foreach (var key in sorted_keys)
       {
-        var index = m_listBox_Levels.Items.Add(Levels[key].First());
-        var item = m_listBox_Levels.Items.GetItemAt(index);
-        if (SelectedLevels.Contains(item.ToString()))
+        foreach (var level in Levels[key])
         {
-          m_listBox_Levels.SelectedItems.Add(item);
+          var index = m_listBox_Levels.Items.Add(level);
+          var item = m_listBox_Levels.Items.GetItemAt(index);
+          if (SelectedLevels.Contains(item.ToString()))
+          {
+            m_listBox_Levels.SelectedItems.Add(item);
+          }
         }
       }
 
