@@ -248,12 +248,14 @@ namespace OpeningsTransfer
                         System.Diagnostics.Trace.WriteLine(sqliteEx.StackTrace);
                         System.Diagnostics.Trace.Flush();
 
-                        if (SetPassword == false)
-                        {
-                            ShowVerificationFailed();
-                            return;
-                        }
+                        ShowVerificationFailed();
+                        return;
                     }
+                }
+                else
+                {
+                    ShowVerificationFailed();
+                    return;
                 }
             }
             catch (Exception ex)
@@ -262,11 +264,8 @@ namespace OpeningsTransfer
                 System.Diagnostics.Trace.WriteLine(ex.StackTrace);
                 System.Diagnostics.Trace.Flush();
 
-                if (SetPassword == false)
-                {
-                    ShowVerificationFailed();
-                    return;
-                }
+                ShowVerificationFailed();
+                return;
             }
 
             this.DialogResult = true;
