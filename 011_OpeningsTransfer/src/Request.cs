@@ -33,6 +33,7 @@ namespace OpeningsTransfer
         public ExchangeRequest(RequestId id, int i, List<string> dnListe)
         {
             m_reqId = id;
+            ReqId = id;
         }
     }
 
