@@ -346,6 +346,12 @@ namespace OpeningsTransfer
 										App.ThisApp.MyHandler.Request.MakeXRequest(xrequest);
 										App.ThisApp.MyExEvent.Raise();
 									}
+									else
+									{
+										application.FailuresProcessing -= FailuresProcessor;
+										Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0);
+										App.ThisApp.AddSelectionChangedEvent();
+									}
 								}
 							}
 						}
@@ -368,10 +374,16 @@ namespace OpeningsTransfer
 
 					case RequestId.ImportElement:
 					{
-						// When import is cancelled the chain simply stops. CancelImport is reset
-						// only after the duplicate dialog at the end of a complete run.
+						// When import is cancelled the chain stops. CancelImport is reset and the
+						// failure handler and selection-changed handling are restored.
 						if (App.CancelImport)
+						{
+							App.CancelImport = false;
+							application.FailuresProcessing -= FailuresProcessor;
+							Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0);
+							App.ThisApp.AddSelectionChangedEvent();
 							break;
+						}
 
 						try
 						{
@@ -537,9 +549,11 @@ namespace OpeningsTransfer
 							App.ThisApp.MyHandler.Request.MakeXRequest(xrequest);
 							App.ThisApp.MyExEvent.Raise();
 						}
-						// I_mod is reset here. I_epMod and I_dbMod, which AdjustComment counts
-						// into, are not reset in this case.
+						// I_mod is reset here, together with I_epMod and I_dbMod, which
+						// AdjustComment counts into.
 						I_mod = 0;
+						I_epMod = 0;
+						I_dbMod = 0;
 						break;
 					}
 					case RequestId.AdjustComment:
@@ -1091,10 +1105,10 @@ namespace OpeningsTransfer
 								}
 							}
 						}
-						if (familyNames.Any())
-						{
-							Util.InfoMsg(Resources.VelvaTro.FamiliesNotFound, Resources.VelvaTro.FamiliesNotFoundMsg);
-						}
+					}
+					if (familyNames.Any())
+					{
+						Util.InfoMsg(Resources.VelvaTro.FamiliesNotFound, Resources.VelvaTro.FamiliesNotFoundMsg);
 					}
 				}
 			}
@@ -1136,6 +1150,7 @@ namespace OpeningsTransfer
 						if (Util.FindElementByName(doc, typeof(Family), famName) is Family tempFamily)
 						{
 							// Familie im Projekt live editieren
+							Document temp = null;
 							try
 							{
 								using (var trans = new Transaction(doc))
@@ -1143,7 +1158,7 @@ namespace OpeningsTransfer
 									// EditFamily opens a separate family document. It is saved
 									// under a category folder beside the database and read back as
 									// bytes.
-									Document temp = doc.EditFamily(tempFamily);
+									temp = doc.EditFamily(tempFamily);
 									if (temp != null && temp.IsFamilyDocument)
 									{
 										// The category id is a built-in category, so its enum name
@@ -1174,6 +1189,7 @@ namespace OpeningsTransfer
 
 											temp.SaveAs(path, saveAsOptions);
 											temp.Close(saveModified: false);
+											temp = null;
 											loadedFamilies.Add(path);
 										}
 										if (File.Exists(App.ThisApp.FileName))
@@ -1208,6 +1224,11 @@ namespace OpeningsTransfer
 								Trace.WriteLine(ex.StackTrace);
 								Trace.Unindent();
 								Trace.Flush();
+							}
+							finally
+							{
+								if (temp != null)
+									temp.Close(saveModified: false);
 							}
 						}
 					}
@@ -1487,7 +1508,7 @@ namespace OpeningsTransfer
 						bool modifiedDbRow = false;
 						bool modifiedElement = false;
 
-						int? fromUser = (int?)item.DataDict["FromUser"];
+						int? fromUser = item.DataDict["FromUser"] == System.DBNull.Value ? null : (int?)item.DataDict["FromUser"];
 
 						// Familieninstanz ist in der Datenbank als geändert markiert
 						//
@@ -2088,7 +2109,7 @@ namespace OpeningsTransfer
 								string oldVal = paramKommentar.AsString();
 								// The comment is set only when it differs, which avoids touching
 								// unchanged values.
-								if (!oldVal.Equals(newVal))
+								if (!newVal.Equals(oldVal))
 									paramKommentar.Set(newVal);
 							}
 
@@ -2097,7 +2118,7 @@ namespace OpeningsTransfer
 							{
 								string textLine = dataItem.DataDict["Par_Kommentar"].ToString();
 								string oldVal = paramKommentar.AsString();
-								if (!oldVal.Equals(textLine))
+								if (!textLine.Equals(oldVal))
 									paramKommentar.Set(textLine);
 							}
 
@@ -2273,7 +2294,7 @@ namespace OpeningsTransfer
 							cmd.Prepare();
 							cmd.Parameters.AddWithValue("@timestamp", App.TimeStamp);
 							cmd.Parameters.AddWithValue("@ExpUniqueId", dataItem.DataDict["ExportedUniqueId"].ToString());
-							int? fromUser = (int?)dataItem.DataDict["FromUser"];
+							int? fromUser = dataItem.DataDict["FromUser"] == System.DBNull.Value ? null : (int?)dataItem.DataDict["FromUser"];
 
 							// After an update is read in, only bits 2, 4 and 8 are kept, so bit 1
 							// is cleared. Example: 15 is stored as 14, and 3 as 2.

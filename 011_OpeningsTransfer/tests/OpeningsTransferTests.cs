@@ -221,6 +221,30 @@ namespace OpeningsTransfer.Tests
         }
 
         [Fact]
+        public void Adjust_writes_the_model_comment_back_also_where_FromUser_is_null()
+        {
+            string db = NewDb();
+            Document arch = ExportAndImport(db);
+            FamilyInstance og = Openings(arch).Single(f => arch.GetElement(f.LevelId).Name == "OG");
+            using (var t = new Transaction(arch, "comment"))
+            {
+                t.Start();
+                og.LookupParameter("CAx_Architekt_Kommentar").Set("Sturz prüfen");
+                t.Commit();
+            }
+            Sql(db, "UPDATE CAx_Openings SET FromUser = NULL");
+
+            DataItem item = OpeningsTransferHelper.ReadElementDBParameters(arch, true, true).Values.Single();
+            Send(RequestId.AdjustComments, new List<DataItem> { new DataItem
+            {
+                DataDict = item.DataDict, ParaDict = item.ParaDict, RowType = DataRowType.Updated,
+                ExportedUniqueId = (string)item.DataDict["ExportedUniqueId"], ImportedUniqueId = (string)item.DataDict["ImportedUniqueId"]
+            } });
+
+            Assert.Equal("Sturz prüfen", Sql(db, "SELECT Par_Architekt_Kommentar FROM CAx_Openings WHERE Par_Ebene_B = 'OG'").Rows[0][0]);
+        }
+
+        [Fact]
         public void Highlight_of_the_exchange_window_selects_the_linked_openings()
         {
             string db = NewDb();
