@@ -237,6 +237,7 @@ namespace PrivaLix
 				exchangeRequest.DoubleValueKd = double.Parse(m_textBox_KabelDurchfSlaenge.Text);
 				exchangeRequest.DoubleValueKd_min = double.Parse(m_textBox_KabelDurchfMinLaenge.Text);
 				exchangeRequest.BoolValueKd = m_checkBox_KabelDurchf.Checked;
+				exchangeRequest.FromStartPoint = m_checkBox_fromStartPoint.Checked;
 				m_Handler.Request.SetDataValues(exchangeRequest);
 			}
 			catch
@@ -324,11 +325,15 @@ namespace PrivaLix
 				dataValues.DoubleValueKk = double.Parse(m_textBox_KabelKanalSlaenge.Text);
 				dataValues.DoubleValueKk_min = double.Parse(m_textBox_KabelKanalMinLaenge.Text);
 				dataValues.BoolValueKk = m_checkBox_KabelKanal.Checked;
+				dataValues.DoubleValueKd = double.Parse(m_textBox_KabelDurchfSlaenge.Text);
+				dataValues.DoubleValueKd_min = double.Parse(m_textBox_KabelDurchfMinLaenge.Text);
+				dataValues.BoolValueKd = m_checkBox_KabelDurchf.Checked;
 				dataValues.FromStartPoint = m_checkBox_fromStartPoint.Checked;
 				MakeRequest(dataValues);
 			}
-			catch
+			catch (Exception ex)
 			{
+				MessageBox.Show(ex.Message);
 			}
 		}
 
