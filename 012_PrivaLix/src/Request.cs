@@ -57,7 +57,7 @@ namespace PrivaLix
             // CreateSubKey opens the key if it exists and creates it otherwise, under
             // HKEY_CURRENT_USER only.
             String keyLocation = "SOFTWARE\\RALDERIO\\REVIT\\2019\\SplitMEPElements\\Parameter";
-            Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(keyLocation);
+            using (Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(keyLocation))
             if (key != null)
             {
                 // Doubles are written as strings via ToString() with the current culture, so the
