@@ -68,12 +68,13 @@ namespace TorraRia
                         FamilyParameter newFamilyParameter = familyManager.ReplaceParameter(familyParameter, "CAx_testC", definition.ParameterGroup, true);
 
                         //Delete Parameter
-                        familyManager.RemoveParameter(familyParameter);
+                        if (null != familyManager.get_Parameter(family_parameter_name))
+                            familyManager.RemoveParameter(familyParameter);
 
                         transaction.Commit();
 
                         // Reads from the original shared parameter file; Groups throws if no such
-                        // file is set, which the catch only traces.
+                        // file is set, which the catch reports as a failure.
                         DefinitionGroup group = app.OpenSharedParameterFile().Groups["Modelleigenschaften"];
                         if (null != group)
                         {
@@ -98,10 +99,11 @@ namespace TorraRia
                                     { };
                                 }
                                 app.SharedParametersFilename = filename;
-                                // Groups.Create throws if the group already exists in that file,
-                                // e.g. on a second run.
-                                group = app.OpenSharedParameterFile().Groups.Create("Modelleigenschaften");
-                                ExternalDefinition newDefinition = group.Definitions.Create(exDefinitionCreationOptions) as ExternalDefinition;
+                                // An existing group or definition in that file, e.g. from a second
+                                // run, is reused instead of created again.
+                                DefinitionFile newDefinitionFile = app.OpenSharedParameterFile();
+                                group = newDefinitionFile.Groups["Modelleigenschaften"] ?? newDefinitionFile.Groups.Create("Modelleigenschaften");
+                                ExternalDefinition newDefinition = (group.Definitions["CAx_testD"] as ExternalDefinition) ?? (group.Definitions.Create(exDefinitionCreationOptions) as ExternalDefinition);
 
                                 transaction.Start("Transaction Name");
                                 // The first replacement's result is replaced again, now by the new
@@ -116,6 +118,8 @@ namespace TorraRia
                 catch (Exception ex)
                 {
                     Trace.WriteLine(String.Format("[{0}]:{1}", DateTime.Now, ex.Message)); Trace.Indent(); Trace.WriteLine(ex.StackTrace); Trace.Unindent(); Trace.Flush();
+                    message = ex.Message;
+                    return Result.Failed;
                 }
                 finally
                 {
@@ -124,7 +128,7 @@ namespace TorraRia
                     app.SharedParametersFilename = oldSharedParameterFile;
                 }
             }
-            // Returns success even when the parameter was absent or an error was traced.
+            // Returns success even when the parameter was absent.
             return Result.Succeeded;
         }
 

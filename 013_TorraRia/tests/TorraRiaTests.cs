@@ -195,6 +195,26 @@ namespace TorraRia.Tests
         }
 
         [Fact]
+        public void Change_family_parameter_name_replaces_CAx_testB_by_a_shared_CAx_testD()
+        {
+            Open();
+            string dir = TempDir(), shared = Path.Combine(dir, "shared.txt"), file = Path.Combine(dir, "Halter.rfa");
+            File.WriteAllText(shared, File.ReadAllText(Path.Combine(Source, "shared-parameters.txt")).Replace("\tData", "\tModelleigenschaften")
+                + "PARAM\t" + Guid.NewGuid() + "\tCAx_testB\tTEXT\t\t1\t1\t\t1\n");
+            File.WriteAllText(file, File.ReadAllText(Path.Combine(Source, "family.rfa")).Replace("CAx_Hersteller", "CAx_testB"));
+            uiapp.Application.SharedParametersFilename = shared;
+            uiapp.ActiveUIDocument = new UIDocument(uiapp.Application.OpenDocumentFile(file));
+
+            string message = "";
+            Assert.Equal(Result.Succeeded, new ChangeFamilyParameterName().Execute(new ExternalCommandData(uiapp), ref message, new ElementSet()));
+            FamilyManager fm = uiapp.ActiveUIDocument.Document.FamilyManager;
+            Assert.Null(fm.get_Parameter("CAx_testB"));
+            Assert.True(fm.get_Parameter("CAx_testD").IsShared);
+            Assert.Equal("alt", fm.get_Parameter("CAx_testD").Value);
+            Assert.Equal(shared, uiapp.Application.SharedParametersFilename);
+        }
+
+        [Fact]
         public void Update_element_parameters_writes_the_CAx_parameters_of_the_selected_element()
         {
             Open(10);
