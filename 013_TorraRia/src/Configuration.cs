@@ -192,8 +192,8 @@ namespace TorraRia
         #region ConnectionStrings section
 
         /// <summary>
-        /// The list holds connection names. Inherited machine-level connection strings are
-        /// enumerated as well.
+        /// The list holds each provider's short name once. Inherited machine-level connection
+        /// strings are enumerated as well.
         /// </summary>
         public static List<string> ProviderList
         {
@@ -217,7 +217,7 @@ namespace TorraRia
 
                     if (!providers.Contains(value) && value != string.Empty)
                     {
-                        providers.Add(connection.Name);
+                        providers.Add(value);
                     }
                 }
                 return providers;
