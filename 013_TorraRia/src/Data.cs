@@ -84,6 +84,7 @@ namespace TorraRia
                 catch (Exception e)
                 {
                     log.Error("Error: ", e);
+                    FamilyParameters = null;
                     return false;
                 }
             }
@@ -107,7 +108,7 @@ namespace TorraRia
         /// </summary>
         public static void SetStatusText(IntPtr mainWindow, string text)
         {
-            IntPtr statusbarWindow = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr statusbarWindow = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
 
             if (statusbarWindow != IntPtr.Zero)
             {
