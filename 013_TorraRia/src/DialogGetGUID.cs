@@ -50,9 +50,13 @@ namespace TorraRia
 
             FilteredElementCollector col_Family =
                 new FilteredElementCollector(doc).OfClass(typeof(Family));
-            // First() throws InvalidOperationException when no family has exactly this name. The
-            // comparison is case-sensitive.
-            Family fam = col_Family.Cast<Family>().Where(f => f.Name == "_OBRILIX_CAx WD_Bezug_UKD_OKB").First();
+            // FirstOrDefault() returns null when no family has exactly this name, and the handler
+            // then returns. The comparison is case-sensitive.
+            Family fam = col_Family.Cast<Family>().Where(f => f.Name == "_OBRILIX_CAx WD_Bezug_UKD_OKB").FirstOrDefault();
+            if (fam == null)
+            {
+                return;
+            }
 
             FilteredElementCollector col_default = new FilteredElementCollector(doc);
             ElementFilter famTypeFilter = new FamilySymbolFilter(fam.Id);

@@ -282,7 +282,7 @@ namespace TorraRia.Tests
                     doc.Delete(new ElementId(20));
                     t.Commit();
                 }
-                Assert.Throws<InvalidOperationException>(() => getGuid.PerformClick());
+                getGuid.PerformClick();   // without its family the click does nothing
             }
         }
     }
