@@ -148,6 +148,7 @@ namespace TorraRia
                 // Saved even when the picker was cancelled, so the registry then gets the current
                 // in-memory value, which may be the default "Familien" path.
                 key?.SetValue("fromPath", Family_folder, RegistryValueKind.String);
+                key?.Dispose();
             }
             catch (Exception exc)
             {
@@ -211,6 +212,7 @@ namespace TorraRia
                 // Saved even on cancel; an empty value is written when no file has been chosen
                 // yet.
                 key?.SetValue("XmlFilePath", ParameterXmlFile, RegistryValueKind.String);
+                key?.Dispose();
             }
             catch (Exception exc)
             {
