@@ -117,10 +117,10 @@ namespace TorraRia
         // Unsubscribe from document events for siblings
         public static void UnsubscribeForApplication(Application app)
         {
-            // Application.Documents holds Document objects; the cast to UIDocument in the loop
-            // would fail at runtime on any open document.
-            foreach (UIDocument doc in app.Documents)
-                UnsubscribeFromDoc(doc);
+            // Application.Documents holds Document objects; each one is wrapped in a UIDocument
+            // for the call below.
+            foreach (Document doc in app.Documents)
+                UnsubscribeFromDoc(new UIDocument(doc));
         }
 
         public static void SubscribeToDoc(UIDocument doc)
