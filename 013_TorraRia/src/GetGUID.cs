@@ -54,10 +54,10 @@ namespace TorraRia
                 using (DialogGetGUID dlg = new DialogGetGUID(uiapp))
                 {
                     dlg.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
-                    // Any result other than OK reports Failed; the using block still disposes the
+                    // Any result other than OK reports Cancelled; the using block still disposes the
                     // dialog.
                     if (System.Windows.Forms.DialogResult.OK != dlg.ShowDialog())
-                        return Result.Failed;
+                        return Result.Cancelled;
                     // The using block disposes the dialog again; a second Dispose on a Form has no
                     // further effect.
                     dlg.Dispose();
