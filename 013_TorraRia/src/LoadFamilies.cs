@@ -56,7 +56,7 @@ namespace TorraRia
             {
                 // This key may have been deleted at startup after a timestamp change; a null key
                 // leaves the previous folder in place.
-                RegistryKey registry = Registry.CurrentUser.OpenSubKey("SOFTWARE\\RALDERIO\\REVIT\\2019\\FamilyLoader\\Parameter", true);
+                using (RegistryKey registry = Registry.CurrentUser.OpenSubKey("SOFTWARE\\RALDERIO\\REVIT\\2019\\FamilyLoader\\Parameter", true))
                 if (registry != null)
                 {
                     var path = registry.GetValue("fromPath");
