@@ -32,6 +32,10 @@ namespace TorraRia {
         /// </summary>
         private static ElementId m_sourceElmtId = ElementId.InvalidElementId;
         /// <summary>
+        /// Family document being updated during a folder run. UpdateParameters works on it.
+        /// </summary>
+        private static Document m_familyDoc = null;
+        /// <summary>
         /// Collects the ids of elements whose parameter could not be written (read-only document,
         /// grouped element or read-only parameter).
         /// </summary>
@@ -125,6 +129,7 @@ namespace TorraRia {
                     case RequestId.UpdateFamilyParameter:
                         Document doc = uiapp.ActiveUIDocument.Document;
                         var form = request.Dialog as DialogParameterUpdateFamily;
+                        bool fileStep = AllFamilyFiles.Any();
                         try {
                             if (AllFamilyFiles.Any()) {
                                 string file = AllFamilyFiles.Pop();
@@ -134,22 +139,29 @@ namespace TorraRia {
                                     string openFile = file;
                                     // A .prb file is renamed to .rfa so it can be opened as a
                                     // family document, and it gets its original name back after
-                                    // saving. If an exception is thrown in between, the catch
-                                    // below returns and the file keeps the .rfa name.
+                                    // saving, also when an exception is thrown in between.
                                     if (Path.GetExtension(openFile) == ".prb") {
                                         file = openFile.Replace(".prb", ".rfa");
                                         File.Move(openFile, file);
                                     }
-                                    var familyDoc = doc.Application.OpenDocumentFile(file);
-                                    if (familyDoc != null) {
-                                        UpdateParameters(uiapp, request.StrValue[1]);
-                                        familyDoc.Save();
-                                        familyDoc.Close();
-                                    }
-                                    //reopen the prb file
-                                    if (Path.GetExtension(openFile) == ".prb") {
-                                        File.Move(file, openFile);
-                                        file = openFile;
+                                    try {
+                                        var familyDoc = doc.Application.OpenDocumentFile(file);
+                                        if (familyDoc != null) {
+                                            try {
+                                                m_familyDoc = familyDoc;
+                                                UpdateParameters(uiapp, request.StrValue[1]);
+                                                familyDoc.Save();
+                                            } finally {
+                                                m_familyDoc = null;
+                                                familyDoc.Close(false);
+                                            }
+                                        }
+                                    } finally {
+                                        //reopen the prb file
+                                        if (Path.GetExtension(openFile) == ".prb") {
+                                            File.Move(file, openFile);
+                                            file = openFile;
+                                        }
                                     }
                                     // Richtigen relativen Pfad bestimmen
                                     string dirtyPathToRemove = $@"{request.StrValue[0]}\";
@@ -183,8 +195,12 @@ namespace TorraRia {
                             Trace.WriteLine(e.StackTrace);
                             Trace.Unindent();
                             Trace.Flush();
-                            // Returning here does not raise the event again, so one failure stops
-                            // the run and the remaining files stay on the stack.
+                            // A failure on a file raises the event again, so the run goes on with
+                            // the remaining files and the cleanup.
+                            if (fileStep) {
+                                this.Request.MakeXRequest(request);
+                                DialogParameterUpdateFamily.MyExEvent.Raise();
+                            }
                             return;
                         }
 
@@ -315,7 +331,7 @@ namespace TorraRia {
                                                 }
                                                 Parameter mediumParam = mepCurve.LookupParameter("CAx_Trasse_Medium");
                                                 if (mediumParam != null && !mediumParam.IsReadOnly) {
-                                                    if (medium != string.Empty) {
+                                                    if (!string.IsNullOrEmpty(medium)) {
                                                         mediumParam.Set(medium);
                                                     } else {
                                                         mediumParam.Set("X");
@@ -379,7 +395,7 @@ namespace TorraRia {
                                                     // value only while they have no value, so existing
                                                     // values are never overwritten. Parsing uses the
                                                     // current culture, and text that does not parse
-                                                    // throws, which ends the chain in the catch below.
+                                                    // throws, and the catch below skips this write.
                                                     switch (param.StorageType) {
                                                         case StorageType.Double:        //DataValue
                                                             param.AsDouble();
@@ -429,6 +445,12 @@ namespace TorraRia {
                             Trace.WriteLine(e.StackTrace);
                             Trace.Unindent();
                             Trace.Flush();
+                            if (TupleList.Any()) {
+                                this.Request.MakeXRequest(request);
+                                DialogParameterUpdate.MyExEvent.Raise();
+                            } else {
+                                App.DialogParameterUpdateForm.TextBlock_exit.Text = Resources.VelvaTro.Close;
+                            }
                         }
                         break;
                 }
@@ -513,9 +535,11 @@ namespace TorraRia {
             Document doc = uidocument.Document;
             if (uidocument != null && uidocument.Selection != null) {
                 ICollection<ElementId> selection = uidocument.Selection.GetElementIds();
+                if (selection.Count == 0)
+                    return null;
                 Element elmtLvlElmt = doc.GetElement(selection.First());
-                m_sourceElmtId = elmtLvlElmt.Id;
                 if (elmtLvlElmt != null) {    // Check weiteres Element gefunden
+                    m_sourceElmtId = elmtLvlElmt.Id;
                     List<string> parameterNames = new List<string>();
 
                     // Parameter der ausgewählte Konstruktionsebenen
@@ -569,7 +593,7 @@ namespace TorraRia {
         /// finally.
         /// </summary>
         private bool UpdateParameters(UIApplication uiapp, string parameterXmlFile) {
-            Document doc = uiapp.ActiveUIDocument.Document;
+            Document doc = m_familyDoc ?? uiapp.ActiveUIDocument.Document;
             if (!doc.IsFamilyDocument) {
                 return false;
             }
