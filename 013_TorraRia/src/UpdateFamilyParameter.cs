@@ -41,13 +41,13 @@ namespace TorraRia
                 // but magicWall license is invalid
                 return Result.Cancelled;
             }
-            return Run(commandData);
+            return Run(commandData, ref message);
         }
 
         /// <summary>
         /// The command's work once the licence check has passed.
         /// </summary>
-        internal Result Run(ExternalCommandData commandData)
+        internal Result Run(ExternalCommandData commandData, ref string message)
         {
             UIApp uiapp = commandData.Application;
             UIDocument uidoc = uiapp.ActiveUIDocument;
@@ -65,6 +65,7 @@ namespace TorraRia
                     var path = registry.GetValue("fromPath");
                     if (path != null)
                         m_family_folder = path.ToString();
+                    registry.Close();
                 }
 
                 DialogParameterUpdateFamily dlg = new DialogParameterUpdateFamily(uiapp);
@@ -72,7 +73,7 @@ namespace TorraRia
                 dlg.Show();
             }
             catch (Exception ex)
-            { Trace.WriteLine(String.Format("[{0}]:{1}", DateTime.Now, ex.Message)); Trace.Indent(); Trace.WriteLine(ex.StackTrace); Trace.Unindent(); Trace.Flush(); }
+            { Trace.WriteLine(String.Format("[{0}]:{1}", DateTime.Now, ex.Message)); Trace.Indent(); Trace.WriteLine(ex.StackTrace); Trace.Unindent(); Trace.Flush(); message = ex.Message; return Result.Failed; }
 
             return Result.Succeeded;
         }
