@@ -210,9 +210,9 @@ namespace Openings
                                     double z = e.Evaluate( 0 ).Z;
                                     if( z < minZ )
                                     {
-                                        // Only edges whose two ends share the same Z count as
-                                        // horizontal; Equals is an exact match with no tolerance.
-                                        if( e.Evaluate( 1 ).Z.Equals( z ) )
+                                        // Only edges whose two ends share the same Z, within the
+                                        // vertex tolerance, count as horizontal.
+                                        if( Math.Abs( e.Evaluate( 1 ).Z - z ) < doc.Application.VertexTolerance )
                                         {
                                             minZ = e.Evaluate( 0 ).Z;
                                             minEdge = e;
@@ -272,7 +272,7 @@ namespace Openings
                                     double z = e.Evaluate( 0 ).Z;
                                     if( z < minZ )
                                     {
-                                        if( e.Evaluate( 1 ).Z.Equals( z ) )
+                                        if( Math.Abs( e.Evaluate( 1 ).Z - z ) < doc.Application.VertexTolerance )
                                         {
                                             minZ = e.Evaluate( 0 ).Z;
                                             minEdge = e;
@@ -354,8 +354,9 @@ namespace Openings
                         }
                     }
                     // The plan's level replaces the element's level; if no floor plan matched,
-                    // viewPlan is null here and this line throws.
-                    level = viewPlan.GenLevel;
+                    // the element's level is kept.
+                    if( viewPlan != null )
+                        level = viewPlan.GenLevel;
                 }
             }
             return level;
@@ -426,10 +427,11 @@ namespace Openings
                     foreach( XYZ point in intersectionPoints )
                     {
                         // A point shared by more than one element joins those elements into the
-                        // current group; this assumes a group already exists, and Last() throws
-                        // when the list is empty.
+                        // current group; when no group exists yet, one is opened at this point.
                         if( wallCeilingChannelDict[point].Count > 1 )
                         {
+                            if( !wallFloorGroupList.Any() )
+                                wallFloorGroupList.Add( new Tuple<XYZ, List<Reference>>( point, new List<Reference>() ) );
                             Reference reference = wallCeilingChannelDict[point].First().Item2;
                             if( !wallFloorGroupList.Last().Item2.Contains( reference ) )
                             {
