@@ -299,6 +299,12 @@ namespace Openings
                 {
                     StartLevelWD = null;
                     StopLevelWD = null;
+                    StartLevelDD = null;
+                    StopLevelDD = null;
+                    StartLevelNameWD = null;
+                    StopLevelNameWD = null;
+                    StartLevelNameDD = null;
+                    StopLevelNameDD = null;
                     OpeningsFamily_WD_straightWall = null;
                     OpeningsFamily_WD_curvedWall = null;
                     OpeningsFamilySymbol_WD_straightWall = null;
@@ -396,20 +402,20 @@ namespace Openings
                 {
                     // Levels are ordered highest first, so the last element is the lowest level
                     // and the one before it is the second lowest. A model with a single level
-                    // makes ElementAt(-1) throw, and the method returns false.
+                    // uses that level as both start and stop.
                     IEnumerable<Level> levels = fec.OfClass(typeof(Level)).Cast<Level>().OrderByDescending(l => l.Elevation);
 
                     if (StartLevelNameWD == null || StartLevelNameWD == string.Empty)
                         StartLevelNameWD = levels.ElementAt(levels.Count() - 1).Name;
 
                     if (StopLevelNameWD == null || StopLevelNameWD == string.Empty)
-                        StopLevelNameWD = levels.ElementAt(levels.Count() - 2).Name;
+                        StopLevelNameWD = levels.ElementAt(Math.Max(levels.Count() - 2, 0)).Name;
 
                     if (StartLevelNameDD == null || StartLevelNameDD == string.Empty)
                         StartLevelNameDD = levels.ElementAt(levels.Count() - 1).Name;
 
                     if (StopLevelNameDD == null || StopLevelNameDD == string.Empty)
-                        StopLevelNameDD = levels.ElementAt(levels.Count() - 2).Name;
+                        StopLevelNameDD = levels.ElementAt(Math.Max(levels.Count() - 2, 0)).Name;
 
                     ValueList.Clear();
                     foreach (Level level in levels)
@@ -462,22 +468,22 @@ namespace Openings
                         {
                             // Families in the model are matched to a group by their name plus
                             // ".prb", because the XML lists template file names with that
-                            // extension. Only the HLS-Bauteile keys are read here, so those three
-                            // entries must exist in the XML or the indexer throws and every
-                            // selection is reset in the catch.
+                            // extension. The HLS-Bauteile keys, or their English or French
+                            // counterparts, are read here, so those three entries must exist in
+                            // the XML or the indexer throws and every selection is reset in the catch.
                             string prb = openingFamily.Name + ".prb";
 
-                            if (archFamilies["HLS-Bauteile_WD_straightWall"].TemplateNames.Contains(prb))
+                            if (GetArchFamilies(archFamilies, "_WD_straightWall").TemplateNames.Contains(prb))
                             {
                                 OpeningsFamilies_WD_straightWall.Add(openingFamily.Name.ToString(), openingFamily);
                                 OpeningsFamilyNames_WD_straightWall.Add(openingFamily.Name.ToString());
                             }
-                            else if (archFamilies["HLS-Bauteile_WD_curvedWall"].TemplateNames.Contains(prb))
+                            else if (GetArchFamilies(archFamilies, "_WD_curvedWall").TemplateNames.Contains(prb))
                             {
                                 OpeningsFamilies_WD_curvedWall.Add(openingFamily.Name.ToString(), openingFamily);
                                 OpeningsFamilyNames_WD_curvedWall.Add(openingFamily.Name.ToString());
                             }
-                            else if (archFamilies["HLS-Bauteile_DD"].TemplateNames.Contains(prb))
+                            else if (GetArchFamilies(archFamilies, "_DD").TemplateNames.Contains(prb))
                             {
                                 OpeningsFamilies_DD.Add(openingFamily.Name.ToString(), openingFamily);
                                 OpeningsFamilyNames_DD.Add(openingFamily.Name.ToString());
@@ -631,6 +637,16 @@ namespace Openings
             return true;
         }
 
+        private static ArchFamiliesObject GetArchFamilies(Dictionary<string, ArchFamiliesObject> archFamilies, string suffix)
+        {
+            foreach (string prefix in new[] { "HLS-Bauteile", "Mechanical Equipment", "Equipement de génie climatique" })
+            {
+                if (archFamilies.TryGetValue(prefix + suffix, out ArchFamiliesObject obj))
+                    return obj;
+            }
+            return archFamilies["HLS-Bauteile" + suffix];
+        }
+
         private static void FillOpeningStepsList(XDocument xmlDoc, string name, ref List<double> list)
         {
             log.Debug("Start logging fillOpeningStepsList");
@@ -676,7 +692,7 @@ namespace Openings
         }
 
         /// <summary>
-        /// This reads the width steps, not the height steps, and has no tolerance. For example, a
+        /// This reads the height steps and has no tolerance. For example, a
         /// height of 150 mm against a 200 mm step gives an offset of 25 mm on each side. It returns
         /// 0 when nothing fits.
         /// </summary>
@@ -684,11 +700,11 @@ namespace Openings
         {
             log.Debug("Start logging getOpeningHeightOffset");
 
-            foreach (double widthStep in m_openingsWidthSteps)
+            foreach (double heightStep in m_openingsHeightSteps)
             {
-                if (widthStep >= height)
+                if (heightStep >= height)
                 {
-                    return (widthStep - height) / 2;
+                    return (heightStep - height) / 2;
                 }
             }
             return 0;
