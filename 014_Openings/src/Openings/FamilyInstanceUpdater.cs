@@ -55,8 +55,8 @@ namespace Openings
             ICollection<ElementId> deletedIds = uData.GetDeletedElementIds();
             ICollection<ElementId> modifiedIds = uData.GetModifiedElementIds();
 
-            // Any exception here returns from Execute, so later added, deleted and modified
-            // elements in the same change set are not processed.
+            // Any exception here skips only the rest of that added element; later added, deleted
+            // and modified elements in the same change set are still processed.
             foreach (ElementId addedId in addedIds)
             {
                 try
@@ -86,9 +86,12 @@ namespace Openings
                                         // display name is written instead.
                                         case "CAx_Trassenbezugsebene":
                                             Parameter revitBuiltInRefLvl = addedFamInst.get_Parameter(BuiltInParameter.INSTANCE_SCHEDULE_ONLY_LEVEL_PARAM);
-                                            // Assumes the schedule-level parameter exists here;
-                                            // the modified-element branch checks it for null
-                                            // first.
+                                            // Skipped when the schedule-level parameter is absent,
+                                            // as in the modified-element branch.
+                                            if (revitBuiltInRefLvl == null)
+                                            {
+                                                continue;
+                                            }
                                             Level sourceFamilyInstance = document.GetElement(revitBuiltInRefLvl.AsElementId()) as Level;
 
                                             if (sourceFamilyInstance != null && sourceFamilyInstance.LookupParameter("CAx_Bezugshöhenwert") != null)
@@ -169,7 +172,7 @@ namespace Openings
                            
                                     // Non-special parameters get the mapping's literal string
                                     // parsed by storage type; a non-numeric string for a double or
-                                    // integer parameter throws and ends Execute.
+                                    // integer parameter throws and skips the rest of this element.
                                     if (targetParameter.StorageType == StorageType.Double)
                                     {
                                         targetParameter.Set(double.Parse(TargetParameterName_SourceParameterId.Item2));
@@ -194,7 +197,7 @@ namespace Openings
                     System.Diagnostics.Trace.WriteLine(ex.Message);
                     System.Diagnostics.Trace.WriteLine(ex.StackTrace);
                     System.Diagnostics.Trace.Flush();
-                    return;
+                    continue;
                 }
 
             }
@@ -344,8 +347,8 @@ namespace Openings
             {
                 try
                 {
-                    // Any exception stops the whole remaining modified list, as in the loops
-                    // above.
+                    // Any exception stops the whole remaining modified list, as in the
+                    // deleted-element loop above.
                     FamilyInstance modelElement = uData.GetDocument().GetElement(modifiedId) as FamilyInstance;
                     if (modelElement != null)
                     {
