@@ -582,9 +582,10 @@ namespace Openings
             IList<ElementId> hole_ids = new List<ElementId>();
 
             OpeningIdReference opIdRef = App.IdReference[myGUID][id.IntegerValue];
-            // Only the origin is refreshed here, not the direction, so a rotated run keeps the
-            // stored direction for later split tests.
+            // The origin and direction are refreshed here so that later split tests use the run's
+            // current axis.
             opIdRef.StartPoint = ((cur.Location as LocationCurve).Curve as Line).Origin;
+            opIdRef.Direction = ((cur.Location as LocationCurve).Curve as Line).Direction;
 
             foreach (int ids in opIdRef.OpeningIds)
             {
@@ -699,7 +700,7 @@ namespace Openings
             Parameter param = curve.LookupParameter("CAx_Trasse_Medium");
             if (param != null && !param.IsReadOnly)
             {
-              if (typeComments != String.Empty)
+              if (!String.IsNullOrEmpty(typeComments))
               {
                 param.Set(typeComments);
               }
