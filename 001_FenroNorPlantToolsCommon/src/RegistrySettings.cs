@@ -391,13 +391,13 @@ namespace FenroNor.PlantToolsCommon
             try
             {
                 string s = @"Software\FenroNor\PlantTools\" + appName;
-                RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s);
+                using (RegistryKey rootKey = Registry.CurrentUser.OpenSubKey(s))
                 if (rootKey != null)
                 {
-                    RegistryKey formKey = rootKey.OpenSubKey(formAlias);
+                    using (RegistryKey formKey = rootKey.OpenSubKey(formAlias))
                     if (formKey != null)
                     {
-                        RegistryKey dataGridViewKey = formKey.OpenSubKey(dataGridViewAlias);
+                        using (RegistryKey dataGridViewKey = formKey.OpenSubKey(dataGridViewAlias))
                         if (dataGridViewKey != null)
                         {
                             object columnCountObj = dataGridViewKey.GetValue(ColumnCount, null);
