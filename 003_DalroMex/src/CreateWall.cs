@@ -514,7 +514,7 @@ namespace DalroMex
         {
             // Finds the first status bar child window of the main window and sets its text.
             // Nothing happens if no status bar is found.
-            IntPtr hRevitProg = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr hRevitProg = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             if (hRevitProg != IntPtr.Zero)
             {
                 SetWindowText(hRevitProg, text);
