@@ -375,7 +375,7 @@ namespace DalroMex
         public static void SetStatusText(IntPtr mainWindow, string text)
         {
             // The status bar is found by its Win32 class name. Nothing happens when it is absent.
-            IntPtr hwndStatus = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr hwndStatus = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             if (hwndStatus != IntPtr.Zero)
             {
                 SetWindowText(hwndStatus, text);
