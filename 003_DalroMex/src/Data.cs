@@ -909,7 +909,7 @@ namespace DalroMex
         {
             // Finds the first child status bar of the given window and sets its text. Nothing
             // happens if there is no status bar.
-            IntPtr statusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr statusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             if (statusBar != IntPtr.Zero)
             {
                 SetWindowText(statusBar, text);
