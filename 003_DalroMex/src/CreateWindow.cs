@@ -272,7 +272,7 @@ namespace DalroMex
                         transaction.Start("Change Parameter");
 
                         Parameter windowSill = windowInstance.get_Parameter((BuiltInParameter)(-1001362));
-                        if (Data.WindowHeight == 0)
+                        if (Data.WindowHeight <= 0)
                         {
                             // The sill value is the configured head offset plus the window height.
                             windowSill.Set(Data.WindowHeadheight + windowHeight.AsDouble());
