@@ -50,7 +50,8 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
                     if (existingViewTemplate != null)
                     {
                         // Communicate the replacement
-                        CommunicationForm templateCommunicationForm = new CommunicationForm(TemplatesForm.ReferenceView);
+                        using (CommunicationForm templateCommunicationForm = new CommunicationForm(TemplatesForm.ReferenceView))
+                        {
                         templateCommunicationForm.Icon = TemplatesForm.Icon;
                         templateCommunicationForm.StartPosition = FormStartPosition.CenterScreen;
                         templateCommunicationForm.ComminucationText = string.Format(VelvaTro.ViewTemplateCommunication, TemplatesForm.ReferenceView.Name);
@@ -127,6 +128,7 @@ namespace ViewTemplate_Add_In.ExternalEventHandlers
                                 // Cancel ends the handler with no confirmation and without giving
                                 // focus back to the form.
                                 return;
+                        }
                         }
                     }
                     // If there is not an existing view template with the same name
