@@ -35,8 +35,12 @@ namespace ValviLix
                 return true;
             }
 
-            // Elements without a category would throw here; the class checks above return before
+            // Elements without a category are rejected; the class checks above return before
             // reaching this for curves.
+            if( elem.Category == null )
+            {
+                return false;
+            }
             int categoryId = elem.Category.Id.IntegerValue;
             // Matches the German display name for duct fittings as well as the built-in ids, so it
             // depends on the Revit UI language.
