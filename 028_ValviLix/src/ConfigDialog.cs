@@ -32,6 +32,7 @@ namespace ValviLix
                 // regKey is null when the settings key does not exist; the NullReferenceException
                 // is logged and the command still returns Succeeded.
                 log.DebugFormat("RegistryKey: {0}", regKey.Name);
+                regKey.Dispose();
 
 
 
