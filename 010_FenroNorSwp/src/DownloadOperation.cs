@@ -156,9 +156,8 @@ namespace FenroNor.Swp
                 if (e.Status == WebExceptionStatus.ConnectFailure)
                     throw new SwpException(Resources.Swp.Msg_ServerNotAvailable, e);
 
-                if (e.Response != null)
+                using (var httpResponse = e.Response as HttpWebResponse)
                 {
-                    var httpResponse = e.Response as HttpWebResponse;
                     if (httpResponse != null)
                     {
                         if (httpResponse.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
