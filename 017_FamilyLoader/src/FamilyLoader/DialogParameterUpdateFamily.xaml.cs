@@ -165,6 +165,7 @@ namespace FamilyLoader
                 // This writes back the current Family_folder even after a cancel, so the derived
                 // default is saved as fromPath, where LoadFamilies reads it.
                 FamilyLoader_Utils.Utils.KeepFamilyFolder(Family_folder);
+                key?.Dispose();
             }
             catch (Exception ex)
             {
@@ -239,6 +240,7 @@ namespace FamilyLoader
                     // This stores ParameterXmlFile even when it is empty. The empty check above
                     // then falls back to the assembly folder on the next open.
                     key.SetValue("XmlFilePath", ParameterXmlFile, RegistryValueKind.String);
+                    key.Dispose();
                 }
             }
             catch (Exception ex)
