@@ -37,6 +37,7 @@ namespace FamilyLoader_Utils
             if (key != null)
             {
                 key.SetValue("fromPath", family_folder, RegistryValueKind.String);
+                key.Dispose();
             }
         }
 
