@@ -59,6 +59,7 @@ namespace VelleBex
           {
             m_family_folder = value.ToString();
           }
+          key.Close();
         }
       }
       catch (Exception ex)
