@@ -175,38 +175,50 @@ namespace FamilyLoader
                                         }
                                     }
 
-                                    var doc1 = newDoc.Application.OpenDocumentFile(
-                                        familyfile); // must be an RFA or in this case a PRB
-                                    // Save and Close run in finally, so the family is written and
-                                    // closed even when the update throws; the error is only
-                                    // traced.
-                                    if (doc1 != null)
-                                        try
-                                        {
-
-
-                                            Utils.UpdateParameters(uiapp, doc1, request.StrValue[1]);
-                                        }
-                                        catch (Exception f)
-                                        {
-                                            Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, f.Message));
-                                            Trace.Indent();
-                                            Trace.WriteLine(f.StackTrace);
-                                            Trace.Unindent();
-                                            Trace.Flush();
-                                        }
-                                        finally
-                                        {
-                                            doc1.Save();
-                                            doc1.Close();
-                                        }
-
-                                    // temp still holds the original path, so this restores the
-                                    // .prb name of a file that came in as .prb.
-                                    if (Path.GetExtension(temp) == ".prb")
+                                    try
                                     {
-                                        File.Move(familyfile, temp);
-                                        familyfile = temp;
+                                        var doc1 = newDoc.Application.OpenDocumentFile(
+                                            familyfile); // must be an RFA or in this case a PRB
+                                        // Save and Close run in finally, so the family is written and
+                                        // closed even when the update throws; the error is only
+                                        // traced. Close runs also when Save throws.
+                                        if (doc1 != null)
+                                            try
+                                            {
+
+
+                                                Utils.UpdateParameters(uiapp, doc1, request.StrValue[1]);
+                                            }
+                                            catch (Exception f)
+                                            {
+                                                Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, f.Message));
+                                                Trace.Indent();
+                                                Trace.WriteLine(f.StackTrace);
+                                                Trace.Unindent();
+                                                Trace.Flush();
+                                            }
+                                            finally
+                                            {
+                                                try
+                                                {
+                                                    doc1.Save();
+                                                }
+                                                finally
+                                                {
+                                                    doc1.Close(false);
+                                                }
+                                            }
+                                    }
+                                    finally
+                                    {
+                                        // temp still holds the original path, so this restores the
+                                        // .prb name of a file that came in as .prb, also when opening
+                                        // or saving it throws.
+                                        if (Path.GetExtension(temp) == ".prb")
+                                        {
+                                            File.Move(familyfile, temp);
+                                            familyfile = temp;
+                                        }
                                     }
 
                                     var RootFolder = request.StrValue[0] + "\\";
