@@ -139,6 +139,7 @@ namespace FamilyLoader
                     case RequestId.UpdateFamilyParameter:
                         var uiDoc = uiapp.ActiveUIDocument;
                         var newDoc = uiDoc.Document;
+                        var fileStep = AllFamilyFiles.Any();
 
                         try
                         {
@@ -264,6 +265,12 @@ namespace FamilyLoader
                             Trace.WriteLine(ex.StackTrace);
                             Trace.Unindent();
                             Trace.Flush();
+                            // A failure on one file goes on with the next file and the cleanup.
+                            if (fileStep)
+                            {
+                                Request.MakeXRequest(request);
+                                RaiseFamilyEvent();
+                            }
                         }
 
                         break;
@@ -704,8 +711,8 @@ namespace FamilyLoader
         // The dialogs (WPF) are reached only through these methods, and each step of a batch raises
         // the next one through its dialog's ExternalEvent (RaiseFamilyEvent, RaiseElementEvent).
         // Where WPF is missing (Mono) a step's first call here fails and is caught like any other
-        // error of the step: the step ends there and raises no next step, so the batch stops after
-        // its first element or family. UpdateFamilyParameters lists the files and UpdateFamilyParameter
+        // error of the step: the step ends there and its raise of the next step fails too, so the
+        // batch stops after its first element or family. UpdateFamilyParameters lists the files and UpdateFamilyParameter
         // updates one family per request; UpdateElementParameters lists only the first element
         // (ResetElementProgress runs in its loop), which one UpdateElementParameter updates.
 
