@@ -228,11 +228,13 @@ namespace TorraRia.Tests
             Assert.Equal(2.5, duct.LookupParameter("CAx_Versatzhöhe_Bauteil").AsDouble());
             Assert.Equal(10 * (2 * 1 + 2 * 0.5), duct.LookupParameter("CAx_KA-Fläche").AsDouble(), 9);
 
-            // a pipe on UG: its unset trade takes the default, and UG's unset reference gives way to the level name
+            // a pipe on UG in a system without a medium: its medium is X, its unset trade takes the default,
+            // and UG's unset reference gives way to the level name
             uiapp.ActiveUIDocument.Selection.SetElementIds(new List<ElementId> { new ElementId(30) });
             Request(RequestId.UpdateElementParameters);
             Request(RequestId.UpdateElementParameter);
             Element pipe = doc.GetElement(new ElementId(30));
+            Assert.Equal("X", pipe.LookupParameter("CAx_Trasse_Medium").AsString());
             Assert.Equal("HLS", pipe.LookupParameter("CAx_Gewerk").AsString());
             Assert.Equal("UG", pipe.LookupParameter("CAx_Trassenbezugsebene").AsString());
         }

@@ -431,7 +431,7 @@ namespace FamilyLoader
                                                 if (endMedium != null && !endMedium.IsReadOnly)
                                                 {
                                                     // "X" is written when no medium was found.
-                                                    if (medium != string.Empty)
+                                                    if (!string.IsNullOrEmpty(medium))
                                                         endMedium.Set(medium);
                                                     else
                                                         endMedium.Set("X");
