@@ -579,6 +579,14 @@ namespace FamilyLoader
                             Trace.WriteLine(ex.StackTrace);
                             Trace.Unindent();
                             Trace.Flush();
+                            // A failure on one element goes on with the next one, or ends the batch.
+                            if (TupleList.Any())
+                            {
+                                Request.MakeXRequest(request);
+                                RaiseElementEvent();
+                            }
+                            else
+                                ShowElementsDone();
                         }
 
                         break;
