@@ -684,12 +684,14 @@ namespace FamilyLoader
             if (uiDoc != null && uiDoc.Selection != null)
             {
                 var eleids = uiDoc.Selection.GetElementIds();
-                // First throws when nothing is selected, so a selection is required.
+                // Without a selection there is no source element.
+                if (eleids.Count == 0)
+                    return null;
                 var currentEle = doc.GetElement(eleids.First());
-                m_sourceElmtId = currentEle.Id;
 
                 if (currentEle != null)
                 {
+                    m_sourceElmtId = currentEle.Id;
                     var results = new List<string>();
                     foreach (Parameter para in currentEle.ParametersMap)
                         if (para.HasValue)
