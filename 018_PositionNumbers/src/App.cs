@@ -167,11 +167,10 @@ namespace PositionNumbers
 
                 LanguageType lgType = application.ControlledApplication.Language;
                 Trace.WriteLine("LgType: " + lgType.ToString());
-                // If resolving the culture throws, German is used for both Data.Language and the
-                // thread UI culture.
+                // If resolving the culture throws or finds none, German is used.
                 try
                 {
-                    Data.Language = LanguageCode(lgType);
+                    Data.Language = LanguageCode(lgType) ?? new CultureInfo("de-DE");
                 }
                 catch (Exception)
                 {
@@ -236,8 +235,8 @@ namespace PositionNumbers
         }
 
         /// <summary>
-        /// A panel is added only when the "RALDERIO" tab already has a panel with that name. If
-        /// reading the tab throws, the tab is created and no button is added on this start.
+        /// The panel is added whether or not the "RALDERIO" tab already has a panel with that
+        /// name. If reading the tab throws, the tab is created first.
         /// </summary>
         private static void CreateRibbonPanel(UIControlledApplication application)
         {
@@ -267,11 +266,6 @@ namespace PositionNumbers
 
             try
             {
-                if (!(isInstalled && isRevitPanel))
-                {
-                    return;
-                }
-                else
                 {
                     // The button runs PositionNumbers.ManagePosNumbers from this assembly.
                     RibbonPanel ribbonPanel = application.CreateRibbonPanel("RALDERIO", Resources.VelvaTro.RibbonTabName);
@@ -592,7 +586,14 @@ namespace PositionNumbers
                     var upperRight = corners[1];
                     var diff = upperRight - lowerLeft;
 
-                    var view3d = GetView3d(doc);
+                    // Without a view named "{3D}" the active view is used when it is 3D; without
+                    // either, nothing is hit.
+                    var view3d = GetView3d(doc) ?? uidoc.ActiveView as View3D;
+                    if (view3d == null)
+                    {
+                        rc = null;
+                        return;
+                    }
                     // The zoom diagonal is projected on the 3D view's right and up axes, and the
                     // fractions scale those lengths to map the cursor onto the view plane.
                     double dotRight = view3d.RightDirection.DotProduct(upperRight.Subtract(lowerLeft));
