@@ -196,8 +196,8 @@ namespace PositionNumbers
                         request.Refresh = setItemsSource;
                         if (!OldPlantName.Equals(string.Empty))
                         {
-                            // When source and target are equal, only a message is shown; EnValue
-                            // stays unset but the request is still sent.
+                            // When source and target are equal, only a message is shown and no
+                            // request is sent.
                             if (!OldPlantName.Equals(NewPlantName))
                             {
                                 request.EnValue = OldPlantName;
@@ -205,6 +205,7 @@ namespace PositionNumbers
                             else
                             {
                                 Util.InfoMsg("Fehleingabe", "Quell- und Zielname sind gleich", System.Windows.Forms.MessageBoxButtons.OK);
+                                return;
                             }
                         }
                     }
