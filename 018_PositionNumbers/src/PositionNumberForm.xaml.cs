@@ -246,7 +246,7 @@ namespace PositionNumbers
                         {
                             ReqId = RequestId.ManuSetPosNumber,
                             DnValue = TextBox_posNumber.Text,
-                            FnValue = CheckBox_overwritePosNr.IsChecked == true ? "true" : "false",
+                            FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
 
@@ -259,7 +259,7 @@ namespace PositionNumbers
                     {
                         Util.InfoMsg("Fehleingabe","Die StartNummer existiert bereits in der Anlage,\njedoch nicht in der Auswahl, und darf deshalb nicht überschrieben werden.", System.Windows.Forms.MessageBoxButtons.OK);
                     }
-                    else if (CheckBox_overwritePosNr.IsChecked != true)
+                    else if (CheckBox_overwriteByhand.IsChecked != true)
                     {
                         Util.InfoMsg("Fehleingabe", "Die StartNummer existiert zwar auch in der Auswahl, darf aber nicht überschrieben werden.", System.Windows.Forms.MessageBoxButtons.OK);
                     }
@@ -269,7 +269,7 @@ namespace PositionNumbers
                         {
                             ReqId = RequestId.ManuSetPosNumber,
                             DnValue = TextBox_posNumber.Text,
-                            FnValue = CheckBox_overwritePosNr.IsChecked == true ? "true" : "false",
+                            FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
 
@@ -533,7 +533,7 @@ namespace PositionNumbers
                         {
                             ReqId = RequestId.ManuSetPosNumber,
                             DnValue = TextBox_posNumber.Text,
-                            FnValue = CheckBox_overwritePosNr.IsChecked == true ? "true" : "false",
+                            FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
 
@@ -546,7 +546,7 @@ namespace PositionNumbers
                     {
                         Util.InfoMsg("Fehleingabe", "Die StartNummer existiert bereits in der Anlage,\njedoch nicht in der Auswahl, und darf deshalb nicht überschrieben werden.", System.Windows.Forms.MessageBoxButtons.OK);
                     }
-                    else if (CheckBox_overwritePosNr.IsChecked != true)
+                    else if (CheckBox_overwriteByhand.IsChecked != true)
                     {
                         Util.InfoMsg("Fehleingabe", "Die StartNummer existiert zwar auch in der Auswahl, darf aber nicht überschrieben werden.", System.Windows.Forms.MessageBoxButtons.OK);
                     }
@@ -556,7 +556,7 @@ namespace PositionNumbers
                         {
                             ReqId = RequestId.ManuSetPosNumber,
                             DnValue = TextBox_posNumber.Text,
-                            FnValue = CheckBox_overwritePosNr.IsChecked == true ? "true" : "false",
+                            FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
 
