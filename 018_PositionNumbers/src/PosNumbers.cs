@@ -180,8 +180,9 @@ namespace PositionNumbers
 
                         ComboBox_selectAbbreviation.ItemsSource = l1;
                         // An abbreviation is preselected only when every selected element shares
-                        // one; otherwise the first abbreviation in sorted order is used.
-                        if (!systemAbbrevs.Any() || systemAbbrevs.Count > 1)
+                        // one that this plant has; otherwise the first abbreviation in sorted
+                        // order is used.
+                        if (!systemAbbrevs.Any() || systemAbbrevs.Count > 1 || !l1.Contains(systemAbbrevs.First()))
                         {
                             ComboBox_selectAbbreviation.SelectedIndex = 0;
                         }
@@ -457,8 +458,8 @@ namespace PositionNumbers
                     && ManagePosNumbers.ElementIdsMainDict[selPlantItem].Any())
                 {
                     // The comparer decides both the order and the identity of entries: two strings
-                    // that format to the same text, such as "5" and "5.0", count as one position
-                    // number and only the first one added is kept.
+                    // of the same value, such as "5" and "5.0", count as one position number and
+                    // only the first one added is kept.
                     var posNrSet = new SortedSet<string>(new PosNrComparer());
 
                     foreach (string key in ManagePosNumbers.ElementIdsMainDict[selPlantItem][selectedSystemAbbrev].Keys.ToList())
@@ -775,7 +776,7 @@ namespace PositionNumbers
                 }
                 else
                 {
-                    System.Windows.Forms.MessageBox.Show("Elemente in Liste wählen", "Es wurde kein Elemente in der Liste gewählt.");
+                    System.Windows.Forms.MessageBox.Show("Es wurde kein Elemente in der Liste gewählt.", "Elemente in Liste wählen");
                 }
             }
             catch (Exception exc)
@@ -1124,20 +1125,20 @@ namespace PositionNumbers
         public class PosNrComparer : IComparer<string>
         {
             /// <summary>
-            /// Orders position numbers by value, not by text: each string is parsed as an
-            /// invariant-culture double and re-formatted with at least four integer digits and up
-            /// to three decimals, so "5" becomes "0005" and "12.5" becomes "0012.5", and "0005"
-            /// sorts before "0012.5". Values of five or more integer digits are not padded further,
-            /// so for them the text order can differ from the numeric order. A string that does not
-            /// parse as a number makes double.Parse throw out of Compare.
+            /// Orders position numbers by value, not by text: strings that parse as
+            /// invariant-culture numbers are compared by value, so "5" sorts before "12.5" and
+            /// "9999" before "10000". Text that is not a number sorts after all numbers and is
+            /// compared ordinally among itself.
             /// </summary>
             public int Compare(string x, string y)
             {
-                string sxInt = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:0000.###}",
-                    double.Parse(x, System.Globalization.CultureInfo.InvariantCulture));
-                string syInt = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:0000.###}",
-                    double.Parse(y, System.Globalization.CultureInfo.InvariantCulture));
-                return sxInt.CompareTo(syInt);
+                bool xNum = double.TryParse(x, System.Globalization.NumberStyles.Float | System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, out double xVal);
+                bool yNum = double.TryParse(y, System.Globalization.NumberStyles.Float | System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, out double yVal);
+                if (xNum && yNum)
+                    return xVal.CompareTo(yVal);
+                if (xNum != yNum)
+                    return xNum ? -1 : 1;
+                return string.CompareOrdinal(x, y);
             }
         }
     }
