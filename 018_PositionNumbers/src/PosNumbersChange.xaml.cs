@@ -41,7 +41,7 @@ namespace PositionNumbers
       try
       {
         // Hides the tooltip form while this dialog is open. Cancel recreates it only if the
-        // checkbox is enabled.
+        // checkbox is checked.
         ExchangeRequest request = new ExchangeRequest { ReqId = RequestId.CloseTooltipForm };
         MakeRequest(request);
       }
@@ -56,7 +56,7 @@ namespace PositionNumbers
     {
       try
       {
-        if (PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+        if (PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
         {
           ExchangeRequest request = new ExchangeRequest { ReqId = RequestId.CreateTooltipForm };
           MakeRequest(request);
