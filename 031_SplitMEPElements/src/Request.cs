@@ -48,7 +48,7 @@ namespace SplitMEPElements
             // The key sits under HKEY_CURRENT_USER, so settings are kept per user. CreateSubKey
             // opens the key if it exists and creates it otherwise.
             var _AddinEntry = @"SOFTWARE\RALDERIO\REVIT\2020\SplitMEPElements\Parameter";
-            RegistryKey _AddinKey = Registry.CurrentUser.CreateSubKey(_AddinEntry);
+            using (RegistryKey _AddinKey = Registry.CurrentUser.CreateSubKey(_AddinEntry))
             if (_AddinKey != null)
             {
                 // Lengths are written as text with the current culture's ToString. Reading them
