@@ -144,7 +144,7 @@ namespace SOLNENIA
                         Parameter param = curve.LookupParameter("CAx_Trasse_Medium");
                         if (param != null && !param.IsReadOnly)
                         {
-                            if (typeComments != String.Empty)
+                            if (!String.IsNullOrEmpty(typeComments))
                             {
                                 param.Set(typeComments);
                             }
