@@ -501,8 +501,8 @@ namespace MivaRia
                         EdgeArrayArray edgeLoops = m_wallFloorChannelDict[wallFloorRefList.Item2.First()]
                             .m_channels.First().m_intersectionList.First().IntersectionFace.EdgeLoops;
 
-                        // Only edges whose start and end Z are exactly equal compete for the
-                        // lowest edge, with no tolerance. If none qualifies, the first edge of the
+                        // Only edges whose start and end Z are equal within the vertex tolerance
+                        // compete for the lowest edge. If none qualifies, the first edge of the
                         // first loop is used.
                         double minZ = double.MaxValue;
                         Edge lowestEdge = edgeLoops[0][0];
@@ -515,7 +515,7 @@ namespace MivaRia
                                 if (startZ < minZ)
                                 {
                                     double endZ = edge.Evaluate(1).Z;
-                                    if (endZ.Equals(startZ))
+                                    if (Math.Abs(endZ - startZ) < doc.Application.VertexTolerance)
                                     {
                                         minZ = startZ;
                                         lowestEdge = edge;
@@ -553,7 +553,7 @@ namespace MivaRia
                                 if (startZ < minZ)
                                 {
                                     double endZ = edge.Evaluate(1).Z;
-                                    if (endZ.Equals(startZ))
+                                    if (Math.Abs(endZ - startZ) < doc.Application.VertexTolerance)
                                     {
                                         minZ = startZ;
                                         lowestEdge = edge;
