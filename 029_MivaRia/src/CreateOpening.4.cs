@@ -134,8 +134,7 @@ namespace MivaRia
         ViewPlan viewPlan = null;
         // Takes the floor plan named like the host's level. Failing that, it takes the plan with
         // the lowest non-negative level elevation. Nothing is picked when wallLevel is null. If no
-        // plan qualifies, viewPlan stays null, the next line throws, and the outer catch returns
-        // null.
+        // plan qualifies, the host's level is kept.
         foreach (ViewPlan view in viewCollector)
         {
           if (view.ViewType == ViewType.FloorPlan)
@@ -162,7 +161,8 @@ namespace MivaRia
 
         // The level passed to CreateOpeningFamily is the chosen view's level, not the one read
         // from the host.
-        wallLevel = viewPlan.GenLevel;
+        if (viewPlan != null)
+          wallLevel = viewPlan.GenLevel;
 
         if (hostElement is Wall)
         {
