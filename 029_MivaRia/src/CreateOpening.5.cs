@@ -371,11 +371,12 @@ namespace MivaRia
 					bool firstFl = false;
 					foreach (var kvp in kvpIntersectionKeys)
 					{
-						// A point shared by two hosts adds both of them to the current group,
-						// which relies on a group already having been opened by an earlier single
-						// point.
+						// A point shared by two hosts adds both of them to the current group;
+						// when no group exists yet, one is opened at this point.
 						if (kvpIntersectionCount[kvp].Count > 1)
 						{
+							if (!wallFloorGroupList.Any())
+								wallFloorGroupList.Add(new Tuple<XYZ, List<Reference>>(kvp, new List<Reference>()));
 							Reference refKVP = kvpIntersectionCount[kvp].First().Item2;
 							if (!wallFloorGroupList.Last().Item2.Contains(refKVP))
 							{
