@@ -213,6 +213,8 @@ namespace MivaRia
                 {
                     StartLevelWD = null;
                     StopLevelWD = null;
+                    StartLevelDD = null;
+                    StopLevelDD = null;
                     OpeningsFamily_WD_straightWall = null;
                     OpeningsFamily_WD_curvedWall = null;
                     OpeningsFamilySymbol_WD_straightWall = null;
@@ -299,17 +301,16 @@ namespace MivaRia
                     // the lowest level and the one before it is the second lowest.
                     IEnumerable<Level> collection = collector.OfClass(typeof(Level)).Cast<Level>().OrderByDescending(l => l.Elevation);
                     // An empty name falls back to the lowest level as start and the second lowest
-                    // as stop. With fewer than two levels ElementAt throws, and the method returns
-                    // false.
+                    // as stop. A model with a single level uses that level as both.
                     if (StartLevelNameWD == null || StartLevelNameWD == String.Empty)
                         StartLevelNameWD = collection.ElementAt(collection.Count() - 1).Name;
                     if (StopLevelNameWD == null || StopLevelNameWD == String.Empty)
-                        StopLevelNameWD = collection.ElementAt(collection.Count() - 2).Name;
+                        StopLevelNameWD = collection.ElementAt(Math.Max(collection.Count() - 2, 0)).Name;
 
                     if (StartLevelNameDD == null || StartLevelNameDD == String.Empty)
                         StartLevelNameDD = collection.ElementAt(collection.Count() - 1).Name;
                     if (StopLevelNameDD == null || StopLevelNameDD == String.Empty)
-                        StopLevelNameDD = collection.ElementAt(collection.Count() - 2).Name;
+                        StopLevelNameDD = collection.ElementAt(Math.Max(collection.Count() - 2, 0)).Name;
 
                     // ValueList is rebuilt on every call, so it always mirrors the levels of the
                     // current document.

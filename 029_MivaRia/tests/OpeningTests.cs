@@ -147,6 +147,22 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void A_project_with_a_single_level_takes_it_as_start_and_stop_level()
+        {
+            Open();
+            using (Transaction t = new Transaction(doc, "one level"))
+            {
+                t.Start();
+                doc.Delete(new[] { 36, 2 }.Select(i => new ElementId(i)).ToList());
+                t.Commit();
+            }
+            // A first start: no level names kept from before.
+            Data.StartLevelNameWD = Data.StopLevelNameWD = Data.StartLevelNameDD = Data.StopLevelNameDD = null;
+            Assert.Equal(new[] { 40 }, Channels(OpeningAroundDuct40()).Select(i => i.IntegerValue));
+            Assert.Equal("EG", Data.StopLevelWD.Name);
+        }
+
+        [Fact]
         public void Common_opening_for_two_ducts_spans_both()
         {
             Open();
