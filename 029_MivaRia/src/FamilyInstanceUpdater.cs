@@ -66,8 +66,8 @@ namespace MivaRia
             // Process parameter transmission
             foreach (ElementId addedElemId in addedElementIds)
             {
-                // Any exception ends the whole Execute call, not just this element, so the
-                // remaining added, deleted and modified ids are skipped.
+                // Any exception skips only the rest of this element; the remaining added, deleted
+                // and modified ids are still processed.
                 try
                 {
                     FamilyInstance updatedElement = document.GetElement(addedElemId) as FamilyInstance;
@@ -95,11 +95,12 @@ namespace MivaRia
                                     {
                                         case "CAx_Trassenbezugsebene":
                                         {
-                                            // Unlike the offset case below, currentLevelPara is
-                                            // dereferenced without a null check, so an instance
-                                            // without a family level parameter throws here.
+                                            // Skipped when the instance has no family level
+                                            // parameter.
                                             Parameter currentLevelPara =
                                                 updatedElement.get_Parameter(BuiltInParameter.FAMILY_LEVEL_PARAM);
+                                            if (currentLevelPara == null)
+                                                break;
                                             Level level = document.GetElement(currentLevelPara.AsElementId())
                                                 as Level;
                                             if (level != null
@@ -163,8 +164,8 @@ namespace MivaRia
                                         {
                                             // Item2 is parsed with the current culture, so a value
                                             // like "1.5" can fail or misparse under a
-                                            // comma-decimal locale; the exception stops the whole
-                                            // run.
+                                            // comma-decimal locale; the exception skips the rest
+                                            // of this element.
                                             if (targetPara.StorageType == StorageType.Double)
                                                 targetPara.Set(Double.Parse(itemPara.Item2));
                                             else if (targetPara.StorageType == StorageType.Integer)
@@ -184,7 +185,7 @@ namespace MivaRia
                     Trace.WriteLine(e.Message);
                     Trace.WriteLine(e.StackTrace);
                     Trace.Flush();
-                    return;
+                    continue;
                 }
             }
 
