@@ -546,11 +546,13 @@ namespace MivaRia
 
                         // update the placement points of the opening to conform the changed location of the connector`s
                         IList<ElementId> openingElementIds = new List<ElementId>();
-                        // Only the start point is refreshed here, not the direction. The cast to
-                        // Line throws for a curved element, and the catch then skips it.
+                        // The start point and direction are refreshed here, so later split tests
+                        // use the run's current axis. The cast to Line throws for a curved
+                        // element, and the catch then skips it.
                         foreach (OpeningIdReference reference in App.IdReference[project_guid][elementId.IntegerValue])
                         {
                             reference.StartPoint = ((mepCurve.Location as LocationCurve).Curve as Line).Origin;
+                            reference.Direction = ((mepCurve.Location as LocationCurve).Curve as Line).Direction;
                             openingElementIds.Add(new ElementId(reference.OpeningId));
                         }
 
