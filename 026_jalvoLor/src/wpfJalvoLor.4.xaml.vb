@@ -387,11 +387,17 @@ Partial Public Class wpfJalvoLor
                 End If
             Next
 
-        Catch
-            ' Any exception inside the loop ends it at once. The user sees only this code number,
-            ' and the arrays keep the codes added before the failure, so a tab can show a partial
-            ' list.
-            MsgBox("Error 2056")
+        Catch ex As Exception
+            ' Any exception inside the loop ends it at once. The arrays are put back to Nothing,
+            ' so no tab shows a partial list.
+            arrayTypBauListAlle = Nothing
+            arrayTypBauListAr = Nothing
+            arrayTypBauListHz = Nothing
+            arrayTypBauListLu = Nothing
+            arrayTypBauListSa = Nothing
+            arrayTypBauListGa = Nothing
+            arrayTypBauListEl = Nothing
+            MsgBox("Error 2056" & vbCrLf & ex.Message)
         End Try
 
     End Sub
