@@ -221,7 +221,7 @@ Partial Public Class WpfTinTranslation
         Forms.Cursor.Current = Forms.Cursors.WaitCursor
 
         ' The earlier results are cleared before each search. Any error in the search ends it
-        ' quietly and keeps the matches added so far.
+        ' with its message and keeps the matches added so far.
         CollectionPRB.Clear()
 
         Try
@@ -237,8 +237,8 @@ Partial Public Class WpfTinTranslation
                 Next
 
             End If
-        Catch
-
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
         Forms.Cursor.Current = Forms.Cursors.Default
@@ -301,6 +301,7 @@ Partial Public Class WpfTinTranslation
             Next
 
         End If
+        If LstSelect.Items.Count = 0 Then CmdFamilyXMLToExcel.Visibility = Visibility.Collapsed
     End Sub
 
     Private Sub CmdFamilyXMLToExcel_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles CmdFamilyXMLToExcel.PreviewMouseLeftButtonDown
@@ -356,8 +357,8 @@ Partial Public Class WpfTinTranslation
                     CollectionParaPRB.Add(New DataPRB With {.Name = fi.FullName})
                 Next
             End If
-        Catch
-
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
         Forms.Cursor.Current = Forms.Cursors.Default
@@ -402,6 +403,7 @@ Partial Public Class WpfTinTranslation
     Private Sub CmdParaSelectOnOff_Click(sender As Object, e As RoutedEventArgs) Handles CmdParaSelectOnOff.Click
         ' Only the first selected entry is removed on each click.
         If LstParaSelect.SelectedItems.Count > 0 Then LstParaSelect.Items.Remove(LstParaSelect.SelectedItems(0))
+        If LstParaSelect.Items.Count = 0 Then CmdParaFamilyXMLToExcel.Visibility = Visibility.Collapsed
     End Sub
 
     Private Sub CmdParaFamilyXMLToExcel_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles CmdParaFamilyXMLToExcel.PreviewMouseLeftButtonDown
