@@ -320,10 +320,10 @@ Public Class ArrangeElementsWindow
             strDistanceY = (Val(txtSymAbstandY.Text.Trim) / 304.8).ToString
             strWandAbstandXStart = (Val(txtWandAbstandX.Text.Trim) / 304.8).ToString
             strWandAbstandYStart = (Val(txtWandAbstandY.Text.Trim) / 304.8).ToString
-            dblELAnreihenAbstandXStart = Val(txtWandAbstandX.Text.Trim) / 304.8
-            dblELAnreihenAbstandYStart = Val(txtWandAbstandY.Text.Trim) / 304.8
-            dblAbstandX = Val(txtSymAbstandX.Text.Trim) / 304.8
-            dblAbstandY = Val(txtSymAbstandY.Text.Trim) / 304.8
+            dblELAnreihenAbstandXStart = Val(Replace(txtWandAbstandX.Text.Trim, ",", ".")) / 304.8
+            dblELAnreihenAbstandYStart = Val(Replace(txtWandAbstandY.Text.Trim, ",", ".")) / 304.8
+            dblAbstandX = Val(Replace(txtSymAbstandX.Text.Trim, ",", ".")) / 304.8
+            dblAbstandY = Val(Replace(txtSymAbstandY.Text.Trim, ",", ".")) / 304.8
             p14Temp = myclsTinCommands.funEndPunktausPunktPunktDistance(pickPoint1, pickPoint4, dblELAnreihenAbstandYStart)
             p23Temp = myclsTinCommands.funEndPunktausPunktPunktDistance(pickPoint2, pickPoint3, dblELAnreihenAbstandYStart)
             pStartmitAbstand = myclsTinCommands.funEndPunktausPunktPunktDistance(p14Temp, p23Temp, dblELAnreihenAbstandXStart)
