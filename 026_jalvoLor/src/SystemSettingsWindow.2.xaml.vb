@@ -169,8 +169,8 @@ Partial Public Class SystemSettingsWindow
                 Dim strFileName = Path.GetDirectoryName(symbolFile.FullName) & strTrennzeichen & Path.GetFileNameWithoutExtension(symbolFile.Name) & ".prb"
                 If File.Exists(strFileName) Then
                     Try
-                        File.Delete(strFileName)
-                        File.Move(symbolFile.FullName, strFileName)
+                        File.Copy(symbolFile.FullName, strFileName, True)
+                        File.Delete(symbolFile.FullName)
                     Catch ex As Exception
                     End Try
                 Else
@@ -311,6 +311,8 @@ Partial Public Class SystemSettingsWindow
                             button.Content = Path.GetFileNameWithoutExtension(symbolFile.Name)
                         End Try
                     End If
+                    Dim newStorageDisposable = TryCast(CObj(newStorage), IDisposable)
+                    If newStorageDisposable IsNot Nothing Then newStorageDisposable.Dispose()
                 End If
                 button.AllowDrop = True
                 AddHandler button.Click, AddressOf subSymbol_Click
