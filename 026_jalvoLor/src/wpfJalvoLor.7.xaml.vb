@@ -564,6 +564,8 @@ Partial Public Class wpfJalvoLor
                             End Try
 
                         End If
+                        Dim myStorageDisposable = TryCast(CObj(myStorage), IDisposable)
+                        If myStorageDisposable IsNot Nothing Then myStorageDisposable.Dispose()
 
                     End If
                     '-------------------------------------------------------------------------
@@ -819,6 +821,8 @@ Partial Public Class wpfJalvoLor
                                     End Try
 
                                 End If
+                                Dim myStorageDisposable = TryCast(CObj(myStorage), IDisposable)
+                                If myStorageDisposable IsNot Nothing Then myStorageDisposable.Dispose()
 
                             End If
                             '-------------------------------------------------------------------------
@@ -1288,6 +1292,8 @@ Partial Public Class wpfJalvoLor
                                         End Try
 
                                     End If
+                                    Dim myStorageDisposable = TryCast(CObj(myStorage), IDisposable)
+                                    If myStorageDisposable IsNot Nothing Then myStorageDisposable.Dispose()
 
                                 End If
                                 '-------------------------------------------------------------------------
