@@ -50,7 +50,7 @@ Public Class WpfTinTranslation
         ' Cleared first so that repeated searches do not pile results on top of each other.
         Me.CollectionPRB.Clear()
 
-        ' Any error during the search is swallowed; the list keeps whatever was added before
+        ' Any error during the search is shown; the list keeps whatever was added before
         ' it, and the cursor is reset below either way.
         Try
             Dim directoryInfo As DirectoryInfo = New DirectoryInfo(Me.TxtStartFolder.Text)
@@ -65,7 +65,8 @@ Public Class WpfTinTranslation
                     Me.CollectionPRB.Add(New DataPRB() With {.Name = item.FullName})
                 Next item
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
@@ -111,9 +112,8 @@ Public Class WpfTinTranslation
 
     Private Sub CmdSelectOnOff_Click(sender As Object, e As RoutedEventArgs) Handles CmdSelectOnOff.Click
         If Me.LstSelect.SelectedItems.Count <= 0 Then Return
-        ' Removing the last entry leaves the export button visible; the empty check at the
-        ' start of export covers that case.
         Me.LstSelect.Items.Remove(Me.LstSelect.SelectedItems(0))
+        If Me.LstSelect.Items.Count = 0 Then Me.CmdFamilyXMLToExcel.Visibility = Visibility.Collapsed
     End Sub
 
 
@@ -286,9 +286,8 @@ Public Class WpfTinTranslation
                 ' Starts at 3 to skip the header row and the empty row 2.
                 For _Zaehler = 3 To _tabelleninhalt.GetUpperBound(0)
                     Select Case _tabelleninhalt(_Zaehler, 1)
-                        ' An empty column-1 cell ends the current block. This is also the only
-                        ' place _Typ is reset, so without the blank row the next file keeps
-                        ' its existing Typ nodes.
+                        ' An empty column-1 cell ends the current block. _Typ is reset here and
+                        ' by each Path Name row, so each file's first Type row clears its Typ nodes.
                         Case Nothing
                             _XMLFile = ""
                             _Family = False
@@ -297,6 +296,7 @@ Public Class WpfTinTranslation
                             If _tabelleninhalt(_Zaehler, 2) Is Nothing Then
                             Else
                                 _XMLFile = _tabelleninhalt(_Zaehler, 2)
+                                _Typ = False
                                 ' A path that no longer exists leaves _Family False, so every
                                 ' row of that block is ignored.
                                 If System.IO.File.Exists(_XMLFile) Then
