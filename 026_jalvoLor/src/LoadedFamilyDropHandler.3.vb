@@ -262,7 +262,11 @@ Partial Public Class LoadedFamilyDropHandler
             Else
                 ' No name matched anywhere, so the first conduit type in the project is used.
                 _ipt = colCopyCB.FirstElement()
-                uidoc.PostRequestForElementTypePlacement(_ipt)
+                If _ipt IsNot Nothing Then
+                    uidoc.PostRequestForElementTypePlacement(_ipt)
+                Else
+                    MsgBox(strDialog3)
+                End If
             End If
             Exit Sub
         Catch ex As Exception
