@@ -225,8 +225,6 @@ Partial Public Class LoadedFamilyDropHandler
                             End If
                         Next
 
-                    Else
-                        MsgBox(strDialog3)
                     End If
 
                 End If
@@ -289,8 +287,6 @@ Partial Public Class LoadedFamilyDropHandler
                             End If
                         Next
 
-                    Else
-                        MsgBox(strDialog3)
                     End If
 
                 End If
