@@ -246,7 +246,11 @@ Partial Public Class LoadedFamilyDropHandler
                 End If 'Zeichnung
             Else
                 ptsType = fcPTS.FirstElement()
-                uidoc.PostRequestForElementTypePlacement(ptsType)
+                If ptsType IsNot Nothing Then
+                    uidoc.PostRequestForElementTypePlacement(ptsType)
+                Else
+                    MsgBox(strDialog3)
+                End If
             End If 'blnIstPTSStyleGeladen
         Catch ex As Exception
             MsgBox(ex.Message)
