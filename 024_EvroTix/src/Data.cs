@@ -37,7 +37,7 @@ namespace EvroTix
     /// </summary>
     public static void SetStatusText(IntPtr mainWindow, string text)
     {
-      IntPtr status_window = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+      IntPtr status_window = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
 
       if (status_window != IntPtr.Zero)
       {
