@@ -49,7 +49,7 @@ namespace Transitions
         {
             // The class name is that of the standard Win32 status bar control. Only the first such
             // child of the main window is used.
-            IntPtr statusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr statusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             // If no status bar is found, the text is left unchanged and no error is raised.
             if (statusBar != IntPtr.Zero)
             {
