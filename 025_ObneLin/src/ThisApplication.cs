@@ -374,7 +374,7 @@ namespace ObneLin {
         /// Does nothing if none is found.
         /// </summary>
         public static void SetStatusText(IntPtr mainWindow, string text) {
-            IntPtr hWnd = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr hWnd = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             if (hWnd != IntPtr.Zero) {
                 SetWindowText(hWnd, text);
             }
