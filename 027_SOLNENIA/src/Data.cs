@@ -133,7 +133,7 @@ namespace SOLNENIA
         /// </summary>
         public static void SetStatusText(IntPtr mainWindow, string text)
         {
-            IntPtr statusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr statusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             if (statusBar != IntPtr.Zero)
                 SetWindowText(statusBar, text);
         }
