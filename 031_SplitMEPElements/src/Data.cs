@@ -106,9 +106,9 @@ namespace SplitMEPElements
         // Set the TaskDialogs StatusBar text
         public static void SetStatusText(IntPtr mainWindow, string text)
         {
-            // This looks for the first child of the given window that has class msctls_statusbar32
-            // and an empty title.
-            var statusWindow = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            // This looks for the first child of the given window that has class msctls_statusbar32,
+            // whatever its text.
+            var statusWindow = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             // When no status bar is found, the text is silently not set.
             if (statusWindow != IntPtr.Zero)
             {
