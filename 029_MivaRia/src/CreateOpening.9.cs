@@ -546,7 +546,7 @@ namespace MivaRia
 		{
 			// Finds the child window of the standard Win32 status bar class under the main window;
 			// when none is found nothing happens.
-			IntPtr childWindow = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+			IntPtr childWindow = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
 
 			if (childWindow != IntPtr.Zero)
 			{
