@@ -770,7 +770,7 @@ namespace MivaRia
         {
             // Takes the first child window of the standard status bar class. If none is found, the
             // text is not set.
-            IntPtr statusBarPtr = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr statusBarPtr = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
 
             if (statusBarPtr != IntPtr.Zero)
             {
