@@ -84,12 +84,12 @@ namespace Referenced_Element_Planer
         }
 
         /// <summary>
-        /// Writes text into the first child window of class msctls_statusbar32 with an empty title
+        /// Writes text into the first child window of class msctls_statusbar32, whatever its text,
         /// under the given window; if none is found, nothing happens.
         /// </summary>
         public static void SetStatusText(IntPtr mainWindow, string text)
         {
-            IntPtr hwndChild = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr hwndChild = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
             if (hwndChild != IntPtr.Zero)
             {
                 SetWindowText(hwndChild, text);
