@@ -30,7 +30,7 @@ namespace PositionNumbers
         public static void SetStatusText(IntPtr mainWindow, string text)
         {
             // Find the StatusBar
-            IntPtr hwndStatusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", "");
+            IntPtr hwndStatusBar = FindWindowEx(mainWindow, IntPtr.Zero, "msctls_statusbar32", null);
 
             if (hwndStatusBar != IntPtr.Zero)
             {
