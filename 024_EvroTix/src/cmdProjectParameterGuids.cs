@@ -89,7 +89,7 @@ namespace EvroTix
                   // The lookup is by name, so a family parameter with the same name but a
                   // different GUID is reported as a conflict.
                   Parameter parameter = fs.LookupParameter(definition.Name);
-                  bool isTypeParameter = false;
+                  bool isTypeParameter = true;
 
                   if (parameter != null && parameter.IsShared)
                   {
@@ -98,8 +98,8 @@ namespace EvroTix
                     {
                       Element elem = parameter.Element;
 
-                      // IsTypeParameter is always false here, and Binding is never set on these
-                      // rows.
+                      // The parameter comes from the family type, so IsTypeParameter is true; Binding
+                      // is never set on these rows.
                       ProjectParameterData ppd = new ProjectParameterData() { Definition = definition, FamilySymbol = fs, Parameter = parameter, IsTypeParameter = isTypeParameter, firstGUID = parameter.GUID.ToString(), secondGUID = definition.GUID.ToString() };
 
                       projectParameterData.Add(ppd);
