@@ -31,9 +31,9 @@ namespace MivaRia
 
         public bool AllowReference(Reference refer, XYZ pos)
         {
-            // A Reference is never of type Face, so this check always passes and every reference
-            // is allowed.
-            if (refer.GetType() != typeof (Face))
+            // Checks the kind of geometry the reference points to, so references to surfaces
+            // (faces) are refused.
+            if (refer.ElementReferenceType != ElementReferenceType.REFERENCE_TYPE_SURFACE)
             {
                 return true;
             }
