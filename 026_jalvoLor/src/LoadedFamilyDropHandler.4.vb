@@ -244,7 +244,7 @@ Partial Public Class LoadedFamilyDropHandler
                 End If
             Else
                 objMEIDELEITER = objMEIDELEITERS.FirstElement
-                uidoc.PostRequestForElementTypePlacement(objMEIDELEITER)
+                If objMEIDELEITER IsNot Nothing Then uidoc.PostRequestForElementTypePlacement(objMEIDELEITER) Else MsgBox(strDialog3)
 
             End If
 
