@@ -255,7 +255,7 @@ Partial Class LoadedFamilyDropHandler
             Else
                 '3. Auswaehlen
                 mySchedule = myCollector.FirstElement
-                uidoc.PostRequestForElementTypePlacement(mySchedule)
+                If mySchedule IsNot Nothing Then uidoc.PostRequestForElementTypePlacement(mySchedule) Else MsgBox(strDialog3)
             End If
 
         Catch ex As Exception
