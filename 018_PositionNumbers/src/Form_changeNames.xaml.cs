@@ -123,7 +123,7 @@ namespace PositionNumbers
         {
             try
             {
-                if (PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+                if (PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
                 {
                     var request = new ExchangeRequest { ReqId = RequestId.CreateTooltipForm };
                     MakeRequest(request);
