@@ -290,9 +290,9 @@ namespace PositionNumbers
             try
             {
                 // A tooltip form is only requested when the main form's tooltip checkbox is
-                // enabled. The finally block always restores the form and closes, even if the
+                // checked. The finally block always restores the form and closes, even if the
                 // request throws.
-                if (PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+                if (PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
                 {
                     var exRequest = new ExchangeRequest
                     {
@@ -357,7 +357,7 @@ namespace PositionNumbers
         {
             try
             {
-                if(PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+                if(PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
                 { 
                     var exRequest = new ExchangeRequest
                     {
