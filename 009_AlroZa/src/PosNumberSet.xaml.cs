@@ -255,7 +255,7 @@ namespace AlroZa
       {
         // Cancel and Close do the same thing: ask for the tooltip form if it is enabled, then
         // always restore and close in finally, even after an error.
-        if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+        if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
         {
           ExchangeRequest extRequest = new ExchangeRequest();
           extRequest.ReqId = RequestId.CreateTooltipForm;
@@ -319,7 +319,7 @@ namespace AlroZa
     {
       try
       {
-        if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+        if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
         {
           ExchangeRequest extRequest = new ExchangeRequest();
           extRequest.ReqId = RequestId.CreateTooltipForm;
