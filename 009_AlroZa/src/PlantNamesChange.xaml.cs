@@ -96,7 +96,7 @@ namespace AlroZa
         {
             try
             {
-                 if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsEnabled)
+                 if (FormsWindow.PosNumbersForm.CheckBox_showTooltip.IsChecked == true)
                 {
                     ExchangeRequest exchangeRequest = new ExchangeRequest
                     {
