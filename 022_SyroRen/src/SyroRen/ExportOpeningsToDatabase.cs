@@ -282,9 +282,11 @@ namespace SyroRen
          }
             catch (Exception ex)
             {
-                // Any failure is only logged; the command still reports success and the items
+                // Any failure is logged and reported as Failed with its message; the items
                 // collected so far are dropped.
                 logger.Error("Error: ", ex);
+                message = ex.Message;
+                return Result.Failed;
             }
             finally {
                 // Runs even after an error: removes the <model name>_Families folder beside
@@ -301,7 +303,7 @@ namespace SyroRen
                 }
             }
 
-            // Returned on every path, also after an exception was logged.
+            // Returned when the body completed; an exception returns Failed above.
             return Result.Succeeded;
         }
     } // class
