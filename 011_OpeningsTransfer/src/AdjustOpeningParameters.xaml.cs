@@ -130,9 +130,9 @@ namespace OpeningsTransfer
 
         /// <summary>
         /// Rebuilds the grid from App.OpeningsList. It classifies each opening as Unchanged,
-        /// Updated or UpdatedExt and keeps only the classes whose filter checkbox is ticked. Any
-        /// exception is only traced, so the grid can be left holding the rows added before the
-        /// failure.
+        /// Updated or UpdatedExt and keeps only the classes whose filter checkbox is ticked. An
+        /// exception is traced and its message shown in the info text; the grid can be left
+        /// holding the rows added before the failure.
         /// </summary>
         public void SyncWithDB()
         {
@@ -287,6 +287,7 @@ namespace OpeningsTransfer
             }
             catch (Exception ex)
             {
+                SetInfoText(ex.Message);
                 Trace.WriteLine(String.Format("[{0}]:{1}", DateTime.Now, ex.Message));
                 Trace.Indent();
                 Trace.WriteLine(ex.StackTrace);
