@@ -343,7 +343,7 @@ namespace OpeningsTransfer
                             // Levels are keyed by elevation in feet. The first name seen for an
                             // elevation is the one kept, and two elevations with the same name
                             // both appear in the list.
-                            if (!m_levels.ContainsKey(dataItem.Level))
+                            if (row["Par_Ebene_B"] != DBNull.Value && row["Par_Ebene_H"] != DBNull.Value && !m_levels.ContainsKey(dataItem.Level))
                             {
                                 m_levels.Add(dataItem.Level,dataItem.LevelName_B);
                             }
@@ -965,6 +965,9 @@ namespace OpeningsTransfer
             }
             catch (Exception ex)
             {
+                DataGrid_Openings.Items.Clear();
+                App.OpeningsList.Clear();
+                SetInfoText(ex.Message);
                 Trace.WriteLine($"[{DateTime.Now}]:{ex.Message}");
                 Trace.Indent();
                 Trace.WriteLine(ex.StackTrace);
