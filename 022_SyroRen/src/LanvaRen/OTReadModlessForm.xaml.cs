@@ -401,7 +401,7 @@ namespace LanvaRen
                                 // Levels are keyed by elevation, so two names at the same
                                 // elevation keep only the first name seen; the same name at two
                                 // elevations gives two list entries.
-                                if (!m_levels.ContainsKey(item.Level))
+                                if (row["Par_Ebene_B"] != DBNull.Value && row["Par_Ebene_H"] != DBNull.Value && !m_levels.ContainsKey(item.Level))
                                     m_levels.Add(item.Level, item.LevelName_B);
                             }
 
@@ -724,8 +724,8 @@ namespace LanvaRen
         /// </summary>
         public void SyncWithDB(Dictionary<string, object> openingsDict, bool refreshOnly = false)
         {
-            // The grid is cleared before the try, so an error during reading leaves it empty or
-            // partly filled.
+            // The grid is cleared before the try, and again when reading fails; the error is shown
+            // in the info text.
             DataGrid_Openings.Items.Clear();
             try
             {
@@ -889,6 +889,8 @@ namespace LanvaRen
             }
             catch (Exception ex)
             {
+                DataGrid_Openings.Items.Clear();
+                SetInfoText(ex.Message);
                 System.Diagnostics.Trace.WriteLine($"[{DateTime.Now}]:{ex.Message}");
                 System.Diagnostics.Trace.Indent();
                 System.Diagnostics.Trace.WriteLine(ex.StackTrace);
