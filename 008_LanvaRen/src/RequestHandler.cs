@@ -1531,7 +1531,7 @@ namespace LanvaRen
 
                             String newValue = item.ParaDict[App.DbParamNamesNonGeoDict[paramName]].ToString();
                             // The model is written only when the value actually differs.
-                            if (!param.AsString().Equals(newValue))
+                            if (!newValue.Equals(param.AsString()))
                             {
                                 using (Transaction t2 = new Transaction(doc))
                                 {
@@ -2436,7 +2436,7 @@ namespace LanvaRen
                                 if (!parameter.IsReadOnly)
                                 {
                                     String value = dataItem.DataDict["Par_Kommentare"].ToString();
-                                    if (!parameter.AsString().Equals(value))
+                                    if (!value.Equals(parameter.AsString()))
                                         parameter.Set(value);
 
                                 }
@@ -2448,7 +2448,7 @@ namespace LanvaRen
                                 if (!parameter.IsReadOnly)
                                 {
                                     String value = dataItem.DataDict["Par_Kommentar"].ToString();
-                                    if (!parameter.AsString().Equals(value))
+                                    if (!value.Equals(parameter.AsString()))
                                         parameter.Set(value);
 
                                 }
@@ -2463,7 +2463,7 @@ namespace LanvaRen
                                     if (!parameter.IsReadOnly)
                                     {
                                         String value = dataItem.DataDict["Par_Architekt_Kommentar"].ToString();
-                                        if (!parameter.AsString().Equals(value))
+                                        if (!value.Equals(parameter.AsString()))
                                             parameter.Set(value);
                                     }
                                 }
@@ -2473,7 +2473,7 @@ namespace LanvaRen
                                     if (!parameter.IsReadOnly)
                                     {
                                         String value = dataItem.DataDict["Par_Architekt_WWW_Verweis"].ToString();
-                                        if (!parameter.AsString().Equals(value))
+                                        if (!value.Equals(parameter.AsString()))
                                             parameter.Set(value);
                                     }
                                 }
@@ -2483,7 +2483,7 @@ namespace LanvaRen
                                     if (!parameter.IsReadOnly)
                                     {
                                         String value = dataItem.DataDict["Par_Tragwerk_Kommentar"].ToString();
-                                        if (!parameter.AsString().Equals(value))
+                                        if (!value.Equals(parameter.AsString()))
                                             parameter.Set(value);
                                     }
                                 }
@@ -2493,7 +2493,7 @@ namespace LanvaRen
                                     if (!parameter.IsReadOnly)
                                     {
                                         String value = dataItem.DataDict["Par_Tragwerk_WWW_Verweis"].ToString();
-                                        if (!parameter.AsString().Equals(value))
+                                        if (!value.Equals(parameter.AsString()))
                                             parameter.Set(value);
                                     }
                                 }
@@ -2504,7 +2504,7 @@ namespace LanvaRen
                                 if (!parameter.IsReadOnly)
                                 {
                                     String value = dataItem.DataDict["Par_Gebäudetechnik_Kommentar"].ToString();
-                                    if (!parameter.AsString().Equals(value))
+                                    if (!value.Equals(parameter.AsString()))
                                         parameter.Set(value);
 
                                 }
@@ -2514,7 +2514,7 @@ namespace LanvaRen
                                 if (!parameter.IsReadOnly)
                                 {
                                     String value = dataItem.DataDict["Par_Gebäudetechnik_WWW_Verweis"].ToString();
-                                    if (!parameter.AsString().Equals(value))
+                                    if (!value.Equals(parameter.AsString()))
                                         parameter.Set(value);
 
                                 }
