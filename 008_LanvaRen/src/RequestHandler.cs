@@ -1256,11 +1256,12 @@ namespace LanvaRen
 
                         if (family != null)
                         {
+                            Document familyDoc = null;
                             try
                             {
                                 using (Transaction t = new Transaction(doc))
                                 {
-                                    Document familyDoc = doc.EditFamily(family);
+                                    familyDoc = doc.EditFamily(family);
                                     if (familyDoc != null && familyDoc.IsFamilyDocument)
                                     {
                                         // The enum name of the family category becomes the folder
@@ -1282,9 +1283,9 @@ namespace LanvaRen
                                         String filePath = Path.Combine(directory.FullName, famName);
                                         directories.Add(directory.FullName);
 
-                                        // The family document is saved and closed only when the
-                                        // file does not exist yet. An existing file is reused as
-                                        // is.
+                                        // The family document is saved only when the file does
+                                        // not exist yet; an existing file is reused as is. The
+                                        // document is closed in every case.
                                         if (!File.Exists(filePath))
                                         {
                                             SaveAsOptions saveAsOptions = new SaveAsOptions();
@@ -1292,6 +1293,7 @@ namespace LanvaRen
 
                                             familyDoc.SaveAs(filePath, saveAsOptions);
                                             familyDoc.Close(saveModified: false);
+                                            familyDoc = null;
                                             familyList.Add(filePath);
                                         }
 
@@ -1341,6 +1343,11 @@ namespace LanvaRen
                                 Trace.Flush();
 
                                 continue;
+                            }
+                            finally
+                            {
+                                if (familyDoc != null)
+                                    familyDoc.Close(saveModified: false);
                             }
                         }
                     }
