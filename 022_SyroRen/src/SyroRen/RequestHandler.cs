@@ -494,13 +494,12 @@ namespace SyroRen
 								Trace.Flush();
 							}
 						}
-						// Anything left in familyNames is reported as not loaded. Since the
-						// message sits inside this block, it is not shown when no rows come back
-						// at all.
-						if (familyNames.Any())
-						{
-							Util.InfoMsg("Benötigte Familien konnten nicht geladen werden", "Einige der zum Erzeugen der Öffnungen benötigten Familien wurden nicht gefunden.");
-						}
+					}
+					// Anything left in familyNames is reported as not loaded, also when no rows
+					// come back at all.
+					if (familyNames.Any())
+					{
+						Util.InfoMsg("Benötigte Familien konnten nicht geladen werden", "Einige der zum Erzeugen der Öffnungen benötigten Familien wurden nicht gefunden.");
 					}
 				}
 			}
