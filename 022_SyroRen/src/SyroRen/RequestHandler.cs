@@ -225,8 +225,8 @@ namespace SyroRen
 									application.FailuresProcessing -= FailuresProcessor;
 									App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0.0;
 									// This is paired with removeSelectionChangedEvent at the start
-									// of the import. If the batch stops early through
-									// CancelImport, this line is never reached.
+									// of the import. A batch stopped through CancelImport restores
+									// it in the else branch below.
 									App.ThisApp.addSelectionChangedEvent();
 								}
 							}
@@ -238,6 +238,13 @@ namespace SyroRen
 								Trace.Unindent();
 								Trace.Flush();
 							}
+						}
+						else
+						{
+							App.CancelImport = false;
+							application.FailuresProcessing -= FailuresProcessor;
+							App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0.0;
+							App.ThisApp.addSelectionChangedEvent();
 						}
 						break;
 					case RequestId.ImportElementsFromDatabase:
