@@ -75,10 +75,10 @@ namespace SyroRen
 
       LanguageType languageType = application.ControlledApplication.Language;
 
-      // If LanguageCode throws, the UI falls back to German.
+      // If LanguageCode throws or does not list the language, the UI falls back to German.
       try
       {
-        Data.Language = LanguageCode(languageType);
+        Data.Language = LanguageCode(languageType) ?? new CultureInfo("de-DE");
       }
       catch (Exception)
       {
