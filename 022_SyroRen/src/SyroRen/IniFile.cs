@@ -13,7 +13,7 @@ namespace SyroRen
 		/// </summary>
 		public string path;
 
-		[DllImport("kernel32", EntryPoint="WritePrivateProfileString")]
+		[DllImport("kernel32", EntryPoint="WritePrivateProfileString", SetLastError = true)]
 		static extern long WritePrivateProfileString(string section,string key,
 			string val,string filePath);
 
@@ -44,8 +44,9 @@ namespace SyroRen
 		/// <param name="Value"></param>
 		public void IniWriteValue(string Section, string Key, string Value) 
 		{
-			// The return value is ignored, so a failed write goes unnoticed.
-			WritePrivateProfileString(Section, Key, Value, this.path);
+			// A zero return signals failure.
+			if (WritePrivateProfileString(Section, Key, Value, this.path) == 0)
+				throw new System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error());
 		}
 
 		/// <summary>
