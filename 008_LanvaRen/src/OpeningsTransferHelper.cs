@@ -435,7 +435,7 @@ namespace LanvaRen
    {
       public string path;
 
-      [System.Runtime.InteropServices.DllImport("kernel32")]
+      [System.Runtime.InteropServices.DllImport("kernel32", SetLastError = true)]
       private static extern long WritePrivateProfileString(string section, string key,
          string val, string filePath);
 
@@ -455,7 +455,8 @@ namespace LanvaRen
 
       public void IniWriteValue(string Section, string Key, string Value)
       {
-         WritePrivateProfileString(Section, Key, Value, this.path);
+         if (WritePrivateProfileString(Section, Key, Value, this.path) == 0)
+            throw new System.ComponentModel.Win32Exception(System.Runtime.InteropServices.Marshal.GetLastWin32Error());
       }
 
       public string IniReadValue(string Section, string Key)
