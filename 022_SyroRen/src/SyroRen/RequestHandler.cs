@@ -346,6 +346,11 @@ namespace SyroRen
 											App.ThisApp.MyHandler.Request.MakeXRequest(exchangeRequest);
 											App.ThisApp.MyExEvent.Raise();
 										}
+										else
+										{
+											application.FailuresProcessing -= FailuresProcessor;
+											App.ThisApp.addSelectionChangedEvent();
+										}
 									}
 								}
 							}
