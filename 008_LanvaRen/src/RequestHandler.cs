@@ -411,6 +411,11 @@ namespace LanvaRen
                                             App.ThisApp.MyHandler.Request.MakeXRequest(xrequest);
                                             App.ThisApp.MyExEvent.Raise();
                                         }
+                                        else
+                                        {
+                                            app.FailuresProcessing -= FailuresProcessor;
+                                            App.ThisApp.addSelectionChangedEvent();
+                                        }
 
                                     }
                                 }
