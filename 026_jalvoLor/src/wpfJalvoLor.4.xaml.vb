@@ -18,13 +18,7 @@ Partial Public Class wpfJalvoLor
             ' Every list is set back to Nothing, not to an empty array, so a tab that gets no
             ' codes in this run keeps Nothing, and code that reads these arrays has to check for
             ' Nothing before using Length or For Each.
-            arrayTypBauListAlle = Nothing
-            arrayTypBauListAr = Nothing
-            arrayTypBauListHz = Nothing
-            arrayTypBauListLu = Nothing
-            arrayTypBauListSa = Nothing
-            arrayTypBauListGa = Nothing
-            arrayTypBauListEl = Nothing
+            subTypBauListenLeeren()
 
             ' Each counter always equals the current length of its array. ReDim Preserve to index
             ' counter grows the array by exactly one slot, and the slot is filled before the
@@ -390,16 +384,23 @@ Partial Public Class wpfJalvoLor
         Catch ex As Exception
             ' Any exception inside the loop ends it at once. The arrays are put back to Nothing,
             ' so no tab shows a partial list.
-            arrayTypBauListAlle = Nothing
-            arrayTypBauListAr = Nothing
-            arrayTypBauListHz = Nothing
-            arrayTypBauListLu = Nothing
-            arrayTypBauListSa = Nothing
-            arrayTypBauListGa = Nothing
-            arrayTypBauListEl = Nothing
+            subTypBauListenLeeren()
             MsgBox("Error 2056" & vbCrLf & ex.Message)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Sets the lists of all tabs back to Nothing.
+    ''' </summary>
+    Private Sub subTypBauListenLeeren()
+        arrayTypBauListAlle = Nothing
+        arrayTypBauListAr = Nothing
+        arrayTypBauListHz = Nothing
+        arrayTypBauListLu = Nothing
+        arrayTypBauListSa = Nothing
+        arrayTypBauListGa = Nothing
+        arrayTypBauListEl = Nothing
     End Sub
 
 End Class
