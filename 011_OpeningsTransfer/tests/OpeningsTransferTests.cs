@@ -117,6 +117,19 @@ namespace OpeningsTransfer.Tests
             return arch;
         }
 
+        /// <summary>The imported opening on OG, with an architect's comment set in the model.</summary>
+        static FamilyInstance CommentOnOG(Document arch)
+        {
+            FamilyInstance og = Openings(arch).Single(f => arch.GetElement(f.LevelId).Name == "OG");
+            using (var t = new Transaction(arch, "comment"))
+            {
+                t.Start();
+                og.LookupParameter("CAx_Architekt_Kommentar").Set("Sturz prüfen");
+                t.Commit();
+            }
+            return og;
+        }
+
         [Fact]
         public void Export_writes_rows_families_and_log_and_import_creates_the_openings()
         {
@@ -189,13 +202,7 @@ namespace OpeningsTransfer.Tests
         {
             string db = NewDb();
             Document arch = ExportAndImport(db);
-            FamilyInstance og = Openings(arch).Single(f => arch.GetElement(f.LevelId).Name == "OG");
-            using (var t = new Transaction(arch, "comment"))
-            {
-                t.Start();
-                og.LookupParameter("CAx_Architekt_Kommentar").Set("Sturz prüfen");
-                t.Commit();
-            }
+            FamilyInstance og = CommentOnOG(arch);
 
             // the import side is recognised; the opening on EG has equal values and is not listed
             Dictionary<string, DataItem> list = OpeningsTransferHelper.ReadElementDBParameters(arch, true, true);
@@ -225,13 +232,7 @@ namespace OpeningsTransfer.Tests
         {
             string db = NewDb();
             Document arch = ExportAndImport(db);
-            FamilyInstance og = Openings(arch).Single(f => arch.GetElement(f.LevelId).Name == "OG");
-            using (var t = new Transaction(arch, "comment"))
-            {
-                t.Start();
-                og.LookupParameter("CAx_Architekt_Kommentar").Set("Sturz prüfen");
-                t.Commit();
-            }
+            CommentOnOG(arch);
             Sql(db, "UPDATE CAx_Openings SET FromUser = NULL");
 
             DataItem item = OpeningsTransferHelper.ReadElementDBParameters(arch, true, true).Values.Single();
