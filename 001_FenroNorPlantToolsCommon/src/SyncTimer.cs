@@ -110,8 +110,8 @@ namespace FenroNor.PlantToolsCommon
                 // tick.
                 m_started = false;
                 op = m_asynOp;
-                // An operation can be completed only once, so the reference is dropped; a second
-                // completion throws and the empty catch swallows it.
+                // An operation can be completed only once, so the reference is taken and dropped
+                // under the lock; Stop or a later tick then finds none to complete.
                 m_asynOp = null;
             }
 
