@@ -240,54 +240,40 @@ namespace PositionNumbers
         /// </summary>
         private static void CreateRibbonPanel(UIControlledApplication application)
         {
-            bool isInstalled = true;
-            bool isRevitPanel = false;
-
             string assySidDll = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
 
             try
             {
-                List<RibbonPanel> RibbonPanels = (List<RibbonPanel>)application.GetRibbonPanels("RALDERIO");
-
-                foreach (RibbonPanel p in RibbonPanels)
-                {
-                    if (p.Name == "RALDERIO")
-                    {
-                        isRevitPanel = true;
-                    }
-                }
+                // Throws when the tab does not exist yet.
+                application.GetRibbonPanels("RALDERIO");
             }
             catch (Exception)
             {
-                isInstalled = false;
-                isRevitPanel = false;
                 application.CreateRibbonTab("RALDERIO");
             }
 
             try
             {
+                // The button runs PositionNumbers.ManagePosNumbers from this assembly.
+                RibbonPanel ribbonPanel = application.CreateRibbonPanel("RALDERIO", Resources.VelvaTro.RibbonTabName);
+                ribbonPanel.Enabled = true;
+                ribbonPanel.Visible = true;
+
+                PushButtonData pbdata_CreatePosNumbers = new PushButtonData(
+                    "CreatePosNumbers",
+                    Resources.VelvaTro.createPosNumbers,
+                    m_addInPath,
+                    "PositionNumbers.ManagePosNumbers")
                 {
-                    // The button runs PositionNumbers.ManagePosNumbers from this assembly.
-                    RibbonPanel ribbonPanel = application.CreateRibbonPanel("RALDERIO", Resources.VelvaTro.RibbonTabName);
-                    ribbonPanel.Enabled = true;
-                    ribbonPanel.Visible = true;
+                    ToolTip = "Positionsnummern erzeugen."
+                };
+                SetLargeImage(pbdata_CreatePosNumbers);
 
-                    PushButtonData pbdata_CreatePosNumbers = new PushButtonData(
-                        "CreatePosNumbers",
-                        Resources.VelvaTro.createPosNumbers,
-                        m_addInPath,
-                        "PositionNumbers.ManagePosNumbers")
-                    {
-                        ToolTip = "Positionsnummern erzeugen."
-                    };
-                    SetLargeImage(pbdata_CreatePosNumbers);
+                ribbonPanel.AddItem(pbdata_CreatePosNumbers);
 
-                    ribbonPanel.AddItem(pbdata_CreatePosNumbers);
-
-                    // Registers the panel with the shared applications manager; it is called only
-                    // after the button exists.
-                    EvroTix.App.registerPanel();
-                }
+                // Registers the panel with the shared applications manager; it is called only
+                // after the button exists.
+                EvroTix.App.registerPanel();
 
             }
             catch (Exception exc)
