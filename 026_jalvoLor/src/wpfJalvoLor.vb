@@ -41,13 +41,7 @@ Partial Public Class wpfJalvoLor
             ' Setting the arrays to Nothing lets ReDim Preserve start again at index 0, together
             ' with the counters below. A tab that receives no name keeps Nothing rather than an
             ' empty array, so readers of these arrays must handle Nothing.
-            arrayTypBauListAlle = Nothing
-            arrayTypBauListAr = Nothing
-            arrayTypBauListHz = Nothing
-            arrayTypBauListLu = Nothing
-            arrayTypBauListSa = Nothing
-            arrayTypBauListGa = Nothing
-            arrayTypBauListEl = Nothing
+            subTypBauListenLeeren()
 
 
             ' Each counter is the next free index of its array. After the loop it equals that
