@@ -78,7 +78,7 @@ namespace Openings
         public static XYZ IntersectPlaneLine2Points(XYZ pointOnPlane, Plane plane, XYZ p0, XYZ p1)
         {
             var w = p1 - p0;
-            return IntersectPlaneLinePointDirection(pointOnPlane, plane, p0, w.Normalize(), true);
+            return IntersectPlaneLinePointDirection(pointOnPlane, plane, p0, w, true);
         }
 
         /// <summary>
@@ -95,8 +95,8 @@ namespace Openings
                 var d = plane.Normal.DotProduct(pointOnPlane - p0) / plane.Normal.DotProduct(lineDir);
                 if (d >= 0)
                 {
-                    // In two-point mode lineDir is a unit vector, so d is a distance in feet. The
-                    // d ≤ 1 test therefore limits the hit to within 1 ft of p0, not to the segment
+                    // In two-point mode lineDir is the full vector p1 − p0, so d is a fraction of
+                    // the segment. The d ≤ 1 test therefore limits the hit to the segment
                     // p0–p1.
                     if (betweenPoints)
                     {
@@ -126,6 +126,7 @@ namespace Openings
             var parametersIds = ParameterFilterUtilities.GetFilterableParametersInCommon(doc, new List<ElementId>() { assemblyInstancesId });
 
             ElementFilter filter = null;
+            IList<ElementId> result = null;
 
             try
             {
@@ -135,13 +136,10 @@ namespace Openings
                     {
                         if (doc.GetElement(paramId).Name.Equals(pName))
                         {
-                            using (ElementParameterFilter parameterFilter = new ElementParameterFilter
+                            filter = new ElementParameterFilter
                                 (new FilterStringRule(
                                     new ParameterValueProvider(paramId), new FilterStringEquals(),
-                                  pValue, false)))
-                            {
-                                filter = parameterFilter;
-                            }
+                                  pValue, false));
                         }
                     }
                 }
@@ -149,8 +147,8 @@ namespace Openings
                 {
                     // The collector is limited to element types that pass the filter built for the
                     // matching parameter. If no parameter name matches, the filter stays null.
-                    openingSets.WhereElementIsElementType()
-                         .WherePasses(filter).ToElementIds();
+                    result = openingSets.WhereElementIsElementType()
+                         .WherePasses(filter).ToElementIds().ToList();
                 }
             }
             catch (Exception e)
@@ -160,7 +158,7 @@ namespace Openings
                 Trace.Flush();
             }
 
-            return null;
+            return result;
         }
 
         public static void RecalcOpening(Document doc, Data data, IList<ElementId> openingsList)
@@ -419,9 +417,10 @@ namespace Openings
                                 source = new XYZ(source.X, source.Y, source.Z - zPointWDlevel);
                                 // The target lies halfway between the point on the front face and
                                 // its projection on the back face, so the opening is centred in
-                                // the depth. The level elevation has already been subtracted from
-                                // the Z value at this point.
-                                var target = source + ((targetPointResult.XYZPoint - source) * 0.5);
+                                // the depth. The level elevation has been subtracted from both Z
+                                // values at this point.
+                                var targetPoint = targetPointResult.XYZPoint;
+                                var target = source + ((new XYZ(targetPoint.X, targetPoint.Y, targetPoint.Z - zPointWDlevel) - source) * 0.5);
 
                                 // "OKB_zu_Achse" is overwritten with the level-relative Z of the
                                 // new centre, which keeps it in step with the moved location.
@@ -1015,8 +1014,8 @@ namespace Openings
                     // GeometryInstances in this element
 
                     outSolid = geomObj as Solid;
-                    // The first solid with at least one face is returned. Inner breaks leave only
-                    // the nested loop, so a later object can still replace the result.
+                    // The first solid with at least one face is returned, whether found directly
+                    // or inside a geometry instance.
                     if (null != outSolid
                       && 0 < outSolid.Faces.Size)
                     {
@@ -1039,6 +1038,11 @@ namespace Openings
                             {
                                 break;
                             }
+                        }
+                        if (null != outSolid
+                          && 0 < outSolid.Faces.Size)
+                        {
+                            break;
                         }
                     }
                 }
