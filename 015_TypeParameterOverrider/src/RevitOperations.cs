@@ -623,14 +623,16 @@ namespace Type_Parameter_Overrider
             // A matching family parameter that is not an instance parameter counts as a type
             // parameter. A parameter with no counterpart in the family counts as not a type
             // parameter.
-            FamilyParameter familyParameter = this.RetrieveFamilyParameterOf(element, parameter);
+            Document famDoc;
+            FamilyParameter familyParameter = this.RetrieveFamilyParameterOf(element, parameter, out famDoc);
+            bool isTypeParameter = familyParameter != null && !familyParameter.IsInstance;
 
-            if (familyParameter == null)
+            if (famDoc != null)
             {
-                return false;
+                famDoc.Close(false);
             }
 
-            return (!familyParameter.IsInstance);
+            return isTypeParameter;
         }
 
         /// <summary>
@@ -653,6 +655,7 @@ namespace Type_Parameter_Overrider
 
             Family fam = this.GetFamilyOf(element);
             FamilyParameter newParam = null;
+            Document famDoc = null;
 
             // EditFamily opens the family as a separate family document, so the new parameter is
             // added there and not in the project.
@@ -661,7 +664,7 @@ namespace Type_Parameter_Overrider
                 try
                 {
                     //Editable Family
-                    Document famDoc = this.doc.EditFamily(fam);
+                    famDoc = this.doc.EditFamily(fam);
                     FamilyManager familyManager = famDoc.FamilyManager;
 
                     if (parameter.IsShared)
@@ -736,6 +739,7 @@ namespace Type_Parameter_Overrider
                         famDoc.LoadFamily(this.doc, new FamilyLoadOptions());
                         famDoc.Close(false);
                         famDoc.Dispose();
+                        famDoc = null;
                     }
                     catch (Exception exception)
                     {
@@ -748,6 +752,14 @@ namespace Type_Parameter_Overrider
                     MessageBox.Show(string.Format(Resources.VelvaTro.ErrorControlParameterStateInFamily, parameter.Definition.Name, fam.Name, exception.Message), Resources.VelvaTro.ErrorTitle, MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return null;
                 }
+                finally
+                {
+                    if (famDoc != null)
+                    {
+                        famDoc.Close(false);
+                        famDoc.Dispose();
+                    }
+                }
                 return newParam;
             }
             else
@@ -757,7 +769,7 @@ namespace Type_Parameter_Overrider
             }
         }
 
-        private FamilyParameter RetrieveFamilyParameterOf(Element element, Parameter parameter)
+        private FamilyParameter RetrieveFamilyParameterOf(Element element, Parameter parameter, out Document famDoc)
         {
             if (element == null)
             {
@@ -771,11 +783,13 @@ namespace Type_Parameter_Overrider
 
             Family fam = this.GetFamilyOf(element);
             FamilyParameter targetParameter = null;
+            famDoc = null;
 
             if (parameter != null && fam != null)
             {
                 //get FamilyParameter of target
-                foreach (FamilyParameter famParam in this.doc.EditFamily(fam).FamilyManager.Parameters)
+                famDoc = this.doc.EditFamily(fam);
+                foreach (FamilyParameter famParam in famDoc.FamilyManager.Parameters)
                 {
                     if (famParam.Id.IntegerValue == parameter.Id.IntegerValue || this.AreParametersEqualByDefinition(famParam, parameter))
                     {
