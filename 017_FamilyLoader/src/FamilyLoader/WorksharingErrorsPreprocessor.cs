@@ -10,7 +10,7 @@ using Autodesk.Revit.UI;
 namespace FamilyLoader 
 {
     /// <summary>
-    /// Shows every failure of a transaction, deletes it as a warning, and rolls the transaction
+    /// Shows every failure of a transaction, deletes the warnings among them, and rolls the transaction
     /// back if any failure is a worksharing editing failure from the list below.
     /// </summary>
     class WorksharingErrorsPreprocessor : IFailuresPreprocessor
@@ -56,8 +56,11 @@ namespace FamilyLoader
                 {
                     processingResult = FailureProcessingResult.ProceedWithRollBack;
                 }
-                // Deleting each message keeps Revit from showing its own dialog for it as well.
-                failuresAccessor.DeleteWarning(failure);
+                // Deleting each warning keeps Revit from showing its own dialog for it as well.
+                if (failure.GetSeverity() == FailureSeverity.Warning)
+                {
+                    failuresAccessor.DeleteWarning(failure);
+                }
             }
 
             return processingResult;
