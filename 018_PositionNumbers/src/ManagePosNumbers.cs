@@ -126,7 +126,7 @@ namespace PositionNumbers
                 foreach (ElementId elId in elIds)
                 {
                     Element element = doc.GetElement(elId);
-                    string sysAbbrev = element.get_Parameter(BuiltInParameter.RBS_DUCT_PIPE_SYSTEM_ABBREVIATION_PARAM).AsString();
+                    string sysAbbrev = element.get_Parameter(BuiltInParameter.RBS_DUCT_PIPE_SYSTEM_ABBREVIATION_PARAM)?.AsString();
                     Parameter plantPa = element.LookupParameter(VelvaTro.PlantParamName);
                     if (plantPa != null)
                     {
@@ -176,6 +176,7 @@ namespace PositionNumbers
                 else
                 {
                     // check if at least one of the selected elements contains a valid position number
+                    ElementId posElId = null;
                     foreach (ElementId elId in elIds)
                     {
                         Element element = doc.GetElement(elId);
@@ -197,6 +198,7 @@ namespace PositionNumbers
                                 // The system name is appended in brackets so that equal numbers
                                 // from different systems can be told apart in the selection list.
                                 plNr += "  [" + systemPa.AsString() + "]";
+                                posElId = elId;
                                 App.SelectedPosElements.Add(new App.SelectedElement(plNr, null, elId));
                             }
                         }
@@ -205,9 +207,9 @@ namespace PositionNumbers
                     // if one element has a valid position number
                     if (App.SelectedPosElements.Count == 1)
                     {
-                        // First() is safe here because this branch is reached only when the
-                        // selection is not empty.
-                        Element element = doc.GetElement(elIds.First());
+                        // posElId is set here because exactly one selected element holds a
+                        // position number.
+                        Element element = doc.GetElement(posElId);
                         Parameter ppa = element.LookupParameter(VelvaTro.PlantParamName);
                         if (ppa != null && ppa.HasValue && ppa.AsString() != string.Empty)
                         {
@@ -280,8 +282,8 @@ namespace PositionNumbers
                 ReverseSystemNameDict.Clear();
                 ElementIdsMainDict.Clear();
                 ReverseElementIdDict.Clear();
-                // Starts as valid and is set to false only when no matching elements are found; a
-                // failed parameter binding shows a message but leaves it true.
+                // Starts as valid and is set to false when no matching elements are found or building
+                // the dictionaries fails; a failed parameter binding shows a message but leaves it true.
                 PlantStructureIsValid = true;
 
                 HelperParams.BindSharedParamResult bindResult =
@@ -370,10 +372,11 @@ namespace PositionNumbers
 
                             if (elSysAbbrev == null || elSysAbbrev == string.Empty)
                             {
-                                // The abbreviation is created on the element, but elSysAbbrev
-                                // keeps the value read above, so the keys built below for this
-                                // element still use the empty or null abbreviation.
+                                // The abbreviation is created on the element and read back, so
+                                // the keys built below for this element use it, or an empty
+                                // abbreviation if none was set.
                                 createAbbreviationFromName(doc, element, elSysName);
+                                elSysAbbrev = element.get_Parameter(BuiltInParameter.RBS_DUCT_PIPE_SYSTEM_ABBREVIATION_PARAM).AsString() ?? string.Empty;
                             }
 
                             ElementIdItem ediRev = null;
@@ -408,8 +411,6 @@ namespace PositionNumbers
                                 {
                                     ElementIdsMainDict.Add(elPlantName, new Dictionary<string, Dictionary<string, HashSet<ElementIdItem>>>());
                                 }
-                                // A null elSysAbbrev would make ContainsKey throw; the exception
-                                // reaches the outer catch and leaves the dictionaries half filled.
                                 if (!PosNumbersDict[elPlantName].ContainsKey(elSysAbbrev))
                                 {
                                     PosNumbersDict[elPlantName].Add(elSysAbbrev, new Dictionary<string, HashSet<ElementId>>());
@@ -465,6 +466,7 @@ namespace PositionNumbers
                 System.Diagnostics.Trace.WriteLine(e.Message);
                 System.Diagnostics.Trace.WriteLine(e.StackTrace);
                 Trace.Flush();
+                PlantStructureIsValid = false;
             }
         }
 
