@@ -49,9 +49,9 @@ namespace PositionNumbers
         /// </summary>
         public ExchangeRequest(RequestId id, int i, List<string> dnListe)
         {
-            // Only the id is stored; the other arguments are not used, and ReqId is a separate
-            // auto-property that stays at its default.
+            // Only the id is stored; the other arguments are not used.
             m_reqId = id;
+            ReqId = id;
         }
 
     }
