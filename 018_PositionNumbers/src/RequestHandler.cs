@@ -669,16 +669,15 @@ namespace PositionNumbers
                                             {
                                                 // No number yet: the new number gets a bucket in
                                                 // PosNumbersDict only if it does not already exist.
-                                                // If the bucket already exists, the element is not
-                                                // added to it.
+                                                // The element is then added to that bucket.
                                                 if ((!par.HasValue) || par.AsString().Equals(String.Empty))
                                                 {
                                                     // PosNr ist noch nicht gesetzt
                                                     if (!ManagePosNumbers.PosNumbersDict[elIdItem.PlantName][elIdItem.SystemAbbrev].ContainsKey(request.DnValue))
                                                     {
                                                         ManagePosNumbers.PosNumbersDict[elIdItem.PlantName][elIdItem.SystemAbbrev].Add(request.DnValue, new HashSet<ElementId>());
-                                                        ManagePosNumbers.PosNumbersDict[elIdItem.PlantName][elIdItem.SystemAbbrev][request.DnValue].Add(selectedId);
                                                     }
+                                                    ManagePosNumbers.PosNumbersDict[elIdItem.PlantName][elIdItem.SystemAbbrev][request.DnValue].Add(selectedId);
                                                 }
                                                 else if (!par.AsString().Equals(request.DnValue))
                                                 {
@@ -975,7 +974,11 @@ namespace PositionNumbers
                                             else
                                             {
                                                 // With an increment of 0 and a taken start number,
-                                                // this loop never ends.
+                                                // the run is aborted.
+                                                if (curPosIncr == 0)
+                                                {
+                                                    throw new InvalidOperationException();
+                                                }
                                                 PosNrCurValue += curPosIncr;
                                             }
                                             
@@ -1435,6 +1438,7 @@ namespace PositionNumbers
                 var elmt = doc.GetElement(elId);
                 var tID = elmt.GetTypeId();
                 var elmtType = doc.GetElement(tID) as ElementType;
+                UsedElmntIds.Add(elId);
                 // The type lookup assumes the element has a type. A null type throws, and that
                 // branch is then skipped by the catch below.
                 if (!App.NoPosFamiliesList.Contains(elmtType.FamilyName))
@@ -1601,10 +1605,7 @@ namespace PositionNumbers
             foreach (var item in selectedList)
             {
                 selElmtIds.Add(item.ElId);
-                if (sel.ElementId == item.ElId)
-                {
-                    item.IsStartelement = true;
-                }
+                item.IsStartelement = (sel.ElementId == item.ElId);
             }
 
             // A pick outside the run only shows a message. The run is still re-selected, and no
