@@ -45,8 +45,8 @@ namespace VelvaTro
 
         /// <summary>
         /// Appends the property names to the caller's title, joined by commas, and returns one
-        /// comma-separated line per item. Values are not quoted, so a comma inside a name shifts
-        /// the columns.
+        /// comma-separated line per item. Values containing a comma, quote or line break are
+        /// quoted.
         /// </summary>
         public static string RawParametersInfoToCSVString(List<RawSharedParameterInfo> infoList, ref string title)
         {
@@ -64,12 +64,17 @@ namespace VelvaTro
                 foreach (PropertyInfo p in infoProperties)
                 {
                     object val = pi.GetType().InvokeMember(p.Name, BindingFlags.GetProperty, null, pi, null);
-                    csv.Append((val == null ? string.Empty : val.ToString()) + ",");
+                    csv.Append(CsvField(val == null ? string.Empty : val.ToString()) + ",");
                 }
                 csv.Remove(csv.Length - 1, 1);
                 csv.Append(Environment.NewLine);
             }
             return csv.ToString();
+        }
+        private static string CsvField(string s)
+        {
+            if (s.IndexOfAny(new[] { ',', '"', '\r', '\n' }) < 0) return s;
+            return "\"" + s.Replace("\"", "\"\"") + "\"";
         }
         /// <summary>
         /// Generic form of the method above. Columns follow typeof(T), but values are read from
