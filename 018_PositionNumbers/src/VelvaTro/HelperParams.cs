@@ -444,15 +444,15 @@ namespace VelvaTro
         /// <summary>
         /// Binds every project parameter to the category of the first generic model and, where
         /// needed, to the type's category. It then records whether each parameter is shared. This
-        /// changes bindings, so it must run inside a transaction. If the element has no type, the
-        /// list is returned without shared status being filled in.
+        /// changes bindings, so it must run inside a transaction. If the element has no type or
+        /// the document no generic model, the list is returned without shared status filled in.
         /// </summary>
         public static List<ProjectParameterData> getprojectParametersList(Document doc, ElementId elId)
         {
             using (FilteredElementCollector labelingCollector = new FilteredElementCollector(doc))
             {
-                // ed is null when the document has no generic models. The later ed.Category calls
-                // depend on at least one existing.
+                // ed is null when the document has no generic models; the list is then returned
+                // as it is.
                 Element ed = labelingCollector.OfCategory(BuiltInCategory.OST_GenericModel).FirstElement();
                 List<ProjectParameterData> setData = GetProjectParameterData(doc);
                 CategorySet categories = null;
@@ -460,7 +460,7 @@ namespace VelvaTro
                 Parameter param = null;
                 Element instance = doc.GetElement(elId);
                 Element type = doc.GetElement(instance.GetTypeId());
-                if (type == null)
+                if (type == null || ed == null)
                 {
                     return setData;
                 }
@@ -509,10 +509,10 @@ namespace VelvaTro
                             }
                             else
                             {
-                                // Binding failed, so the parameter is recorded as known to be not
-                                // shared.
+                                // Binding failed, so the shared status of the parameter stays
+                                // unknown.
                                 pdata.IsShared = false;
-                                pdata.IsSharedStatusKnown = true;
+                                pdata.IsSharedStatusKnown = false;
                             }
                         }
                         else //Если категория привязана к параметру
