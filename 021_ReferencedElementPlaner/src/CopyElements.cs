@@ -101,7 +101,7 @@ namespace Referenced_Element_Planer
 
                 var fInst = doc.GetElement(id) as FamilyInstance;
                 // Two picks at the same place give a zero vector, so the direction and the angle
-                // below are not usable.
+                // below are not usable and the copy is not turned.
                 var dOrienA = (endPoint - startPoint).Normalize();
                 // AngleTo gives an unsigned angle from 0 to pi, so the turn direction has to come
                 // from vect below.
@@ -134,7 +134,7 @@ namespace Referenced_Element_Planer
                 // (0,1,0) give 1, so the copy turns +90°.
                 var vect = fInst.HandOrientation.X * dOrienA.Y - fInst.HandOrientation.Y * dOrienA.X;
 
-                if (Data.Align)
+                if (Data.Align && !dOrienA.IsZeroLength())
                 {
                     // Line through the copy's location point and parallel to the vertical direction
                     startPoint = (fInst.Location as LocationPoint).Point;
