@@ -375,10 +375,10 @@ namespace Referenced_Element_Planer.ExternalEventHandlers
                         // differs in length from the sum of the new copy and target normals. Each
                         // sum is about 0 when the two normals are opposite and about 2 when they
                         // agree, so a difference means the handedness relation was not kept. The
-                        // comparison is exact floating-point, with no tolerance.
+                        // comparison allows for rounding within the angular tolerance.
                         double distance = (d_f_cross_d_l_normalized + ref_f_cross_ref_l_normalized).GetLength();
                         double distance2 = (new_f_cross_new_l_normalized + tar_f_cross_tar_l_normalized).GetLength();
-                        if (distance != distance2)
+                        if (Math.Abs(distance - distance2) >= angularTolerance)
                         {
                             using (Transaction trans = new Transaction(doc, "Matching the new inserted instance's hand with the target element's hand."))
                             {
