@@ -155,13 +155,13 @@ namespace Referenced_Element_Planer.Forms
                 // rejected with a message. The form is still re-shown below.
                 if (value.Symbol != null && value.Symbol.Family != null)
                 {
-                    // In same-type mode one target whose type name differs from the new reference
+                    // In same-type mode one target whose family name differs from the new reference
                     // clears the whole target list, not just that target.
                     if (!this.CanPickDifferentTypes && this.TargetElements.Count > 0)
                     {
                         foreach (FamilyInstance ti in this.TargetElements)
                         {
-                            if (!ti.Symbol.Name.Equals(value.Symbol.Name))
+                            if (!ti.Symbol.FamilyName.Equals(value.Symbol.FamilyName))
                             {
                                 this.RemoveAllTargetElements();
                                 break;
@@ -1567,10 +1567,9 @@ namespace Referenced_Element_Planer.Forms
                     {
                         foreach (Element elem in fec.ToElements())
                         {
-                            // In the host model the family is matched by id. The linked branches
-                            // below match by family name, since a reference picked from a link has
-                            // ids from another document.
-                            if (elem != null && elem is FamilyInstance && (elem as FamilyInstance).Symbol != null && (elem as FamilyInstance).Symbol.Family != null && ((elem as FamilyInstance).Symbol.Family).Id.Equals(this.ReferenceElement.Symbol.Family.Id))
+                            // The family is matched by name, as in the linked branches below,
+                            // since a reference picked from a link has ids from another document.
+                            if (elem != null && elem is FamilyInstance && (elem as FamilyInstance).Symbol != null && (elem as FamilyInstance).Symbol.Family != null && (elem as FamilyInstance).Symbol.FamilyName.Equals(this.ReferenceElement.Symbol.FamilyName))
                                 allFamilySymbols.Add((elem as FamilyInstance).Symbol);
                         }
                     }
