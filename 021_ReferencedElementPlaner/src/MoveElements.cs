@@ -95,9 +95,9 @@ namespace Referenced_Element_Planer
                 var copy_vec = new XYZ(vec.X, vec.Y, 0);
                 ElementTransformUtils.MoveElement(doc, eRefEl.Id, copy_vec);
                 var fInst = doc.GetElement(idList) as FamilyInstance;
-                // Two picks at the same place give a zero vector, so the direction and the angle
-                // below are not usable.
-                var dOrienA = (endPoint - startPoint).Normalize();
+                // Two picks at the same place give no direction, so the current hand orientation
+                // is kept and the angle below is zero.
+                var dOrienA = startPoint.IsAlmostEqualTo(endPoint) ? fInst.HandOrientation : (endPoint - startPoint).Normalize();
                 // AngleTo gives an unsigned angle from 0 to pi, so the turn direction has to come
                 // from vect below.
                 var angle = fInst.HandOrientation.AngleTo(dOrienA); // angle between DirectionA and DirectionB
@@ -138,7 +138,7 @@ namespace Referenced_Element_Planer
                     var axix_line = Line.CreateBound(startPoint, endPoint);
                     
                     ElementTransformUtils.RotateElement(doc, idList, axix_line,
-                        Math.Sign(vect) * angle);
+                        (vect < 0 ? -1 : 1) * angle);
                 }
 
                 trans.Commit();
