@@ -437,8 +437,9 @@ namespace Referenced_Element_Planer
 					throw new Exception("Error loading Family: \n\nThe file path \"" + familyPath + "\" does not exists!");
 				}
 			}
-			catch (Exception)
+			catch (Exception ex)
 			{
+				TaskDialog.Show("Load Family", ex.Message);
 			}
 			return family;
 		}
