@@ -90,6 +90,9 @@ namespace Referenced_Element_Planer.SelectionFilters
 
             if (this.element != null)
             {
+                // A host-model element kept by AllowElement has no linked element behind it.
+                if (!(this.element is RevitLinkInstance))
+                    return false;
                 // Uses the link instance kept by AllowElement to look up the linked element.
                 var element = (this.element as RevitLinkInstance).GetLinkDocument().GetElement(reference.LinkedElementId);
                 
