@@ -746,6 +746,9 @@ namespace LanvaRen
                     if (resultObj != DBNull.Value)
                         item.Basis_Bauteil_Tragend = (bool)resultObj;
 
+                    if (!refreshOnly)
+                        SelectedLevels.Add(item.LevelName_B);
+
                     // Load-bearing filtering runs before the level filter: with both structural
                     // boxes unticked nothing is listed.
                     if (!ItemInStructural && item.Basis_Bauteil_Tragend)
@@ -759,9 +762,6 @@ namespace LanvaRen
                     // by level.
                     if (refreshOnly && !SelectedLevels.Contains(item.LevelName_B))
                         continue; // element of unselected level
-
-                    if(!refreshOnly)
-                        SelectedLevels.Add(item.LevelName_B);
 
                     resultObj = row["ID_Number"];
                     if (resultObj != DBNull.Value)
