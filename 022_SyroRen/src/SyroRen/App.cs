@@ -334,7 +334,8 @@ namespace SyroRen
       // Only a switch to a view of another document updates the database path. The first
       // activation has no previous view and is skipped, so the path then comes from
       // DocumentOpened.
-      if (oldView != null && oldView.Document.GetHashCode() != newView.Document.GetHashCode())
+      if (oldView != null && oldView.Document.GetHashCode() != newView.Document.GetHashCode()
+          && !newView.Document.IsFamilyDocument && !String.IsNullOrEmpty(newView.Document.PathName))
       {
         string projektName = e.CurrentActiveView.Document.PathName;
         string fileName = Path.GetFileNameWithoutExtension(projektName);
