@@ -113,13 +113,17 @@ namespace SyroRen
                                 DataList.Last().DataDict["CategoryName"] = fecAnF.Symbol.Family.FamilyCategory.Name;
                                 DataList.Last().DataDict["FamilyName"] = DataList.Last().FamilyName = fecAnF.Symbol.Family.Name;
                                 DataList.Last().DataDict["FamilySymbolName"] = fecAnF.Symbol.Name;
-                                // The cast assumes a point-based instance; a line-based family
-                                // gives null here and the exception stops the whole export.
-                                DataList.Last().DataDict["LocationPoint"] = (fecAnF.Location as LocationPoint).Point.PointString();
-                                // saved also in app, because of last_modified_run
-                                DataList.Last().LocationPoint = (fecAnF.Location as LocationPoint).Point.PointString();
+                                // Only a point-based instance has a location point; for a
+                                // line-based family these values stay absent.
+                                LocationPoint lp = fecAnF.Location as LocationPoint;
+                                if (lp != null)
+                                {
+                                    DataList.Last().DataDict["LocationPoint"] = lp.Point.PointString();
+                                    // saved also in app, because of last_modified_run
+                                    DataList.Last().LocationPoint = lp.Point.PointString();
 
-                                DataList.Last().DataDict["Rotation"] = (fecAnF.Location as LocationPoint).Rotation;
+                                    DataList.Last().DataDict["Rotation"] = lp.Rotation;
+                                }
 
                                 // Level values are set only when the instance has a host level;
                                 // otherwise Par_Ebene_B and Par_Ebene_H stay absent from the
@@ -289,9 +293,9 @@ namespace SyroRen
                 return Result.Failed;
             }
             finally {
-                // Runs even after an error: removes the <model name>_Families folder beside
-                // App.ThisApp.FileName, with all its contents.
-                if (App.ThisApp.FileName != null)
+                // Runs even after an error: for a saved model, removes the <model name>_Families
+                // folder beside App.ThisApp.FileName, with all its contents.
+                if (App.ThisApp.FileName != null && !String.IsNullOrEmpty(doc.PathName))
                 {
                     String src = Path.GetDirectoryName(App.ThisApp.FileName);
                     src = Path.Combine(src, Path.GetFileNameWithoutExtension(doc.PathName));
