@@ -118,13 +118,14 @@ namespace CalnoTor
             }
             catch (Exception ex)
             {
-                // Any exception is written to the trace output only, and the command still returns
-                // Succeeded.
+                // Any exception is written to the trace output, and the command returns Failed.
                 Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
                 Trace.Indent();
                 Trace.WriteLine(ex.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
+                message = ex.Message;
+                return Result.Failed;
             }
             return Result.Succeeded;
         }
