@@ -17,7 +17,7 @@ namespace CalnoTor
            // Order matters: the type pattern must succeed before MEPModel is read, and the
            // category check comes last, so only mechanical equipment that has a connector manager
            // passes.
-           if (elem is FamilyInstance fi && fi.MEPModel.ConnectorManager != null && fi.Category.Id.IntegerValue == (int)BuiltInCategory.OST_MechanicalEquipment)
+           if (elem is FamilyInstance fi && fi.MEPModel?.ConnectorManager != null && fi.Category.Id.IntegerValue == (int)BuiltInCategory.OST_MechanicalEquipment)
             {
                 return true;
             }
