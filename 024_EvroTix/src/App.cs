@@ -135,16 +135,19 @@ namespace EvroTix
 
         try
         {
-          // Opened writable, so the key can be filled later without reopening it.
+          // Opened writable only to test whether the key already exists; it is closed right after.
           RegistryKey key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\ApplicationManager\Parameter", true);
           if (key == null)
           {
             // The key is created only on first run, with an empty materialName, so a value already
             // stored by the user is never overwritten.
-            RegistryKey SubKEY = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"SOFTWARE\RALDERIO\REVIT\ApplicationManager\Parameter");
-            string time = DateTime.Now.ToString("dd-ss-mm-HH-MM-yy");
-            SubKEY.SetValue("materialName", @"", Microsoft.Win32.RegistryValueKind.String);
+            using (RegistryKey SubKEY = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"SOFTWARE\RALDERIO\REVIT\ApplicationManager\Parameter"))
+            {
+              string time = DateTime.Now.ToString("dd-ss-mm-HH-MM-yy");
+              SubKEY.SetValue("materialName", @"", Microsoft.Win32.RegistryValueKind.String);
+            }
           }
+          key?.Dispose();
 
         }
         catch (Exception ex)
