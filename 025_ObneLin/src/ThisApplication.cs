@@ -53,16 +53,18 @@ namespace ObneLin {
                 // Load configuration
                 log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "VelvaTro.log4net.xml")));
 
+                RegistryKey runReg = null;
                 try {
                     // Opened writable because the stored values may be replaced below. A null
                     // result means the key does not exist yet.
-                    RegistryKey runReg = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\ResizeChannels\Parameter", true);
+                    runReg = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\ResizeChannels\Parameter", true);
                     if (runReg != null) {
                         // A missing timestamp value, or one that differs from the compiled
                         // timestamp, counts as outdated. The whole ResizeChannels tree is then
                         // removed, not just Parameter. int.Parse throws on a non-numeric value,
                         // which the catch below only logs.
                         if (runReg.GetValue("timestamp") == null || App.timestamp != int.Parse(runReg.GetValue("timestamp").ToString())) {
+                            runReg.Close();
                             Registry.CurrentUser.DeleteSubKeyTree(@"SOFTWARE\RALDERIO\REVIT\2019\ResizeChannels");
                             // After the delete this reopen returns null, so the block below
                             // rebuilds the key.
@@ -83,6 +85,11 @@ namespace ObneLin {
                 catch (Exception ex) {
                     // Registry problems are only logged; startup still goes on to the ribbon.
                     logger.Error("Error: ", ex);
+                }
+                finally {
+                    if (runReg != null) {
+                        runReg.Close();
+                    }
                 }
             }
             catch (Exception ex) {
@@ -274,6 +281,9 @@ namespace ObneLin {
 
             if (elem is Autodesk.Revit.DB.Plumbing.Pipe)
                 return true;
+
+            if (elem.Category == null)
+                return false;
 
             if (elem.Category.Id.IntegerValue == (int)BuiltInCategory.OST_PipeAccessory)
                 return true;
