@@ -69,6 +69,7 @@ namespace SOLNENIA
                     // below reports the error, and startup fails.
                     if (key.GetValue("timestamp") == null || timestamp != int.Parse(key.GetValue("timestamp").ToString()))
                     {
+                        key.Close();
                         Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\\RALDERIO\\REVIT\\2020\\HZK");
                         key = Registry.CurrentUser.OpenSubKey("SOFTWARE\\RALDERIO\\REVIT\\2020\\HZK\\Parameter", writable: true);
                     }
@@ -163,6 +164,8 @@ namespace SOLNENIA
                 }
                 else Data.SelectedBypassFamilyName = string.Empty;
 
+                key.Close();
+
                 // Must be set before RegisterUpdater, which reads ActiveAddInId from it.
                 MyUiControlledApplication = application;
                 CreateRibbonPanel(application);
@@ -196,6 +199,7 @@ namespace SOLNENIA
             key.SetValue("autoFindPipe", (Data.AutoFindPipe == true) ? 1 : 0, RegistryValueKind.DWord);
             key.SetValue("offset", Data.Offset.ToString(), RegistryValueKind.String);
             key.SetValue("bypassFamilyName", Data.SelectedBypassFamilyName, RegistryValueKind.String);
+            key.Close();
 
             UnregisterUpdater();
 
@@ -247,7 +251,7 @@ namespace SOLNENIA
                 case LanguageType.Hungarian:
                 case LanguageType.Brazilian_Portuguese:
                     // Every language in this group is mapped to the same English culture.
-                    culture = new CultureInfo("en-EN");
+                    culture = new CultureInfo("en-US");
                     break;
                 case LanguageType.French:
                     culture = new CultureInfo("fr-FR");
