@@ -150,10 +150,10 @@ namespace SOLNENIA
             var geo_opt = app.Create.NewGeometryOptions();
 
             /**get the connectors**/
-            List<Connector> connectors = null;
+            List<Connector> connectors = new List<Connector>();
 
-            // Any element that is neither an MEPCurve nor a FamilyInstance leaves connectors null,
-            // and the Count check below then throws.
+            // Any element that is neither an MEPCurve nor a FamilyInstance leaves connectors empty,
+            // and the Count check below then leaves the result empty.
             if (elmt is MEPCurve)
             {
                 connectors = (elmt as MEPCurve).ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList();
@@ -166,7 +166,7 @@ namespace SOLNENIA
                 {
                     connectors = mf.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList();
                 }
-                else { connectors = fi.MEPModel.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList(); }
+                else if (fi.MEPModel != null && fi.MEPModel.ConnectorManager != null) { connectors = fi.MEPModel.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList(); }
             }
 
             var c1s = connectors;
@@ -228,6 +228,7 @@ namespace SOLNENIA
                 }
 
                 // A connector shape other than Round or Rectangular leaves newSolid null here.
+                if (newSolid == null) { return result; }
                 Solid solid = BooleanOperationsUtils.ExecuteBooleanOperation(wallSolid, newSolid, BooleanOperationsType.Intersect);
 
                 if (solid.Volume != 0.0)
