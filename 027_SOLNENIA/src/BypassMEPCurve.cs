@@ -84,6 +84,10 @@ namespace SOLNENIA
                 foreach (Reference mepRef in mepRefs)
                 {
                     Element e = uiDoc.Document.GetElement(mepRef);
+                    if (!(e is MEPCurve) || !((e.Location as LocationCurve)?.Curve is Line))
+                    {
+                        continue;
+                    }
 
                     if (Configuration.AutoSelect)
                     {
@@ -105,8 +109,8 @@ namespace SOLNENIA
 
                         LocationCurve elementLocation = e.Location as LocationCurve;
 
-                        // The routing geometry assumes a straight run. A curved or point-located
-                        // element gives null here and fails at the first use of mepLine.
+                        // The routing geometry assumes a straight run. Curved or point-located
+                        // elements were skipped above, so mepLine is not null here.
                         Line mepLine = elementLocation.Curve as Line;
                         // Maps each run type id to its fitting symbols. Routing preferences fill a
                         // one-slot array: slot 0 holds an elbow. The used-rules parameters fill a
@@ -131,8 +135,8 @@ namespace SOLNENIA
                                       (RoutingPreferenceRuleGroupType[])Enum.GetValues(typeof(RoutingPreferenceRuleGroupType));
 
                                     int sectionCount = rpm.GetNumberOfRules(RoutingPreferenceRuleGroupType.Elbows);
-                                    // Every elbow rule writes slot 0, so the last rule that
-                                    // resolves to a FamilySymbol wins, not the first.
+                                    // The first elbow rule that resolves to a FamilySymbol
+                                    // fills slot 0, and the later rules are not read.
                                     for (int sectionIdx = 0; sectionIdx < sectionCount; sectionIdx++)
                                     {
                                         RoutingPreferenceRule sectionRule = rpm.GetRule(RoutingPreferenceRuleGroupType.Elbows, sectionIdx);
@@ -158,6 +162,7 @@ namespace SOLNENIA
                                                 routingPrefsFamilyWinkel45.Add(mepCurveType.Id, new FamilySymbol[1]);
                                             }
                                             routingPrefsFamilyWinkel45[mepCurveType.Id][0] = familySymbol;
+                                            break;
                                         }
                                     }
                                 }
@@ -372,6 +377,11 @@ namespace SOLNENIA
                                         var sLine = sLoc.Curve as Line;
                                         if (sLine != null)
                                         {
+                                            if (mepLine.Direction.CrossProduct(sLine.Direction).GetLength() < Eps)
+                                            {
+                                                continue;
+                                            }
+
                                             // The helper returns the two closest points of the run
                                             // line and the obstacle line. endPoint1Site is taken
                                             // as the point on the run, because distances are
@@ -380,8 +390,7 @@ namespace SOLNENIA
 
                                             // The perpendicular of the run and the obstacle is
                                             // used as the bypass direction. Parallel lines give a
-                                            // zero cross product, and normalizing it gives no
-                                            // usable direction.
+                                            // zero cross product and were skipped above.
                                             XYZ p = mepLine.Direction.CrossProduct(sLine.Direction).Normalize();
                                             directionOfBypassChannel.Add(p);
 
