@@ -241,8 +241,8 @@ namespace SOLNENIA
             XYZ dir = line.Direction;
 
             Plane pl = null;
-            // A downward line (-Z) is not caught here and yields a zero normal.
-            if (dir.IsAlmostEqualTo(XYZ.BasisZ))
+            // Both upward (+Z) and downward (-Z) vertical lines are caught here.
+            if (dir.IsAlmostEqualTo(XYZ.BasisZ) || dir.IsAlmostEqualTo(XYZ.BasisZ.Negate()))
             {
                 pl = Plane.CreateByNormalAndOrigin(dir.CrossProduct(XYZ.BasisX), origin);
             }
@@ -448,16 +448,15 @@ namespace SOLNENIA
             double mua = numer / denom;
             double mub = (d1343 + d4321 * mua) / d4343;
 
-            // Coordinates are cast to float, so results lose precision beyond about seven
-            // significant digits.
+            // Coordinates are kept in double precision.
             resultSegmentPoint1 = new XYZ(
-                (float)(p1.X + mua * p21.X),
-                (float)(p1.Y + mua * p21.Y),
-                (float)(p1.Z + mua * p21.Z));
+                (p1.X + mua * p21.X),
+                (p1.Y + mua * p21.Y),
+                (p1.Z + mua * p21.Z));
             resultSegmentPoint2 = new XYZ(
-                (float)(p3.X + mub * p43.X),
-                (float)(p3.Y + mub * p43.Y),
-                (float)(p3.Z + mub * p43.Z));
+                (p3.X + mub * p43.X),
+                (p3.Y + mub * p43.Y),
+                (p3.Z + mub * p43.Z));
 
             return true;
         }
