@@ -78,7 +78,7 @@ namespace SOLNENIA
             ComboBox_BypassFamilyNames.SelectedValuePath = "Value";
             ComboBox_BypassFamilyNames.SelectedValue
                 = (SelectedBypassFamilyName == string.Empty || !Data.BypassFamilyNames.ContainsKey(SelectedBypassFamilyName))
-                ? ComboBox_BypassFamilyNames.Items[0] as string
+                ? ((KeyValuePair<string, string>)ComboBox_BypassFamilyNames.Items[0]).Value
                 : Data.BypassFamilyNames[SelectedBypassFamilyName];
 
             // Only names still in the current window list are reselected; stored names missing
@@ -194,18 +194,20 @@ namespace SOLNENIA
             // separator also accepts the grouped values it writes.
             var numberFormat = new NumberFormatInfo();
             numberFormat.NumberDecimalSeparator = ".";
-            // For other display units Offset keeps its previous value. Text that does not parse
-            // throws here, after the settings above are already stored and before Close.
+            // For other display units, or when the text does not parse, Offset keeps its
+            // previous value.
+            double value;
+            if (double.TryParse(TextBox_offset.Text, NumberStyles.Float | NumberStyles.AllowThousands, numberFormat, out value))
             switch (du)
             {
                 case DisplayUnitType.DUT_METERS:
                 case DisplayUnitType.DUT_METERS_CENTIMETERS:
-                    Offset = double.Parse(TextBox_offset.Text, numberFormat) / FEET_IN_METERS; break;
+                    Offset = value / FEET_IN_METERS; break;
                 case DisplayUnitType.DUT_CENTIMETERS:
                     // 30.48 cm / 0.3048 * 0.01 = 1 foot.
-                    Offset = double.Parse(TextBox_offset.Text, numberFormat) / FEET_IN_METERS * 0.01; break;
+                    Offset = value / FEET_IN_METERS * 0.01; break;
                 case DisplayUnitType.DUT_MILLIMETERS:
-                    Offset = double.Parse(TextBox_offset.Text, numberFormat) / FEET_IN_METERS * 0.001; break;
+                    Offset = value / FEET_IN_METERS * 0.001; break;
             }
             // ConfigDialog reports the command Succeeded only for a true dialog result.
             DialogResult = true;
