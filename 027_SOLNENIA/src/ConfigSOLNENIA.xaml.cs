@@ -30,13 +30,13 @@ namespace SOLNENIA
              {
                  return Result.Cancelled;
              }
-             return Run(commandData);
+             return Run(commandData, ref message);
          }
 
          /// <summary>
          /// The command after the licence check.
          /// </summary>
-         internal Result Run(ExternalCommandData commandData)
+         internal Result Run(ExternalCommandData commandData, ref string message)
          {
              UIDocument uiDoc=commandData.Application.ActiveUIDocument;
              Document doc= uiDoc.Document;
@@ -101,13 +101,15 @@ namespace SOLNENIA
              }
              catch (Exception e)
              {
-                // Exceptions are written to the trace output and swallowed, so the command still
-                // returns Succeeded.
+                // Exceptions are written to the trace output and reported through message, so the
+                // command returns Failed.
                 Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, e.Message));
                 Trace.Indent();
                 Trace.WriteLine(e.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
+                message = e.Message;
+                return Result.Failed;
            
              }
          return Result.Succeeded;
@@ -130,13 +132,13 @@ namespace SOLNENIA
              {
                  return Result.Cancelled;
              }
-             return Run(commandData);
+             return Run(commandData, ref message);
          }
 
          /// <summary>
          /// The command after the licence check.
          /// </summary>
-         internal Result Run(ExternalCommandData commandData)
+         internal Result Run(ExternalCommandData commandData, ref string message)
          {
              Document doc= commandData.Application.ActiveUIDocument.Document;
              try
@@ -153,6 +155,8 @@ namespace SOLNENIA
                 Trace.WriteLine(e.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
+                message = e.Message;
+                return Result.Failed;
            
              }
          return Result.Succeeded;
