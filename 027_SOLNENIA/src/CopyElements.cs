@@ -186,7 +186,7 @@ namespace SOLNENIA
                       {
                         // The window the source radiator already stands in front of is skipped, so
                         // it gets no second radiator.
-                        if (nearest != null && nearest.Id == fiInst.Id) continue;
+                        if (nearest != null && nearest.Document.Equals(fiInst.Document) && nearest.Id == fiInst.Id) continue;
                         // An empty family-name list means every window family is used. Otherwise
                         // only the listed families get a copy.
                         if (Data.SelectedFamilyNames.Any() && Data.SelectedFamilyNames.Contains(fiInst.Symbol.Family.Name) == false) continue;
@@ -645,7 +645,7 @@ namespace SOLNENIA
         Solid solid = onlyOne as Solid;
         if (null != solid)
         {
-          foreach (PlanarFace f in solid.Faces)
+          foreach (PlanarFace f in solid.Faces.OfType<PlanarFace>())
           {
             if (f != null)
             {
