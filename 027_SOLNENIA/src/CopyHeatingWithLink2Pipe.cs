@@ -82,19 +82,19 @@ namespace SOLNENIA
                     app.FailuresProcessing += FailureProcessor;
                     ConnectorSet conns = finst.MEPModel.ConnectorManager.Connectors;
                     List<ElementId> heatingSupplyEleIds = null, heatingReturnEleIds = null;
-                    Connector heatingSupplyConnBox = null, heatingReturnConnBox = null, startConn = null;
+                    Connector heatingSupplyConnBox = null, heatingReturnConnBox = null, startConn = null, supplyStartConn = null, returnStartConn = null;
                     XYZ heatingSupplyOrg = null; XYZ heatingReturnOrg = null;
 
                     ConnectorSetIterator cniter = conns.ForwardIterator();
                     while (cniter.MoveNext())
                     {
                         Connector conn = cniter.Current as Connector;
-                        // After the loop, startConn is the last connector visited. It is the
-                        // source connector for every target radiator.
+                        // After the loop, startConn is the last connector visited.
                         startConn = conn;
                         if (conn.PipeSystemType == PipeSystemType.SupplyHydronic)
                         {
                             heatingSupplyOrg = conn.Origin;
+                            supplyStartConn = conn;
                             heatingSupplyEleIds = getHeatingConnectionLine(conn, out heatingSupplyConnBox);
                             if (heatingSupplyEleIds.Any())
                             {
@@ -111,6 +111,7 @@ namespace SOLNENIA
                         else if (conn.PipeSystemType == PipeSystemType.ReturnHydronic)
                         {
                             heatingReturnOrg = conn.Origin;
+                            returnStartConn = conn;
                             heatingReturnEleIds = getHeatingConnectionLine(cniter.Current as Connector, out heatingReturnConnBox);
                             if (heatingReturnEleIds.Any())
                             {
@@ -226,7 +227,7 @@ namespace SOLNENIA
                                                     tt.Commit();
                                                 }
 
-                                                connectNewLine(doc, startConn, bhConn, newHsElementIds, connPipes);
+                                                connectNewLine(doc, supplyStartConn, bhConn, newHsElementIds, connPipes);
                                             }
                                         }
                                         else if (bhConn.PipeSystemType == PipeSystemType.ReturnHydronic)
@@ -253,7 +254,7 @@ namespace SOLNENIA
                                                     tt.Commit();
                                                 }
 
-                                                connectNewLine(doc, startConn, bhConn, newHrElementIds, connPipes);
+                                                connectNewLine(doc, returnStartConn, bhConn, newHrElementIds, connPipes);
                                             }
                                         }
                                     }
@@ -1006,8 +1007,8 @@ namespace SOLNENIA
         /// <returns></returns>
         private static List<ElementId> getHeatingConnectionLine(Connector conn, out Connector startConn)
         {
-            // startConn stays null when the walk stops at an elbow. Only the callers above the
-            // elbow overwrite it with their own refConn, so the outermost call returns the
+            // When the walk stops at an elbow, startConn is this call's refConn. The callers above
+            // the elbow overwrite it with their own refConn, so the outermost call returns the
             // connector next to the radiator.
             startConn = null;
             ConnectorSet cs = conn.AllRefs;
@@ -1030,6 +1031,7 @@ namespace SOLNENIA
                 // throws.
                 if (null != tempPF && tempPF.PartType == PartType.Elbow)
                 {
+                    startConn = refConn;
                     return new List<ElementId>() { tempConn.Owner.Id };
                 }
             }
