@@ -85,7 +85,7 @@ namespace SOLNENIA
              FamilyInstance familyInst=elem as FamilyInstance;
              // The category check comes last, so an instance whose MEPModel or ConnectorManager is
              // null is rejected before its category is read.
-             if (familyInst != null && familyInst.MEPModel.ConnectorManager != null && familyInst.Category.Id.IntegerValue== (int)BuiltInCategory.OST_MechanicalEquipment)
+             if (familyInst != null && familyInst.MEPModel != null && familyInst.MEPModel.ConnectorManager != null && familyInst.Category.Id.IntegerValue== (int)BuiltInCategory.OST_MechanicalEquipment)
             {
                 return true;
             }
