@@ -159,6 +159,7 @@ namespace SOLNENIA
                                                 foreach (Edge edge in edgeArray)
                                                 {
                                                     Autodesk.Revit.DB.Line curve = edge.AsCurve() as Autodesk.Revit.DB.Line;
+                                                    if (curve == null) continue;
                                                     Autodesk.Revit.DB.IntersectionResultArray ira = new IntersectionResultArray();
                                                     var line1 = Line.CreateUnbound(point, face2.XVector);
                                                     SetComparisonResult scr = line1.Intersect(curve, out ira);
@@ -241,11 +242,10 @@ namespace SOLNENIA
                                                 var pt = CAx_Util.IntersectPlaneLinePointDirection(plane.Origin, plane, startLine.GetEndPoint(0), startLine.Direction, false);
                                                 if (pt != null)
                                                 {
-                                                    // The signed distance, not the absolute one, picks
-                                                    // the plane; a plane whose normal faces away from
-                                                    // the start point gives a negative value and wins
-                                                    // over any plane in front of it.
-                                                    double testDist = plane.SignedDistanceTo(startLine.GetEndPoint(0));
+                                                    // The absolute distance picks the plane, so the
+                                                    // nearest plane wins whichever side of the start
+                                                    // point it lies on.
+                                                    double testDist = Math.Abs(plane.SignedDistanceTo(startLine.GetEndPoint(0)));
                                                     if (testDist < distance)
                                                     {
                                                         distance = testDist;
@@ -262,8 +262,9 @@ namespace SOLNENIA
                             // If no plane gave an intersection, wall is still the first list entry
                             // and point and outputPlane stay null.
                             wallList = getConnectedWalls(wall);
-                            if (true)
+                            if (point != null && testcount <= m_maxCount)
                             {
+                                testcount++;
                                 var line = Autodesk.Revit.DB.Line.CreateBound(point, point + outputPlane.XVec);
                                 createModelLines(uiapp, view3D, line, wall, wallList);
                             }
