@@ -40,8 +40,12 @@ namespace ValviLix
                     try
                     {
                         FamilyInstance instance = doc.GetElement(id) as FamilyInstance;
-                        // Category is read before the null check below, so a non-FamilyInstance or
-                        // an element without a category throws here and lands in the catch.
+                        // A non-FamilyInstance or an element without a category is skipped before
+                        // its category is read.
+                        if (instance == null || instance.Category == null)
+                        {
+                            continue;
+                        }
                         BuiltInCategory category = (BuiltInCategory)instance.Category.Id.IntegerValue;
                         if (instance == null || category != BuiltInCategory.OST_DuctAccessory)
                         {
@@ -67,6 +71,10 @@ namespace ValviLix
                     try
                     {
                         FamilyInstance instance = doc.GetElement(id) as FamilyInstance;
+                        if (instance == null || instance.Category == null)
+                        {
+                            continue;
+                        }
                         BuiltInCategory category = (BuiltInCategory)instance.Category.Id.IntegerValue;
                         Type type = uData.GetType();
                         if (instance == null || category != BuiltInCategory.OST_DuctAccessory)
