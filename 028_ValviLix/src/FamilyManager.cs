@@ -65,6 +65,7 @@ namespace ValviLix
                         // skips updater registration for this session.
                         if ((t == null) || (timestamp != int.Parse(t.ToString())))
                         {
+                            regKey.Close();
                             // Deletes the parent "Transitions" key, not just "Parameter", so every
                             // stored setting under it is reset.
                             Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(
@@ -100,6 +101,7 @@ namespace ValviLix
                     (Data.Language.Name == "de-DE" ?
                     "..\\REVIT_TOOOLBOX_termsOfUse.pdf" : "..\\REVIT_TOOOLBOX_termsOfUse_E.pdf"));
                     regKey.SetValue("TermsOfUsePath", termsOfUsePath, Microsoft.Win32.RegistryValueKind.String);
+                    regKey.Close();
 
                     m_uiControlledApplication = application;
                     m_fiUpdater = new FamilyInstanceUpdater(m_uiControlledApplication.ActiveAddInId);
@@ -230,7 +232,7 @@ namespace ValviLix
                 Path.Combine(directoryName, "..\\REVIT_TOOOLBOX_Handbuch.pdf") :
                 Path.Combine(directoryName, "..\\REVIT_TOOOLBOX_Handbuch_E.pdf");
 
-                // Help is registered as ChmFile although the path points to a PDF.
+                // ChmFile stands for any file on disk, which Revit launches: here the PDF.
                 ContextualHelp tutorialFile = new ContextualHelp(ContextualHelpType.ChmFile, tutorialFilePath);
                 SplitButtonData splitButtonData = new SplitButtonData(
                     "SplitGroup1", "Split Group 1");
@@ -301,9 +303,8 @@ namespace ValviLix
                 case Autodesk.Revit.ApplicationServices.LanguageType.Hungarian:
                 case Autodesk.Revit.ApplicationServices.LanguageType.Brazilian_Portuguese:
                 case Autodesk.Revit.ApplicationServices.LanguageType.English_GB:
-                    // "en-EN" is not a predefined culture name, so depending on the OS this may
-                    // throw, and the caller then falls back to de-DE.
-                    defaultLanguage = new System.Globalization.CultureInfo("en-EN");
+                    // "en-US" is a predefined culture name, so this does not throw on any OS.
+                    defaultLanguage = new System.Globalization.CultureInfo("en-US");
                     break;
                 case Autodesk.Revit.ApplicationServices.LanguageType.French:
                     defaultLanguage = new System.Globalization.CultureInfo("fr-FR");
@@ -332,6 +333,7 @@ namespace ValviLix
             Microsoft.Win32.RegistryKey regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(
     "SOFTWARE\\RALDERIO\\REVIT\\2019\\Transitions\\Parameter");
 
+            if (regKey != null) regKey.Close();
             // Opened and created events both derive from RevitAPIPostDocEventArgs, so either can
             // be unpacked here.
             Autodesk.Revit.DB.Events.RevitAPIPostDocEventArgs argss = args as Autodesk.Revit.DB.Events.RevitAPIPostDocEventArgs;
@@ -352,9 +354,9 @@ namespace ValviLix
              "SOFTWARE\\RALDERIO\\REVIT\\2019\\Transitions\\Parameter");
             if (regKey != null)
             {
-                // Recreating an existing key just opens it; neither key handle is disposed.
+                // Recreating an existing key just opens it; both key handles are closed here.
                 Microsoft.Win32.Registry.CurrentUser.CreateSubKey(
-                "SOFTWARE\\RALDERIO\\REVIT\\2019\\Transitions\\Parameter");
+                "SOFTWARE\\RALDERIO\\REVIT\\2019\\Transitions\\Parameter").Close();
                 var data = new Data();
 
 
@@ -371,6 +373,7 @@ namespace ValviLix
                 System.Globalization.NumberFormatInfo nfi = new System.Globalization.NumberFormatInfo();
                 nfi.NumberDecimalSeparator = ".";
                 nfi.NumberGroupSeparator = ",";
+                regKey.Close();
             }
         }
     }
