@@ -194,6 +194,7 @@ namespace MivaRia
                 Trace.WriteLine(ex.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
+                throw;
             }
 
             return true;
