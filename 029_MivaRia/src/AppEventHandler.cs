@@ -138,7 +138,7 @@ namespace MivaRia
                     // is skipped along with family files.
                     string extention = System.IO.Path.GetExtension(doc.PathName);
                     // ckeck that this is a revit project and not a revit family
-                    if (!extention.Equals(".rvt"))
+                    if (!extention.Equals(".rvt", StringComparison.OrdinalIgnoreCase))
                     {
                         return;
                     }
@@ -179,8 +179,8 @@ namespace MivaRia
                         var entity = e.GetEntity(schema);
                         // No entity under the current schema means the element was never migrated.
                         // Each deprecated schema id is then tried in order, and the loop stops at
-                        // the first one registered in this session, even if the element holds no
-                        // data under it.
+                        // the first one registered in this session under which the element holds
+                        // data.
                         if (entity.SchemaGUID == Guid.Empty || !entity.IsValid())
                         {
                             // Starts as the current schema so the variable is always assigned.
@@ -193,12 +193,13 @@ namespace MivaRia
                                 if (previousSchema != null)
                                 {
                                     entity = e.GetEntity(previousSchema);
-                                    break;
+                                    if (entity.SchemaGUID != Guid.Empty && entity.IsValid())
+                                        break;
                                 }
                             }
 
                             // Skips elements that have no data under the current schema or under
-                            // the first registered old schema.
+                            // any registered old schema.
                             if (entity.SchemaGUID == Guid.Empty || !entity.IsValid())
                                 continue;
 
@@ -337,9 +338,10 @@ namespace MivaRia
                             // Settings are written only when the Parameter key already exists.
                             // OpenSubKey opens it read-only, so CreateSubKey is used to get a
                             // writable handle to the same key.
-                            if (Registry.CurrentUser.OpenSubKey("SOFTWARE\\" + "RALDERIO\\REVIT\\2019\\Openings" + "\\Parameter") != null)
+                            using (RegistryKey parameterKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\\" + "RALDERIO\\REVIT\\2019\\Openings" + "\\Parameter"))
+                            using (RegistryKey subkey = parameterKey != null ? Registry.CurrentUser.CreateSubKey("SOFTWARE\\" + "RALDERIO\\REVIT\\2019\\Openings" + "\\Parameter") : null)
+                            if (subkey != null)
                             {
-                                RegistryKey subkey = Registry.CurrentUser.CreateSubKey("SOFTWARE\\" + "RALDERIO\\REVIT\\2019\\Openings" + "\\Parameter");
 
                                 // The decimal symbol is written only when a document is held in
                                 // Data. The other values are written either way.
