@@ -47,8 +47,8 @@ namespace MivaRia
             try
             {
                 Data.LoadWallandFamilies(doc);
-                // A false result fails the command, but if either call throws, the error is only
-                // traced and the dialog still opens.
+                // A false result fails the command, and so does an exception from either call,
+                // which is traced first.
                 if (!Data.ObtainData(commandData))
                     return Result.Failed;
             }
@@ -57,6 +57,7 @@ namespace MivaRia
                 Trace.WriteLine(e.Message);
                 Trace.WriteLine(e.StackTrace);
                 Trace.Flush();
+                return Result.Failed;
             }
 
             ConfigurationDialog dialog = new ConfigurationDialog(doc);
@@ -67,10 +68,17 @@ namespace MivaRia
             // unchanged.
             if (dialogRes == true)
             {
+                if (Data.OpeningsFamily_WD_straightWall == null || Data.OpeningsFamilySymbol_WD_straightWall == null
+                    || Data.OpeningsFamily_WD_curvedWall == null || Data.OpeningsFamilySymbol_WD_curvedWall == null
+                    || Data.OpeningsFamily_DD == null || Data.OpeningsFamilySymbol_DD == null)
+                {
+                    return Result.Failed;
+                }
+                RegistryKey rkApp = null;
                 try
                 {
                     // Creates the per-user key, or opens it if it already exists.
-                    RegistryKey rkApp = Registry.CurrentUser.CreateSubKey(RegistrypathCfgApp);
+                    rkApp = Registry.CurrentUser.CreateSubKey(RegistrypathCfgApp);
                     NumberFormatInfo numberFormatInfo = new NumberFormatInfo();
                     numberFormatInfo.NumberDecimalSeparator = ".";
                     numberFormatInfo.NumberGroupSeparator = ",";
@@ -87,8 +95,8 @@ namespace MivaRia
                         rkApp.SetValue("openingCommonType", Data.OpeningCommonType, RegistryValueKind.DWord);
                         //wall door
                         rkApp.SetValue("autoupdate", Data.Autoupdate ? 1 : 0, RegistryValueKind.DWord);
-                        // Families and types are stored by name. If one is null, the exception is
-                        // caught below and values already written stay in the registry.
+                        // Families and types are stored by name; each was checked for null before
+                        // the key was opened.
                         rkApp.SetValue("openingsFamilyName_WD_straightWall", Data.OpeningsFamily_WD_straightWall.Name.ToString());
                         rkApp.SetValue("openingsFamilySymbolName_WD_straightWall", Data.OpeningsFamilySymbol_WD_straightWall.Name.ToString());
                         rkApp.SetValue("openingsFamilyName_WD_curvedWall", Data.OpeningsFamily_WD_curvedWall.Name.ToString());
@@ -118,10 +126,15 @@ namespace MivaRia
                     Trace.WriteLine(e.Message);
                     Trace.WriteLine(e.StackTrace);
                     Trace.Flush();
+                    return Result.Failed;
+                }
+                finally
+                {
+                    rkApp?.Close();
                 }
             }
 
-            // Succeeded is returned even when the dialog was cancelled or saving threw.
+            // Succeeded is returned when the dialog was cancelled or the settings were saved.
             return Result.Succeeded;
         }
     }
