@@ -39,6 +39,19 @@ namespace MivaRia
             // Data, which works on this document.
             Doc = Data.Doc = doc;
 
+            // The base-element flags are restored when the dialog closes without OK.
+            bool linkedWalls = Data.LinkedWalls, groundPlanWall = Data.GroundPlanWall, between2Levels = Data.Between2Levels, levelAndHeight = Data.LevelAndHeight;
+            Closed += (s, ev) =>
+            {
+                if (DialogResult != true)
+                {
+                    Data.LinkedWalls = linkedWalls;
+                    Data.GroundPlanWall = groundPlanWall;
+                    Data.Between2Levels = between2Levels;
+                    Data.LevelAndHeight = levelAndHeight;
+                }
+            };
+
             // The UI culture is set before InitializeComponent and Localize so that every
             // MivaRia.Resources.VelvaTro lookup below returns strings in Data.Language.
             System.Threading.Thread.CurrentThread.CurrentUICulture = Data.Language;
@@ -590,7 +603,8 @@ namespace MivaRia
                 // The OpenSubKey handle is used only as an existence test. Settings are mirrored
                 // to the registry only when the key is already present. CreateSubKey reopens it
                 // for writing.
-                if (openingsKey.OpenSubKey(PARAM_REGISTRY_PATH) != null) // only if the key for openings is available
+                using (RegistryKey existingKey = openingsKey.OpenSubKey(PARAM_REGISTRY_PATH))
+                if (existingKey != null) // only if the key for openings is available
                 {
                     using (RegistryKey key = Registry.CurrentUser.CreateSubKey(PARAM_REGISTRY_PATH))
                     {
@@ -639,6 +653,7 @@ namespace MivaRia
                 System.Diagnostics.Trace.WriteLine(exc.Message);
                 System.Diagnostics.Trace.WriteLine(exc.StackTrace);
                 System.Diagnostics.Trace.Flush();
+                MessageBox.Show(exc.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error);
                 DialogResult = false;
             }
         }
