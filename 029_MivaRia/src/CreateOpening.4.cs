@@ -49,13 +49,13 @@ namespace MivaRia
         foreach (Element line in buildingSpaceSepLines)
         {
           double X1 = line.get_Parameter(
-            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_WIDTH).AsDouble();
+            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_WIDTH)?.AsDouble() ?? 0;
           double X2 = line.get_Parameter(
-            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_HEIGHT).AsDouble();
+            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_HEIGHT)?.AsDouble() ?? 0;
           double Y1 = line.get_Parameter(
-            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_WALL_THICKNESS).AsDouble();
+            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_WALL_THICKNESS)?.AsDouble() ?? 0;
           double Y2 = line.get_Parameter(
-            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_END_OFFSET).AsDouble();
+            BuiltInParameter.GBXML_RECTANGULAR_EXTRUSION_END_OFFSET)?.AsDouble() ?? 0;
         }
 
         // Returns false when the selection is abandoned, and the command then creates nothing.
@@ -760,9 +760,10 @@ namespace MivaRia
                   if (param != null)
                   {
                     // Switches the document's angle format to decimal degrees with 0.01 accuracy,
-                    // so SetValueString reads the text in degrees. This change to the project
-                    // units is committed with the transaction.
+                    // so SetValueString reads the text in degrees. The previous angle format of
+                    // the project units is restored afterwards.
                     Units units = doc.GetUnits();
+                    FormatOptions previousAngleOptions = new FormatOptions(units.GetFormatOptions(UnitType.UT_Angle));
 
                     UnitUtils.GetValidUnitTypes();
                     FormatOptions unitSymbolOptions = units.GetFormatOptions(UnitType.UT_Angle);
@@ -775,6 +776,8 @@ namespace MivaRia
                     // writing it as text.
                     var length = UnitUtils.ConvertFromInternalUnits(tiltAngle, param.DisplayUnitType);
                     param.SetValueString(string.Format("{0:0.##}", length));
+                    units.SetFormatOptions(UnitType.UT_Angle, previousAngleOptions);
+                    doc.SetUnits(units);
                   }
                   if (!Util.IsZero(rotAngle, 0.0000001))
                   {
@@ -829,6 +832,7 @@ namespace MivaRia
                   if (param != null)
                   {
                     Units units = doc.GetUnits();
+                    FormatOptions previousAngleOptions = new FormatOptions(units.GetFormatOptions(UnitType.UT_Angle));
 
                     UnitUtils.GetValidUnitTypes();
                     FormatOptions unitSymbolOptions = units.GetFormatOptions(UnitType.UT_Angle);
@@ -839,6 +843,8 @@ namespace MivaRia
 
                     var length = UnitUtils.ConvertFromInternalUnits(tiltAngle, param.DisplayUnitType);
                     param.SetValueString(string.Format("{0:0.##}", length));
+                    units.SetFormatOptions(UnitType.UT_Angle, previousAngleOptions);
+                    doc.SetUnits(units);
                   }
                   if (!Util.IsZero(rotAngle, 0.0000001))
                   {
