@@ -91,6 +91,9 @@ namespace MivaRia
                     if (geometryObject.GetType() == typeof(Solid))
                     {
                         Solid solid = geometryObject as Solid;
+                        // The solid is moved into host coordinates with the transform of the current wall
+                        // reference.
+                        solid = SolidUtils.CreateTransformed(solid, ti);
                         if (intersectionSolid == null)
                         {
                             intersectionSolid = solid;
@@ -104,9 +107,6 @@ namespace MivaRia
                     }
                 }
 
-                // The solid is moved into host coordinates with the transform of the current wall
-                // reference.
-                intersectionSolid = SolidUtils.CreateTransformed(intersectionSolid, ti);
                 #endregion
             }
             List<ElementId> elementIDs = new List<ElementId>();
