@@ -145,7 +145,7 @@ namespace MivaRia
                     XYZ hjklMin = hj.Evaluate(lengthList[0], false);
                     XYZ hjklMax = hj.Evaluate(lengthList[lengthList.Length - 1], false);
 
-                    ohjkl = Line.CreateBound(hjklMin, hjklMax).CreateOffset(-hStop, new XYZ(0, 0, 1)) as Line;
+                    ohjkl = Line.CreateBound(hjklMin, hjklMax);
                 }
 
                 // The transaction exists only so the temporary structural plan and search box can
