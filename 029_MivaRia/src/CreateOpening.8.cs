@@ -101,10 +101,10 @@ namespace MivaRia
                 }
 
                 // Only MEPCurve picks with a straight location line get a real crossing point. For
-                // any other curve the origin stays at XYZ.Zero.
+                // any other curve the origin stays above the global origin at the level height.
                 foreach (Reference r in refList)
                 {
-                    var origin = XYZ.Zero;
+                    var origin = new XYZ(0, 0, startLevel.Elevation);
                     if (doc.GetElement(r.ElementId) is MEPCurve directDuct)
                     {
                         if (directDuct.Location is LocationCurve crv)
@@ -218,9 +218,10 @@ namespace MivaRia
 
                 Element element1 = null;
                 // The shared opening uses the box collected from all channels. If no channel hit
-                // the probe, the extremes are still double.MaxValue/MinValue.
+                // the probe, no opening is created.
                 if (Data.OpeningCommonType == 1)
                 {
+                    if (elIdList.Count == 0) return null;
                     var mitte = new UV(minX, minY) +
                                 0.5 * (new UV(maxX, maxY) - new UV(minX, minY));
                     var position = new XYZ(mitte.U, mitte.V, 0) +
@@ -259,15 +260,14 @@ namespace MivaRia
                             Data.OpeningOffsetX_DD, Data.OpeningOffsetY_DD, out valOffsX, out valOffsY);
                         element1 = CreateOpeningFamilyDD(uidoc, new List<ElementId> { tupel.Item3 }, trans, solidCropBox,
                             tupel.Item2, valOffsX, valOffsY);
-                        if (App.CreateAlignedOpenings && !Util.IsZero(theta.Radians))
+                        if (App.CreateAlignedOpenings && !Util.IsZero(tupel.Item4))
                         {
                             using (Transaction t = new Transaction(doc))
                             {
                                 t.Start("create opening");
 
                                 // The rotation for each opening uses the angle stored with its
-                                // tuple. The check before it uses the last theta computed, not
-                                // that stored angle.
+                                // tuple. The check before it uses that stored angle too.
                                 element1.Location.Rotate(
                                     Line.CreateBound(XYZ.Zero, XYZ.Zero + coordDir.ToXYZ()),
                                     -tupel.Item4);
@@ -554,8 +554,8 @@ namespace MivaRia
                 Intersection inters2 = null;
                 if (allIntersections.First().IntersectionFace is CylindricalFace)
                 {
-                    // This cast throws when the element has no LocationCurve.
-                    var len = (wall.Location as LocationCurve).Curve;
+                    // This lookup is null when the element has no LocationCurve.
+                    var len = (wall.Location as LocationCurve)?.Curve;
                     for (var i = 0; i < allIntersections.Count; i++)
                     {
                         var d = allIntersections[i].IntersectionPoint.DistanceTo(allIntersections.First().IntersectionPoint);
