@@ -482,7 +482,7 @@ namespace MivaRia
                     string family = "X";
                     Parameter floorFamilyParameter = floorEl.get_Parameter(BuiltInParameter.ALL_MODEL_MANUFACTURER);
                     Parameter paramHst = floorFamilyParameter;
-                    if (null != floorFamilyParameter && "" != paramHst.AsString())
+                    if (null != floorFamilyParameter && !string.IsNullOrEmpty(paramHst.AsString()))
                     {
                         family = paramHst.AsString();
                     }
@@ -602,7 +602,7 @@ namespace MivaRia
             string family = "X";
             Parameter wallTypeFamilyParameter = wallTypeEl.get_Parameter(BuiltInParameter.ALL_MODEL_MANUFACTURER);
             Parameter paramHst = wallTypeFamilyParameter;
-            if (null != wallTypeFamilyParameter && "" != paramHst.AsString())
+            if (null != wallTypeFamilyParameter && !string.IsNullOrEmpty(paramHst.AsString()))
             {
                 family = paramHst.AsString();
             }
