@@ -48,8 +48,10 @@ namespace MivaRia
 
             try
             {
-                // A handler is added on every run and never removed here, so repeated runs attach
-                // it more than once.
+                // Any handler left from an earlier run is removed before it is added again.
+                app.FailuresProcessing -=
+                  new EventHandler<FailuresProcessingEventArgs>(
+                    RequestHandler.FailuresProcessor);
                 app.FailuresProcessing +=
                   new EventHandler<FailuresProcessingEventArgs>(
                     RequestHandler.FailuresProcessor);
@@ -62,6 +64,8 @@ namespace MivaRia
 
                 
                 App.MyHandler = new RequestHandler();
+                if (App.MyExEvent != null)
+                    App.MyExEvent.Dispose();
                 App.MyExEvent = Autodesk.Revit.UI.ExternalEvent.Create(App.MyHandler);
 
                 App.MyHandler.Request.MakeXRequest(myXRequest);
@@ -70,13 +74,15 @@ namespace MivaRia
             catch (Exception ex)
             {
 
-                // Errors are only traced, and the command still reports success.
+                // Errors are traced, and the command reports failure.
                 Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
                 Trace.Indent();
                 Trace.WriteLine(ex.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
 
+                message = ex.Message;
+                return Autodesk.Revit.UI.Result.Failed;
             }
 
 
