@@ -40,6 +40,7 @@ namespace MivaRia
     public ExchangeRequest(RequestId id, int i, List<string> dnListe)
     {
       m_reqId = id;
+      ReqId = id;
     }
     #endregion
   }
