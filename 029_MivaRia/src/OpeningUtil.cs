@@ -71,11 +71,11 @@ namespace MivaRia
         public static XYZ intersectPlaneLine2Points(XYZ pointOnPlane, Plane plane, XYZ p0, XYZ p1)
         {
             XYZ P = p1 - p0;
-            // The direction is normalized, so the distance d found later is measured in feet along
-            // the line, not as a fraction of the p0 to p1 segment.
-            XYZ lineDir = P.Normalize();
-            // Passing true keeps only hits with 0 <= d <= 1. Because lineDir is a unit vector,
-            // this means within one foot of p0, not within the segment.
+            // The direction is not normalized, so the parameter d found later is a fraction of
+            // the p0 to p1 segment.
+            XYZ lineDir = P;
+            // Passing true keeps only hits with 0 <= d <= 1, that is, within the segment from p0
+            // to p1.
             return intersectPlaneLinePointDirection(pointOnPlane, plane, p0, lineDir, true);
         }
 
@@ -128,24 +128,20 @@ namespace MivaRia
                     // If several parameters share the name, the last match wins.
                     if ((elementId3.IntegerValue >= 0 && doc.GetElement(elementId3).Name.Equals(pName)))
                     {
-                        using (ElementParameterFilter filter = new ElementParameterFilter(new FilterStringRule(new ParameterValueProvider(elementId3), new FilterStringEquals(), pValue, false)))
-                        {
-                            // The filter is disposed when the using block ends, so elementFilter
-                            // refers to a disposed object once the loop finishes.
-                            elementFilter = filter;
-                        }
+                        // The filter stays alive so that the collector below can use it.
+                        elementFilter = new ElementParameterFilter(new FilterStringRule(new ParameterValueProvider(elementId3), new FilterStringEquals(), pValue, false));
                     }
                 }
                 using (FilteredElementCollector collector = new FilteredElementCollector(doc))
                 {
                     // If no parameter matched, elementFilter is still null here, and the exception
                     // this raises is caught below.
-                    collector.WhereElementIsElementType().WherePasses(elementFilter).ToElementIds();
+                    return collector.WhereElementIsElementType().WherePasses(elementFilter).ToElementIds().ToList();
                 }
             }
             catch (Exception ex)
             {
-                // Errors are only traced; the caller always gets default (null) back either way.
+                // Errors are only traced; the caller gets default (null) back in that case.
                 Trace.WriteLine(ex.Message);
                 Trace.WriteLine(ex.StackTrace);
                 Trace.Flush();
@@ -207,11 +203,11 @@ namespace MivaRia
                         length = familyInstanceElmnt.LookupParameter("Tiefe").AsDouble();
 
                     // "OKB_zu_Achse" is added to the instance point together with the level
-                    // elevation, so a missing level throws here.
+                    // elevation, which counts as 0 when there is no level.
                     if (familyInstanceElmnt.LookupParameter("OKB_zu_Achse") != null)
                     {
                         double z_value = familyInstanceElmnt.LookupParameter("OKB_zu_Achse").AsDouble();
-                        location = new XYZ(location.X, location.Y, location.Z + z_value + level.Elevation);
+                        location = new XYZ(location.X, location.Y, location.Z + z_value + (level != null ? level.Elevation : 0.0));
                     }
 
                     double offsetV = 0.0;                    //Vertikal
@@ -522,8 +518,9 @@ namespace MivaRia
                     if (iso.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctInsulations ||
                         iso.Category.Id.IntegerValue == (int)BuiltInCategory.OST_PipeInsulations)
                     {
-                        // Insulation may be added twice if its id was already in the list.
-                        openingList.Add(iso.Id);
+                        // Insulation is added only if its id is not yet in the list.
+                        if (!openingList.Contains(iso.Id))
+                            openingList.Add(iso.Id);
                     }
                 }
             }
@@ -548,7 +545,7 @@ namespace MivaRia
                 }
 
                 InsulationLiningBase iso = Util.GetInsulationLiningBaseFromElement(duct);
-                // The insulation key is created only when its channel had no key yet.
+                // The insulation key is created here with a new channel key, or further below.
                 if (!App.IdReference[projectIdentifier_Guid].ContainsKey(elmntId.IntegerValue))
                 {
                     App.IdReference[projectIdentifier_Guid].Add(elmntId.IntegerValue, new List<OpeningIdReference>());
@@ -569,8 +566,10 @@ namespace MivaRia
                         iso.Category.Id.IntegerValue == (int)BuiltInCategory.OST_PipeInsulations)
                     {
                         var openingIdReferenceIso = new OpeningIdReference(projectIdentifier_Guid, fileName, openingElmnt.Id, iso.Id);
-                        // Index with iso.Id assumes a key exists for it; when the channel key
-                        // already existed, the insulation key may not.
+                        // A key for iso.Id is created here when the channel key already existed
+                        // without one.
+                        if (!App.IdReference[projectIdentifier_Guid].ContainsKey(iso.Id.IntegerValue))
+                            App.IdReference[projectIdentifier_Guid].Add(iso.Id.IntegerValue, new List<OpeningIdReference>());
                         App.IdReference[projectIdentifier_Guid][iso.Id.IntegerValue].Add(openingIdReferenceIso);
                     }
                 }
@@ -731,8 +730,8 @@ namespace MivaRia
                 {
                     string system = string.Empty;
                     string abbrevSystemName = duct.get_Parameter(BuiltInParameter.RBS_DUCT_PIPE_SYSTEM_ABBREVIATION_PARAM).AsString();
-                    // A null abbreviation passes this check and throws on Length.
-                    if (abbrevSystemName != string.Empty)
+                    // A null or empty abbreviation is skipped.
+                    if (!string.IsNullOrEmpty(abbrevSystemName))
                     {
                         if (abbrevSystemName.Length > 1)
                         {
@@ -779,9 +778,9 @@ namespace MivaRia
                 var openingQuery = elementCollector.OfClass(typeof(FamilyInstance)).WhereElementIsNotElementType().Cast<FamilyInstance>().Where(fi => familyNames.Contains(fi.Symbol.Family.Name));
                 string fileName = Path.GetFileNameWithoutExtension(doc.PathName);
 
-                // All projects are cleared, not just this one, and then an empty dictionary is
-                // made for this Guid before it is filled.
-                App.IdReference.Clear();
+                // Only this project's entry is cleared, and then an empty dictionary is made for
+                // this Guid before it is filled.
+                App.IdReference.Remove(projectIdentifier_Guid);
                 Dictionary<int, List<OpeningIdReference>> openingIdReference;
                 if(!App.IdReference.ContainsKey(projectIdentifier_Guid))
                 {
@@ -988,8 +987,8 @@ namespace MivaRia
                         break;
                     }
 
-                    // The inner break leaves only the inner loop, so the outer loop goes on and a
-                    // later object can overwrite solid.
+                    // The inner break leaves only the inner loop, so the outer loop is stopped
+                    // after it once a solid has been found.
                     if (obj is GeometryInstance)
                     {
                         foreach (GeometryObject o in (obj as GeometryInstance).GetSymbolGeometry())
@@ -1000,6 +999,10 @@ namespace MivaRia
                             {
                                 break;
                             }
+                        }
+                        if (null != solid && 0 < solid.Faces.Size)
+                        {
+                            break;
                         }
                     }
                 }
