@@ -99,10 +99,11 @@ namespace MivaRia
             catch (Exception ex)
             {
 
-                // Unlike the cancel path, other errors are traced and still return Succeeded.
+                // Other errors are traced and reported as a failure.
                 Trace.WriteLine(ex.Message);
                 Trace.WriteLine(ex.StackTrace);
                 Trace.Flush();
+                return Result.Failed;
             }
 
             return Result.Succeeded;
