@@ -221,7 +221,7 @@ namespace MivaRia
 
 				// The value must equal the expected value exactly and be non-empty; a missing
 				// parameter means no match.
-				if (e.LookupParameter(typeParameterName) != null && e.LookupParameter(typeParameterName).AsString() != String.Empty &&
+				if (e.LookupParameter(typeParameterName) != null && !String.IsNullOrEmpty(e.LookupParameter(typeParameterName).AsString()) &&
 				    e.LookupParameter(typeParameterName).AsString().Equals(typeParameterValue))
 				{
 					return true;
