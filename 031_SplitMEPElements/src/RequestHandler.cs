@@ -290,10 +290,16 @@ namespace SplitMEPElements
                                             // piece.
                                             if (c1.Origin.IsAlmostEqualTo(copyPointStart, EPS) && c1.CoordinateSystem.BasisZ.IsAlmostEqualTo((copyPointStart - copyPointEnd).Normalize(), EPS))
                                             {
-                                                BuiltInCategory bCat = (BuiltInCategory)c1.Owner.Category.Id.IntegerValue;
-                                                if (bCat == BuiltInCategory.OST_DuctAccessory || bCat == BuiltInCategory.OST_PipeAccessory)
+                                                foreach (Connector c2 in c1.AllRefs)
                                                 {
-                                                    cut = true;
+                                                    if (ConnectorType.End == c2.ConnectorType && c2.Owner.Id != ecopy.Id && c2.IsConnectedTo(c1))
+                                                    {
+                                                        BuiltInCategory bCat = (BuiltInCategory)c2.Owner.Category.Id.IntegerValue;
+                                                        if (bCat == BuiltInCategory.OST_DuctAccessory || bCat == BuiltInCategory.OST_PipeAccessory)
+                                                        {
+                                                            cut = true;
+                                                        }
+                                                    }
                                                 }
                                             }
                                             else if (c1.Origin.IsAlmostEqualTo(copyPointEnd, EPS) && c1.CoordinateSystem.BasisZ.IsAlmostEqualTo((copyPointEnd - copyPointStart).Normalize(), EPS))
@@ -399,7 +405,7 @@ namespace SplitMEPElements
                                     }
                                     else
                                     {
-                                        return;
+                                        continue;
                                     }
 
                                     // An element shorter than one piece is not split. As with the
@@ -845,6 +851,7 @@ namespace SplitMEPElements
                                         Trace.WriteLine($"{ex.StackTrace}");
                                         Trace.Unindent();
                                         Trace.Flush();
+                                        throw;
                                     }
                                 }
 
@@ -1004,7 +1011,7 @@ namespace SplitMEPElements
                                         Trace.WriteLine($"{ex.StackTrace}");
                                         Trace.Unindent();
                                         Trace.Flush();
-                                        continue;
+                                        throw;
                                     }
                                 }
                             }
