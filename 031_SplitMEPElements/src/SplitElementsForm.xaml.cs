@@ -98,7 +98,17 @@ namespace SplitMEPElements
         private void Button_SplitElements_Click(object sender, RoutedEventArgs e)
         {
             // An empty box means 0. Any other text that is not a number in the current culture
-            // makes double.Parse throw, and the fields before it are already stored in Data.
+            // keeps the dialog open with that box focused, and nothing is stored in Data.
+            double parsed;
+            foreach (var box in new[] { m_textBox_LuftKanalSlaenge, m_textBox_LuftKanalMinLaenge, m_textBox_LuftRohrSlaenge, m_textBox_LuftRohrMinLaenge, m_textBox_WasserRohrSlaenge, m_textBox_WasserRohrMinLaenge, m_textBox_KabelKanalSlaenge, m_textBox_KabelKanalMinLaenge, m_textBox_KabelDurchfSlaenge, m_textBox_KabelDurchfMinLaenge })
+            {
+                if (box.Text != string.Empty && !double.TryParse(box.Text, out parsed))
+                {
+                    box.Focus();
+                    box.SelectAll();
+                    return;
+                }
+            }
             Data.LuftKanalSlaenge = m_textBox_LuftKanalSlaenge.Text == string.Empty ? 0 : double.Parse(m_textBox_LuftKanalSlaenge.Text);
             Data.LuftKanalSlaengeMin = m_textBox_LuftKanalMinLaenge.Text == string.Empty ? 0 : double.Parse(m_textBox_LuftKanalMinLaenge.Text);
             // IsChecked is nullable, but these checkboxes are not three-state, so Value is set
