@@ -33,6 +33,7 @@ namespace Transitions
                     try
                     {
                         FamilyInstance element = doc.GetElement(addedId) as FamilyInstance;
+                        if (element == null || element.Category == null) { continue; }
                         // Only instances in the duct accessory category get past this check; every
                         // other element is skipped.
                         BuiltInCategory buildIn = (BuiltInCategory)element.Category.Id.IntegerValue;
@@ -64,6 +65,7 @@ namespace Transitions
                     try
                     {
                         FamilyInstance element = doc.GetElement(modifiedId) as FamilyInstance;
+                        if (element == null || element.Category == null) { continue; }
                         BuiltInCategory buildIn = (BuiltInCategory)element.Category.Id.IntegerValue;
                         if (element == null || buildIn != BuiltInCategory.OST_DuctAccessory) { continue; }
                     }
