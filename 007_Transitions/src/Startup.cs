@@ -69,6 +69,7 @@ namespace Transitions
 						// updater setup below.
 						if (rk.GetValue("timestamp") == null || timestamp != int.Parse(rk.GetValue("timestamp").ToString()))
 						{
+							rk.Close();
 							// This deletes the whole Transitions subtree, so the reopen on the
 							// next line returns null and the block below recreates the key with
 							// fresh defaults.
@@ -91,6 +92,7 @@ namespace Transitions
 					rk.SetValue("HandbookPath", HandbookPath, RegistryValueKind.String);
 					string TermsOfUsePath = Path.Combine(path, Data.Language.Name == "de-DE" ? @"..\REVIT_TOOOLBOX_termsOfUse.pdf" : @"..\REVIT_TOOOLBOX_termsOfUse_E.pdf");
 					rk.SetValue("TermsOfUsePath", TermsOfUsePath, RegistryValueKind.String);
+					rk.Close();
 					/* Initialize Updater*/
 					m_uiControlledApplication = application;
 					m_fiUpdater = new FamilyInstanceUpdater(m_uiControlledApplication.ActiveAddInId);
@@ -291,7 +293,7 @@ namespace Transitions
 				case LanguageType.Polish:
 				case LanguageType.Hungarian:
 				case LanguageType.Brazilian_Portuguese:
-					spracheDialog = new CultureInfo("en-EN"); /*zeige Kontextmenu unbedingt auf englisch*/
+					spracheDialog = new CultureInfo("en-US"); /*zeige Kontextmenu unbedingt auf englisch*/
 					break;
 				case LanguageType.French:
 					spracheDialog = new CultureInfo("fr-FR");
@@ -308,6 +310,7 @@ namespace Transitions
 		public static void AppEvent_DocumentOpened_Handler(object sender, EventArgs args)
 		{
 			RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
+			if (rk != null) rk.Close();
 			RevitAPIPostDocEventArgs doc2 = args as RevitAPIPostDocEventArgs;
 			if (doc2 != null)
 			{
@@ -319,7 +322,7 @@ namespace Transitions
 			RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
 			if (rk != null)
 			{
-				Registry.CurrentUser.CreateSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
+				Registry.CurrentUser.CreateSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter").Close();
 				Data data = new Data();
 				RevitAPIPreDocEventArgs doc = args as RevitAPIPreDocEventArgs;
 				if (doc != null)
@@ -329,6 +332,7 @@ namespace Transitions
 				NumberFormatInfo nfi = new NumberFormatInfo();
 				nfi.NumberDecimalSeparator = ".";
 				nfi.NumberGroupSeparator = ",";
+				rk.Close();
 			}
 		}
 	}
