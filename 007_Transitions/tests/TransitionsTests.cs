@@ -64,7 +64,7 @@ namespace Transitions.Tests
                 // The licence manager's add-in starts first, as in Revit (add-ins in name order).
                 Assert.Equal(Result.Succeeded, new DalroMex.App().OnStartup(uic));
                 Assert.Equal(Result.Succeeded, app.OnStartup(uic));
-                // English_GB now has a culture ("en-EN", which Mono refuses: then German), so the updater and the buttons are made.
+                // English_GB now has a culture (en-US), so the updater and the buttons are made, with the English paths.
                 Assert.NotNull(Data.Language);
                 RibbonPanel panel = uic.GetRibbonPanels("RALDERIO").Single(p => p.Name == "Transitions");
                 SplitButton split = (SplitButton)panel.GetItems().Single();
@@ -73,7 +73,7 @@ namespace Transitions.Tests
                 {
                     Assert.Equal(20140902, (int)rk.GetValue("timestamp"));
                     Assert.Null(rk.GetValue("old"));
-                    Assert.NotNull(rk.GetValue("HandbookPath"));
+                    Assert.EndsWith("REVIT_TOOOLBOX_Handbuch_E.exe", (string)rk.GetValue("HandbookPath"));
                 }
                 Assert.True(UpdaterRegistry.IsUpdaterRegistered(new UpdaterId(uic.ActiveAddInId, new Guid("FA00A4EE-DB38-4816-8F1B-20DF24C5C928"))));
                 ClosingMessageBoxes(() => Assert.Equal(Result.Cancelled, Run(new ConfigDialog(), data)));
