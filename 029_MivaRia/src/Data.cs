@@ -569,9 +569,9 @@ namespace MivaRia
             foreach (double step in m_openingsHeightSteps)
             {
                 // This returns half the gap between the chosen step and the real height, so the
-                // enlarged opening stays centred. For example, (0.492 - 0.4) / 2 = 0.046 ft. If no
-                // step is at least as large, the offset is 0.
-                if (!(step < height))
+                // enlarged opening stays centred. For example, (0.492 - 0.4) / 2 = 0.046 ft. The
+                // step is chosen as in getOpeningHeightStep; if none fits, the offset is 0.
+                if (Math.Abs(step - height) < 0.01 || step > height)
                     return (step - height) / 2;
             }
             return 0;
@@ -684,7 +684,8 @@ namespace MivaRia
                     }
                     foreach (XNode futureN in futureNodes)
                     {
-                        objectList[key].addName((futureN as XElement).Value.ToString());
+                        if (objectList.ContainsKey(key))
+                            objectList[key].addName((futureN as XElement).Value.ToString());
                     }
                 }
             }
