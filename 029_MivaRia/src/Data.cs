@@ -595,9 +595,9 @@ namespace MivaRia
             log.Debug("Start logging getOpeningWidthOffset");
             foreach (double step in m_openingsWidthSteps)
             {
-                // Half of the widening, so the opening grows equally on both sides. If the width
-                // exceeds every step, the offset is 0.
-                if (!(step < width))
+                // Half of the widening, so the opening grows equally on both sides. The step is
+                // chosen as in GetOpeningWidthStep; if the width exceeds every step, the offset is 0.
+                if (Math.Abs(step - width) < 0.01 || step > width)
                     return (step - width) / 2;
             }
             return 0;
