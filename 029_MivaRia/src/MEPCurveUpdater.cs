@@ -253,10 +253,13 @@ namespace MivaRia
                                     IntersectionResultArray intersectionResultArray;
 
 
-                                    // check if openings is intersecting the line of this added mep curves
-                                    if (Line.CreateUnbound(openingIdReference.StartPoint, openingIdReference.Direction)
-                                            .Intersect(lCurve.Curve, out intersectionResultArray) ==
-                                        SetComparisonResult.Overlap)
+                                    // check if this added mep curve lies on the axis of the deleted one (a piece of a split)
+                                    SetComparisonResult comparison =
+                                        Line.CreateUnbound(openingIdReference.StartPoint, openingIdReference.Direction)
+                                            .Intersect(lCurve.Curve, out intersectionResultArray);
+                                    if (comparison == SetComparisonResult.Superset ||
+                                        comparison == SetComparisonResult.Subset ||
+                                        comparison == SetComparisonResult.Equal)
                                     {
                                         ElementId openingId = new ElementId(openingIdReference.OpeningId);
                                         if (doc.GetElement(openingId) is FamilyInstance opening)
