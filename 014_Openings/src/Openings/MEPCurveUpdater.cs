@@ -274,9 +274,10 @@ namespace Openings
                 {
                   OpeningIdReference opRef = App.IdReference[myGUID][id_deleted];
                   IntersectionResultArray intersects;
-                  // Overlap on an unbound line means the new curve lies on the old axis, so it is
-                  // a piece of the deleted run rather than a crossing run.
-                  if (Line.CreateUnbound(opRef.StartPoint, opRef.Direction).Intersect(created.Curve, out intersects) == SetComparisonResult.Overlap)
+                  // Superset (or Subset, Equal) on an unbound line means the new curve lies on the
+                  // old axis, so it is a piece of the deleted run; a crossing run gives Overlap.
+                  SetComparisonResult comparison = Line.CreateUnbound(opRef.StartPoint, opRef.Direction).Intersect(created.Curve, out intersects);
+                  if (comparison == SetComparisonResult.Superset || comparison == SetComparisonResult.Subset || comparison == SetComparisonResult.Equal)
                   {
                     foreach (int opID in opRef.OpeningIds)
                     {
