@@ -692,7 +692,7 @@ namespace Openings
         }
 
         /// <summary>
-        /// This reads the height steps and has no tolerance. For example, a
+        /// This reads the height steps with the tolerance of getOpeningHeightStep. For example, a
         /// height of 150 mm against a 200 mm step gives an offset of 25 mm on each side. It returns
         /// 0 when nothing fits.
         /// </summary>
@@ -702,7 +702,7 @@ namespace Openings
 
             foreach (double heightStep in m_openingsHeightSteps)
             {
-                if (heightStep >= height)
+                if (Math.Abs(heightStep - height) < 0.01 || heightStep > height)
                 {
                     return (heightStep - height) / 2;
                 }
@@ -726,8 +726,8 @@ namespace Openings
 
         /// <summary>
         /// Returns half of the gap between the width and the first step that is not smaller than
-        /// it, so the rounded opening stays centred. No tolerance is applied, unlike
-        /// GetOpeningWidthStep, so a width slightly over a step moves on to the next step.
+        /// it, so the rounded opening stays centred. The tolerance of GetOpeningWidthStep applies,
+        /// so a width slightly over a step keeps that step.
         /// </summary>
         public static double GetOpeningWidthOffset(double width)
         {
@@ -735,7 +735,7 @@ namespace Openings
 
             foreach (double widthStep in m_openingsWidthSteps)
             {
-                if (widthStep >= width)
+                if (Math.Abs(widthStep - width) < 0.01 || widthStep > width)
                 {
                     return (widthStep - width) / 2;
                 }
@@ -833,10 +833,9 @@ namespace Openings
                     string archName = (archObj as XElement).Attribute("archName").Value.ToString();
                     string templatePath = (archObj as XElement).Attribute("templatePath").Value.ToString();
                     XAttribute defaultObjName = (archObj as XElement).Attribute("defaultObjName");
-                    // An entry is added to the result only when it carries defaultObjName. Without
-                    // that attribute, a later NamesList child makes result[archName] throw
-                    // KeyNotFoundException, which the IOException handler does not catch, so it
-                    // reaches the caller. A repeated archName makes Add throw in the same way.
+                    // An entry is added to the result only when it carries defaultObjName; the
+                    // NamesList children of an entry without it are skipped. A repeated archName
+                    // makes Add throw, which the IOException handler does not catch.
                     if (defaultObjName != null)
                     {
                         string defaultName = defaultObjName.Value.ToString();
@@ -844,7 +843,8 @@ namespace Openings
                     }
                     foreach (XNode temp in templates)
                     {
-                        result[archName].AddName((temp as XElement).Value.ToString());
+                        if (result.ContainsKey(archName))
+                            result[archName].AddName((temp as XElement).Value.ToString());
                     }
 
                 }
