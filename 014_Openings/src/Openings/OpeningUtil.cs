@@ -213,10 +213,9 @@ namespace Openings
                             {
                                 var Double_Parameter = (Opening as Element).LookupParameter("OKB_zu_Achse").AsDouble();
                                 // The stored centre Z becomes absolute: the location point plus
-                                // the axis height plus the level elevation. If the element has
-                                // this parameter but no level, levelInfo is null here and this
-                                // line throws.
-                                orignBase = new XYZ(orignBase.X, orignBase.Y, orignBase.Z + Double_Parameter + levelInfo.Elevation);
+                                // the axis height plus the level elevation, which counts as 0
+                                // when the element has no level.
+                                orignBase = new XYZ(orignBase.X, orignBase.Y, orignBase.Z + Double_Parameter + (levelInfo != null ? levelInfo.Elevation : 0));
                             }
 
 
