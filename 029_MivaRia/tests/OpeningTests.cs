@@ -328,6 +328,10 @@ namespace MivaRia.Tests
             Assert.False(opening.GetEntity(Schema.Lookup(new Guid("34E74344-122A-4FAC-B51E-1D6ED528ECF7"))).IsValid());
             Assert.True(DalroMex.NamedGuidStorage.Get(opened, "GUID_project_identifier", out Guid project, false));
             Assert.Equal(60, App.IdReference[project][40].Single().OpeningId);
+
+            // Rebuilding the references of another project keeps this project's.
+            OpeningAroundDuct40();
+            Assert.Equal(60, App.IdReference[project][40].Single().OpeningId);
         }
 
         [Fact]
