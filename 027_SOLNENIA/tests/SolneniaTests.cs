@@ -119,6 +119,11 @@ namespace SOLNENIA.Tests
             Assert.Equal(4, pieces.Count);
             Assert.Equal(40, pieces.Max(l => l.GetEndPoint(1).X), 9);
             Assert.True(pieces.Max(l => l.GetEndPoint(0).Z) > 10 + 0.5 / 2 + 0.5 / 2);
+
+            // A fitting picked among the runs is passed over; the duct still gets its bypass.
+            data = Open("bypass.xml", 30, Finish, 40, 20);
+            Assert.Equal(Result.Succeeded, Execute(new BypassMEPCurve(), data));
+            Assert.Equal(4, Added<FamilyInstance>().Count);
         }
 
         [Fact]
