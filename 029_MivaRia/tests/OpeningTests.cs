@@ -368,6 +368,17 @@ namespace MivaRia.Tests
             Assert.Equal("_HLSE_CAx WD_Bezug_UKD_OKB", opening.Symbol.Family.Name);
             Assert.Equal(55, Point(opening).X, 6);
             Assert.Equal(new[] { 44 }, Channels(opening).Select(i => i.IntegerValue));
+
+            // The same drawing on OG, 10 ft above the start level EG: the points are taken at EG.
+            doc = OpenFile("<Element id=\"71\" class=\"ImportInstance\" name=\"plan.dwg\" level=\"2\"><Geometry><Instance origin=\"0,0,0\">" +
+                "<Line p0=\"50,-0.41,0\" p1=\"60,-0.41,0\" /><Line p0=\"50,0.41,0\" p1=\"60,0.41,0\" /></Instance></Geometry></Element>");
+            data.Application.ActiveUIDocument = new UIDocument(doc);
+            PointPick(71, 50, -0.41);
+            PointPick(71, 60, -0.41);
+            PointPick(71, 50, 0.41);
+            Picks(44, null);
+            Assert.Equal(Result.Succeeded, CreateOpening.Run(data));
+            Assert.Equal(55, Point(Openings().Single()).X, 6);
         }
 
         [Fact]
