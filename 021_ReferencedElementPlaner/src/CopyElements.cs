@@ -144,7 +144,7 @@ namespace Referenced_Element_Planer
                     var axix_line = Line.CreateBound(startPoint, endPoint);
 
                     ElementTransformUtils.RotateElement(doc, idList[0], axix_line,
-                        Math.Sign(vect) * angle);
+                        (vect < 0 ? -1 : 1) * angle);
                 }
 
                 trans.Commit();
