@@ -186,6 +186,13 @@ namespace Referenced_Element_Planer.Tests
             Near(new XYZ(1, 0, 0), moved.HandOrientation);
             Assert.Equal(2, doc.ChangeLog.Count);
             Assert.DoesNotContain(new FilteredElementCollector(doc).OfClass(typeof(FamilyInstance)).ToElements(), f => f.Id.IntegerValue >= 1000);
+            // Aligning to a line opposite its hand turns it by 180°.
+            Data.Align = true;
+            uiapp.ActiveUIDocument.Selection.Picks.Enqueue(Pick(101));
+            uiapp.ActiveUIDocument.Selection.Picks.Enqueue(Point(0, 0));
+            uiapp.ActiveUIDocument.Selection.Picks.Enqueue(Point(-4, 0));
+            Assert.Equal(Result.Succeeded, new MoveElements().Execute(data, ref message, new ElementSet()));
+            Near(new XYZ(-1, 0, 0), moved.HandOrientation);
         }
 
         [Fact]
