@@ -364,15 +364,23 @@ namespace SplitMEPElements
                                                 true == conn.CoordinateSystem.BasisZ.IsAlmostEqualTo((pt1 - pt2).Normalize(), EPS))
                                             {
                                                 startConn = conn;
-                                                BuiltInCategory bic = (BuiltInCategory)startConn.Owner.Category.Id.IntegerValue;
-                                                if (bic == BuiltInCategory.OST_DuctAccessory ||
-                                                    bic == BuiltInCategory.OST_PipeAccessory)
+                                                foreach (Connector refs in conn.AllRefs)
                                                 {
-                                                    // An accessory at the start makes the split run from
-                                                    // the start, and an accessory at the end makes it
-                                                    // run from the end, so that full standard pieces
-                                                    // begin at the accessory.
-                                                    fromStartPoint = true;
+                                                    if (refs.ConnectorType == ConnectorType.End &&
+                                                        refs.Owner.Id != curv.Id &&
+                                                        refs.IsConnectedTo(startConn))
+                                                    {
+                                                        BuiltInCategory bic = (BuiltInCategory)refs.Owner.Category.Id.IntegerValue;
+                                                        if (bic == BuiltInCategory.OST_DuctAccessory ||
+                                                            bic == BuiltInCategory.OST_PipeAccessory)
+                                                        {
+                                                            // An accessory at the start makes the split run from
+                                                            // the start, and an accessory at the end makes it
+                                                            // run from the end, so that full standard pieces
+                                                            // begin at the accessory.
+                                                            fromStartPoint = true;
+                                                        }
+                                                    }
                                                 }
                                             }
                                             else if (true == conn.Origin.IsAlmostEqualTo(pt2, EPS) &&
