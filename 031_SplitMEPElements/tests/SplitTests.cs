@@ -135,8 +135,10 @@ namespace SplitMEPElements.Tests
         [Fact]
         public void From_the_end_the_remainder_is_the_first_piece()
         {
-            Command.SplitElements(Open(false, 2000, 0, 50));
+            Command.SplitElements(Open(false, 2000, 0, 50, 70));
             Assert.Equal(new[] { 700.0, 2000, 2000, 2000 }, Lengths<Duct>(DuctRun));
+            // The valve at the pipe's start makes its split run from the start.
+            Assert.Equal(new[] { 3000.0, 1400 }, Lengths<Pipe>(new XYZ(14.763779527559056, 20, 8), new XYZ(0, 20, 8)));
         }
 
         [Fact]
