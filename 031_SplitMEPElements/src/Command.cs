@@ -446,7 +446,7 @@ namespace SplitMEPElements
                                         if (false == Data.KabelDurchfActive) continue;
                                         rLen = Data.KabelDurchfSlaenge / FT2MM;
                                     }
-                                    else return;
+                                    else continue;
                                     #endregion
 
                                     #region check length
