@@ -863,9 +863,9 @@ namespace SplitMEPElements
                                         Trace.WriteLine(ex.StackTrace);
                                         Trace.Unindent();
                                         Trace.Flush();
-                                        // An exception here leaves the loop over the selection, so
-                                        // the remaining selected elements are not processed.
-                                        break;
+                                        // An exception here ends the split, and the group, left
+                                        // unassimilated, undoes every change made so far.
+                                        throw;
                                     }
                                 }
 #endregion
@@ -1031,7 +1031,7 @@ namespace SplitMEPElements
                                         Trace.WriteLine(ex.StackTrace);
                                         Trace.Unindent();
                                         Trace.Flush();
-                                        break;
+                                        throw;
                                     }
                                 }
                                 #endregion
