@@ -4,6 +4,12 @@ namespace Autodesk.Revit.DB
     public class FormatOptions
     {
         public FormatOptions(DisplayUnitType displayUnits) { DisplayUnits = displayUnits; Accuracy = 0.01; }
+        public FormatOptions(FormatOptions other)
+        {
+            DisplayUnits = other.DisplayUnits; Accuracy = other.Accuracy; UnitSymbol = other.UnitSymbol; UseDefault = other.UseDefault;
+            UseDigitGrouping = other.UseDigitGrouping; UsePlusPrefix = other.UsePlusPrefix; SuppressSpaces = other.SuppressSpaces;
+            SuppressLeadingZeros = other.SuppressLeadingZeros; SuppressTrailingZeros = other.SuppressTrailingZeros;
+        }
 
         public DisplayUnitType DisplayUnits { get; set; }
         public double Accuracy { get; set; }
