@@ -770,8 +770,8 @@ namespace MivaRia {
           }
           Schema tmpSchema = ElementSchemaHelper.GetElementSchema();
           ent = openingFamInst.GetEntity(tmpSchema);
-          // Falls back to the first older schema found by GUID; if none yields a valid entity the
-          // opening has no channel list and is skipped.
+          // Falls back to the first older schema under which the opening holds data; if none yields a
+          // valid entity the opening has no channel list and is skipped.
           if (ent.SchemaGUID == Guid.Empty || !ent.IsValid()) {
             Schema foundSchema = tmpSchema;
 
@@ -779,7 +779,8 @@ namespace MivaRia {
               foundSchema = Schema.Lookup(schemaId);
               if (foundSchema != null) {
                 ent = openingFamInst.GetEntity(foundSchema);
-                break;
+                if (ent.SchemaGUID != Guid.Empty && ent.IsValid())
+                  break;
               }
             }
             if (ent.SchemaGUID == Guid.Empty || !ent.IsValid())
