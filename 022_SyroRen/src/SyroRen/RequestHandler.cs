@@ -33,6 +33,8 @@ namespace SyroRen
 
 		private static int I_mod;
 
+		private static bool importHandlerActive;
+
 		private static readonly ILog log = LogManager.GetLogger(typeof(RequestHandler));
 
 		private static Dictionary<ElementId, ElementId> overlappingElements = new Dictionary<ElementId, ElementId>();
@@ -44,6 +46,17 @@ namespace SyroRen
 		public string GetName()
 		{
 			return VelvaTro.RequestHandlerName;
+		}
+
+		private static void EndImport(Autodesk.Revit.ApplicationServices.Application application)
+		{
+			if (!importHandlerActive)
+			{
+				return;
+			}
+			importHandlerActive = false;
+			application.FailuresProcessing -= FailuresProcessor;
+			App.ThisApp.addSelectionChangedEvent();
 		}
 
 		public void Execute(UIApplication uiapp)
@@ -144,15 +157,16 @@ namespace SyroRen
 												transaction3.Start("overlapping elements");
 												if (dialogResult == DialogResult.Yes)
 												{
-													// Yes deletes the value side of each pair. The
-													// database rows still point at the key elements.
-													document.Delete(overlappingElements.Values);
+													// Yes deletes the key side of each pair, the existing
+													// elements. The database rows still point at the value elements.
+													document.Delete(overlappingElements.Keys);
 												}
 												else
 												{
 													// On No, each database row that points at the value
 													// element is pointed at the key element instead, and
-													// after that the value elements are deleted.
+													// once that update has committed the value elements are deleted.
+													bool dbUpdated = false;
 													using (SQLiteConnection sQLiteConnection2 = new SQLiteConnection($"Data Source={App.ThisApp.FileName};Version=3;UTF8Encoding=True;Pooling=True;Max Pool Size=100;"))
 													{
 														using (SQLiteCommand sQLiteCommand2 = new SQLiteCommand(sQLiteConnection2))
@@ -174,13 +188,14 @@ namespace SyroRen
 																	Element element3 = document.GetElement(overlappingElement.Value);
 																	// GetElement returns null if an element is already
 																	// gone, and UniqueId would then throw. That
-																	// exception rolls back the whole database update but
-																	// does not stop the deletion below.
+																	// exception rolls back the whole database update, and
+																	// the deletion below is then skipped.
 																	sQLiteCommand2.Parameters.AddWithValue("@newUid", element3.UniqueId.ToString());
 																	sQLiteCommand2.Parameters.AddWithValue("@impUid", element2.UniqueId.ToString());
 																	sQLiteCommand2.ExecuteNonQuery();
 																}
 																transaction2.Commit();
+																dbUpdated = true;
 															}
 															catch (Exception ex2)
 															{
@@ -197,7 +212,10 @@ namespace SyroRen
 															}
 														}
 													}
-													document.Delete(overlappingElements.Values);
+													if (dbUpdated)
+													{
+														document.Delete(overlappingElements.Values);
+													}
 												}
 												transaction3.Commit();
 												// This runs only when there were overlaps and the
@@ -225,9 +243,9 @@ namespace SyroRen
 									application.FailuresProcessing -= FailuresProcessor;
 									App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0.0;
 									// This is paired with removeSelectionChangedEvent at the start
-									// of the import. A batch stopped through CancelImport restores
-									// it in the else branch below.
-									App.ThisApp.addSelectionChangedEvent();
+									// of the import. A batch stopped through CancelImport or an
+									// exception restores it in the else branch or the catch below.
+									EndImport(application);
 								}
 							}
 							catch (Exception ex3)
@@ -237,14 +255,14 @@ namespace SyroRen
 								Trace.WriteLine(ex3.StackTrace);
 								Trace.Unindent();
 								Trace.Flush();
+								EndImport(application);
 							}
 						}
 						else
 						{
 							App.CancelImport = false;
-							application.FailuresProcessing -= FailuresProcessor;
 							App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0.0;
-							App.ThisApp.addSelectionChangedEvent();
+							EndImport(application);
 						}
 						break;
 					case RequestId.ImportElementsFromDatabase:
@@ -302,10 +320,11 @@ namespace SyroRen
 									else
 									{
 										App.ThisApp.removeSelectionChangedEvent();
+										importHandlerActive = true;
 										// The handler must be registered before any element
 										// transaction, so that duplicate warnings are recorded and
-										// removed. It is removed again only at the end of the
-										// batch.
+										// removed. It is removed again at the end of the batch,
+										// or when the batch is cancelled or fails.
 										application.FailuresProcessing += FailuresProcessor;
 										HashSet<string> familyNames2 = new HashSet<string>();
 										App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0.0;
@@ -348,8 +367,7 @@ namespace SyroRen
 										}
 										else
 										{
-											application.FailuresProcessing -= FailuresProcessor;
-											App.ThisApp.addSelectionChangedEvent();
+											EndImport(application);
 										}
 									}
 								}
@@ -362,6 +380,7 @@ namespace SyroRen
 							Trace.WriteLine(ex4.StackTrace);
 							Trace.Unindent();
 							Trace.Flush();
+							EndImport(application);
 						}
 						break;
 					}
@@ -466,7 +485,7 @@ namespace SyroRen
 						string familyBasePath = Path.GetFullPath(Path.Combine(directoryName, fileNameWithoutExtension)).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
 						foreach (DataRow row in dataTable.Rows)
 						{
-							byte[] array = (byte[])row["RevitFamily"];
+							byte[] array = row["RevitFamily"] as byte[];
 							if (array == null)
 							{
 								continue;
@@ -1345,8 +1364,8 @@ namespace SyroRen
 						// partner, which stops Add from throwing on a repeated message.
 						if (!overlappingElements.ContainsKey(list[0]))
 						{
-							// In the Yes/No resolution of Execute the value side is what gets
-							// deleted, and on No its UniqueId is replaced in the database by the
+							// In the Yes/No resolution of Execute, Yes deletes the key side and No
+							// deletes the value side, replacing its UniqueId in the database by the
 							// UniqueId of the key element.
 							overlappingElements.Add(list[0], list[1]);
 						}
