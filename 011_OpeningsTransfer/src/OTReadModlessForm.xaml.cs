@@ -356,7 +356,7 @@ namespace OpeningsTransfer
                         levelList.Reverse();
                         // The handler is detached while every level is preselected, so
                         // SelectedLevels is not rebuilt once per added item. SyncWithDB refills it
-                        // from the rows that pass the filters.
+                        // from every row.
                         m_listBox_Levels.SelectionChanged -= ListBox_Levels_SelectionChanged;
                         foreach (var level in levelList)
                         {
@@ -770,16 +770,17 @@ namespace OpeningsTransfer
                     {
                         dataItem.Basis_Bauteil_Tragend = (bool) dbRow["Par_Basis_Bauteil_Tragend"];
                     }
+                    // On a full load, every row's level is added, also of rows dropped below, so a
+                    // later refresh keeps those levels unless the user changes the selection.
+                    if (!refreshOnly)
+                        SelectedLevels.Add(dataItem.LevelName_B);
+
                     // Load-bearing and non-load-bearing rows are dropped by their check boxes. The
                     // level filter applies only when refreshOnly is true.
                     if ((!ItemInStructural        && dataItem.Basis_Bauteil_Tragend)          ||
                         (!ItemNotInStructural     && !dataItem.Basis_Bauteil_Tragend)         ||
                         (refreshOnly              && !SelectedLevels.Contains(dataItem.LevelName_B)))
                         continue;
-
-                    // On a full load, every level that passes the filters is added, so a later
-                    // refresh keeps those levels unless the user changes the selection.
-                    SelectedLevels.Add(dataItem.LevelName_B);
 
                     if (dbRow["ID_Number"] != DBNull.Value)
                     {
