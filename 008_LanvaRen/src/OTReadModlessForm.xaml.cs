@@ -1056,6 +1056,12 @@ namespace LanvaRen
                         dataRow.Basis_Bauteil_Tragend = (bool)dbRow["Par_Basis_Bauteil_Tragend"];
                     }
 
+                    // On a full read every row's level is added, also of rows dropped below.
+                    if (!refreshOnly)
+                    {
+                        SelectedLevels.Add(dataRow.LevelName_B);
+                    }
+
                     // This is the structural filter: load-bearing rows need "in structural"
                     // checked, and other rows need "not in structural" checked. With both boxes
                     // unchecked, nothing is listed. A row with a null flag counts as not
@@ -1070,11 +1076,6 @@ namespace LanvaRen
                     // filter applies only on refresh.
                     if (!refreshOnly || SelectedLevels.Contains(dataRow.LevelName_B))
                     {
-                        if (!SelectedLevels.Contains(dataRow.LevelName_B))
-                        {
-                            SelectedLevels.Add(dataRow.LevelName_B);
-                        }
-
                         if (dbRow["ID_Number"] != System.DBNull.Value)
                         {
                             dataRow.ID_Number = (Int64)dbRow["ID_Number"];
