@@ -442,14 +442,15 @@ namespace OpeningsTransfer
 
 										// Yes deletes the newly created duplicates. No first moves
 										// the database links from each new instance to its
-										// existing twin, then deletes the new instances anyway, so
-										// the rows point at elements that remain.
+										// existing twin, then deletes the new instances once that
+										// update has committed, so the rows point at elements that remain.
 										if (yesno == DialogResult.Yes)
 										{
 											document.Delete(overlappingElements.Values);
 										}
 										else
 										{
+											bool dbUpdated = false;
 											using (SQLiteConnection sqLiteConnection = new SQLiteConnection(string.Format("Data Source={0};Version=3;UTF8Encoding=True;Pooling=True;Max Pool Size=100;", App.ThisApp.FileName)))
 											using (SQLiteCommand sqLiteCommand = new SQLiteCommand(sqLiteConnection))
 											{
@@ -474,6 +475,7 @@ namespace OpeningsTransfer
 													}
 													// Commit transaction
 													sqLiteTransaction.Commit();
+													dbUpdated = true;
 												}
 												catch (Exception ex3)
 												{
@@ -496,7 +498,8 @@ namespace OpeningsTransfer
 												}
 											}
 
-											document.Delete(overlappingElements.Values);
+											if (dbUpdated)
+												document.Delete(overlappingElements.Values);
 										}
 
 										trans_elem.Commit();
@@ -530,6 +533,10 @@ namespace OpeningsTransfer
 						}
 						catch (Exception ex)
 						{
+							application.FailuresProcessing -= FailuresProcessor;
+							Ui(() => App.ThisApp.MyOTReadForm.ReadProgressBar.Value = 0);
+							App.ThisApp.AddSelectionChangedEvent();
+
 							Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
 							Trace.Indent();
 							Trace.WriteLine(ex.StackTrace);
@@ -1062,7 +1069,7 @@ namespace OpeningsTransfer
 						string familyDir = Path.GetFullPath(Path.Combine(appPath, fileName));
 						foreach (DataRow tRow in dtbl.Rows)
 						{
-							byte[] family = (byte[])tRow["RevitFamily"];
+							byte[] family = tRow["RevitFamily"] as byte[];
 
 							if (family != null)
 							{
@@ -2350,8 +2357,11 @@ namespace OpeningsTransfer
 					selList.Last().ParaDict["CategoryName"] = elem.Symbol.Family.FamilyCategory.Name;
 					selList.Last().ParaDict["FamilyName"] = selList.Last().FamilyName = (elem.Symbol.Family as Element).Name;
 					selList.Last().ParaDict["FamilySymbolName"] = (elem.Symbol as Element).Name;
-					selList.Last().ParaDict["LocationPoint"] = selList.Last().LocationPoint = Util.PointString(((elem as Element).Location as LocationPoint).Point);
-					selList.Last().ParaDict["Rotation"] = ((elem as Element).Location as LocationPoint).Rotation;
+					if ((elem as Element).Location is LocationPoint locationPoint)
+					{
+						selList.Last().ParaDict["LocationPoint"] = selList.Last().LocationPoint = Util.PointString(locationPoint.Point);
+						selList.Last().ParaDict["Rotation"] = locationPoint.Rotation;
+					}
 					Level lvl = doc.GetElement((elem as Element).LevelId) as Level;
 					// Level fields are filled only when the instance has a level. Otherwise the
 					// keys are absent.
