@@ -373,11 +373,14 @@ namespace OpeningsTransfer
                                 elements.Last().Value.ParaDict["FamilyName"] = elements.Last().Value.FamilyName = (element as FamilyInstance).Symbol.Family.Name;
                                 elements.Last().Value.ParaDict["FamilySymbolName"] = (element as FamilyInstance).Symbol.Name;
 
-                                // An element without a point location makes the cast yield null
-                                // and throws here.
-                                elements.Last().Value.ParaDict["LocationPoint"] = ((element as Element).Location as LocationPoint).Point.PointString();
-                                elements.Last().Value.LocationPoint = ((element as Element).Location as LocationPoint).Point.PointString();
-                                elements.Last().Value.ParaDict["Rotation"] = ((element as Element).Location as LocationPoint).Rotation;
+                                // Only a point-based instance has a location point; for a
+                                // line-based family these values stay absent.
+                                if ((element as Element).Location is LocationPoint locationPoint)
+                                {
+                                    elements.Last().Value.ParaDict["LocationPoint"] = locationPoint.Point.PointString();
+                                    elements.Last().Value.LocationPoint = locationPoint.Point.PointString();
+                                    elements.Last().Value.ParaDict["Rotation"] = locationPoint.Rotation;
+                                }
 
                                 // Par_Ebene_H holds the level elevation in Revit internal units.
                                 var level = doc.GetElement((element as Element).LevelId) as Level;
