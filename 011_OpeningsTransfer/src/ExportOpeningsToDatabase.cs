@@ -77,9 +77,9 @@ namespace OpeningsTransfer
             }
             finally
             {
-                // The finally block runs even after an exception. It deletes the "<model name>_Families" folder next to FileName, e.g. for House.rvt
-                // that is ...\House_Families.
-                if (App.ThisApp.FileName != null)
+                // The finally block runs even after an exception. For a saved model it deletes the "<model name>_Families" folder next to FileName,
+                // e.g. for House.rvt that is ...\House_Families.
+                if (App.ThisApp.FileName != null && !string.IsNullOrEmpty(dBdata.PathName))
                 {
                     string tmpD = Path.GetDirectoryName(App.ThisApp.FileName);
                     string fName = Path.GetFileNameWithoutExtension(dBdata.PathName);
