@@ -717,9 +717,9 @@ namespace OpeningsTransfer
                 vNew.Document.GetHashCode())
             {
                 string modelPath = vNew.Document.PathName;   //Abolute path of model file
-                // An unsaved document has no path, so ProjectFileName keeps the value from the
-                // previous document.
-                if (string.IsNullOrEmpty(modelPath)) return;
+                // An unsaved document has no path and a family document has no database, so
+                // ProjectFileName keeps the value from the previous document.
+                if (string.IsNullOrEmpty(modelPath) || vNew.Document.IsFamilyDocument) return;
                 string sShared = Path.GetFileNameWithoutExtension(modelPath);
                 sShared += "_OpTrans.db3";
                 ProjectFileName = Path.Combine(
