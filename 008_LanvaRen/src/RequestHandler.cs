@@ -354,7 +354,7 @@ namespace LanvaRen
 
                                         }
                                         // Selection handling is suspended for the whole import
-                                        // chain and resumed when the list is finished.
+                                        // chain and resumed when the list is finished or a step fails.
                                         App.ThisApp.removeSelectionChangedEvent();
 
                                         // Attached before any element is created, so
@@ -422,6 +422,8 @@ namespace LanvaRen
                             }
                             catch (Exception exc)
                             {
+                                app.FailuresProcessing -= FailuresProcessor;
+                                App.ThisApp.addSelectionChangedEvent();
                                 Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, exc.Message));
                                 Trace.Indent();
                                 Trace.WriteLine(exc.StackTrace);
@@ -512,6 +514,7 @@ namespace LanvaRen
                                                 else
                                                 {
                                                     // set importedElem = exportedElem
+                                                    bool dbUpdated = false;
                                                     using (SQLiteConnection cn = new SQLiteConnection(
                                                     String.Format("Data Source={0};Version=3;UTF8Encoding=True;Pooling=True;Max Pool Size=100;",
                                                     App.ThisApp.FileName)))
@@ -537,6 +540,7 @@ namespace LanvaRen
                                                                     cmd.ExecuteNonQuery();
                                                                 }
                                                                 transaction.Commit();
+                                                                dbUpdated = true;
                                                             }
                                                             catch (Exception exc)
                                                             {
@@ -553,8 +557,11 @@ namespace LanvaRen
                                                             }
                                                         }
                                                     }
-                                                    // delete imported FamilyInstances
-                                                    doc.Delete(overlappingElements.Values);
+                                                    // delete imported FamilyInstances once the database points at the existing ones
+                                                    if (dbUpdated)
+                                                    {
+                                                        doc.Delete(overlappingElements.Values);
+                                                    }
                                                 }
                                                 t.Commit();
                                                 // Cancel is cleared and the cancel button disabled
@@ -596,6 +603,8 @@ namespace LanvaRen
                             }
                             catch (Exception exc)
                             {
+                                app.FailuresProcessing -= FailuresProcessor;
+                                App.ThisApp.addSelectionChangedEvent();
                                 Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, exc.Message));
                                 Trace.Indent();
                                 Trace.WriteLine(exc.StackTrace);
@@ -1147,7 +1156,7 @@ namespace LanvaRen
 
                         foreach (DataRow dr in dt.Rows)
                         {
-                            byte[] data = (byte[])dr["RevitFamily"];
+                            byte[] data = dr["RevitFamily"] as byte[];
                             if (data != null)
                             {
                                 String category = dr["Category"].ToString();
@@ -2845,10 +2854,13 @@ namespace LanvaRen
                         lDataItems.Last().ParaDict["CategoryName"] = famInst.Symbol.Family.FamilyCategory.Name;
                         lDataItems.Last().ParaDict["FamilyName"] = lDataItems.Last().FamilyName = famInst.Symbol.Family.Name;
                         lDataItems.Last().ParaDict["FamilySymbolName"] = famInst.Symbol.Name;
-                        lDataItems.Last().ParaDict["LocationPoint"] = lDataItems.Last().LocationPoint = Util.PointString((famInst.Location as LocationPoint).Point);
                         // Rotation and the orientation vectors are stored so the import can
                         // reproduce the placement.
-                        lDataItems.Last().ParaDict["Rotation"] = (famInst.Location as LocationPoint).Rotation;
+                        if (famInst.Location is LocationPoint locationPoint)
+                        {
+                            lDataItems.Last().ParaDict["LocationPoint"] = lDataItems.Last().LocationPoint = Util.PointString(locationPoint.Point);
+                            lDataItems.Last().ParaDict["Rotation"] = locationPoint.Rotation;
+                        }
 
 
                         Level level;
