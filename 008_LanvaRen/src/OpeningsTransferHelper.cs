@@ -94,11 +94,14 @@ namespace LanvaRen
                         retList.Last().Value.ParaDict["FamilyName"] = (Object)(retList.Last().Value.FamilyName = element.Symbol.Family.Name);
                         retList.Last().Value.ParaDict["FamilySymbolName"] = (Object)element.Symbol.Name;
 
-                        // The cast assumes a point-based family; a line-based instance gives null
-                        // and a NullReferenceException, which the outer catch absorbs.
-                        retList.Last().Value.ParaDict["LocationPoint"] = (Object)Util.PointString((element.Location as LocationPoint).Point);
-                        retList.Last().Value.LocationPoint = Util.PointString((element.Location as LocationPoint).Point);
-                        retList.Last().Value.ParaDict["Rotation"] = (Object)(element.Location as LocationPoint).Rotation;
+                        // Only a point-based instance has a location point; for a line-based
+                        // family these values stay absent.
+                        if (element.Location is LocationPoint locationPoint)
+                        {
+                            retList.Last().Value.ParaDict["LocationPoint"] = (Object)Util.PointString(locationPoint.Point);
+                            retList.Last().Value.LocationPoint = Util.PointString(locationPoint.Point);
+                            retList.Last().Value.ParaDict["Rotation"] = (Object)locationPoint.Rotation;
+                        }
 
                         // Par_Ebene_B and Par_Ebene_H are set only when the instance has a level,
                         // so the keys may be missing.
