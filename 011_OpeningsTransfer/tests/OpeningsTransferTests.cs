@@ -104,13 +104,14 @@ namespace OpeningsTransfer.Tests
         }
 
         /// <summary>The MEP model's openings written to a new database, then read into the architecture model.</summary>
-        static Document ExportAndImport(string db)
+        static Document ExportAndImport(string db, string sqlBeforeImport = null)
         {
             Document mep = Open("mep.xml");
             App.ThisApp.FileName = db;
             List<DataItem> items = OpeningsTransferHelper.ReadElementParameters(mep).Values.ToList();
             items.ForEach(i => i.RowType = DataRowType.New);
             Send(RequestId.ExportElementsToDatabase, items);
+            if (sqlBeforeImport != null) Sql(db, sqlBeforeImport);
 
             Document arch = Open("arch.xml");
             Send(RequestId.ImportElementsFromDatabase, Rows(db, DataRowType.New));
@@ -163,6 +164,23 @@ namespace OpeningsTransfer.Tests
             // each row now links the imported instance; the database was backed up first
             Assert.Equal(fi.UniqueId, Sql(db, "SELECT ImportedUniqueId FROM CAx_Openings WHERE Par_Ebene_B = 'OG'").Rows[0][0]);
             Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(db), "openings_org.db3")));
+        }
+
+        [Fact]
+        public void Export_reads_the_openings_past_a_line_based_one_and_import_skips_a_family_row_without_blob()
+        {
+            // the opening on OG placed along a line: the one on EG is still read
+            string model = Path.Combine(Path.GetTempPath(), "ot-line-" + Guid.NewGuid() + ".xml");
+            File.WriteAllText(model, File.ReadAllText(Path.Combine(Source, "mep.xml")).Replace(
+                "point=\"3,4,0\" rotation=\"1.5\" category=\"OST_GenericModel\">",
+                "category=\"OST_GenericModel\"><Location><Line p0=\"3,4,0\" p1=\"6,4,0\"/></Location>"));
+            Dictionary<string, DataItem> read = OpeningsTransferHelper.ReadElementParameters(Open(model));
+            Assert.Equal(2, read.Count);
+            Assert.Equal("8,4,0", read.Values.Last().LocationPoint);
+
+            // a second row of the family with no blob: the family still loads and both openings are made
+            Document arch = ExportAndImport(NewDb(), "INSERT INTO CAx_Families (Category, FamilyName) VALUES ('OST_GenericModel', 'CAx_WD.rfa')");
+            Assert.Equal(2, Openings(arch).Count);
         }
 
         [Fact]
