@@ -36,15 +36,15 @@ namespace EvroTix
       //-- Build a list of the names of all the project parameters for lookup below
       Dictionary<string, ElementBinding> projectParameters = new Dictionary<string, ElementBinding>();
 
-      // Parameter names act as dictionary keys, so two bindings with the same definition name
-      // throw on Add.
+      // Parameter names act as dictionary keys, so of two bindings with the same definition name
+      // the last one is kept.
       DefinitionBindingMapIterator biterator = doc.ParameterBindings.ForwardIterator();
       biterator.Reset();
       while (biterator.MoveNext())
       {
         Definition definition = biterator.Key;
         ElementBinding binding = (ElementBinding)biterator.Current;
-        projectParameters.Add(definition.Name, binding);
+        projectParameters[definition.Name] = binding;
       }
 
       List<string> projectParameterNames = new List<string>(projectParameters.Keys);
@@ -65,9 +65,12 @@ namespace EvroTix
 
       List<ProjectParameterData> projectParameterData = new List<ProjectParameterData>();
 
-      // Returns null when no shared parameter file is set, and the loop over its groups then
-      // throws.
+      // Returns null when no shared parameter file is set, and then no conflicts are reported.
       DefinitionFile file = doc.Application.OpenSharedParameterFile();
+      if (null == file)
+      {
+        return projectParameterData;
+      }
       using (FilteredElementCollector collector = new FilteredElementCollector(doc))
       {
         using (ElementClassFilter symbolFilter = new ElementClassFilter(typeof(FamilySymbol)))
