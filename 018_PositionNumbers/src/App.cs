@@ -368,6 +368,8 @@ namespace PositionNumbers
             {
                 RequestHandler handler = new RequestHandler();
                 ExternalEvent exEvent = ExternalEvent.Create(handler);
+                // The dialog's closing leaves the watcher hooked; unhook it so it is hooked once.
+                removeSelectionChangedEvent();
                 addSelectionChangedEvent();
                 MyForm = PosNumbers.Instance(uiapp, exEvent, handler);
                 MyForm.Show();
@@ -376,10 +378,8 @@ namespace PositionNumbers
 
         public void CloseForm()
         {
-            if (App.CloseTooltipForm())
-            {
-                removeSelectionChangedEvent();
-            }
+            App.CloseTooltipForm();
+            removeSelectionChangedEvent();
         }
 
         /// <summary>
@@ -547,7 +547,7 @@ namespace PositionNumbers
         {
             UIApplication uiapp = sender as UIApplication;
             UIDocument uidoc = uiapp.ActiveUIDocument;
-            if (uidoc == null || TooltipForm.IsDisposed)
+            if (uidoc == null || TooltipForm == null || TooltipForm.IsDisposed)
             {
                 uiapp.Idling -= this.IdlingHandler;
                 return;
@@ -689,7 +689,7 @@ namespace PositionNumbers
                           || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctAccessory || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctFitting || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctTerminal)
                         {
 
-                            var abbrev = pipe.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).AsString();
+                            var abbrev = pipe.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM)?.AsString();
 
                             Autodesk.Revit.DB.Parameter pNr = pipe.LookupParameter(Resources.VelvaTro.PosNrParamName);
                             if (pNr != null && pNr.HasValue && pNr.AsString() != String.Empty)
