@@ -104,7 +104,7 @@ namespace PositionNumbers
             try
             {
                 // The tooltip form is closed while this dialog is open; Button_cancel_Click asks
-                // for it again only when the main form's tooltip checkbox is enabled.
+                // for it again only when the main form's tooltip checkbox is checked.
                 var request = new ExchangeRequest { ReqId = RequestId.CloseTooltipForm };
                 MakeRequest(request);
             }
@@ -160,7 +160,12 @@ namespace PositionNumbers
                         {
                             if (RadioButton_onlySysAbbrev.IsChecked.Value)
                             {
-                                var sysAbbrev = PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString();
+                                var sysAbbrev = PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem?.ToString();
+                                if (sysAbbrev == null)
+                                {
+                                    Util.InfoMsg("Fehleingabe", "Es ist keine Systemabkürzung gewählt.", System.Windows.Forms.MessageBoxButtons.OK);
+                                    return;
+                                }
                                 if (Util.InfoMsg("Anlagename erstellen/ändern", "Soll nur der Anlagename der Elemente mit der Systemabkürzung '" + sysAbbrev + "' geändert werden?", System.Windows.Forms.MessageBoxButtons.YesNo) == System.Windows.Forms.DialogResult.No)
                                 {
                                     return;
