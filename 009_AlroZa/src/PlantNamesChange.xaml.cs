@@ -132,10 +132,14 @@ namespace AlroZa
                         {
                             if (RadioButton_onlySysAbbrev.IsChecked.Value)
                             {
-                                // Throws if no abbreviation is selected in the main form; the
-                                // catch only logs it and the finally block closes the dialog
-                                // without a request.
-                                string systemAbbreviation = FormsWindow.PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString();
+                                // Without an abbreviation selected in the main form, a message
+                                // is shown and no request is sent.
+                                string systemAbbreviation = FormsWindow.PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem?.ToString();
+                                if (systemAbbreviation == null)
+                                {
+                                    Util.InfoMsg("Fehleingabe", "Es ist keine Systemabkürzung gewählt.", System.Windows.Forms.MessageBoxButtons.OK);
+                                    return;
+                                }
                                 string messageContent = @"Soll nur der Anlagename der Elemente mit der Systemabkürzung '" + systemAbbreviation + "' geändert werden?";
                                 if (Util.InfoMsg("Anlagename erstellen/ändern", messageContent,
                                             System.Windows.Forms.MessageBoxButtons.YesNo) == System.Windows.Forms.DialogResult.No)
