@@ -275,7 +275,9 @@ namespace AlroZa
                 RequestHandler handler = new RequestHandler();
                 ExternalEvent exEvent = ExternalEvent.Create(handler);
 
-                // add selection changed event when form is open
+                // add selection changed event when form is open; closing the form leaves it
+                // hooked, so it is unhooked first to be hooked once
+                removeSelectionChangedEvent();
                 addSelectionChangedEvent();
 
                 // Finally, show our AddIn form
@@ -287,11 +289,9 @@ namespace AlroZa
         public void CloseForm()
         {
             // no Tooltip form without PosNumber form
-            if (CloseTooltipForm())
-            {
-                // remove selection changed process when form is open
-                removeSelectionChangedEvent();
-            }
+            CloseTooltipForm();
+            // remove selection changed process when form is open
+            removeSelectionChangedEvent();
         }
 
         private static void OnDocumentOpened(object sender, DocumentOpenedEventArgs args)
@@ -626,7 +626,7 @@ namespace AlroZa
                         // ignored. Elements without a category would throw here.
                         if (elmt is MEPCurve || elmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctSystem || elmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctCurves || elmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctAccessory || elmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctFitting || elmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctTerminal)
                         {
-                            string abbrName = elmt.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).AsString();
+                            string abbrName = elmt.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM)?.AsString();
                             var param = elmt.LookupParameter(VelvaTro.PosNrParamName);
                             if (param != null && param.HasValue && param.AsString() != String.Empty)
                             {
