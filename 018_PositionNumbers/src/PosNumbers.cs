@@ -71,6 +71,8 @@ namespace PositionNumbers
 
         private readonly List<PosNumberDlgControls> previousEnabled = new List<PosNumberDlgControls>();
 
+        private bool formControlsDisabled;
+
         private PosNumbers(UIApplication uiapp, ExternalEvent exEvent, RequestHandler handler)
         {
             // Sets the UI culture before InitializeComponent and Localize so the resource strings
@@ -237,8 +239,7 @@ namespace PositionNumbers
         /// <summary>
         /// With sysAbbrev null the abbreviation list is rebuilt for the plant and reset to its
         /// first entry; with a value, the list set by the caller is kept. The grids are refilled in
-        /// finally, also after an exception, and that step throws when the abbreviation combo has
-        /// no selection.
+        /// finally, also after an exception; with no abbreviation selected they keep their rows.
         /// </summary>
         private void FillSystemAbrrevComboBox(string plantName, string sysAbbrev = null)
         {
@@ -293,8 +294,8 @@ namespace PositionNumbers
             {
                 if (plantName != null && plantName != String.Empty)
                 {
-                    FillSystemNamesDataGridData(ComboBox_selectAbbreviation.SelectedValue.ToString());
-                    FillPosNumbersDataGridData(ComboBox_selectAbbreviation.SelectedValue.ToString());
+                    FillSystemNamesDataGridData(ComboBox_selectAbbreviation.SelectedValue?.ToString());
+                    FillPosNumbersDataGridData(ComboBox_selectAbbreviation.SelectedValue?.ToString());
                 }
             }
         }
@@ -772,6 +773,9 @@ namespace PositionNumbers
                     enableCtrlsDict.Add(PosNumberDlgControls.Button_selectPosNumbers);
                     enableCtrlsDict.Add(PosNumberDlgControls.Button_posNrUpdate);
                     EnableFormControls(enableCtrlsDict);
+                    // The lock lasts until the next enable or restore, so a second click keeps
+                    // the record of the first.
+                    formControlsDisabled = true;
                     this.MakeRequest(exReq);
                 }
                 else
@@ -839,6 +843,8 @@ namespace PositionNumbers
         {
             try
             {
+                bool plantGiven = plantName != null;
+                bool abbrevGiven = sysAbbrev != null;
                 ComboBox_selectAbbreviation.SelectionChanged -= ComboBox_SelectAbbreviation_SelectionChanged;
                 ComboBox_selectPlant.SelectionChanged -= ComboBox_SelectPlant_SelectionChanged;
 
@@ -912,9 +918,18 @@ namespace PositionNumbers
                     }
                     else
                     {
-                        if (plantName == null)
+                        if (!plantGiven)
                         {
+                            l2 = ManagePosNumbers.ElementIdsMainDict[planTNames.First()].Keys.ToList();
+                            l2.Sort();
                             ComboBox_selectPlant.SelectedValue = planTNames.First();
+                            plantName = planTNames.First();
+                            ComboBox_selectAbbreviation.ItemsSource = l2;
+                            ComboBox_selectAbbreviation.SelectedIndex = 0;
+                            if (abbrevGiven)
+                                ComboBox_selectAbbreviation.SelectedValue = sysAbbrev;
+                            else
+                                sysAbbrev = ComboBox_selectAbbreviation.SelectedItem.ToString();
                         }
 
                         if (!systemAbbrevs.Any() || systemAbbrevs.Count > 1)
@@ -925,7 +940,7 @@ namespace PositionNumbers
                                     "Die ausgewählten Elemente sind verschiedenen Systemabkürzungen zugeordnet. [Systemabkürzung] kann deshalb nicht auf ein bestimmtes System eingestellt werden.");
                             }
                         }
-                        else if (sysAbbrev == null)
+                        else if (!abbrevGiven && l2.Contains(systemAbbrevs.First()))
                         {
                             ComboBox_selectAbbreviation.SelectedValue = systemAbbrevs.First();
                         }
@@ -965,21 +980,27 @@ namespace PositionNumbers
 
         /// <summary>
         /// Records which mapped controls were enabled and then disables them, so
-        /// RestoreFormControls can bring back exactly that state. A second call before a restore
-        /// overwrites the record with the already-disabled state, and a later restore then leaves
-        /// everything disabled.
+        /// RestoreFormControls can bring back exactly that state. A second call before the
+        /// controls are enabled or restored keeps the record of the first call.
         /// </summary>
         public void disableFormControls()
         {
-            previousEnabled.Clear();
+            if (!formControlsDisabled)
+            {
+                previousEnabled.Clear();
+            }
             foreach (KeyValuePair<PosNumberDlgControls, System.Windows.Controls.Control> control in FormControls)
             {
                 if (control.Value.IsEnabled)
                 {
-                    previousEnabled.Add(control.Key);
+                    if (!formControlsDisabled)
+                    {
+                        previousEnabled.Add(control.Key);
+                    }
                     control.Value.IsEnabled = false;
                 }
             }
+            formControlsDisabled = true;
         }
 
         /// <summary>
@@ -988,6 +1009,7 @@ namespace PositionNumbers
         /// </summary>
         public void EnableFormControls(List<PosNumberDlgControls> ctrls)
         {
+            formControlsDisabled = false;
             foreach (var control in ctrls)
             {
                 FormControls[control].IsEnabled = true;
@@ -1001,6 +1023,7 @@ namespace PositionNumbers
         /// </summary>
         public void RestoreFormControls()
         {
+            formControlsDisabled = false;
             foreach (KeyValuePair<PosNumberDlgControls, System.Windows.Controls.Control> control in FormControls)
             {
                 if (previousEnabled.Contains(control.Key))
