@@ -94,7 +94,7 @@ namespace VelvaTro
                 foreach (PropertyInfo p in infoProperties)
                 {
                     object val = pi.GetType().InvokeMember(p.Name, BindingFlags.GetProperty, null, pi, null);
-                    csv.Append((val == null ? string.Empty : val.ToString()) + ",");
+                    csv.Append(CsvField(val == null ? string.Empty : val.ToString()) + ",");
                 }
                 csv.Remove(csv.Length - 1, 1);
                 csv.Append(Environment.NewLine);
