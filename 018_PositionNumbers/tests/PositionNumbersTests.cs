@@ -88,12 +88,16 @@ namespace PositionNumbers.Tests
             Assert.Equal("B1", ManagePosNumbers.ReverseElementIdDict[new ElementId(13)].PlantName);
             // An element without an abbreviation gets one from its system name.
             Assert.Equal("ZULU", doc.GetElement(new ElementId(14)).get_Parameter(BuiltInParameter.RBS_DUCT_PIPE_SYSTEM_ABBREVIATION_PARAM).AsString());
+            Assert.Equal("ZULU", ManagePosNumbers.ReverseElementIdDict[new ElementId(14)].SystemAbbrev);
         }
 
         [Fact]
         public void Manual_numbering_walks_the_run_from_the_picked_start()
         {
             Open(10, 20, 11, 12);
+            // A second pick replaces the first start element.
+            uiapp.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(doc.GetElement(new ElementId(10))));
+            Send(RequestId.InitializeSetManualPosNr, "strand");
             uiapp.ActiveUIDocument.Selection.Picks.Enqueue(new Reference(doc.GetElement(new ElementId(12))));
             Send(RequestId.InitializeSetManualPosNr, "strand");
             var walk = new List<int>();
@@ -113,6 +117,10 @@ namespace PositionNumbers.Tests
             // Without the dialog's confirmation nothing is written.
             Send(RequestId.ManuSetPosNumber, "05", "false");
             Assert.Equal("02", Value(20, "PosNrParamName"));
+            // A number that other elements already carry takes the element into its set.
+            Select(11);
+            Send(RequestId.ManuSetPosNumber, "01", "true");
+            Assert.Equal(new[] { 10, 11 }, ManagePosNumbers.PosNumbersDict["A1"]["ZUL"]["01"].Select(i => i.IntegerValue).OrderBy(i => i));
         }
 
         [Fact]
