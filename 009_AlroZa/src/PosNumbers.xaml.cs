@@ -54,10 +54,13 @@ namespace AlroZa
         private readonly Dictionary<PosNumberDlgControls, System.Windows.Controls.Control> FormControls = new Dictionary<PosNumberDlgControls, System.Windows.Controls.Control>();
 
         /// <summary>
-        /// Holds the controls that were enabled at the last disableFormControls call.
+        /// Holds the controls that were enabled at the first disableFormControls call since the
+        /// controls were last enabled or restored.
         /// restoreFormControls brings back exactly this state.
         /// </summary>
         private readonly List<PosNumberDlgControls> previousEnabled = new List<PosNumberDlgControls>();
+
+        private bool formControlsDisabled;
 
         public PosNumbersDlg FormsWindow { get; set; }
 
@@ -292,9 +295,9 @@ namespace AlroZa
                 // but only if there is a plant name
                 if (plantName != null && plantName != string.Empty)
                 {
-                    fillSystemNamesDataGridData(ComboBox_selectAbbreviation.SelectedValue.ToString());
+                    fillSystemNamesDataGridData(ComboBox_selectAbbreviation.SelectedValue?.ToString());
                     // update the pos numbers data grid
-                    fillPosNumbersDataGridData(ComboBox_selectAbbreviation.SelectedValue.ToString());
+                    fillPosNumbersDataGridData(ComboBox_selectAbbreviation.SelectedValue?.ToString());
                 }
             }
         }
@@ -762,6 +765,9 @@ namespace AlroZa
                         PosNumberDlgControls.Button_posNrUpdate
                     };
                     enableFormControls(activateFormControls);
+                    // The lock lasts until the next enable or restore, so a second click keeps
+                    // the record of the first.
+                    formControlsDisabled = true;
                     MakeRequest(selectPosNumbers);
                 }
                 else
@@ -841,6 +847,8 @@ namespace AlroZa
         {
             try
             {
+                bool plantGiven = plantName != null;
+                bool abbrevGiven = sysAbbrev != null;
                 // unregister for comboBox SelectionChanged event
                 ComboBox_selectAbbreviation.SelectionChanged -= ComboBox_SelectAbbreviation_SelectionChanged;
                 ComboBox_selectPlant.SelectionChanged -= ComboBox_SelectPlant_SelectionChanged;
@@ -865,8 +873,6 @@ namespace AlroZa
                 else
                 {
                     ComboBox_selectPlant.SelectedIndex = 0;
-                    // Fixes plantName to the shown item, so the preselection from the element
-                    // selection below is skipped.
                     plantName = ComboBox_selectPlant.SelectedItem.ToString();
                 }
 
@@ -880,8 +886,6 @@ namespace AlroZa
                 else
                 {
                     ComboBox_selectAbbreviation.SelectedIndex = 0;
-                    // Fixes sysAbbrev in the same way, so a single system from the selection does
-                    // not override it.
                     sysAbbrev = ComboBox_selectAbbreviation.SelectedItem.ToString();
                 }
                 // update the PlantNames of the combobox selection
@@ -912,9 +916,18 @@ namespace AlroZa
                     }
                     else
                     {
-                        if (plantName == null)
+                        if (!plantGiven)
                         {
+                            abbreviationList = ManagePosNumbers.ElementIdsMainDict[plantNames.First()].Keys.ToList();
+                            abbreviationList.Sort();
                             ComboBox_selectPlant.SelectedValue = plantNames.First();
+                            plantName = plantNames.First();
+                            ComboBox_selectAbbreviation.ItemsSource = abbreviationList;
+                            ComboBox_selectAbbreviation.SelectedIndex = 0;
+                            if (abbrevGiven)
+                                ComboBox_selectAbbreviation.SelectedValue = sysAbbrev;
+                            else
+                                sysAbbrev = ComboBox_selectAbbreviation.SelectedItem.ToString();
                         }
                         // if there are no or different system abbreviations in the selected elements
                         if (!systemAbbrevs.Any() || systemAbbrevs.Count > 1)
@@ -924,7 +937,7 @@ namespace AlroZa
                                 displayMessage("Die ausgewählten Elemente sind verschiedenen Systemabkürzungen zugeordnet. [Systemabkürzung] kann deshalb nicht auf ein bestimmtes System eingestellt werden.");
                             }
                         }
-                        else if (sysAbbrev == null)
+                        else if (!abbrevGiven && abbreviationList.Contains(systemAbbrevs.First()))
                         {
                             ComboBox_selectAbbreviation.SelectedValue = systemAbbrevs.First();
                         }
@@ -958,19 +971,26 @@ namespace AlroZa
 
         /// <summary>
         /// Records which registered controls were enabled, then disables them. A second call before
-        /// restoreFormControls overwrites the record with the already disabled state.
+        /// the controls are enabled or restored keeps the record of the first call.
         /// </summary>
         public void disableFormControls()
         {
-            previousEnabled.Clear();
+            if (!formControlsDisabled)
+            {
+                previousEnabled.Clear();
+            }
             foreach (var formItem in FormControls)
             {
                 if (formItem.Value.IsEnabled)
                 {
-                    previousEnabled.Add(formItem.Key);
+                    if (!formControlsDisabled)
+                    {
+                        previousEnabled.Add(formItem.Key);
+                    }
                     formItem.Value.IsEnabled = false;
                 }
             }
+            formControlsDisabled = true;
         }
 
         /// <summary>
@@ -978,6 +998,7 @@ namespace AlroZa
         /// </summary>
         public void enableFormControls(List<PosNumberDlgControls> ctrls)
         {
+            formControlsDisabled = false;
             foreach (PosNumberDlgControls ctrl in ctrls)
             {
                 FormControls[ctrl].IsEnabled = true;
@@ -990,6 +1011,7 @@ namespace AlroZa
         /// </summary>
         public void restoreFormControls()
         {
+            formControlsDisabled = false;
             foreach (var formItem in FormControls)
             {
                 if (previousEnabled.Contains(formItem.Key))
