@@ -350,7 +350,7 @@ namespace DalroMex
                 case LanguageType.Brazilian_Portuguese:
                 case LanguageType.English_GB:
                     // All these languages share one English culture.
-                    cul = new CultureInfo("en-EN");
+                    cul = new CultureInfo("en-US");
                     break;
                 case LanguageType.French:
                     cul = new CultureInfo("fr-FR");
