@@ -755,8 +755,7 @@ namespace OpeningsTransfer
                 case LanguageType.Spanish:
                 case LanguageType.Brazilian_Portuguese:
                     {
-                        // The name "en-EN" is passed through unchanged.
-                        uiLng = new CultureInfo("en-EN");
+                        uiLng = new CultureInfo("en-US");
                         break;
                     }
                 case LanguageType.French:
