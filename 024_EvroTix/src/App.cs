@@ -222,7 +222,7 @@ namespace EvroTix
         case Autodesk.Revit.ApplicationServices.LanguageType.Hungarian:
         case Autodesk.Revit.ApplicationServices.LanguageType.Brazilian_Portuguese:
         // English_GB and every case stacked above it share this one culture.
-        case Autodesk.Revit.ApplicationServices.LanguageType.English_GB: rc = new System.Globalization.CultureInfo("en-EN"); break;
+        case Autodesk.Revit.ApplicationServices.LanguageType.English_GB: rc = new System.Globalization.CultureInfo("en-US"); break;
         case Autodesk.Revit.ApplicationServices.LanguageType.French: rc = new System.Globalization.CultureInfo("fr-FR"); break;
         case Autodesk.Revit.ApplicationServices.LanguageType.Italian: rc = new System.Globalization.CultureInfo("it-IT"); break;
       }
