@@ -48,20 +48,20 @@ namespace Referenced_Element_Planer
             {
                 // The German case also sets the thread UI culture directly, unlike the others.
                 case LanguageType.German: lgT = Thread.CurrentThread.CurrentUICulture = new CultureInfo("de-DE"); break;
-                case LanguageType.English_USA: lgT = new CultureInfo("en-EN"); break;
+                case LanguageType.English_USA: lgT = new CultureInfo("en-US"); break;
                 case LanguageType.French: lgT = new CultureInfo("fr-FR"); break;
                 case LanguageType.Italian: lgT = new CultureInfo("it-IT"); break;
-                case LanguageType.Spanish: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Dutch: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Russian: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Czech: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Polish: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Hungarian: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Chinese_Simplified: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Chinese_Traditional: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Japanese: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Korean: lgT = new CultureInfo("en-EN"); break;
-                case LanguageType.Brazilian_Portuguese: lgT = new CultureInfo("en-EN"); break;
+                case LanguageType.Spanish: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Dutch: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Russian: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Czech: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Polish: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Hungarian: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Chinese_Simplified: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Chinese_Traditional: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Japanese: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Korean: lgT = new CultureInfo("en-US"); break;
+                case LanguageType.Brazilian_Portuguese: lgT = new CultureInfo("en-US"); break;
             }
             return lgT;
         }
