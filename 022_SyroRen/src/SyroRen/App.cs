@@ -371,7 +371,7 @@ namespace SyroRen
         case LanguageType.Japanese:
         case LanguageType.Korean:
 
-          cultureInfo = new CultureInfo("en-EN");
+          cultureInfo = new CultureInfo("en-US");
           break;
         case LanguageType.French:
           cultureInfo = new CultureInfo("fr-FR");
