@@ -869,7 +869,7 @@ namespace PositionNumbers
             {
                 case LanguageType.German: culture = Thread.CurrentThread.CurrentUICulture = new CultureInfo("de-DE"); break;
                 // All these languages fall back to English resources.
-                case LanguageType.English_USA: case LanguageType.Spanish: case LanguageType.Dutch: case LanguageType.Chinese_Simplified: case LanguageType.Chinese_Traditional: case LanguageType.Japanese: case LanguageType.Korean: case LanguageType.Russian: case LanguageType.Czech: case LanguageType.Polish: case LanguageType.Hungarian: case LanguageType.Brazilian_Portuguese: case LanguageType.English_GB: culture = new CultureInfo("en-EN"); break;
+                case LanguageType.English_USA: case LanguageType.Spanish: case LanguageType.Dutch: case LanguageType.Chinese_Simplified: case LanguageType.Chinese_Traditional: case LanguageType.Japanese: case LanguageType.Korean: case LanguageType.Russian: case LanguageType.Czech: case LanguageType.Polish: case LanguageType.Hungarian: case LanguageType.Brazilian_Portuguese: case LanguageType.English_GB: culture = new CultureInfo("en-US"); break;
                 case LanguageType.French: culture = new CultureInfo("fr-FR"); break;
                 case LanguageType.Italian: culture = new CultureInfo("it-IT"); break;
             }
