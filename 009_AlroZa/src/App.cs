@@ -820,7 +820,7 @@ namespace AlroZa
                 case LanguageType.Brazilian_Portuguese:
                     // All listed host languages other than German, French and Italian fall back to
                     // the English resources.
-                    ci = new CultureInfo("en-EN");
+                    ci = new CultureInfo("en-US");
                     break;
                 case LanguageType.French:
                     ci = new CultureInfo("fr-FR");
