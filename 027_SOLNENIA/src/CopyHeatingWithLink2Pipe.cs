@@ -82,15 +82,13 @@ namespace SOLNENIA
                     app.FailuresProcessing += FailureProcessor;
                     ConnectorSet conns = finst.MEPModel.ConnectorManager.Connectors;
                     List<ElementId> heatingSupplyEleIds = null, heatingReturnEleIds = null;
-                    Connector heatingSupplyConnBox = null, heatingReturnConnBox = null, startConn = null, supplyStartConn = null, returnStartConn = null;
+                    Connector heatingSupplyConnBox = null, heatingReturnConnBox = null, supplyStartConn = null, returnStartConn = null;
                     XYZ heatingSupplyOrg = null; XYZ heatingReturnOrg = null;
 
                     ConnectorSetIterator cniter = conns.ForwardIterator();
                     while (cniter.MoveNext())
                     {
                         Connector conn = cniter.Current as Connector;
-                        // After the loop, startConn is the last connector visited.
-                        startConn = conn;
                         if (conn.PipeSystemType == PipeSystemType.SupplyHydronic)
                         {
                             heatingSupplyOrg = conn.Origin;
