@@ -566,15 +566,10 @@ namespace MivaRia
         public static double GetOpeningHeightOffset(double height)
         {
             log.Debug("Start logging getOpeningHeightOffset");
-            foreach (double step in m_openingsHeightSteps)
-            {
-                // This returns half the gap between the chosen step and the real height, so the
-                // enlarged opening stays centred. For example, (0.492 - 0.4) / 2 = 0.046 ft. The
-                // step is chosen as in getOpeningHeightStep; if none fits, the offset is 0.
-                if (Math.Abs(step - height) < 0.01 || step > height)
-                    return (step - height) / 2;
-            }
-            return 0;
+            // This returns half the gap between the step that getOpeningHeightStep chooses and the
+            // real height, so the enlarged opening stays centred. For example, (0.492 - 0.4) / 2 =
+            // 0.046 ft. If none fits, that step is the height itself and the offset is 0.
+            return (getOpeningHeightStep(height) - height) / 2;
         }
 
         public static double GetOpeningWidthStep(double width)
@@ -593,14 +588,9 @@ namespace MivaRia
         public static double GetOpeningWidthOffset(double width)
         {
             log.Debug("Start logging getOpeningWidthOffset");
-            foreach (double step in m_openingsWidthSteps)
-            {
-                // Half of the widening, so the opening grows equally on both sides. The step is
-                // chosen as in GetOpeningWidthStep; if the width exceeds every step, the offset is 0.
-                if (Math.Abs(step - width) < 0.01 || step > width)
-                    return (step - width) / 2;
-            }
-            return 0;
+            // Half of the widening to the step that GetOpeningWidthStep chooses, so the opening
+            // grows equally on both sides. If the width exceeds every step, the offset is 0.
+            return (GetOpeningWidthStep(width) - width) / 2;
         }
 
         public static string[] get_hashData()

@@ -692,7 +692,7 @@ namespace Openings
         }
 
         /// <summary>
-        /// This reads the height steps with the tolerance of getOpeningHeightStep. For example, a
+        /// This takes the step that getOpeningHeightStep chooses. For example, a
         /// height of 150 mm against a 200 mm step gives an offset of 25 mm on each side. It returns
         /// 0 when nothing fits.
         /// </summary>
@@ -700,14 +700,7 @@ namespace Openings
         {
             log.Debug("Start logging getOpeningHeightOffset");
 
-            foreach (double heightStep in m_openingsHeightSteps)
-            {
-                if (Math.Abs(heightStep - height) < 0.01 || heightStep > height)
-                {
-                    return (heightStep - height) / 2;
-                }
-            }
-            return 0;
+            return (getOpeningHeightStep(height) - height) / 2;
         }
 
         public static double GetOpeningWidthStep(double width)
@@ -726,21 +719,14 @@ namespace Openings
 
         /// <summary>
         /// Returns half of the gap between the width and the first step that is not smaller than
-        /// it, so the rounded opening stays centred. The tolerance of GetOpeningWidthStep applies,
+        /// it, so the rounded opening stays centred. The step is the one GetOpeningWidthStep chooses,
         /// so a width slightly over a step keeps that step.
         /// </summary>
         public static double GetOpeningWidthOffset(double width)
         {
             log.Debug("Start logging getOpeningWidthOffset");
 
-            foreach (double widthStep in m_openingsWidthSteps)
-            {
-                if (Math.Abs(widthStep - width) < 0.01 || widthStep > width)
-                {
-                    return (widthStep - width) / 2;
-                }
-            }
-            return 0;
+            return (GetOpeningWidthStep(width) - width) / 2;
         }
 
         public static string[] get_hashData()
