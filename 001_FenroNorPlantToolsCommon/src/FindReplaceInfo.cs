@@ -63,17 +63,17 @@ namespace FenroNor.PlantToolsCommon
         {
             // Example: options 5 means MatchCase and SearchAllFields are on and UsingWildcards is
             // off.
-            get { return (m_options & 1) != 0; }
+            get { return (m_options & (int)FindOption.MatchCase) != 0; }
             set
             {
                 if (value)
                 {
-                    m_options |= 1;
+                    m_options |= (int)FindOption.MatchCase;
                 }
                 else
                 {
                     // Only bit 1 is cleared. The other option bits keep their values.
-                    m_options &= ~1;
+                    m_options &= ~(int)FindOption.MatchCase;
                 }
             }
         }
@@ -83,16 +83,16 @@ namespace FenroNor.PlantToolsCommon
         /// </summary>
         public bool UsingWildcards
         {
-            get { return (m_options & 2) != 0; }
+            get { return (m_options & (int)FindOption.UsingWildcards) != 0; }
             set
             {
                 if (value)
                 {
-                    m_options |= 2;
+                    m_options |= (int)FindOption.UsingWildcards;
                 }
                 else
                 {
-                    m_options &= ~2;
+                    m_options &= ~(int)FindOption.UsingWildcards;
                 }
             }
         }
@@ -102,16 +102,16 @@ namespace FenroNor.PlantToolsCommon
         /// </summary>
         public bool SearchAllFields
         {
-            get { return (m_options & 4) != 0; }
+            get { return (m_options & (int)FindOption.SearchAllFields) != 0; }
             set
             {
                 if (value)
                 {
-                    m_options |= 4;
+                    m_options |= (int)FindOption.SearchAllFields;
                 }
                 else
                 {
-                    m_options &= ~4;
+                    m_options &= ~(int)FindOption.SearchAllFields;
                 }
             }
         }
