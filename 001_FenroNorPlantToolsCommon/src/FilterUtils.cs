@@ -117,8 +117,8 @@ namespace FenroNor.PlantToolsCommon
             {
                 if (value != null && value != DBNull.Value)
                 {
-                    double intValue = (double) value;
-                    filter = string.Format("(([{0}] IS NOT NULL) AND ([{0}]={1}))", fieldName, intValue.ToString("R", CultureInfo.InvariantCulture));
+                    double doubleValue = (double) value;
+                    filter = string.Format("(([{0}] IS NOT NULL) AND ([{0}]={1}))", fieldName, doubleValue.ToString("R", CultureInfo.InvariantCulture));
                 }
                 else
                 {
