@@ -115,15 +115,15 @@ namespace FenroNor.PlantToolsCommon
 
         public int GetCheckBoxState(ListViewItem item)
         {
-            LVITEM tvItem = new LVITEM();
-            tvItem.iItem = item.Index;
-            tvItem.iSubItem = 0;
-            tvItem.mask = LVIF_STATE;
-            tvItem.stateMask = LVIS_STATEIMAGEMASK;
-            SendMessage(this.Handle, LVM_GETITEM, IntPtr.Zero, ref tvItem);
+            LVITEM lvItem = new LVITEM();
+            lvItem.iItem = item.Index;
+            lvItem.iSubItem = 0;
+            lvItem.mask = LVIF_STATE;
+            lvItem.stateMask = LVIS_STATEIMAGEMASK;
+            SendMessage(this.Handle, LVM_GETITEM, IntPtr.Zero, ref lvItem);
 
             // Returns the masked state bits, so 0 means the item shows no checkbox.
-            return tvItem.state;
+            return lvItem.state;
         }
 
         #endregion
