@@ -240,16 +240,16 @@ namespace FenroNor.PlantToolsCommon
                                             object stlObj = splitterKey.GetValue(SplitterTotalLength, null);
                                             if (stlObj != null)
                                             {
-                                                int strLength = (int)stlObj;
-                                                if (strLength > 0)
+                                                int storedLength = (int)stlObj;
+                                                if (storedLength > 0)
                                                 {
                                                     if (splitter.Orientation == Orientation.Vertical)
                                                     {
-                                                        sizeFits = splitter.Width == strLength;
+                                                        sizeFits = splitter.Width == storedLength;
                                                     }
                                                     else
                                                     {
-                                                        sizeFits = splitter.Height == strLength;
+                                                        sizeFits = splitter.Height == storedLength;
                                                     }
                                                 }
                                             }
