@@ -294,25 +294,25 @@ namespace FenroNor.PlantToolsCommon
                 
                 startIndex = openBracketPosition + 1;
 
-                openBracketPosition = m_path.IndexOf(']', startIndex);
-                if (openBracketPosition == -1)
+                int closeBracketPosition = m_path.IndexOf(']', startIndex);
+                if (closeBracketPosition == -1)
                 {
                     throw new SyntaxException(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_InvalidSyntax_SquareBrackets);
                 }
 
                 PathComponentPart pathPart = new PathComponentPart();
                 pathPart.m_isVariable = true;
-                pathPart.m_name = m_path.Substring(startIndex, openBracketPosition - startIndex);
+                pathPart.m_name = m_path.Substring(startIndex, closeBracketPosition - startIndex);
                 m_parts.Add(pathPart);
 
                 // Stopping at a final ']' avoids adding an empty trailing literal.
-                if ((openBracketPosition) == m_path.Length - 1)
+                if ((closeBracketPosition) == m_path.Length - 1)
                 {
                     break;
                 }
                 else
                 {
-                    startIndex = openBracketPosition + 1;
+                    startIndex = closeBracketPosition + 1;
                 }
             }
 
