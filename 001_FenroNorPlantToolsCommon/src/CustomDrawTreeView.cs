@@ -121,7 +121,7 @@ namespace FenroNor.PlantToolsCommon
 
 			// we have to draw node fully manually
 			Font font = e.Node.NodeFont ?? Font;
-			Color ForeColor = Color.Black;
+			Color textColor = Color.Black;
 
 			// Draw the background.
 			using (SolidBrush backgroundBrush = new SolidBrush(Color.White))
@@ -133,7 +133,7 @@ namespace FenroNor.PlantToolsCommon
 			}
 
 			// Draw the text.
-			using (SolidBrush foreBrush = new SolidBrush(ForeColor))
+			using (SolidBrush foreBrush = new SolidBrush(textColor))
 			{
 				e.Graphics.DrawString(e.Node.Text,
 					font, foreBrush, e.Bounds.X, e.Bounds.Y);
