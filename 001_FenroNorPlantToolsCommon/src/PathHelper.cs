@@ -67,29 +67,24 @@ namespace FenroNor.PlantToolsCommon
                 catch(ArgumentException e)
                 {
                     string message = string.Format(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_InvalidDirectory, path);
-                    PathHelperException pathHelperException = new PathHelperException(message, e);
-                    throw pathHelperException;
+                    throw new PathHelperException(message, e);
                 }
                 catch(System.UnauthorizedAccessException e)
                 {
-                    PathHelperException pathHelperException = new PathHelperException(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_SavePermissionRequired, e);
-                    throw pathHelperException;
+                    throw new PathHelperException(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_SavePermissionRequired, e);
                 }
                 catch(PathTooLongException e)
                 {
-                    PathHelperException pathHelperException = new PathHelperException(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_PathTooLong, e);
-                    throw pathHelperException;
+                    throw new PathHelperException(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_PathTooLong, e);
                 }
                 catch(DirectoryNotFoundException e)
                 {
                     string message = string.Format(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_PathNotFound, path);
-                    PathHelperException pathHelperException = new PathHelperException(message, e);
-                    throw pathHelperException;
+                    throw new PathHelperException(message, e);
                 }
                 catch(IOException e)
                 {
-                    PathHelperException pathHelperException = new PathHelperException(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_ErrorDuringFileSaving, e);
-                    throw pathHelperException;
+                    throw new PathHelperException(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_ErrorDuringFileSaving, e);
                 }
             }
         }
