@@ -11,7 +11,7 @@ Partial Class LoadedFamilyDropHandler
     Public Sub subLuftKanalZeichnen(ByVal strArt As String,
                                     ByVal uidoc As UIDocument)
         Try
-            Dim mySchedule As DuctType = Nothing
+            Dim myLuftkanal As DuctType = Nothing
             Dim myCollector As New FilteredElementCollector(uidoc.Document)
             Dim bWrite As Boolean = False
             Dim intCounter As Integer = 0
@@ -134,13 +134,13 @@ Partial Class LoadedFamilyDropHandler
                 '1. Pruefen ob Elemente ueberhaupt im Projekt geladen sind
                 For Each element As DuctType In myCollector
                     If element.Name = strFamiliyTyp Then
-                        mySchedule = element
+                        myLuftkanal = element
                         Exit For
                     End If
                 Next
 
                 '2. Wenn Leer, dann aus Definition laden
-                If mySchedule Is Nothing Then
+                If myLuftkanal Is Nothing Then
                     If Not DocDefinition Is Nothing Then
 
 
@@ -192,7 +192,7 @@ Partial Class LoadedFamilyDropHandler
                         '2. Pruefen ob Elemente ueberhaupt im Projekt geladen sind
                         For Each element As DuctType In myCollector
                             If element.Name = strFamiliyTyp Then
-                                mySchedule = element
+                                myLuftkanal = element
                                 Exit For
                             End If
                         Next
@@ -200,7 +200,7 @@ Partial Class LoadedFamilyDropHandler
                 End If
 
                 '3. Wenn Leer, dann aus FirmaTemplate laden
-                If mySchedule Is Nothing Then
+                If myLuftkanal Is Nothing Then
                     If Not DocFirmaTemplate Is Nothing Then
 
 
@@ -238,7 +238,7 @@ Partial Class LoadedFamilyDropHandler
                         '2. Pruefen ob Elemente ueberhaupt im Projekt geladen sind
                         For Each element As DuctType In myCollector
                             If element.Name = strFamiliyTyp Then
-                                mySchedule = element
+                                myLuftkanal = element
                                 Exit For
                             End If
                         Next
@@ -247,15 +247,15 @@ Partial Class LoadedFamilyDropHandler
 
                 ' PostRequestForElementTypePlacement only queues the placement, which Revit starts
                 ' after the command returns.
-                If mySchedule IsNot Nothing Then
-                    uidoc.PostRequestForElementTypePlacement(mySchedule)
+                If myLuftkanal IsNot Nothing Then
+                    uidoc.PostRequestForElementTypePlacement(myLuftkanal)
                 Else
                     MsgBox(strDialog3)
                 End If
             Else
                 '3. Auswaehlen
-                mySchedule = myCollector.FirstElement
-                If mySchedule IsNot Nothing Then uidoc.PostRequestForElementTypePlacement(mySchedule) Else MsgBox(strDialog3)
+                myLuftkanal = myCollector.FirstElement
+                If myLuftkanal IsNot Nothing Then uidoc.PostRequestForElementTypePlacement(myLuftkanal) Else MsgBox(strDialog3)
             End If
 
         Catch ex As Exception
@@ -265,7 +265,7 @@ Partial Class LoadedFamilyDropHandler
     '############################################################################################################################################
     Public Sub subBauteillisten(strArt As String, uidoc As UIDocument)
         Try
-            Dim myLuftkanal As ViewSchedule = Nothing
+            Dim mySchedule As ViewSchedule = Nothing
             Dim myCollector As New FilteredElementCollector(uidoc.Document)
 
             myCollector.OfClass(GetType(ViewSchedule))
@@ -316,14 +316,14 @@ Partial Class LoadedFamilyDropHandler
                 For Each element As ViewSchedule In myCollector
                     If element.Name = strFamiliyTyp Then
 
-                        myLuftkanal = element
+                        mySchedule = element
 
                         Exit For
                     End If
                 Next
 
                 '2. Wenn Leer, dann aus Definition laden
-                If myLuftkanal Is Nothing Then
+                If mySchedule Is Nothing Then
                     If Not DocDefinition Is Nothing Then
                         ' myCollector is replaced by the collector for the reference document, so
                         ' the project schedules are not searched again after this point.
@@ -353,7 +353,7 @@ Partial Class LoadedFamilyDropHandler
                                 t.Commit()
                                 ' The copy in this document is the result; found, it also keeps
                                 ' step 3 from running.
-                                myLuftkanal = New FilteredElementCollector(rap_Document).OfClass(GetType(ViewSchedule)).Cast(Of ViewSchedule).FirstOrDefault(Function(v) v.Name = strFamiliyTyp)
+                                mySchedule = New FilteredElementCollector(rap_Document).OfClass(GetType(ViewSchedule)).Cast(Of ViewSchedule).FirstOrDefault(Function(v) v.Name = strFamiliyTyp)
                                 ' Only the first schedule with a matching name is copied.
                                 Exit For
                             End If
@@ -363,7 +363,7 @@ Partial Class LoadedFamilyDropHandler
                 End If
 
                 '3. Wenn Leer, dann aus FirmaTemplate laden
-                If myLuftkanal Is Nothing Then
+                If mySchedule Is Nothing Then
                     If Not DocFirmaTemplate Is Nothing Then
                         myCollector = New FilteredElementCollector(DocFirmaTemplate)
                         myCollector.OfClass(GetType(ViewSchedule))
@@ -389,7 +389,7 @@ Partial Class LoadedFamilyDropHandler
                                 End Try
 
                                 t.Commit()
-                                myLuftkanal = New FilteredElementCollector(rap_Document).OfClass(GetType(ViewSchedule)).Cast(Of ViewSchedule).FirstOrDefault(Function(v) v.Name = strFamiliyTyp)
+                                mySchedule = New FilteredElementCollector(rap_Document).OfClass(GetType(ViewSchedule)).Cast(Of ViewSchedule).FirstOrDefault(Function(v) v.Name = strFamiliyTyp)
                                 Exit For
                             End If
                             intZaehlerLoesch += 1
@@ -397,10 +397,10 @@ Partial Class LoadedFamilyDropHandler
                     End If
                 End If
 
-                If Not myLuftkanal Is Nothing Then
+                If Not mySchedule Is Nothing Then
                     ' A failed view change is ignored without any message.
                     Try
-                        uidoc.RequestViewChange(myLuftkanal)
+                        uidoc.RequestViewChange(mySchedule)
                     Catch
                     End Try
                 End If
