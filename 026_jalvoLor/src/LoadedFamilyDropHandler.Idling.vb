@@ -34,7 +34,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     Dim cc As Autodesk.Revit.DB.Connector
                                     cc = TryCast(connectorIterator.Current, Autodesk.Revit.DB.Connector)
                                     If (cc IsNot Nothing) Then
-                                        If cc.ConnectorType = ConnectorType.End OrElse cc.ConnectorType = ConnectorType.Curve OrElse cc.ConnectorType = CType(19, ConnectorType) Then
+                                        If cc.ConnectorType = ConnectorType.End OrElse cc.ConnectorType = ConnectorType.Curve OrElse cc.ConnectorType = ConnectorType.Physical Then
                                             ' Coordinates are in internal units (feet).
                                             connectorInhalt = connectorInhalt & vbLf & "Origin.X: " & cc.Origin.X
 
