@@ -103,9 +103,7 @@ Public Class clsTinCommands
         Dim newEndX As Double = startX + distance * Math.Cos(azimut)
         Dim newEndY As Double = startY + distance * Math.Sin(azimut)
 
-        Dim newEndPoint As XYZ = New XYZ(newEndX, newEndY, endPoint.Z)
-
-        Return newEndPoint
+        Return New XYZ(newEndX, newEndY, endPoint.Z)
     End Function
 
 
@@ -129,9 +127,7 @@ Public Class clsTinCommands
         Dim newEndX As Double = startX + distance * Math.Cos(azimut)
         Dim newEndY As Double = startY + distance * Math.Sin(azimut)
 
-        Dim newEndPoint As XYZ = New XYZ(newEndX, newEndY, startPoint.Z)
-
-        Return newEndPoint
+        Return New XYZ(newEndX, newEndY, startPoint.Z)
     End Function
 
 
@@ -717,7 +713,6 @@ NextInputLine:
     Function funGetSGPRGNameTranslate(strFamName As String) As String
 
         Dim myClsXml As New clsXML
-        Dim strTYPNam As String
         Dim strFamNamTrans As String
         Dim dirInfo = New IO.DirectoryInfo(strSGSystemAktuellPath)
 
@@ -730,26 +725,22 @@ NextInputLine:
                 Case "deutsch"
                     strFamNamTrans = myClsXml.funXMLWertLesen(file.FullName, "Family", "Name")
                     If strFamName = strFamNamTrans Then
-                        strTYPNam = IO.Path.GetFileNameWithoutExtension(file.Name)
-                        Return strTYPNam
+                        Return IO.Path.GetFileNameWithoutExtension(file.Name)
                     End If
                 Case "francaise"
                     strFamNamTrans = myClsXml.funXMLWertLesen(file.FullName, "Family", "Name1")
                     If strFamName = strFamNamTrans Then
-                        strTYPNam = IO.Path.GetFileNameWithoutExtension(file.Name)
-                        Return strTYPNam
+                        Return IO.Path.GetFileNameWithoutExtension(file.Name)
                     End If
                 Case "italiano"
                     strFamNamTrans = myClsXml.funXMLWertLesen(file.FullName, "Family", "Name2")
                     If strFamName = strFamNamTrans Then
-                        strTYPNam = IO.Path.GetFileNameWithoutExtension(file.Name)
-                        Return strTYPNam
+                        Return IO.Path.GetFileNameWithoutExtension(file.Name)
                     End If
                 Case "english"
                     strFamNamTrans = myClsXml.funXMLWertLesen(file.FullName, "Family", "Name3")
                     If strFamName = strFamNamTrans Then
-                        strTYPNam = IO.Path.GetFileNameWithoutExtension(file.Name)
-                        Return strTYPNam
+                        Return IO.Path.GetFileNameWithoutExtension(file.Name)
                     End If
             End Select
 
