@@ -206,7 +206,7 @@ Partial Public Class SystemSettingsWindow
         End Select
         ' This runs on every keystroke, so each edit rewrites the selected group's System.xml
         ' under the current language's key.
-        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName1.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, CStr(txtSystemText1.Text))
+        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName1.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, txtSystemText1.Text)
     End Sub
 
     Private Sub txtSystemText2_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtSystemText2.TextChanged
@@ -225,7 +225,7 @@ Partial Public Class SystemSettingsWindow
             Case "english"
                 SystemTextName = "3"
         End Select
-        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName2.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, CStr(txtSystemText2.Text))
+        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName2.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, txtSystemText2.Text)
     End Sub
 
     Private Sub txtSystemText3_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtSystemText3.TextChanged
@@ -242,7 +242,7 @@ Partial Public Class SystemSettingsWindow
             Case "english"
                 SystemTextName = "3"
         End Select
-        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName3.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, CStr(txtSystemText3.Text))
+        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName3.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, txtSystemText3.Text)
     End Sub
 
     Private Sub txtSystemText4_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtSystemText4.TextChanged
@@ -259,7 +259,7 @@ Partial Public Class SystemSettingsWindow
             Case "english"
                 SystemTextName = "3"
         End Select
-        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName4.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, CStr(txtSystemText4.Text))
+        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName4.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, txtSystemText4.Text)
     End Sub
 
     Private Sub txtSystemText5_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtSystemText5.TextChanged
@@ -276,7 +276,7 @@ Partial Public Class SystemSettingsWindow
             Case "english"
                 SystemTextName = "3"
         End Select
-        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName5.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, CStr(txtSystemText5.Text))
+        objXML.funXMLWertSchreiben(strSGSystemPath & strTrennzeichen & CStr(cboSystemName5.SelectedItem) & strTrennzeichen & "System.xml", "Setting", "SystemText" & SystemTextName, txtSystemText5.Text)
     End Sub
 
     ''' <summary>
