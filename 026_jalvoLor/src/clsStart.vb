@@ -1694,8 +1694,8 @@ Public Class clsStart
                     ' The key is posted twice to the main window to end the placement command
                     ' as soon as the first element has been added. PostMessage only queues the
                     ' key, so this handler returns before Revit processes it.
-                    PostMessage(myWindowsHandle, WM_KEYDOWN, 27, 0)
-                    PostMessage(myWindowsHandle, WM_KEYDOWN, 27, 0)
+                    PostMessage(myWindowsHandle, WM_KEYDOWN, Keys.Escape, 0)
+                    PostMessage(myWindowsHandle, WM_KEYDOWN, Keys.Escape, 0)
 
                 End If
 
