@@ -201,13 +201,13 @@ namespace MivaRia {
             // decimal separator between sessions can make the parse fail and leave 0.
             Double.TryParse(regKey.GetValue("openingOffsetX_WD").ToString(), out doubleValue);
           }
-          Data.OpeningOffsetX_WD = (double)doubleValue;
+          Data.OpeningOffsetX_WD = doubleValue;
 
           doubleValue = 0;
           if (regKey.GetValue("openingOffsetY_WD") != null) {
             Double.TryParse(regKey.GetValue("openingOffsetY_WD").ToString(), out doubleValue);
           }
-          Data.OpeningOffsetY_WD = (double)doubleValue;
+          Data.OpeningOffsetY_WD = doubleValue;
 
           // Family and symbol names are only applied when non-empty; the family is selected before
           // its symbol, since the symbol is chosen within it.
@@ -231,13 +231,13 @@ namespace MivaRia {
           if (regKey.GetValue("openingOffsetX_DD") != null) {
             Double.TryParse(regKey.GetValue("openingOffsetX_DD").ToString(), out doubleValue);
           }
-          Data.OpeningOffsetX_DD = (double)doubleValue;
+          Data.OpeningOffsetX_DD = doubleValue;
 
           doubleValue = 0;
           if (regKey.GetValue("openingOffsetY_DD") != null) {
             Double.TryParse(regKey.GetValue("openingOffsetY_DD").ToString(), out doubleValue);
           }
-          Data.OpeningOffsetY_DD = (double)doubleValue;
+          Data.OpeningOffsetY_DD = doubleValue;
 
           if (regKey.GetValue("openingsFamilyName_DD") != null && regKey.GetValue("openingsFamilyName_DD").ToString() != "") {
             Data.OpeningsFamilyName_DD = regKey.GetValue("openingsFamilyName_DD").ToString();

@@ -611,7 +611,7 @@ namespace MivaRia
                         // Integers and doubles are written as strings, and doubles with the
                         // thread's current culture formatting. Booleans are written as DWORD 0 or
                         // 1.
-                        key.SetValue("openingCommonType", ((int)Data.OpeningCommonType).ToString());
+                        key.SetValue("openingCommonType", Data.OpeningCommonType.ToString());
                         key.SetValue("autoupdate", ((Data.Autoupdate) ? 1 : 0), RegistryValueKind.DWord);
 
                         key.SetValue("openingSelectionType", ((int)Data.OpeningSelectionType).ToString());
