@@ -692,7 +692,7 @@ namespace SplitMEPElements
                                                     if (true == refCont.IsConnectedTo(cont) &&
                                                         refCont.ConnectorType == ConnectorType.End)
                                                     {
-                                                        int bicInt = (int)refCont.Owner.Category.Id.IntegerValue;
+                                                        int bicInt = refCont.Owner.Category.Id.IntegerValue;
 
                                                         double tmpAddLen = 0.0;
                                                         if (bicInt == (int)BuiltInCategory.OST_DuctTerminal &&
