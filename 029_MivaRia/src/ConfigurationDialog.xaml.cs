@@ -348,7 +348,7 @@ namespace MivaRia
                 { radioButton_hlsOpening.IsChecked = true; }
 
                 // OpeningCommonType is an int flag. Only 1 means checked.
-                if ((Data.OpeningCommonType == 1))
+                if ((Data.OpeningCommonType == (int)ApplicationMode.Magic))
                 { checkBox_commonOpening.IsChecked = true; }
                 else
                 { checkBox_commonOpening.IsChecked = false; }
@@ -510,9 +510,9 @@ namespace MivaRia
                 }
 
                 if (checkBox_commonOpening.IsChecked.Value)
-                { Data.OpeningCommonType = 1; }
+                { Data.OpeningCommonType = (int)ApplicationMode.Magic; }
                 else
-                { Data.OpeningCommonType = 0; }
+                { Data.OpeningCommonType = (int)ApplicationMode.Standard; }
 
                 if (checkBox_autoUpdate.IsChecked.Value)
                 {

@@ -70,7 +70,7 @@ namespace MivaRia
 
                 // For one shared aligned opening, the angle is taken once from a single channel.
                 // With several picked, the user chooses which one sets the direction.
-                if (App.CreateAlignedOpenings && Data.OpeningCommonType == 1)
+                if (App.CreateAlignedOpenings && Data.OpeningCommonType == (int)ApplicationMode.Magic)
                 {
                     Element element = null;
                     if (refList.Count > 1)
@@ -123,7 +123,7 @@ namespace MivaRia
 
                         // For separate aligned openings, each channel gets its own angle, using
                         // the connector whose Z axis points up.
-                        if (Data.OpeningCommonType == 0 && App.CreateAlignedOpenings)
+                        if (Data.OpeningCommonType == (int)ApplicationMode.Standard && App.CreateAlignedOpenings)
                         {
                             var connector = directDuct.ConnectorManager.Connectors.Cast<Connector>()
                                 .Select(c => c).ToList().Where(c => c.CoordinateSystem.BasisZ.Z > 0).First();
@@ -191,7 +191,7 @@ namespace MivaRia
                                     }
                                 }
 
-                                if (Data.OpeningCommonType == 0)
+                                if (Data.OpeningCommonType == (int)ApplicationMode.Standard)
                                 {
                                     // The box centre is at the level (Z 0) and lifted by half the
                                     // opening height. Example: X -0.5..0.5, Y 1..2, height 1 gives
@@ -219,7 +219,7 @@ namespace MivaRia
                 Element element1 = null;
                 // The shared opening uses the box collected from all channels. If no channel hit
                 // the probe, no opening is created.
-                if (Data.OpeningCommonType == 1)
+                if (Data.OpeningCommonType == (int)ApplicationMode.Magic)
                 {
                     if (elIdList.Count == 0) return null;
                     var mitte = new UV(minX, minY) +

@@ -394,7 +394,7 @@ namespace MivaRia
                                 maxOper = proj.V;
                             }
                         }
-                        if (Data.OpeningCommonType == 0)
+                        if (Data.OpeningCommonType == (int)ApplicationMode.Standard)
                         {
                             // Centre of the projected rectangle: for U from 2 to 6 and V from 1 to
                             // 3 this gives (4, 2), later pushed half the box thickness along the
@@ -419,7 +419,7 @@ namespace MivaRia
 
                     Double offsetX_opening = Data.OpeningOffsetX_DD;
                     Double offsetY_opening = Data.OpeningOffsetY_DD;
-                    if (Data.OpeningCommonType == 1)
+                    if (Data.OpeningCommonType == (int)ApplicationMode.Magic)
                     {
                         elementIdList.Clear();
 

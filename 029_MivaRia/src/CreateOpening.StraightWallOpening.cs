@@ -149,7 +149,7 @@ namespace MivaRia
 					}
 				}
 
-				if (Data.OpeningCommonType == 0)
+				if (Data.OpeningCommonType == (int)ApplicationMode.Standard)
 				{
 					// The centre is the box's midpoint. For example, min (1, 2) and max (3, 6)
 					// give (2, 4).
@@ -193,7 +193,7 @@ namespace MivaRia
 
 			Element el = null;
 			// Shared mode makes one opening from the accumulated extents of all channels.
-			if (Data.OpeningCommonType == 1)
+			if (Data.OpeningCommonType == (int)ApplicationMode.Magic)
 			{
 				try
 				{

@@ -801,7 +801,7 @@ namespace MivaRia
         /// <summary>
         /// The default opening common type is 1.
         /// </summary>
-        public static int OpeningCommonType { get; set; } = 1;
+        public static int OpeningCommonType { get; set; } = (int)ApplicationMode.Magic;
 
         /// <summary>
         /// Filled by ObtainData with one item per level, highest elevation first.
