@@ -22,7 +22,7 @@ namespace MivaRia
     {
         private const double _precision = 1E-06;
         private const double _meters_in_feet = 0.3048;
-        private const double _feet_in_mm = 304.8;
+        private const double _mm_in_feet = 304.8;
 
         static readonly log4net.ILog log = log4net.LogManager.GetLogger(typeof(AddChannel));
 

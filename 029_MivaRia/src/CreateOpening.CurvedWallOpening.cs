@@ -346,8 +346,8 @@ namespace MivaRia
             }
 
             // Converts to millimetres, rounds, and converts back to internal units.
-            double rW = Math.Round(orgWidth * FEET_IN_MM, digits) / FEET_IN_MM;
-            double rH = Math.Round(orgHeight * FEET_IN_MM, digits) / FEET_IN_MM;
+            double rW = Math.Round(orgWidth * MM_IN_FEET, digits) / MM_IN_FEET;
+            double rH = Math.Round(orgHeight * MM_IN_FEET, digits) / MM_IN_FEET;
 
             // A side that rounds to zero takes the other side, giving a square opening; if both
             // are zero, both stay zero.

@@ -628,13 +628,13 @@ namespace MivaRia
 					break;
 			}
 
-			// Values are scaled by FEET_IN_MM, rounded to those digits, then scaled back, so sizes
+			// Values are scaled by MM_IN_FEET, rounded to those digits, then scaled back, so sizes
 			// stay in internal units but snap to the displayed precision.
-			double OffsetX = System.Math.Round(OpeningOffsetX * FEET_IN_MM, roundDigit) / FEET_IN_MM;
-			double OffsetY = System.Math.Round(OpeningOffsetY * FEET_IN_MM, roundDigit) / FEET_IN_MM;
+			double OffsetX = System.Math.Round(OpeningOffsetX * MM_IN_FEET, roundDigit) / MM_IN_FEET;
+			double OffsetY = System.Math.Round(OpeningOffsetY * MM_IN_FEET, roundDigit) / MM_IN_FEET;
 
-			double revitOpeningWidth = System.Math.Round(w * FEET_IN_MM, roundDigit) / FEET_IN_MM;
-			double revitOpeningHeight = System.Math.Round(h * FEET_IN_MM, roundDigit) / FEET_IN_MM;
+			double revitOpeningWidth = System.Math.Round(w * MM_IN_FEET, roundDigit) / MM_IN_FEET;
+			double revitOpeningHeight = System.Math.Round(h * MM_IN_FEET, roundDigit) / MM_IN_FEET;
 
 			// The square fallback is repeated because rounding can reduce a tiny side to zero.
 			if (Util.IsZero(revitOpeningHeight, PRECISION))
@@ -667,7 +667,7 @@ namespace MivaRia
 			}
 
 			// Abs means a negative width is stepped the same as its positive size.
-			return Data.GetOpeningWidthStep(System.Math.Round(Math.Abs(width) * FEET_IN_MM, roundDigit) / FEET_IN_MM);
+			return Data.GetOpeningWidthStep(System.Math.Round(Math.Abs(width) * MM_IN_FEET, roundDigit) / MM_IN_FEET);
 		}
 	}
 }

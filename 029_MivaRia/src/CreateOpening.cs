@@ -30,8 +30,8 @@ namespace MivaRia
     public partial class CreateOpening : IExternalCommand
     {
         private const double PRECISION = 0.000001;
-        private const double FEET_IN_METERS = 0.3048;
-        private const double FEET_IN_MM = 304.8;
+        private const double METERS_IN_FEET = 0.3048;
+        private const double MM_IN_FEET = 304.8;
 
         [DllImport("user32.dll", CharSet = CharSet.Auto, SetLastError = true)]
         static extern int SetWindowText(IntPtr hWnd, string lpString);

@@ -17,7 +17,7 @@ namespace MivaRia
     {
         private const double _precision = 1E-06;
         private const double _meters_in_feet = 0.3048;
-        private const double _feet_in_mm = 304.8;
+        private const double _mm_in_feet = 304.8;
         /// <summary>
         /// A static field, so the identifier read by one run stays in place for later runs and for
         /// RemoveChannelsFromOpening.
