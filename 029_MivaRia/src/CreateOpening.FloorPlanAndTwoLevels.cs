@@ -46,7 +46,7 @@ namespace MivaRia
             Data.LoadWallandFamilies(doc);
             Selection sel = uiDoc.Selection;
             PlanarFace viewPlane = null;
-            Line ohjkl = null;
+            Line baseLine = null;
             Autodesk.Revit.DB.View g_view = doc.ActiveView;
 
             try
@@ -82,7 +82,7 @@ namespace MivaRia
                     // to the base level.
                     double hStop = (doc.GetElement(baseLevelId) as Level).Elevation - baseLevel.Elevation;
 
-                    // Only two straight edges give a centre line; otherwise ohjkl stays null and
+                    // Only two straight edges give a centre line; otherwise baseLine stays null and
                     // the later use of its direction throws, which the outer catch turns into a
                     // null result.
                     if (firstDirection.GetType() == secondDirection.GetType() && firstDirection.GetType() == typeof(Line))
@@ -90,19 +90,19 @@ namespace MivaRia
                         // The centre line runs through the midpoint of the two first endpoints,
                         // parallel to the first edge; each side offset is the distance from this
                         // line to an endpoint of the second edge.
-                        Line hj = Line.CreateUnbound((firstDirection.GetEndPoint(0).Add(secondDirection.GetEndPoint(0))).Divide(2), firstDirection.GetEndPoint(1) - firstDirection.GetEndPoint(0));
-                        side1Offset = hj.Distance(secondDirection.GetEndPoint(0));
-                        side2Offset = hj.Distance(secondDirection.GetEndPoint(1));
+                        Line centerLine = Line.CreateUnbound((firstDirection.GetEndPoint(0).Add(secondDirection.GetEndPoint(0))).Divide(2), firstDirection.GetEndPoint(1) - firstDirection.GetEndPoint(0));
+                        side1Offset = centerLine.Distance(secondDirection.GetEndPoint(0));
+                        side2Offset = centerLine.Distance(secondDirection.GetEndPoint(1));
                         // All four endpoints are projected onto the centre line and sorted so the
                         // opening spans from the lowest to the highest parameter, whichever way
                         // each edge was drawn.
-                        double[] lengthList = new double[] { hj.Project(firstDirection.GetEndPoint(0)).Parameter, hj.Project(firstDirection.GetEndPoint(1)).Parameter, hj.Project(secondDirection.GetEndPoint(0)).Parameter, hj.Project(secondDirection.GetEndPoint(1)).Parameter };
+                        double[] lengthList = new double[] { centerLine.Project(firstDirection.GetEndPoint(0)).Parameter, centerLine.Project(firstDirection.GetEndPoint(1)).Parameter, centerLine.Project(secondDirection.GetEndPoint(0)).Parameter, centerLine.Project(secondDirection.GetEndPoint(1)).Parameter };
                         Array.Sort(lengthList);
-                        XYZ hjklMin = hj.Evaluate(lengthList[0], false);
-                        XYZ hjklMax = hj.Evaluate(lengthList[lengthList.Length - 1], false);
+                        XYZ centerLineMin = centerLine.Evaluate(lengthList[0], false);
+                        XYZ centerLineMax = centerLine.Evaluate(lengthList[lengthList.Length - 1], false);
                         XYZ xyzVerticalOffset = new XYZ(0, 0, hStop);
 
-                        ohjkl = Line.CreateBound(hjklMin - xyzVerticalOffset, hjklMax - xyzVerticalOffset);
+                        baseLine = Line.CreateBound(centerLineMin - xyzVerticalOffset, centerLineMax - xyzVerticalOffset);
                     }
                 }
                 else if (Data.GroundPlanSelectionType == 1)
@@ -136,16 +136,16 @@ namespace MivaRia
                     // The centre line lies halfway between the start point and the side point,
                     // along start minus end; both offsets equal its distance to the side point, so
                     // the total width is twice that.
-                    Line hj = Line.CreateUnbound((xyzStart.Add(xyzSide)).Divide(2), xyzStart - xyzEnd);
-                    side1Offset = side2Offset = hj.Distance(xyzSide);
+                    Line centerLine = Line.CreateUnbound((xyzStart.Add(xyzSide)).Divide(2), xyzStart - xyzEnd);
+                    side1Offset = side2Offset = centerLine.Distance(xyzSide);
                     // Only start and end are projected, so the length runs exactly between the two
                     // picked points in either order.
-                    double[] lengthList = new double[] { hj.Project(xyzStart).Parameter, hj.Project(xyzEnd).Parameter };
+                    double[] lengthList = new double[] { centerLine.Project(xyzStart).Parameter, centerLine.Project(xyzEnd).Parameter };
                     Array.Sort(lengthList);
-                    XYZ hjklMin = hj.Evaluate(lengthList[0], false);
-                    XYZ hjklMax = hj.Evaluate(lengthList[lengthList.Length - 1], false);
+                    XYZ centerLineMin = centerLine.Evaluate(lengthList[0], false);
+                    XYZ centerLineMax = centerLine.Evaluate(lengthList[lengthList.Length - 1], false);
 
-                    ohjkl = Line.CreateBound(hjklMin, hjklMax);
+                    baseLine = Line.CreateBound(centerLineMin, centerLineMax);
                 }
 
                 // The transaction exists only so the temporary structural plan and search box can
@@ -165,12 +165,12 @@ namespace MivaRia
                     // offset is the full width of the box across the centre line; each side plane
                     // sits half of it away.
                     double offset = side1Offset + side2Offset;
-                    XYZ xyzNormal = ohjkl.Direction.CrossProduct(XYZ.BasisZ).Normalize();
-                    Plane planeSide1 = Plane.CreateByNormalAndOrigin(xyzNormal, ohjkl.GetEndPoint(0) + (offset / 2) * xyzNormal);
-                    Plane planeSide2 = Plane.CreateByNormalAndOrigin(planeSide1.Normal.Negate(), ohjkl.GetEndPoint(0) - (offset / 2) * xyzNormal);
-                    // The search box follows ohjkl, is offset wide and reaches from the base level
+                    XYZ xyzNormal = baseLine.Direction.CrossProduct(XYZ.BasisZ).Normalize();
+                    Plane planeSide1 = Plane.CreateByNormalAndOrigin(xyzNormal, baseLine.GetEndPoint(0) + (offset / 2) * xyzNormal);
+                    Plane planeSide2 = Plane.CreateByNormalAndOrigin(planeSide1.Normal.Negate(), baseLine.GetEndPoint(0) - (offset / 2) * xyzNormal);
+                    // The search box follows baseLine, is offset wide and reaches from the base level
                     // to the top level.
-                    Solid solidElementSearch = BrarinixSolidUtils.CreateBox(viewPlan, ohjkl, offset, topLevel.Elevation - baseLevel.Elevation);
+                    Solid solidElementSearch = BrarinixSolidUtils.CreateBox(viewPlan, baseLine, offset, topLevel.Elevation - baseLevel.Elevation);
                     ISelectionFilter selFilter = new ChannelSelectionFilter(doc);
                     //  Ask user to select an edge on the wall: channels in front view
                     selectedFaces = sel.PickObjects(ObjectType.Element, selFilter, Resources.VelvaTro.SelectChannels);
@@ -436,7 +436,7 @@ namespace MivaRia
                         Double open_width = minOper - min;
                         Double open_height = maxOper - max;
                         GetOpeningDimensions(doc, min, minOper, max, maxOper, offsetX_opening, offsetY_opening, out open_width, out open_height);
-                        element = CreateOpeningFamily(uiApp, (IList<ElementId>)elementIdList, Transform.Identity, baseLevel, ohjkl, xyzPosition, open_width, open_height, offset);
+                        element = CreateOpeningFamily(uiApp, (IList<ElementId>)elementIdList, Transform.Identity, baseLevel, baseLine, xyzPosition, open_width, open_height, offset);
                     }
                     else
                     {
@@ -452,7 +452,7 @@ namespace MivaRia
                             Double open_width = minOper - min;
                             Double open_height = maxOper - max;
                             GetOpeningDimensions(doc, min, minOper, max, maxOper, offsetX_opening, offsetY_opening, out open_width, out open_height);
-                            element = CreateOpeningFamily(uiApp, (IList<ElementId>)new List<ElementId>() { floorFaceList[i].Item3 }, Transform.Identity, baseLevel, ohjkl, floorFaceList[i].Item2, open_width, open_height, offset);
+                            element = CreateOpeningFamily(uiApp, (IList<ElementId>)new List<ElementId>() { floorFaceList[i].Item3 }, Transform.Identity, baseLevel, baseLine, floorFaceList[i].Item2, open_width, open_height, offset);
                         }
                     }
                 }
