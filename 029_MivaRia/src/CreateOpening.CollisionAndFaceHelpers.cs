@@ -116,7 +116,7 @@ namespace MivaRia
 				{
 					Solid gSolid = gObject as Solid;
 
-					Line element_length = null;
+					Line channelAxis = null;
 					IntersectionResultArray results;
 
 					ConnectorSet conns = null;
@@ -141,8 +141,8 @@ namespace MivaRia
 
 							// The axis is made unbound so the channel finds the wall face even
 							// when its own ends stop short of the face or pass beyond it.
-							element_length = Line.CreateBound(xyz[0], xyz[1]);
-							element_length.MakeUnbound();
+							channelAxis = Line.CreateBound(xyz[0], xyz[1]);
+							channelAxis.MakeUnbound();
 						}
 					}
 					else // if Channel is a duct
@@ -153,8 +153,8 @@ namespace MivaRia
 							Line el2OrigLine = (el2.Location as LocationCurve).Curve as Line;
 
 							// MEP Curves does not allow the SetUnBound, thereby workarround
-							element_length = Line.CreateBound(el2OrigLine.GetEndPoint(0), el2OrigLine.GetEndPoint(1));
-							element_length.MakeUnbound();
+							channelAxis = Line.CreateBound(el2OrigLine.GetEndPoint(0), el2OrigLine.GetEndPoint(1));
+							channelAxis.MakeUnbound();
 						}
 					}
 
@@ -164,9 +164,9 @@ namespace MivaRia
 					{
 						try
 						{
-							if (element_length != null)
+							if (channelAxis != null)
 							{
-								currentFace.Intersect(element_length, out results);
+								currentFace.Intersect(channelAxis, out results);
 
 								if (results != null && results.IsEmpty == false)
 								{
@@ -208,7 +208,7 @@ namespace MivaRia
 			Document doc = uidoc.Document;
 
 			isList = new List<Intersection>();
-			Line element_length = null;
+			Line channelAxis = null;
 			IntersectionResultArray results;
 
 			Element elem = doc.GetElement(channelRef);
@@ -228,8 +228,8 @@ namespace MivaRia
 						xyz.Add(cons.CoordinateSystem.Origin);
 					}
 
-					element_length = Line.CreateBound(xyz[0], xyz[1]);
-					element_length.MakeUnbound();
+					channelAxis = Line.CreateBound(xyz[0], xyz[1]);
+					channelAxis.MakeUnbound();
 				}
 			}
 			else // if Channel is duct, pipe, cabletray or conduit
@@ -240,8 +240,8 @@ namespace MivaRia
 					Line elOrigLine = (el.Location as LocationCurve).Curve as Line;
 
 					// MEP Curves does not allow the SetUnBound, thereby workarround
-					element_length = Line.CreateBound(elOrigLine.GetEndPoint(0), elOrigLine.GetEndPoint(1));
-					element_length.MakeUnbound();
+					channelAxis = Line.CreateBound(elOrigLine.GetEndPoint(0), elOrigLine.GetEndPoint(1));
+					channelAxis.MakeUnbound();
 				}
 			}
 
@@ -250,9 +250,9 @@ namespace MivaRia
 			{
 				try
 				{
-					if (element_length != null)
+					if (channelAxis != null)
 					{
-						currentFace.Intersect(element_length, out results);
+						currentFace.Intersect(channelAxis, out results);
 
 						if (results != null && results.IsEmpty == false)
 						{
