@@ -284,10 +284,10 @@ namespace MivaRia
                             // ReSharper disable once PossibleMultipleEnumeration
                             foreach (int key in App.IdReference[projectGuid].Keys)
                             {
-                                var test = App.IdReference[projectGuid][key].Where(p => p.OpeningId == deletedElemId.IntegerValue);
-                                if (test.Any())
+                                var deletedOpeningRefs = App.IdReference[projectGuid][key].Where(p => p.OpeningId == deletedElemId.IntegerValue);
+                                if (deletedOpeningRefs.Any())
                                 {
-                                    int idx = App.IdReference[projectGuid][key].IndexOf(test.First());
+                                    int idx = App.IdReference[projectGuid][key].IndexOf(deletedOpeningRefs.First());
                                     App.IdReference[projectGuid][key].RemoveAt(idx);
                                 }
                             }

@@ -41,12 +41,12 @@ namespace MivaRia
         public void Execute(UpdaterData uData)
         {
             Document doc = uData.GetDocument();
-            string sawq = "GUID_project_identifier";
+            string projectGuidKey = "GUID_project_identifier";
             Guid project_guid = Guid.Empty;
             // Opening references are kept per project, keyed by the GUID stored in the document.
             // App.IdReference must already hold an entry for this GUID, or every indexing below
             // throws.
-            DalroMex.NamedGuidStorage.Get(doc, sawq, out project_guid, true);
+            DalroMex.NamedGuidStorage.Get(doc, projectGuidKey, out project_guid, true);
             // Logging is reconfigured on every call from the add-in's log configuration file.
             log4net.Config.XmlConfigurator.Configure(new System.IO.FileInfo(App.LogConfigFilePath));
 
