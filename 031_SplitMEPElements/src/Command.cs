@@ -289,7 +289,7 @@ namespace SplitMEPElements
                     transGroup.Start("Schusslänge");
 
                     ICollection<ElementId> elemIds = uidoc.Selection.GetElementIds();
-                    List<ElementId> elemIds2 = new List<ElementId>();
+                    List<ElementId> unsplitIds = new List<ElementId>();
 
                     foreach (ElementId id in elemIds)
                     {
@@ -330,7 +330,7 @@ namespace SplitMEPElements
                                 double orgLength = (pt2 - pt1).GetLength();
                                 double rLen = 0.0;
 
-                                FamilyInstance fittingSymbol = null;
+                                FamilyInstance unionFitting = null;
                                 Connector startConn = null;
                                 Connector endConn = null;
                                 List<Connector> hangerConns = new List<Connector>();
@@ -481,24 +481,24 @@ namespace SplitMEPElements
                                             // The fitting is created at the curve end and then
                                             // moved and rotated so that firstConn sits on endConn
                                             // and faces it.
-                                            fittingSymbol = doc.Create.NewFamilyInstance(pt2, fS, StructuralType.NonStructural);
+                                            unionFitting = doc.Create.NewFamilyInstance(pt2, fS, StructuralType.NonStructural);
 
 
                                             if (endConn.Shape == ConnectorProfileType.Rectangular)
                                             {
-                                                Parameter pH = fittingSymbol.LookupParameter("a");
+                                                Parameter pH = unionFitting.LookupParameter("a");
                                                 if (pH == null)
                                                 {
-                                                    pH = fittingSymbol.LookupParameter("Kanal Höhe");
+                                                    pH = unionFitting.LookupParameter("Kanal Höhe");
                                                 }
                                                 if (pH != null)
                                                 {
                                                     pH.Set(endConn.Height);
                                                 }
-                                                pH = fittingSymbol.LookupParameter("b");
+                                                pH = unionFitting.LookupParameter("b");
                                                 if (pH == null)
                                                 {
-                                                    pH = fittingSymbol.LookupParameter("Kanal Breite");
+                                                    pH = unionFitting.LookupParameter("Kanal Breite");
                                                 }
                                                 if (pH != null)
                                                 {
@@ -507,14 +507,14 @@ namespace SplitMEPElements
                                             }
                                             else if (endConn.Shape == ConnectorProfileType.Round)
                                             {
-                                                Parameter pR = fittingSymbol.LookupParameter("r1");
+                                                Parameter pR = unionFitting.LookupParameter("r1");
                                                 if (pR == null)
                                                 {
-                                                    pR = fittingSymbol.LookupParameter("Nennradius");
+                                                    pR = unionFitting.LookupParameter("Nennradius");
                                                 }
                                                 if (pR == null)
                                                 {
-                                                    pR = fittingSymbol.LookupParameter("Nennradius 1");
+                                                    pR = unionFitting.LookupParameter("Nennradius 1");
                                                 }
                                                 if (pR != null)
                                                 {
@@ -522,9 +522,9 @@ namespace SplitMEPElements
                                                 }
                                             }
 
-                                            loc2 = fittingSymbol.Location as LocationPoint;
+                                            loc2 = unionFitting.Location as LocationPoint;
 
-                                            var nozzles = fittingSymbol.MEPModel.ConnectorManager.Connectors;
+                                            var nozzles = unionFitting.MEPModel.ConnectorManager.Connectors;
 
                                             #region sort connectors
                                             // firstConn and lastConn take the order in which the
@@ -723,9 +723,9 @@ namespace SplitMEPElements
                                                 {
                                                     trans.Start("rollback connection");
                                                     endConn.ConnectTo(curConn);
-                                                    doc.Delete(fittingSymbol.Id);
+                                                    doc.Delete(unionFitting.Id);
                                                     trans.Commit();
-                                                    elemIds2.Add(elem.Id);
+                                                    unsplitIds.Add(elem.Id);
                                                     rolledBack = true;
                                                     break;
                                                 }
@@ -871,15 +871,15 @@ namespace SplitMEPElements
 #endregion
 
                                 #region remaining element
-                                List<ElementId> elemIds3 = new List<ElementId>();
+                                List<ElementId> pieceIds = new List<ElementId>();
                                 MEPCurve curv2 = null;
                                 using (Transaction trans = new Transaction(doc))
                                 {
                                     try
                                     {
                                         ElementId elemId = elem.Id;
-                                        elemIds3.Add(elem.Id);
-                                        elemIds3.Add(fittingSymbol.Id);
+                                        pieceIds.Add(elem.Id);
+                                        pieceIds.Add(unionFitting.Id);
                                         // Each pass copies the last piece together with its
                                         // fitting, shifted so that the copy's start lands on the
                                         // fitting's free connector. The last pass copies the curve
@@ -891,13 +891,13 @@ namespace SplitMEPElements
                                             XYZ moveVec = lastConn.Origin - startConn.Origin;
                                             if (i == cnt - 1)
                                             {
-                                                elemIds3.Remove(fittingSymbol.Id);
+                                                pieceIds.Remove(unionFitting.Id);
                                             }
 
                                             // The code relies on the curve being first and the
                                             // fitting second in the returned ids.
-                                            elemIds3 = ElementTransformUtils.CopyElements(doc, elemIds3, moveVec) as List<ElementId>;
-                                            elemId = elemIds3[0];
+                                            pieceIds = ElementTransformUtils.CopyElements(doc, pieceIds, moveVec) as List<ElementId>;
+                                            elemId = pieceIds[0];
                                             curv2 = doc.GetElement(elemId) as MEPCurve;
 
                                             XYZ p3, p4;
@@ -996,8 +996,8 @@ namespace SplitMEPElements
                                                 // the start is joined again.
                                                 if (i < cnt - 1)
                                                 {
-                                                    fittingSymbol = doc.GetElement(elemIds3[1]) as FamilyInstance;
-                                                    Connectors = fittingSymbol.MEPModel.ConnectorManager.Connectors;
+                                                    unionFitting = doc.GetElement(pieceIds[1]) as FamilyInstance;
+                                                    Connectors = unionFitting.MEPModel.ConnectorManager.Connectors;
 
                                                     foreach (Connector co in Connectors)
                                                     {
@@ -1012,7 +1012,7 @@ namespace SplitMEPElements
                                                         }
                                                     }
 
-                                                    LocationPoint loc2 = fittingSymbol.Location as LocationPoint;
+                                                    LocationPoint loc2 = unionFitting.Location as LocationPoint;
                                                     XYZ moveVec2 = endConn.Origin - firstConn.Origin;
                                                     loc2.Move(moveVec2);
                                                 }
@@ -1041,10 +1041,10 @@ namespace SplitMEPElements
 
                     // Elements that could not be split are selected and zoomed to, so that the
                     // user can find them.
-                    if (elemIds2.Any())
+                    if (unsplitIds.Any())
                     {
-                        uidoc.Selection.SetElementIds(elemIds2);
-                        uidoc.ShowElements(elemIds2);
+                        uidoc.Selection.SetElementIds(unsplitIds);
+                        uidoc.ShowElements(unsplitIds);
                         uidoc.RefreshActiveView();
 
                         MessageBox.Show("Elemente konnten nicht aufgeteilt werden", "Warnung", MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1);
