@@ -942,8 +942,8 @@ namespace Openings
                             // For family-instance services, the first End connector's Z axis
                             // through its origin defines the test line. First() throws when there
                             // is no End connector.
-                            var mydiscurve = conSet.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList().First();
-                            normLine = Autodesk.Revit.DB.Line.CreateUnbound(mydiscurve.CoordinateSystem.Origin, mydiscurve.CoordinateSystem.BasisZ);
+                            var connector = conSet.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList().First();
+                            normLine = Autodesk.Revit.DB.Line.CreateUnbound(connector.CoordinateSystem.Origin, connector.CoordinateSystem.BasisZ);
                         }
                     }
                 }
@@ -972,7 +972,7 @@ namespace Openings
                             // cast, and that NullReferenceException is caught here.
                             if (resultArray != null && !resultArray.IsEmpty)
                             {
-                                var foolist2 = resultArray.Cast<IntersectionResult>()
+                                var interSects = resultArray.Cast<IntersectionResult>()
                                             .Select(p => p).ToList();
 
                                 var planarFace = face as PlanarFace;
