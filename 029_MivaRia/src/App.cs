@@ -404,7 +404,7 @@ namespace MivaRia {
     /// path creates it.
     /// </summary>
     static void CreateRibbonPanel(UIControlledApplication application) {
-      bool batteria = true;
+      bool tabExists = true;
       bool esiste = false;
 
       string dllPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
@@ -419,7 +419,7 @@ namespace MivaRia {
       }
       catch (Exception)//ci entra se non esiste il ribbon tab
       {
-        batteria = false;
+        tabExists = false;
         esiste = false;
         application.CreateRibbonTab("RALDERIO");
       }
@@ -1172,11 +1172,11 @@ namespace MivaRia {
                       }
                     }
 
-                    double origV;
-                    double did2 = 0;
-                    // Turns the 2D extents plus the configured offsets into final width (origV)
-                    // and height (did2); the rules for that are in CreateOpening.
-                    CreateOpening.GetOpeningDimensions(doc, xMin, xMax, yMin, yMax, offsetX, offsetY, out origV, out did2);
+                    double openingWidth;
+                    double openingHeight = 0;
+                    // Turns the 2D extents plus the configured offsets into final width (openingWidth)
+                    // and height (openingHeight); the rules for that are in CreateOpening.
+                    CreateOpening.GetOpeningDimensions(doc, xMin, xMax, yMin, yMax, offsetX, offsetY, out openingWidth, out openingHeight);
 
                     double distanceOrig = Math.Abs(topFacePlane.SignedDistanceTo(opFace.Origin));
 
@@ -1206,7 +1206,7 @@ namespace MivaRia {
                           .DotProduct(outPlane.Normal))) * XYZ.BasisZ
                           + zLocTrans;
 
-                      double test = Math.Acos((outPlane.Normal.Negate()).DotProduct(XYZ.BasisZ.Negate()));
+                      double outPlaneTilt = Math.Acos((outPlane.Normal.Negate()).DotProduct(XYZ.BasisZ.Negate()));
 
                       zLocTrans = new XYZ(zLocTrans.X, zLocTrans.Y, p3.Z);
                     }
@@ -1223,18 +1223,18 @@ namespace MivaRia {
                     }
 
                     if (openingFamInst.LookupParameter("Breite_Obj") != null) {
-                      openingFamInst.LookupParameter("Breite_Obj").Set(origV);
+                      openingFamInst.LookupParameter("Breite_Obj").Set(openingWidth);
                     }
                     if (openingFamInst.LookupParameter("Tiefe_Obj") != null) {
-                      openingFamInst.LookupParameter("Tiefe_Obj").Set(did2);
+                      openingFamInst.LookupParameter("Tiefe_Obj").Set(openingHeight);
                     }
 
                     if (openingFamInst.LookupParameter("Trassenbreite") != null) {
-                      openingFamInst.LookupParameter("Trassenbreite").Set(origV);
+                      openingFamInst.LookupParameter("Trassenbreite").Set(openingWidth);
                     }
 
                     if (openingFamInst.LookupParameter("Trassenhöhe") != null) {
-                      openingFamInst.LookupParameter("Trassenhöhe").Set(did2);
+                      openingFamInst.LookupParameter("Trassenhöhe").Set(openingHeight);
                     }
 
                     (openingFamInst.Location as LocationPoint).Point = zLocTrans;
