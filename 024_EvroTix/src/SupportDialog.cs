@@ -46,9 +46,9 @@ namespace EvroTix
     {
       //-- Delete all EnergyAnalysisDetailModel elements
       var VisibleEnergyAnalysisDetailModels = new System.Collections.Generic.List<Element>();
-      using (FilteredElementCollector dummy = new FilteredElementCollector(ActiveDoc))
+      using (FilteredElementCollector collector = new FilteredElementCollector(ActiveDoc))
       {
-        var eaDetailModels = dummy.OfClass(typeof(Autodesk.Revit.DB.Analysis.EnergyAnalysisDetailModel))
+        var eaDetailModels = collector.OfClass(typeof(Autodesk.Revit.DB.Analysis.EnergyAnalysisDetailModel))
         .WhereElementIsNotElementType().ToElementIds();
 
         var eaDetailModelCount = eaDetailModels.Count();
