@@ -192,8 +192,7 @@ namespace EvroTix
       {
         // The name must be the full manifest resource name; an unknown name or bad image yields
         // null rather than an exception.
-        BitmapFrame image = BitmapFrame.Create(Assembly.GetExecutingAssembly().GetManifestResourceStream(name));
-        return image;
+        return BitmapFrame.Create(Assembly.GetExecutingAssembly().GetManifestResourceStream(name));
       }
       catch (Exception)
       {
