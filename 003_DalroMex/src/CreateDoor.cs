@@ -97,13 +97,13 @@ namespace DalroMex
                 return Result.Cancelled;
             }
 
-            Wall doorFound = null;
+            Wall hostWall = null;
             int direction = 0;
             if (wall.GetType() == typeof(Wall))
             {
-                doorFound = wall as Wall;
+                hostWall = wall as Wall;
             }
-            Curve locationCurve = (doorFound.Location as LocationCurve).Curve;
+            Curve locationCurve = (hostWall.Location as LocationCurve).Curve;
 
             //Get elements
             PickElements pickElements = new PickElements();
@@ -303,7 +303,7 @@ namespace DalroMex
                         symbol.Activate();
                     }
 
-                    FamilyInstance door = revitDoc.Create.NewFamilyInstance(OneInsertPoint, symbol, doorFound,
+                    FamilyInstance door = revitDoc.Create.NewFamilyInstance(OneInsertPoint, symbol, hostWall,
                     levelStart, StructuralType.NonStructural);
 
                     // Width is set in feet from the picked line.

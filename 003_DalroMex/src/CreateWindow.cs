@@ -79,13 +79,13 @@ namespace DalroMex
                 return Result.Cancelled;
             }
 
-            Wall windowFound = null;
+            Wall hostWall = null;
             int direction = 0;
             if (wall.GetType() == typeof(Wall))
             {
-                windowFound = wall as Wall;
+                hostWall = wall as Wall;
             }
-            Curve locationCurve = (windowFound.Location as LocationCurve).Curve;
+            Curve locationCurve = (hostWall.Location as LocationCurve).Curve;
 
             //Get elements
             PickElements pickElements = new PickElements();
@@ -236,7 +236,7 @@ namespace DalroMex
 
 
                         // Placed at the picked line's midpoint, which keeps its picked Z.
-                        FamilyInstance windowInstance = revitDoc.Create.NewFamilyInstance(InsertPoint, symbol, windowFound,
+                        FamilyInstance windowInstance = revitDoc.Create.NewFamilyInstance(InsertPoint, symbol, hostWall,
                         levelStart, StructuralType.NonStructural);
 
                         foreach (Parameter p in windowInstance.Parameters)
