@@ -401,11 +401,11 @@ namespace DalroMex
                     }
                     // return the FamilySymbol whose Family name and Type Name match the given parameters
 
-                    IList<Element> stairsTypes = doorCollector.Where(element => element.Name.Equals(targetTypeName)
+                    IList<Element> familyTypes = doorCollector.Where(element => element.Name.Equals(targetTypeName)
                      && element.get_Parameter(BuiltInParameter.ELEM_FAMILY_PARAM).AsString().Equals(targetFamilyName)).ToList();
-                    if (stairsTypes.Count > 0)
+                    if (familyTypes.Count > 0)
                     {
-                        return stairsTypes[0];
+                        return familyTypes[0];
                     }
                 }
                 catch (Exception ex)
