@@ -28,7 +28,7 @@ namespace DalroMex
             {
 
                 Document rvtDoc =
-                    ((RevitAPIPostDocEventArgs)(args as ViewActivatedEventArgs)).Document;
+                    (args as ViewActivatedEventArgs).Document;
 
                 string GUID_PROJECT_IDENTIFIER = "GUID_project_identifier";
                 Guid named_guid = Guid.Empty;
