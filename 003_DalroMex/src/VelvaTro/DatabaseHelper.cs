@@ -140,7 +140,7 @@ namespace VelvaTro
                 }
                 var results = Connection.Query<T>(cmdTxt);
                 Connection.Close();
-                return results as IEnumerable<T>;
+                return results;
             }
             catch (Exception ex)
             {
