@@ -464,7 +464,7 @@ namespace DalroMex
                     // Keeps only materials whose names are already in MaterialNames, which is
                     // filled from the XML WallMaterials entries. MaterialNames is then narrowed to
                     // those found in the document, so with no overlap it becomes empty.
-                    if (hashMats.Cast<KeyValuePair<string, Autodesk.Revit.DB.Material>>().Any())
+                    if (hashMats.Any())
                     {
                         foreach (string name in hashMats.Keys)
                         {
