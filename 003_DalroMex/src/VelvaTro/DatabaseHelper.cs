@@ -333,8 +333,6 @@ namespace VelvaTro
         }
         public int Update(string tableName, Dictionary<string, object> dicData, Dictionary<string, object> dicCond)
         {
-            var ret = -1;
-
             // An empty SET clause would be invalid SQL, so this is rejected before anything runs.
             if (dicData.Count == 0)
             {
@@ -404,8 +402,7 @@ namespace VelvaTro
             {
                 par.Add("c" + keyValue.Key, keyValue.Value);
             }
-            ret = Connection.Execute(query, par, null, null, CommandType.Text);
-            return ret;
+            return Connection.Execute(query, par, null, null, CommandType.Text);
         }
         /// <summary>
         /// LIMIT 1 still returns the full column schema even when the table is empty, so only the
