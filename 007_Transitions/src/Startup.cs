@@ -170,7 +170,7 @@ namespace Transitions
 			{
 				// GetRibbonPanels throws when the tab does not exist yet; the catch below treats
 				// that as "tab missing" and creates the tab.
-				List<RibbonPanel> allRibbonPanels_RALDERIO = (List<RibbonPanel>)application.GetRibbonPanels("RALDERIO");
+				List<RibbonPanel> allRibbonPanels_RALDERIO = application.GetRibbonPanels("RALDERIO");
 				foreach (RibbonPanel item in allRibbonPanels_RALDERIO)
 				{
 					if (item.Name == "RALDERIO")
