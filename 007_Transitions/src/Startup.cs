@@ -160,9 +160,9 @@ namespace Transitions
 		private static void CreateRibbonPanel(UIControlledApplication application)
 		{
 			/* Tab vertretten ? */
-			bool flag = true;
+			bool tabexist = true;
 			/* Panel vertretten?*/
-			bool flag2 = false;
+			bool panelexist = false;
 			var assemblyExe = Assembly.GetExecutingAssembly().FullName;
 			var assemblyPath = typeof(App).Assembly.Location;
 			var myFolder = Path.GetDirectoryName(assemblyPath);
@@ -175,14 +175,14 @@ namespace Transitions
 				{
 					if (item.Name == "RALDERIO")
 					{
-						flag2 = true;
+						panelexist = true;
 					}
 				}
 			}
 			catch (Exception ex)
 			{
-				flag = false;
-				flag2 = false;
+				tabexist = false;
+				panelexist = false;
 				application.CreateRibbonTab("RALDERIO");
 				Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
 				Trace.Indent();
@@ -194,7 +194,7 @@ namespace Transitions
 			{
 				// The shared Support panel is added only once, no matter how many add-ins use the
 				// same tab.
-				if (!flag || !flag2) /* erstelle RALDERIO Panel */
+				if (!tabexist || !panelexist) /* erstelle RALDERIO Panel */
 				{
 					RibbonPanel raldeRioPanel3 = application.CreateRibbonPanel("RALDERIO", "RALDERIO");
 					raldeRioPanel3.Enabled = true;
