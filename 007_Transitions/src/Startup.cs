@@ -311,10 +311,10 @@ namespace Transitions
 		{
 			RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
 			if (rk != null) rk.Close();
-			RevitAPIPostDocEventArgs doc2 = args as RevitAPIPostDocEventArgs;
-			if (doc2 != null)
+			RevitAPIPostDocEventArgs docArgs = args as RevitAPIPostDocEventArgs;
+			if (docArgs != null)
 			{
-				Autodesk.Revit.DB.Document doc = doc2.Document;
+				Autodesk.Revit.DB.Document doc = docArgs.Document;
 			}
 		}
 		public static void AppEvent_DocumentClosing_Handler(object sender, EventArgs args)
@@ -324,10 +324,10 @@ namespace Transitions
 			{
 				Registry.CurrentUser.CreateSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter").Close();
 				Data data = new Data();
-				RevitAPIPreDocEventArgs doc = args as RevitAPIPreDocEventArgs;
-				if (doc != null)
+				RevitAPIPreDocEventArgs docArgs = args as RevitAPIPreDocEventArgs;
+				if (docArgs != null)
 				{
-					Autodesk.Revit.DB.Document doc1 = doc.Document;
+					Autodesk.Revit.DB.Document doc = docArgs.Document;
 				}
 				NumberFormatInfo nfi = new NumberFormatInfo();
 				nfi.NumberDecimalSeparator = ".";
