@@ -106,13 +106,13 @@ namespace Transitions
                         }
                         else if(item is Arc)
                         {
-                            Arc line_ele = (Arc)item;
+                            Arc arc_ele = (Arc)item;
 
-                            line_ele = (Arc)line_ele.CreateTransformed(ttf);
+                            arc_ele = (Arc)arc_ele.CreateTransformed(ttf);
                             // Arcs accept a distance of 0.1, much looser than lines.
-                            if(line_ele.Project(ductRef.GlobalPoint).Distance < 0.1)
+                            if(arc_ele.Project(ductRef.GlobalPoint).Distance < 0.1)
                             {
-                                curve_result = line_ele;
+                                curve_result = arc_ele;
                                 break; 
                             }
                         }
