@@ -33,7 +33,7 @@ namespace Transitions
 		/// </summary>
 		internal Result Run(ExternalCommandData commandData)
 		{
-			Data lsw = new Data();
+			Data data = new Data();
 
 			try
 			{
