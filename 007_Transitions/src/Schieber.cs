@@ -944,9 +944,7 @@ namespace Transitions
 		/// </summary>
 		float AreaRechner(float vlStrom, float gesch)
 		{
-		    float Area;
-		    Area = vlStrom / 3600 / gesch;
-		    return Area;
+		    return vlStrom / 3600 / gesch;
 		}
 
 		///<summary>
