@@ -29,8 +29,8 @@ namespace DalroMex
             public bool IsSharedStatusKnown;
             public bool IsShared;
             public bool IsTypeParameter;
-            public string firstGUID;
-            public string secondGUID;
+            public string parameterGUID;
+            public string definitionGUID;
         }
 
         /// <summary>
@@ -81,8 +81,8 @@ namespace DalroMex
                                         FamilySymbol = symbol,
                                         Parameter = parameter,
                                         IsTypeParameter = true,
-                                        firstGUID = parameter.GUID.ToString(),
-                                        secondGUID = definition.GUID.ToString()
+                                        parameterGUID = parameter.GUID.ToString(),
+                                        definitionGUID = definition.GUID.ToString()
                                     });
                                 }
                             }
@@ -187,9 +187,9 @@ namespace DalroMex
                 if (data.IsSharedStatusKnown && data.IsShared)
                 {
                     sb.Append("\t");
-                    sb.Append(data.firstGUID);
+                    sb.Append(data.parameterGUID);
                     sb.Append("\t");
-                    sb.Append(data.secondGUID);
+                    sb.Append(data.definitionGUID);
                 }
                 sb.AppendLine();
             }

@@ -103,7 +103,7 @@ namespace EvroTix
 
                       // The parameter comes from the family type, so IsTypeParameter is true; Binding
                       // is never set on these rows.
-                      ProjectParameterData ppd = new ProjectParameterData() { Definition = definition, FamilySymbol = fs, Parameter = parameter, IsTypeParameter = isTypeParameter, firstGUID = parameter.GUID.ToString(), secondGUID = definition.GUID.ToString() };
+                      ProjectParameterData ppd = new ProjectParameterData() { Definition = definition, FamilySymbol = fs, Parameter = parameter, IsTypeParameter = isTypeParameter, parameterGUID = parameter.GUID.ToString(), definitionGUID = definition.GUID.ToString() };
 
                       projectParameterData.Add(ppd);
                     }
@@ -188,8 +188,8 @@ namespace EvroTix
       public bool IsSharedStatusKnown { get; set; }
       public bool IsShared { get; set; }
       public bool IsTypeParameter { get; set; }
-      public string firstGUID { get; set; }
-      public string secondGUID { get; set; }
+      public string parameterGUID { get; set; }
+      public string definitionGUID { get; set; }
     }
 
     /// <summary>
@@ -294,9 +294,9 @@ namespace EvroTix
         if (ppd.IsSharedStatusKnown && ppd.IsShared)
         {
           results.Append("\t");
-          results.Append(ppd.firstGUID);
+          results.Append(ppd.parameterGUID);
           results.Append("\t");
-          results.Append(ppd.secondGUID);
+          results.Append(ppd.definitionGUID);
         }
 
         results.AppendLine();
