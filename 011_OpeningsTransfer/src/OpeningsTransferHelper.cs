@@ -91,7 +91,7 @@ namespace OpeningsTransfer
                                 cmd.CommandText = @"ALTER TABLE CAx_Openings ADD FromUser INT NULL";
                                 cmd.ExecuteNonQuery();
                             }
-                            uniqueIds = new HashSet<string>(familyInstances.Select(e => ((e as FamilyInstance) as Element).UniqueId));
+                            uniqueIds = new HashSet<string>(familyInstances.Select(e => (e as FamilyInstance).UniqueId));
 
                             // Whichever id column first matches any element id decides the
                             // direction of this model: matches on ExportedUniqueId mark it as the
@@ -131,7 +131,7 @@ namespace OpeningsTransfer
 
                             foreach (var element in familyInstances)
                             {
-                                var parameter = ((element as FamilyInstance).Symbol as Element).LookupParameter("CAx_KZ");
+                                var parameter = (element as FamilyInstance).Symbol.LookupParameter("CAx_KZ");
 
                                 var item = new DataItem(new Dictionary<string, object>(), new Dictionary<string, object>());
 
@@ -143,7 +143,7 @@ namespace OpeningsTransfer
                                     // The indexer throws KeyNotFoundException for an element that
                                     // has no stored row; the outer catch then ends the whole read
                                     // with the items gathered so far.
-                                    var values2 = (values[(element as Element).UniqueId] as DataRow);
+                                    var values2 = (values[element.UniqueId] as DataRow);
                                     if (values2["ID_Number"] != DBNull.Value)
                                     {
                                         item.ParaDict["ID_Number"] = item.ID_Number = (long)values2["ID_Number"];
@@ -152,22 +152,22 @@ namespace OpeningsTransfer
 
                                     if (App.FieldIdx == TransferIndex.ExportIdx)
                                     {                                    
-                                        item.ParaDict["ExportedUniqueId"] = item.ExportedUniqueId = (element as Element).UniqueId;
+                                        item.ParaDict["ExportedUniqueId"] = item.ExportedUniqueId = element.UniqueId;
                                         // The exporting side records the empty Guid as its own
                                         // imported id, while the stored partner id is kept only in
                                         // DataDict.
                                         item.ParaDict["ImportedUniqueId"] = item.ImportedUniqueId = Guid.Empty.ToString();
 
-                                        item.DataDict["ExportedUniqueId"] = (element as Element).UniqueId;
+                                        item.DataDict["ExportedUniqueId"] = element.UniqueId;
                                         item.DataDict["ImportedUniqueId"] = values2["ImportedUniqueId"].ToString();
 
                                     }
                                     else if (App.FieldIdx == TransferIndex.ImportIdx)
                                     {
-                                        item.ParaDict["ImportedUniqueId"] = item.ImportedUniqueId = (element as Element).UniqueId;
+                                        item.ParaDict["ImportedUniqueId"] = item.ImportedUniqueId = element.UniqueId;
                                         item.ParaDict["ExportedUniqueId"] = values2["ExportedUniqueId"].ToString();
 
-                                        item.DataDict["ImportedUniqueId"] = (element as Element).UniqueId;
+                                        item.DataDict["ImportedUniqueId"] = element.UniqueId;
                                         item.DataDict["ExportedUniqueId"] = values2["ExportedUniqueId"].ToString();
                                     }
                                     else
@@ -195,7 +195,7 @@ namespace OpeningsTransfer
                                     // column name.
                                     foreach (var paraName in App.DbParamNamesNonGeoDict)
                                     {
-                                        var para = (element as Element).LookupParameter(paraName.Key);
+                                        var para = element.LookupParameter(paraName.Key);
                                         if (para != null)
                                         {
                                             var storageType = para.StorageType;
@@ -257,7 +257,7 @@ namespace OpeningsTransfer
                                             }
                                         }
                                     }
-                                    if (otherWrote) elements.Add((element as Element).UniqueId, item);
+                                    if (otherWrote) elements.Add(element.UniqueId, item);
                                 }
                             }
                         }
@@ -344,26 +344,26 @@ namespace OpeningsTransfer
 
                         foreach (var element in familyInstances)
                         {
-                            var parameter = ((element as FamilyInstance).Symbol as Element).LookupParameter("CAx_KZ");
+                            var parameter = (element as FamilyInstance).Symbol.LookupParameter("CAx_KZ");
 
                             if (parameter != null && parameter.HasValue && parameter.AsString().Equals("AUSSP"))
                             {
                                 // Add throws on a duplicate UniqueId, and the catch below then
                                 // ends the scan.
-                                elements.Add((element as Element).UniqueId, new DataItem(new Dictionary<string, object>(), new Dictionary<string, object>()));
+                                elements.Add(element.UniqueId, new DataItem(new Dictionary<string, object>(), new Dictionary<string, object>()));
                                 elements.Last().Value.RowType = DataRowType.Default;
                                 elements.Last().Value.ParaDict["CAx_KZ"] = parameter.AsString();
 
                                 if (paramNames != null)
                                 {
-                                    paramNames.UnionWith((element as Element).Parameters.Cast<Parameter>().Select(p => p.Definition.Name));
+                                    paramNames.UnionWith(element.Parameters.Cast<Parameter>().Select(p => p.Definition.Name));
                                 }
                                 else
                                 {
-                                    paramNames = new HashSet<string>((element as Element).Parameters.Cast<Parameter>().Select(p => p.Definition.Name));
+                                    paramNames = new HashSet<string>(element.Parameters.Cast<Parameter>().Select(p => p.Definition.Name));
                                 }
 
-                                elements.Last().Value.ParaDict["ExportedUniqueId"] = elements.Last().Value.ExportedUniqueId = (element as Element).UniqueId;
+                                elements.Last().Value.ParaDict["ExportedUniqueId"] = elements.Last().Value.ExportedUniqueId = element.UniqueId;
                                 elements.Last().Value.ParaDict["ImportedUniqueId"] = elements.Last().Value.ImportedUniqueId = Guid.Empty.ToString();
                                 elements.Last().Value.ParaDict["LastWrite"] = elements.Last().Value.LastWrite = App.TimeStamp;
                                 elements.Last().Value.ParaDict["LastRead"] = elements.Last().Value.LastRead = DateTime.MinValue;
@@ -375,7 +375,7 @@ namespace OpeningsTransfer
 
                                 // Only a point-based instance has a location point; for a
                                 // line-based family these values stay absent.
-                                if ((element as Element).Location is LocationPoint locationPoint)
+                                if (element.Location is LocationPoint locationPoint)
                                 {
                                     elements.Last().Value.ParaDict["LocationPoint"] = locationPoint.Point.PointString();
                                     elements.Last().Value.LocationPoint = locationPoint.Point.PointString();
@@ -383,7 +383,7 @@ namespace OpeningsTransfer
                                 }
 
                                 // Par_Ebene_H holds the level elevation in Revit internal units.
-                                var level = doc.GetElement((element as Element).LevelId) as Level;
+                                var level = doc.GetElement(element.LevelId) as Level;
                                 if (level != null)
                                 {
                                     elements.Last().Value.ParaDict["Par_Ebene_B"] = elements.Last().Value.LevelName_B = level.Name;
@@ -392,7 +392,7 @@ namespace OpeningsTransfer
 
                                 // The family's hosting level parameter may name a level other than
                                 // LevelId; it is stored separately as Par_Ebene_O.
-                                var param = (element as Element).get_Parameter(BuiltInParameter.FAMILY_LEVEL_PARAM);
+                                var param = element.get_Parameter(BuiltInParameter.FAMILY_LEVEL_PARAM);
                                 if (param != null && param.HasValue)
                                 {
                                     var parlevel = doc.GetElement(param.AsElementId()) as Level;

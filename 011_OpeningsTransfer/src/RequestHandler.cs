@@ -2357,12 +2357,12 @@ namespace OpeningsTransfer
 					selList.Last().ParaDict["CategoryName"] = elem.Symbol.Family.FamilyCategory.Name;
 					selList.Last().ParaDict["FamilyName"] = selList.Last().FamilyName = (elem.Symbol.Family as Element).Name;
 					selList.Last().ParaDict["FamilySymbolName"] = (elem.Symbol as Element).Name;
-					if ((elem as Element).Location is LocationPoint locationPoint)
+					if (elem.Location is LocationPoint locationPoint)
 					{
 						selList.Last().ParaDict["LocationPoint"] = selList.Last().LocationPoint = Util.PointString(locationPoint.Point);
 						selList.Last().ParaDict["Rotation"] = locationPoint.Rotation;
 					}
-					Level lvl = doc.GetElement((elem as Element).LevelId) as Level;
+					Level lvl = doc.GetElement(elem.LevelId) as Level;
 					// Level fields are filled only when the instance has a level. Otherwise the
 					// keys are absent.
 					if (lvl != null)
@@ -2370,7 +2370,7 @@ namespace OpeningsTransfer
 						selList.Last().ParaDict["Par_Ebene_B"] = selList.Last().LevelName_B = (lvl as Element).Name;
 						selList.Last().ParaDict["Par_Ebene_H"] = selList.Last().Level = lvl.Elevation;
 					}
-					Autodesk.Revit.DB.Parameter lvlO = (elem as Element).get_Parameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM);
+					Autodesk.Revit.DB.Parameter lvlO = elem.get_Parameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM);
 					if (lvlO != null && lvlO.HasValue)
 					{
 						if (doc.GetElement(lvlO.AsElementId()) is Level levelO)
