@@ -59,8 +59,7 @@ namespace OpeningsTransfer
         /// </summary>
         public static AppConfig FromXml(string fileName)
         {
-            object ac = FromXmlFile(fileName, typeof(AppConfig));
-            return (ac as AppConfig);
+            return FromXmlFile(fileName, typeof(AppConfig)) as AppConfig;
         }
 
         protected static object FromXmlFile(string fileName, Type type)

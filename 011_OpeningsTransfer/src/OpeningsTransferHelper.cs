@@ -225,12 +225,10 @@ namespace OpeningsTransfer
                                             }
                                             else if (storageType == StorageType.Double)
                                             {
-                                                var para2 = para.AsDouble();
-                                                item.ParaDict[paraName.Value] = para2;
+                                                item.ParaDict[paraName.Value] = para.AsDouble();
                                                 if (type == typeof(double))
                                                 {
-                                                    var val = values2[paraName.Value];
-                                                    item.DataDict[paraName.Value] = val;
+                                                    item.DataDict[paraName.Value] = values2[paraName.Value];
                                                 }
                                                 else if (type == typeof(DBNull))
                                                 {

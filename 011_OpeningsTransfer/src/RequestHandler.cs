@@ -271,14 +271,13 @@ namespace OpeningsTransfer
 										SQLiteHelper sqlite_db = new SQLiteHelper(cmd);
 										foreach(DataItem item in missingTypesList)
 										{
-											Dictionary<string, object> data2 = new Dictionary<string, object>();
+											Dictionary<string, object> data = new Dictionary<string, object>();
 											// An empty-GUID ImportedUniqueId together with
 											// LastRead = DateTime.MinValue is how rows look before
 											// they were ever imported. This matches the defaults
 											// set in GetElementParameterValues.
-											data2.Add("ImportedUniqueId", Guid.Empty.ToString());
-											data2.Add("LastRead", DateTime.MinValue);
-											Dictionary<string, object> data = data2;
+											data.Add("ImportedUniqueId", Guid.Empty.ToString());
+											data.Add("LastRead", DateTime.MinValue);
 
 											sqlite_db.Update("CAx_Openings", data, "ExportedUniqueId", item.DataDict["ExportedUniqueId"]);
 										}
