@@ -83,7 +83,7 @@ namespace OpeningsTransfer
                             var rowCount = uniqueIdTable.Rows.Count;
 
                             // Older database files lack FromUser. The column is added to both the
-                            // loaded table and the file, so later reads of values2["FromUser"]
+                            // loaded table and the file, so later reads of dbRow["FromUser"]
                             // succeed.
                             if (!uniqueIdTable.Columns.Contains("FromUser"))
                             {
@@ -143,11 +143,11 @@ namespace OpeningsTransfer
                                     // The indexer throws KeyNotFoundException for an element that
                                     // has no stored row; the outer catch then ends the whole read
                                     // with the items gathered so far.
-                                    var values2 = (values[element.UniqueId] as DataRow);
-                                    if (values2["ID_Number"] != DBNull.Value)
+                                    var dbRow = (values[element.UniqueId] as DataRow);
+                                    if (dbRow["ID_Number"] != DBNull.Value)
                                     {
-                                        item.ParaDict["ID_Number"] = item.ID_Number = (long)values2["ID_Number"];
-                                        item.DataDict["ID_Number"] = (long)values2["ID_Number"];
+                                        item.ParaDict["ID_Number"] = item.ID_Number = (long)dbRow["ID_Number"];
+                                        item.DataDict["ID_Number"] = (long)dbRow["ID_Number"];
                                     }
 
                                     if (App.FieldIdx == TransferIndex.ExportIdx)
@@ -159,16 +159,16 @@ namespace OpeningsTransfer
                                         item.ParaDict["ImportedUniqueId"] = item.ImportedUniqueId = Guid.Empty.ToString();
 
                                         item.DataDict["ExportedUniqueId"] = element.UniqueId;
-                                        item.DataDict["ImportedUniqueId"] = values2["ImportedUniqueId"].ToString();
+                                        item.DataDict["ImportedUniqueId"] = dbRow["ImportedUniqueId"].ToString();
 
                                     }
                                     else if (App.FieldIdx == TransferIndex.ImportIdx)
                                     {
                                         item.ParaDict["ImportedUniqueId"] = item.ImportedUniqueId = element.UniqueId;
-                                        item.ParaDict["ExportedUniqueId"] = values2["ExportedUniqueId"].ToString();
+                                        item.ParaDict["ExportedUniqueId"] = dbRow["ExportedUniqueId"].ToString();
 
                                         item.DataDict["ImportedUniqueId"] = element.UniqueId;
-                                        item.DataDict["ExportedUniqueId"] = values2["ExportedUniqueId"].ToString();
+                                        item.DataDict["ExportedUniqueId"] = dbRow["ExportedUniqueId"].ToString();
                                     }
                                     else
                                         return null;
@@ -177,10 +177,10 @@ namespace OpeningsTransfer
                                     // DateTime.MinValue marks the Revit side as never read.
                                     item.ParaDict["LastRead"] = item.LastRead = DateTime.MinValue;
 
-                                    item.DataDict["LastWrite"] = values2["LastWrite"];
-                                    item.DataDict["LastRead"] = values2["LastRead"];
-                                    item.DataDict["Modified"] = values2["Modified"];
-                                    item.DataDict["FromUser"] = values2["FromUser"];
+                                    item.DataDict["LastWrite"] = dbRow["LastWrite"];
+                                    item.DataDict["LastRead"] = dbRow["LastRead"];
+                                    item.DataDict["Modified"] = dbRow["Modified"];
+                                    item.DataDict["FromUser"] = dbRow["FromUser"];
 
                                     item.ParaDict["CategoryName"] = (element as FamilyInstance).Symbol.Family.FamilyCategory.Name;
                                     item.ParaDict["FamilyName"] = item.FamilyName = (element as FamilyInstance).Symbol.Family.Name;
@@ -202,18 +202,18 @@ namespace OpeningsTransfer
                                             // The column's runtime type decides how the stored
                                             // value is converted; DBNull becomes 0, 0.0 or an
                                             // empty string, so the comparison always has a value.
-                                            var type = values2[paraName.Value].GetType();
+                                            var type = dbRow[paraName.Value].GetType();
                                             if (storageType == StorageType.Integer)
                                             {
                                                 item.ParaDict[paraName.Value] = para.AsInteger();
                                                 if (type == typeof(Int32))
                                                 {
-                                                    var val = (int)values2[paraName.Value];
+                                                    var val = (int)dbRow[paraName.Value];
                                                     item.DataDict[paraName.Value] = val;
                                                 }
                                                 else if (type == typeof(bool))
                                                 {
-                                                    var val = (bool)values2[paraName.Value];
+                                                    var val = (bool)dbRow[paraName.Value];
                                                     item.DataDict[paraName.Value] = val ? 1 : 0;
                                                 }
                                                 else if (type == typeof(DBNull))
@@ -228,7 +228,7 @@ namespace OpeningsTransfer
                                                 item.ParaDict[paraName.Value] = para.AsDouble();
                                                 if (type == typeof(double))
                                                 {
-                                                    item.DataDict[paraName.Value] = values2[paraName.Value];
+                                                    item.DataDict[paraName.Value] = dbRow[paraName.Value];
                                                 }
                                                 else if (type == typeof(DBNull))
                                                 {
@@ -243,7 +243,7 @@ namespace OpeningsTransfer
                                                 item.ParaDict[paraName.Value] = para.AsString();
                                                 if (type == typeof(string))
                                                 {
-                                                    item.DataDict[paraName.Value] = values2[paraName.Value].ToString();
+                                                    item.DataDict[paraName.Value] = dbRow[paraName.Value].ToString();
                                                 }
                                                 else if (type == typeof(DBNull))
                                                 {
