@@ -1141,9 +1141,9 @@ namespace OpeningsTransfer
 				foreach (DataItem item in selListe)
 				{
 					if (doc.GetElement(item.ExportedUniqueId) is FamilyInstance inst1 &&
-						doc.GetElement(inst1.GetTypeId()) is FamilySymbol instFamilySymbol2)
+						doc.GetElement(inst1.GetTypeId()) is FamilySymbol instFamilySymbol)
 					{
-						exportedFamiliesNames.Add(instFamilySymbol2.FamilyName);
+						exportedFamiliesNames.Add(instFamilySymbol.FamilyName);
 					}
 				}
 
@@ -1153,10 +1153,10 @@ namespace OpeningsTransfer
 				{
 					foreach (string famName in exportedFamiliesNames)
 					{
-						if (Util.FindElementByName(doc, typeof(Family), famName) is Family tempFamily)
+						if (Util.FindElementByName(doc, typeof(Family), famName) is Family family)
 						{
 							// Familie im Projekt live editieren
-							Document temp = null;
+							Document familyDoc = null;
 							try
 							{
 								using (var trans = new Transaction(doc))
@@ -1164,16 +1164,16 @@ namespace OpeningsTransfer
 									// EditFamily opens a separate family document. It is saved
 									// under a category folder beside the database and read back as
 									// bytes.
-									temp = doc.EditFamily(tempFamily);
-									if (temp != null && temp.IsFamilyDocument)
+									familyDoc = doc.EditFamily(family);
+									if (familyDoc != null && familyDoc.IsFamilyDocument)
 									{
 										// The category id is a built-in category, so its enum name
 										// serves as the folder and category name.
-										BuiltInCategory builtInCategory = (BuiltInCategory)tempFamily.FamilyCategory.Id.IntegerValue;
+										BuiltInCategory builtInCategory = (BuiltInCategory)family.FamilyCategory.Id.IntegerValue;
 										string catName = System.Enum.GetName(typeof(BuiltInCategory), builtInCategory);
 										DirectoryInfo sdir = Directory.CreateDirectory(Path.Combine(Path.GetDirectoryName(App.ThisApp.FileName), catName));
 
-										string familyTitle = temp.Title;
+										string familyTitle = familyDoc.Title;
 
 										string ext = Path.GetExtension(familyTitle);
 										if (ext != null && ext != ".rfa")
@@ -1193,9 +1193,9 @@ namespace OpeningsTransfer
 												OverwriteExistingFile = true
 											};
 
-											temp.SaveAs(path, saveAsOptions);
-											temp.Close(saveModified: false);
-											temp = null;
+											familyDoc.SaveAs(path, saveAsOptions);
+											familyDoc.Close(saveModified: false);
+											familyDoc = null;
 											loadedFamilies.Add(path);
 										}
 										if (File.Exists(App.ThisApp.FileName))
@@ -1233,8 +1233,8 @@ namespace OpeningsTransfer
 							}
 							finally
 							{
-								if (temp != null)
-									temp.Close(saveModified: false);
+								if (familyDoc != null)
+									familyDoc.Close(saveModified: false);
 							}
 						}
 					}
