@@ -1020,14 +1020,14 @@ namespace OpeningsTransfer
 
 				using (var collector = new FilteredElementCollector(doc))
 				{
-					var l = new List<Element>(collector
+					var matchingSymbols = new List<Element>(collector
 											.OfCategory(BuiltInCategory.OST_GenericModel)
 											.OfClass(typeof(FamilySymbol))
 											.Where(e => e.Name.Equals(kvp.Value.DataDict["FamilySymbolName"])
 														&& (e as FamilySymbol).FamilyName.Equals(kvp.Key)).ToList());
 
 					// Falls die Familie nicht im Projekt vorhanden ist, soll sie geladen werden
-					if (!l.Any())
+					if (!matchingSymbols.Any())
 					{
 						string famName = kvp.Key;
 						// Family names are stored with a ".rfa" extension, and the query below
@@ -1765,11 +1765,11 @@ namespace OpeningsTransfer
 						level = Level.Create(doc, elevH.Value);
 						level.Name = dataItem.DataDict["Par_Ebene_B"].ToString();
 
-						using (var collector3 = new FilteredElementCollector(doc))
+						using (var collector = new FilteredElementCollector(doc))
 						{
 							using (var viewFTFilter = new ElementClassFilter(typeof(ViewFamilyType), inverted: false))
 							{
-								var viewFTypes = new List<Element>(collector3
+								var viewFTypes = new List<Element>(collector
 											.WherePasses(viewFTFilter)
 											.Where(type => (type as ViewFamilyType).ViewFamily == ViewFamily.FloorPlan));
 
