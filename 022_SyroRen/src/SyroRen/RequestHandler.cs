@@ -105,18 +105,18 @@ namespace SyroRen
 									App.ThisApp.MyHandler.Request.MakeXRequest(exchangeRequest);
 									App.ThisApp.MyExEvent.Raise();
 									// IntValue holds the original count, set when the batch
-									// started, so num3 is how many items are done. For example,
-									// with IntValue 50 and 12 left, num3 is 38.
-									int num3 = exchangeRequest.IntValue - exchangeRequest.SelListe.Count;
-									// While items remain, the bar shows num3 modulo Maximum minus
+									// started, so idx is how many items are done. For example,
+									// with IntValue 50 and 12 left, idx is 38.
+									int idx = exchangeRequest.IntValue - exchangeRequest.SelListe.Count;
+									// While items remain, the bar shows idx modulo Maximum minus
 									// 0.5, so it never looks full. For example, 38 of 50 with
 									// Maximum 50 gives 37.5. When all are done it shows IntValue.
-									App.ThisApp.MyOTReadForm.ReadProgressBar.Value = ((num3 < exchangeRequest.IntValue) ? ((double)(num3 % App.ThisApp.MyOTReadForm.ReadProgressBar.Maximum) - 0.5) : exchangeRequest.IntValue);
-									App.ThisApp.MyOTReadForm.SetInfoText(string.Format("{0} von {1} Elemente erzeugt", num3, exchangeRequest.IntValue));
+									App.ThisApp.MyOTReadForm.ReadProgressBar.Value = ((idx < exchangeRequest.IntValue) ? ((double)(idx % App.ThisApp.MyOTReadForm.ReadProgressBar.Maximum) - 0.5) : exchangeRequest.IntValue);
+									App.ThisApp.MyOTReadForm.SetInfoText(string.Format("{0} von {1} Elemente erzeugt", idx, exchangeRequest.IntValue));
 								}
 								else
 								{
-									string text;
+									string message;
 									using (SQLiteConnection sQLiteConnection = new SQLiteConnection($"Data Source={App.ThisApp.FileName};Version=3;UTF8Encoding=True;Pooling=True;Max Pool Size=100;"))
 									{
 										using (SQLiteCommand sQLiteCommand = new SQLiteCommand(sQLiteConnection))
@@ -234,8 +234,8 @@ namespace SyroRen
 									string path = Path.Combine(App.AddinDirectory, "OT_Message.txt");
 									if (File.Exists(path))
 									{
-										text = File.ReadAllText(path);
-										Util.InfoMsg("Geänderte Elemente Prüfen", text, MessageBoxButtons.OK);
+										message = File.ReadAllText(path);
+										Util.InfoMsg("Geänderte Elemente Prüfen", message, MessageBoxButtons.OK);
 									}
 									// This is undone here because it was added in
 									// ImportElementsFromDatabase. Leaving the handler registered
@@ -490,30 +490,30 @@ namespace SyroRen
 							{
 								continue;
 							}
-							string text = row["Category"].ToString();
-							string text2 = row["FamilyName"].ToString();
+							string category = row["Category"].ToString();
+							string familyFileName = row["FamilyName"].ToString();
 							// The target is <database folder>/<database
 							// name>/<Category>/<FamilyName>. A row whose path leaves that folder
 							// after normalization is skipped.
-							string text3 = Path.Combine(directoryName, fileNameWithoutExtension, text, text2);
+							string save_path = Path.Combine(directoryName, fileNameWithoutExtension, category, familyFileName);
 							try
 							{
-								text3 = Path.GetFullPath(text3);
-								if (!text3.StartsWith(familyBasePath, StringComparison.OrdinalIgnoreCase))
+								save_path = Path.GetFullPath(save_path);
+								if (!save_path.StartsWith(familyBasePath, StringComparison.OrdinalIgnoreCase))
 								{
 									continue;
 								}
-								Directory.CreateDirectory(Path.GetDirectoryName(text3));
-								File.WriteAllBytes(text3, array);
+								Directory.CreateDirectory(Path.GetDirectoryName(save_path));
+								File.WriteAllBytes(save_path, array);
 								using (Transaction transaction = new Transaction(doc))
 								{
 									transaction.Start("Load family");
-									doc.LoadFamily(text3, out var _);
+									doc.LoadFamily(save_path, out var _);
 									transaction.Commit();
 									// The names in familyNames carry ".rfa". A name without it is
 									// only removed when the stored FamilyName includes the
 									// extension.
-									familyNames.Remove(text2);
+									familyNames.Remove(familyFileName);
 								}
 							}
 							catch (Exception ex)
@@ -563,10 +563,10 @@ namespace SyroRen
 				// Add throws if two levels share a name. The same applies in CreateElement.
 				dictionary.Add(item.Name, item);
 			}
-			int num = 0;
-			int num2 = 0;
-			int num3 = 0;
-			int num4 = 0;
+			int deleted = 0;
+			int created = 0;
+			int modified = 0;
+			int processed = 0;
 			try
 			{
 				foreach (DataItem se in seList)
@@ -598,7 +598,7 @@ namespace SyroRen
 											// is gone while the element stays.
 											string text = "DELETE FROM CAx_Openings WHERE ExportedUniqueId = @expUid";
 											sQLiteHelper.Execute(text, new[] { new SQLiteParameter("@expUid", Convert.ToString(se.DataDict["ExportedUniqueId"])) });
-											num++;
+											deleted++;
 										}
 									}
 									transaction.Commit();
@@ -615,20 +615,20 @@ namespace SyroRen
 						}
 						else if (se.RowType == DataRowType.New)
 						{
-							InsertDatabaseRow(document, famSym, se, ref num2, dictionary);
+							InsertDatabaseRow(document, famSym, se, ref created, dictionary);
 						}
 						else if (se.RowType == DataRowType.Updated)
 						{
-							UpdateDatabaseRow(document, famSym, se, ref num3);
+							UpdateDatabaseRow(document, famSym, se, ref modified);
 						}
 					}
 					// The info text is refreshed every 20 items to limit UI updates, and once more
 					// after the loop.
-					if (num4 % 20 == 0)
+					if (processed % 20 == 0)
 					{
-						App.ThisApp.MyOTReadForm.SetInfoText($"{num4} von {count} Elemente erzeugt");
+						App.ThisApp.MyOTReadForm.SetInfoText($"{processed} von {count} Elemente erzeugt");
 					}
-					num4++;
+					processed++;
 				}
 			}
 			catch (Exception ex2)
@@ -639,7 +639,7 @@ namespace SyroRen
 				Trace.Unindent();
 				Trace.Flush();
 			}
-			App.ThisApp.MyOTReadForm.SetInfoText($"{num4} von {count} Elemente erzeugt");
+			App.ThisApp.MyOTReadForm.SetInfoText($"{processed} von {count} Elemente erzeugt");
 			List<ElementId> list = new List<ElementId>();
 			if (overlappingElements.Any())
 			{
@@ -689,7 +689,7 @@ namespace SyroRen
 			using (Form form2 = new Form())
 			{
 				form2.TopMost = true;
-				MessageBox.Show(form2, $"{num} Elemente gelöscht.\n{num2} Elemente erzeugt.\n{num3} Elemente geändert.\n{list.Count} Elemente überlagern bereits vorhandene.", "Elemente importiert");
+				MessageBox.Show(form2, $"{deleted} Elemente gelöscht.\n{created} Elemente erzeugt.\n{modified} Elemente geändert.\n{list.Count} Elemente überlagern bereits vorhandene.", "Elemente importiert");
 			}
 			sQLiteConnection.Close();
 		}
