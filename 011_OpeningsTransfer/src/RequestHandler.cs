@@ -1073,10 +1073,10 @@ namespace OpeningsTransfer
 							if (family != null)
 							{
 								string category = tRow["Category"].ToString();
-								string tmpName = tRow["FamilyName"].ToString();
+								string familyFileName = tRow["FamilyName"].ToString();
 								try
 								{
-									string save_path = Path.GetFullPath(Path.Combine(familyDir, category, tmpName));
+									string save_path = Path.GetFullPath(Path.Combine(familyDir, category, familyFileName));
 									// The family name and category come from database rows. A name
 									// holding ".." or a rooted path could resolve outside the
 									// family folder, so such rows are logged and skipped before
@@ -1098,7 +1098,7 @@ namespace OpeningsTransfer
 										// Successfully loaded names are removed. Any name still
 										// left afterwards means its family was not found in the
 										// database or failed to load.
-										familyNames.Remove(tmpName);
+										familyNames.Remove(familyFileName);
 									}
 								}
 								catch (Exception ex2)
