@@ -158,27 +158,27 @@ namespace LanvaRen
                         {
                             // This column is held as an int, with 1 read as true and any other
                             // value as false.
-                            var result1 = (int)rowAttributes[paraKeyValue.Value];
-                            var result2 = (int)paraAttributes[paraKeyValue.Value];
+                            var dbValue = (int)rowAttributes[paraKeyValue.Value];
+                            var prValue = (int)paraAttributes[paraKeyValue.Value];
                             // An entry written before it was last read takes its value from the
                             // database; otherwise the model value is copied into the row
                             // dictionary.
                             if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
-                                dataItemPasted.Basis_Bauteil_Tragend = (result1 == 1 ? true : false); // take value from DB
+                                dataItemPasted.Basis_Bauteil_Tragend = (dbValue == 1 ? true : false); // take value from DB
                             }
                             else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
-                                dataItemPasted.Basis_Bauteil_Tragend = (result2 == 1 ? true : false); // make shure that the right DB value ist written
-                                rowAttributes[paraKeyValue.Value] = result2;
+                                dataItemPasted.Basis_Bauteil_Tragend = (prValue == 1 ? true : false); // make shure that the right DB value ist written
+                                rowAttributes[paraKeyValue.Value] = prValue;
                             }
                         }
                         else if (rtx == typeof(Int32))
                         {
-                            var result1 = (int)rowAttributes[paraKeyValue.Value];
-                            var result2 = (int)paraAttributes[paraKeyValue.Value];
+                            var dbValue = (int)rowAttributes[paraKeyValue.Value];
+                            var prValue = (int)paraAttributes[paraKeyValue.Value];
                             if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
@@ -186,17 +186,17 @@ namespace LanvaRen
                             else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
-                                rowAttributes[paraKeyValue.Value] = result2;
+                                rowAttributes[paraKeyValue.Value] = prValue;
                             }
                         }
                         else if (rtx == typeof(bool))
                         {
-                            var result1 = (bool)rowAttributes[paraKeyValue.Value];
+                            var dbValue = (bool)rowAttributes[paraKeyValue.Value];
                         }
                         else if (rtx == typeof(double))
                         {
-                            var result1 = (double)rowAttributes[paraKeyValue.Value];
-                            var result2 = (double)paraAttributes[paraKeyValue.Value];
+                            var dbValue = (double)rowAttributes[paraKeyValue.Value];
+                            var prValue = (double)paraAttributes[paraKeyValue.Value];
                             if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
@@ -204,13 +204,13 @@ namespace LanvaRen
                             else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
-                                rowAttributes[paraKeyValue.Value] = result2;
+                                rowAttributes[paraKeyValue.Value] = prValue;
                             }
                         }
                         else if (rtx == typeof(string))
                         {
-                            var result1 = rowAttributes[paraKeyValue.Value].ToString();
-                            var result2 = paraAttributes[paraKeyValue.Value].ToString();
+                            var dbValue = rowAttributes[paraKeyValue.Value].ToString();
+                            var prValue = paraAttributes[paraKeyValue.Value].ToString();
                             if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
@@ -218,7 +218,7 @@ namespace LanvaRen
                             else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
-                                rowAttributes[paraKeyValue.Value] = result2;
+                                rowAttributes[paraKeyValue.Value] = prValue;
                             }
                         }
                     }
