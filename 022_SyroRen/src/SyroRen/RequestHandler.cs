@@ -124,7 +124,7 @@ namespace SyroRen
 											sQLiteConnection.Open();
 											SQLiteTransaction transaction4 = sQLiteConnection.BeginTransaction();
 											sQLiteCommand.Transaction = transaction4;
-											var value2 = new Dictionary<string, object>
+											var dict = new Dictionary<string, object>
 											{
 												{
 													"Is_TgaUser",
@@ -139,7 +139,7 @@ namespace SyroRen
 											// time stamp records this import. It is written before
 											// the overlap question, so it is stored even if that
 											// step fails.
-											new SQLiteHelper(sQLiteCommand).Insert("UserLog", value2, false);
+											new SQLiteHelper(sQLiteCommand).Insert("UserLog", dict, false);
 											transaction4.Commit();
 										}
 									}
