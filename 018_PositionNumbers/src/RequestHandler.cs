@@ -943,7 +943,7 @@ namespace PositionNumbers
                                         // The system abbreviation of the start element selects the
                                         // number table. The whole run is numbered against that one
                                         // table.
-                                        var paramName =  (doc.GetElement(prevElmtId) as Element)
+                                        var paramName =  doc.GetElement(prevElmtId)
                                                 .get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM)
                                                 .AsString();
 

@@ -324,7 +324,7 @@ namespace VelvaTro
                 // Scans the existing bindings for a definition with the same name, ignoring case.
                 // If one is found, the new binding keeps its categories and adds cat, so no
                 // category is dropped.
-                DefinitionBindingMapIterator iterator = (((DefinitionBindingMap)doc.ParameterBindings).ForwardIterator());
+                DefinitionBindingMapIterator iterator = doc.ParameterBindings.ForwardIterator();
                 bool bDefFound = false;
                 // The assignment records whether the loop stopped on a match. It ends false only
                 // when the iterator is exhausted without a match.
@@ -555,7 +555,7 @@ namespace VelvaTro
 
             // Binding map keys are expected to be InternalDefinition here. The cast throws on any
             // other definition type.
-            DefinitionBindingMapIterator iterator = ((DefinitionBindingMap)doc.ParameterBindings).ForwardIterator();
+            DefinitionBindingMapIterator iterator = doc.ParameterBindings.ForwardIterator();
             iterator.Reset();
             while (iterator.MoveNext())
             {
