@@ -208,7 +208,7 @@ namespace TorraRia
                 PushButtonData checkFamiliesButtonData = new PushButtonData("UpdateParameter", Properties.Settings.Default.RibbonTabName_2, AddInPath, "TorraRia.UpdateFamilyParameter");
 
                 PushButton loadFamiliesButton = splitButton.AddPushButton(loadFamiliesButtonData);
-                PushButton UpdateFamilyParameterButton = (PushButton)splitButton.AddPushButton(checkFamiliesButtonData);
+                PushButton UpdateFamilyParameterButton = splitButton.AddPushButton(checkFamiliesButtonData);
 
                 SetLargeImage(loadFamiliesButton, "Famloader32.png");
                 SetLargeImage(UpdateFamilyParameterButton, "XML2Family.png");

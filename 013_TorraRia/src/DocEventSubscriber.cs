@@ -64,7 +64,7 @@ namespace TorraRia
             // straight to the button update.
             if (!m_registered)
             {
-                m_app = evt_args.Document.Application as Application;
+                m_app = evt_args.Document.Application;
 
                 SubscribeForApplication(m_app);
 
