@@ -305,7 +305,7 @@ namespace FamilyLoader
                                 {
                                     // Category id turned into a BuiltInCategory so only categories
                                     // listed in Data.FamilyParameters pass.
-                                    var bicIntValue = (int)allCategories[familyParam.Key].Id.IntegerValue;
+                                    var bicIntValue = allCategories[familyParam.Key].Id.IntegerValue;
                                     var categoryFilter = new ElementCategoryFilter((BuiltInCategory)bicIntValue);
                                     familyCategoryFilter.Add(categoryFilter);
                                 }
