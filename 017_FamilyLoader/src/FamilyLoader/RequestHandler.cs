@@ -485,9 +485,7 @@ namespace FamilyLoader
                                                         // Elements without a base level offset get 0.
                                                         var val = param1 == null ? 0 : param1.AsDouble();
 
-                                                        var value1 = val;
-
-                                                        ParamterToEdit.Set(value1);
+                                                        ParamterToEdit.Set(val);
                                                         continue;
 
                                                     // Outer surface of a straight duct: length times
