@@ -927,9 +927,9 @@ namespace PositionNumbers
                                     var curPosIncr = int.Parse(request.EnValue);
                                     // "true" overwrites existing numbers. Anything else keeps
                                     // numbered elements and only fills empty ones.
-                                    var unusedValue = (request.FnValue == "true") ? true : false;
+                                    var posNrOverwrite = (request.FnValue == "true") ? true : false;
                                     PosNrCurValue = curPosValue;
-                                    if (!unusedValue)
+                                    if (!posNrOverwrite)
                                     {
                                         var str = ElementIdChain[prevElmtId].PosNr ?? string.Empty;
                                     }
@@ -965,7 +965,7 @@ namespace PositionNumbers
                                                             .ContainsKey(tmpPosNr) 
                                                     || (
                                                             App.SelectedPosElements.ToList().Where(x => x.ActPos.Equals(tmpPosNr)).Any()
-                                                            & unusedValue
+                                                            & posNrOverwrite
                                                         )
                                                 )
                                             {
@@ -985,7 +985,7 @@ namespace PositionNumbers
                                         }
                                         // All numbers are written inside this one transaction, so
                                         // the walk commits or is dropped as a whole.
-                                        FollowChain(doc, prevElmtId, plantName, paramName, curPosIncr, unusedValue);
+                                        FollowChain(doc, prevElmtId, plantName, paramName, curPosIncr, posNrOverwrite);
 
                                         trans.Commit();
                                     }
@@ -995,7 +995,7 @@ namespace PositionNumbers
                                     // selectedIds.First() throws on an empty selection. This
                                     // happens after the commit, so the numbers already written
                                     // stay.
-                                    var xdummy = doc.GetElement(selectedIds.First());
+                                    var firstSelected = doc.GetElement(selectedIds.First());
                                 }
 
                                 tGrp.Assimilate();
