@@ -682,23 +682,23 @@ namespace PositionNumbers
                     // this works because the query is evaluated element by element. Ids that no
                     // longer resolve are dropped.
                     var elmts = watcher.Selection.Where(p => (elmt = doc.GetElement(p)) != null).Select(p => elmt).ToList();
-                    foreach (var pipe in elmts)
+                    foreach (var selElmt in elmts)
                     {
                         // Any MEP curve counts, as well as the listed duct categories.
-                        if (pipe is MEPCurve || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctSystem || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctCurves
-                          || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctAccessory || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctFitting || pipe.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctTerminal)
+                        if (selElmt is MEPCurve || selElmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctSystem || selElmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctCurves
+                          || selElmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctAccessory || selElmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctFitting || selElmt.Category.Id.IntegerValue == (int)BuiltInCategory.OST_DuctTerminal)
                         {
 
-                            var abbrev = pipe.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM)?.AsString();
+                            var abbrev = selElmt.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM)?.AsString();
 
-                            Autodesk.Revit.DB.Parameter pNr = pipe.LookupParameter(Resources.VelvaTro.PosNrParamName);
+                            Autodesk.Revit.DB.Parameter pNr = selElmt.LookupParameter(Resources.VelvaTro.PosNrParamName);
                             if (pNr != null && pNr.HasValue && pNr.AsString() != String.Empty)
                             {
                                 var element = new SelectedElement();
                                 string postext = pNr.AsString();
                                 element.ActPos = postext;
-                                element.ElId = pipe.Id;
-                                string name = pipe.get_Parameter(BuiltInParameter.RBS_PIPE_SYSTEM_ABBREVIATION_PARAM)?.AsString();
+                                element.ElId = selElmt.Id;
+                                string name = selElmt.get_Parameter(BuiltInParameter.RBS_PIPE_SYSTEM_ABBREVIATION_PARAM)?.AsString();
                                 // The list entry reads as the position number followed by the pipe
                                 // system abbreviation in brackets, e.g. "12  [SW]".
                                 postext = postext + "  [" + (name ?? string.Empty) + "]";
@@ -707,7 +707,7 @@ namespace PositionNumbers
                             }
 
                             var plantname = string.Empty;
-                            pNr = pipe.LookupParameter(Resources.VelvaTro.PlantParamName);
+                            pNr = selElmt.LookupParameter(Resources.VelvaTro.PlantParamName);
                             // Elements without the plant parameter are left out of the plant
                             // lists; elements with an empty value are also recorded in
                             // NoPlantElIds.
@@ -720,9 +720,9 @@ namespace PositionNumbers
                                 }
                                 else
                                 {
-                                    NoPlantElIds.Add(pipe.Id);
+                                    NoPlantElIds.Add(selElmt.Id);
                                 }
-                                SelectedPlantElements.Add(new SelectedElement(plantname, abbrev, pipe.Id));
+                                SelectedPlantElements.Add(new SelectedElement(plantname, abbrev, selElmt.Id));
                             }
                         }
                     }
