@@ -164,8 +164,8 @@ namespace TorraRia
         }
         private static void CreateRibbonPanel(UIControlledApplication application)
         {
-            var xsh = true;
-            var xsh0 = false;
+            var tabExists = true;
+            var raldeRioPanelFound = false;
             var m_path = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
              var m_tabName = "RALDERIO";
             try
@@ -176,14 +176,14 @@ namespace TorraRia
                 foreach (RibbonPanel t in tabs)
                 {
                     if (t.Name == "RALDERIO")
-                        xsh0 = true;
+                        raldeRioPanelFound = true;
                 }
 
             }
             catch
             {
-                xsh = false;
-                xsh0 = false;
+                tabExists = false;
+                raldeRioPanelFound = false;
                 // If the tab exists but has no panels the call returns an empty list, so this
                 // branch runs only when the tab is missing.
                 application.CreateRibbonTab("RALDERIO");
