@@ -148,31 +148,31 @@ namespace FamilyLoader
                                 var familyfile = AllFamilyFiles.Pop();
                                 if (File.Exists(familyfile))
                                 {
-                                    var temp = familyfile;
+                                    var originalFile = familyfile;
                                     // A .prb file is renamed to .rfa so Revit can open it, and is
                                     // renamed back after saving.
-                                    if (Path.GetExtension(temp) == ".prb")
+                                    if (Path.GetExtension(originalFile) == ".prb")
                                     {
-                                        familyfile = temp.Replace(".prb", ".rfa");
+                                        familyfile = originalFile.Replace(".prb", ".rfa");
                                         if (File.Exists(familyfile))
                                         {
                                             // When both copies exist, the newer .rfa wins and the
                                             // .prb is dropped; otherwise the .prb replaces the
                                             // .rfa.
-                                            if (File.GetLastWriteTime(familyfile) > File.GetLastWriteTime(temp))
+                                            if (File.GetLastWriteTime(familyfile) > File.GetLastWriteTime(originalFile))
                                             {
                                                 //Projekt-Familie ist immer zu behalten, wenn in Projekt geändert.
-                                                File.Delete(temp);
+                                                File.Delete(originalFile);
                                             }
                                             else
                                             {
                                                 File.Delete(familyfile);
-                                                File.Move(temp, familyfile);
+                                                File.Move(originalFile, familyfile);
                                             }
                                         }
                                         else
                                         {
-                                            File.Move(temp, familyfile);
+                                            File.Move(originalFile, familyfile);
                                         }
                                     }
 
@@ -212,13 +212,13 @@ namespace FamilyLoader
                                     }
                                     finally
                                     {
-                                        // temp still holds the original path, so this restores the
+                                        // originalFile is never reassigned, so this restores the
                                         // .prb name of a file that came in as .prb, also when opening
                                         // or saving it throws.
-                                        if (Path.GetExtension(temp) == ".prb")
+                                        if (Path.GetExtension(originalFile) == ".prb")
                                         {
-                                            File.Move(familyfile, temp);
-                                            familyfile = temp;
+                                            File.Move(familyfile, originalFile);
+                                            familyfile = originalFile;
                                         }
                                     }
 
@@ -239,8 +239,8 @@ namespace FamilyLoader
                                 }
 
                                 // Number of files done, e.g. StackCount 40 and 12 left gives 28.
-                                var puffer = StackCount - AllFamilyFiles.Count;
-                                ShowFamilyProgress(request.Dialog, puffer);
+                                var doneCount = StackCount - AllFamilyFiles.Count;
+                                ShowFamilyProgress(request.Dialog, doneCount);
 
                                 // Queue the same request again so the next file is handled in a
                                 // later event, which keeps Revit responsive between files.
@@ -557,8 +557,8 @@ namespace FamilyLoader
                                 }
 
 
-                                var puffer = StackCount - TupleList.Count;
-                                ShowElementProgress(puffer);
+                                var doneCount = StackCount - TupleList.Count;
+                                ShowElementProgress(doneCount);
 
                                 Request.MakeXRequest(request);
                                 RaiseElementEvent();
@@ -738,16 +738,16 @@ namespace FamilyLoader
             dialogs.TextBox_logData.Refresh();
         }
 
-        private static void ShowFamilyProgress(object dialog, int puffer)
+        private static void ShowFamilyProgress(object dialog, int doneCount)
         {
             var dialogs = dialog as DialogParameterUpdateFamily;
             // Integer division: Count / StackCount is 0 until the stack is empty, so this is 100
             // or 0, and the next assignment overwrites it anyway.
             dialogs.ProgressBar_SelectedXmlFileName.Value =
                 (1 - AllFamilyFiles.Count / StackCount) * 100;
-            dialogs.ProgressBar_SelectedXmlFileName.Value = puffer;
+            dialogs.ProgressBar_SelectedXmlFileName.Value = doneCount;
             dialogs.TextBox_InfoText.Text = string.Format(TorraRia.Resources.VelvaTro.MsgUpdate,
-                puffer, StackCount);
+                doneCount, StackCount);
         }
 
         private static void RaiseFamilyEvent()
@@ -761,15 +761,15 @@ namespace FamilyLoader
             App.DialogParameterUpdateForm.ProgressBar.Maximum = count;
         }
 
-        private static void ShowElementProgress(int puffer)
+        private static void ShowElementProgress(int doneCount)
         {
             // Integer division again; this gives 0 or 100 and is replaced by the count on the
             // next line.
             App.DialogParameterUpdateForm.ProgressBar.Value =
                 (1 - TupleList.Count / StackCount) * 100;
-            App.DialogParameterUpdateForm.ProgressBar.Value = puffer;
+            App.DialogParameterUpdateForm.ProgressBar.Value = doneCount;
             App.DialogParameterUpdateForm.TextBox_InfoText.Text = string.Format(TorraRia.Resources.VelvaTro.MsgUpdate,
-                puffer, StackCount);
+                doneCount, StackCount);
         }
 
         private static void ShowElementsDone()
