@@ -64,7 +64,7 @@ namespace Referenced_Element_Planer
 				t.Start();
 				// Changing ComputeVolumes must happen inside the open transaction; the document
 				// rejects the edit outside one.
-				AreaVolumeSettings r = AreaVolumeSettings.GetAreaVolumeSettings(doc) as AreaVolumeSettings;
+				AreaVolumeSettings r = AreaVolumeSettings.GetAreaVolumeSettings(doc);
 				r.ComputeVolumes = true;
 				t.Commit();
 			}
