@@ -605,7 +605,7 @@ namespace SOLNENIA
                                                                     notYetActivatedType.Activate();
                                                                 }
 
-                                                                var bp_finst_create = doc.Create.NewFamilyInstance(intersectionPoint, notYetActivatedType, StructuralType.NonStructural) as FamilyInstance;
+                                                                var bp_finst_create = doc.Create.NewFamilyInstance(intersectionPoint, notYetActivatedType, StructuralType.NonStructural);
                                                                 transaction.Commit();
 
                                                                 List<Connector> bypassConns = bp_finst_create.MEPModel.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList();
@@ -708,7 +708,7 @@ namespace SOLNENIA
 
             // The method works only on a pipe with exactly two End connectors. Anything else
             // leaves the model untouched.
-            pipeConns = (nearestPipe as Pipe).ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList();
+            pipeConns = nearestPipe.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList();
 
             if (2 == pipeConns.Count)
             {
@@ -833,7 +833,7 @@ namespace SOLNENIA
             // This is the same split as insertGap, but the shortened pipe is not moved. The
             // far-end reconnection also requires opposite facing, so the former neighbour is
             // joined only to the end that actually faces it.
-            pipeConns = (nearestPipe as Pipe).ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList();
+            pipeConns = nearestPipe.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList();
 
             if (2 == pipeConns.Count)
             {
