@@ -240,9 +240,7 @@ namespace ViewTemplate_Add_In
         #region Element-related methods
         public Element GetElementbyElementId(ElementId elementId)
         {
-            Element element = this.doc.GetElement(elementId);
-
-            return element;
+            return this.doc.GetElement(elementId);
         }
 
         /// <summary>
@@ -285,8 +283,7 @@ namespace ViewTemplate_Add_In
         {
             // Opens the file as a separate document that callers must close. Pattern imports read
             // from it while it is open.
-            Document externalSourceDocument = this.app.OpenDocumentFile(filePath);
-            return externalSourceDocument;
+            return this.app.OpenDocumentFile(filePath);
         }
 
         public string FileName
@@ -582,11 +579,9 @@ namespace ViewTemplate_Add_In
         {
             try
             {
-                View result;
                 // A match needs both Name and ViewName to be equal. The first match is returned,
                 // and null is returned on any exception.
-                result = this.GetAllViewTemplates().Where(x => x.Name.Equals(view.Name) && x.ViewName.Equals(view.ViewName)).FirstOrDefault();
-                return result;
+                return this.GetAllViewTemplates().Where(x => x.Name.Equals(view.Name) && x.ViewName.Equals(view.ViewName)).FirstOrDefault();
             }
             catch (Exception)
             {
