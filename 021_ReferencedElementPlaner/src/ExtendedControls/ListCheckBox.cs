@@ -105,8 +105,7 @@ namespace Referenced_Element_Planer.ExtendedControls
         private double feetToMeter(double feet)
         {
             double meters = 0.3048 * feet;
-            double roundedMeters = System.Math.Round(meters, 3);
-            return roundedMeters;
+            return System.Math.Round(meters, 3);
         }
 
         #endregion Private Methods 
