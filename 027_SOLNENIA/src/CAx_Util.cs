@@ -512,7 +512,7 @@ namespace SOLNENIA
         {
             // Builds one multi-line block per unit type; options that cannot apply to this format
             // are printed as "n/a".
-            string result = string.Format(indent + "{0} ({1}):" + Environment.NewLine , LabelUtils.GetLabelFor(ut) , ut) +
+            return string.Format(indent + "{0} ({1}):" + Environment.NewLine , LabelUtils.GetLabelFor(ut) , ut) +
             string.Format(indent + "\tAccuracy: {0}" + Environment.NewLine , obj.Accuracy) +
             string.Format(indent + "\tUnit display: {0} ({1})" + Environment.NewLine , LabelUtils.GetLabelFor(obj.DisplayUnits) , obj.DisplayUnits) +
             string.Format(indent + "\tUnit symbol: {0}" + Environment.NewLine ,
@@ -525,7 +525,6 @@ namespace SOLNENIA
             string.Format(indent + "\tSuppress spaces: {0}" + Environment.NewLine , (obj.CanSuppressSpaces() ? obj.SuppressSpaces.ToString() : "n/a")) +
             string.Format(indent + "\tSuppress leading zeros: {0}" + Environment.NewLine , (obj.CanSuppressLeadingZeros() ? obj.SuppressLeadingZeros.ToString() : "n/a")) +
             string.Format(indent + "\tSuppress trailing zeros: {0}" + Environment.NewLine , (obj.CanSuppressTrailingZeros() ? obj.SuppressTrailingZeros.ToString() : "n/a"));
-            return result;
 
         }
         /// <summary>

@@ -34,8 +34,7 @@ namespace Autodesk.Revit.DB
             XYZ wallDirectionInFace = pf.FaceNormal.CrossProduct(XYZ.BasisZ).Normalize();
             XYZ Origin = pf.Origin;
             XYZ vAxis = XYZ.BasisZ;
-            var plane = Plane.CreateByOriginAndBasis(Origin, wallDirectionInFace, vAxis);
-            return plane;
+            return Plane.CreateByOriginAndBasis(Origin, wallDirectionInFace, vAxis);
         }
     }
 }
