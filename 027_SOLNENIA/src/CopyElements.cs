@@ -128,31 +128,31 @@ namespace SOLNENIA
             {
               // Collects the openings and inserts of the hit wall, so the window the radiator
               // already sits in front of can be found.
-              var tt = hosted.FindInserts(true, true, true, true);
+              var inserts = hosted.FindInserts(true, true, true, true);
               var distMinOffoot = Double.MaxValue;
-              var wa = (hosted.Location as LocationCurve);
-              if (wa.Curve is Line l1)
+              var wallLocation = (hosted.Location as LocationCurve);
+              if (wallLocation.Curve is Line l1)
               {
-                foreach (ElementId id in tt)
+                foreach (ElementId id in inserts)
                 {
                   var element = document.GetElement(id);
                   var bb = element.get_BoundingBox(targetView);
-                  var ccc = l1.Project(bb.Max).Parameter;
-                  var ddd = l1.Project(bb.Min).Parameter;
+                  var parMax = l1.Project(bb.Max).Parameter;
+                  var parMin = l1.Project(bb.Min).Parameter;
                   // Projections of Max and Min can come out in either order depending on the wall
-                  // direction. Swapping keeps ddd <= ccc, so the range test below works.
-                  if (ccc < ddd)
+                  // direction. Swapping keeps parMin <= parMax, so the range test below works.
+                  if (parMax < parMin)
                   {
-                    var fffTemp = ddd;
-                    ddd = ccc;
-                    ccc = fffTemp;
+                    var parSwap = parMin;
+                    parMin = parMax;
+                    parMax = parSwap;
                   }
 
                   var distOffoot = l1.Project(intersection).Distance;
                   var parOffoot = l1.Project(intersection).Parameter;
                   // Only an insert whose span along the wall contains the ray hit can count as
                   // nearest. Among those, the closest wins.
-                  if (parOffoot < ddd || parOffoot > ccc)
+                  if (parOffoot < parMin || parOffoot > parMax)
                   {
                     
                   }
