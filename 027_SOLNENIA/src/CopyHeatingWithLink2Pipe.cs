@@ -791,23 +791,23 @@ namespace SOLNENIA
                         // original end 1.
                         XYZ vector = tpConnLists[1].Item2.Origin - pNearestOriginBeforeChange;
                         ICollection<ElementId> PipeIds = ElementTransformUtils.CopyElement(doc, nearestPipe.Id, vector);
-                        var parentPipe = doc.GetElement(PipeIds.First()) as Pipe;
+                        var pipeCopy = doc.GetElement(PipeIds.First()) as Pipe;
                         // The new half inherits the system type of the pipe it was copied from.
                         // Only supply and return halves are offered to later searches.
-                        if (parentPipe.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.SupplyHydronic)
+                        if (pipeCopy.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.SupplyHydronic)
                         {
-                            connPipes.Add(parentPipe);
+                            connPipes.Add(pipeCopy);
                         }
-                        if (parentPipe.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.ReturnHydronic)
+                        if (pipeCopy.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.ReturnHydronic)
                         {
-                            connPipes.Add(parentPipe);
+                            connPipes.Add(pipeCopy);
                         }
 
-                        curvePipeNearest = parentPipe.Location as LocationCurve;
+                        curvePipeNearest = pipeCopy.Location as LocationCurve;
 
                         curvePipeNearest.Curve = pNew;
 
-                        foreach (Connector con in parentPipe.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList())
+                        foreach (Connector con in pipeCopy.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList())
                         {
                             // The copy's end that faces tee connector 1 is joined to it. Its other
                             // end goes back to the element formerly joined to end 1.
@@ -898,21 +898,21 @@ namespace SOLNENIA
 
                         XYZ vector = tpConnLists[1].Item2.Origin - pNearestOriginBeforeChange;
                         ICollection<ElementId> PipeIds = ElementTransformUtils.CopyElement(doc, nearestPipe.Id, vector);
-                        var parentPipe = doc.GetElement(PipeIds.First()) as Pipe;
-                        if (parentPipe.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.SupplyHydronic)
+                        var pipeCopy = doc.GetElement(PipeIds.First()) as Pipe;
+                        if (pipeCopy.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.SupplyHydronic)
                         {
-                            connPipes.Add(parentPipe);
+                            connPipes.Add(pipeCopy);
                         }
-                        if (parentPipe.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.ReturnHydronic)
+                        if (pipeCopy.ConnectorManager.Connectors.Cast<Connector>().First().PipeSystemType == PipeSystemType.ReturnHydronic)
                         {
-                            connPipes.Add(parentPipe);
+                            connPipes.Add(pipeCopy);
                         }
 
-                        curvePipeNearest = parentPipe.Location as LocationCurve;
+                        curvePipeNearest = pipeCopy.Location as LocationCurve;
 
                         curvePipeNearest.Curve = pNew;
 
-                        foreach (Connector con in parentPipe.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList())
+                        foreach (Connector con in pipeCopy.ConnectorManager.Connectors.Cast<Connector>().Where(c => c.ConnectorType == ConnectorType.End).ToList())
                         {
                             if (con.CoordinateSystem.BasisZ.IsAlmostEqualTo(tpConnLists[1].Item1.CoordinateSystem.BasisZ.Negate(), Eps))
                             {
