@@ -208,9 +208,9 @@ namespace Referenced_Element_Planer.ExternalEventHandlers
                     {
                         if (link is RevitLinkInstance)
                         {
-                            string tmpName = link.GetTypeAsElement().Name;
+                            string linkName = link.GetTypeAsElement().Name;
                             // if the link name equals the document title, or the title followed by a four-character extension such as ".rvt"
-                            if (tmpName.Length == reference.Document.Title.Length && tmpName.Equals(reference.Document.Title) || tmpName.Length - reference.Document.Title.Length == 4 && tmpName.Substring(0, tmpName.Length - 4).Equals(reference.Document.Title))
+                            if (linkName.Length == reference.Document.Title.Length && linkName.Equals(reference.Document.Title) || linkName.Length - reference.Document.Title.Length == 4 && linkName.Substring(0, linkName.Length - 4).Equals(reference.Document.Title))
                             {
                                 // Only the link's origin is added, not its rotation, so a rotated
                                 // link shifts the point but leaves the orientation vectors in link
@@ -231,9 +231,9 @@ namespace Referenced_Element_Planer.ExternalEventHandlers
                     {
                         if (link is RevitLinkInstance)
                         {
-                            string tmpName = link.GetTypeAsElement().Name;
+                            string linkName = link.GetTypeAsElement().Name;
                             // if the link name equals the document title, or the title followed by a four-character extension such as ".rvt"
-                            if (tmpName.Length == target.Document.Title.Length && tmpName.Equals(target.Document.Title) || tmpName.Length - target.Document.Title.Length == 4 && tmpName.Substring(0, tmpName.Length - 4).Equals(target.Document.Title))
+                            if (linkName.Length == target.Document.Title.Length && linkName.Equals(target.Document.Title) || linkName.Length - target.Document.Title.Length == 4 && linkName.Substring(0, linkName.Length - 4).Equals(target.Document.Title))
                             {
                                 tar_point = tar_point + ((link as RevitLinkInstance).GetTransform()).Origin;
                                 break;
