@@ -511,9 +511,7 @@ namespace FenroNor.Swp
           string progressStatus = FormatProgressInfo(_progressInfo);
           return String.Format(Resources.Swp.DownloadingProgress, progressStatus);
         case UpdateState.DownloadCompleted:
-          string downloadCompleted = IsPluginUpdater ? Resources.Swp.PluginDownloadCompletedLongMsg : Resources.Swp.DownloadCompletedLongMsg;
-
-          return downloadCompleted;
+          return IsPluginUpdater ? Resources.Swp.PluginDownloadCompletedLongMsg : Resources.Swp.DownloadCompletedLongMsg;
         case UpdateState.DownloadFailed:
           {
             if (_downloadException.InnerException != null)
