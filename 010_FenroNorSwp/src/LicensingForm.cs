@@ -316,11 +316,11 @@ namespace FenroNor.Swp
         /// </summary>
         private void On_serialNumberLbl_TextChanged( object sender, EventArgs e )
         {
-            int number = _serialNumberLbl.GetLineFromCharIndex(_serialNumberLbl.TextLength) + 1;
-            int formHeight = _serialNumberLbl.Height;
-            int formClientHeight = _serialNumberLbl.ClientSize.Height;
-            int delta = formHeight - formClientHeight;
-            _serialNumberLbl.Height = _serialNumberLbl.Font.Height * number + 3 + delta;
+            int lineCount = _serialNumberLbl.GetLineFromCharIndex(_serialNumberLbl.TextLength) + 1;
+            int boxHeight = _serialNumberLbl.Height;
+            int boxClientHeight = _serialNumberLbl.ClientSize.Height;
+            int delta = boxHeight - boxClientHeight;
+            _serialNumberLbl.Height = _serialNumberLbl.Font.Height * lineCount + 3 + delta;
         }
 
         /// <summary>
