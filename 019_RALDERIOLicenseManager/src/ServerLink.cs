@@ -90,7 +90,7 @@ namespace RALDERIO.LicenseManager
 
             // First poll after three seconds, not at once, so the handler is attached before the
             // first notification.
-            m_refreshTimer.Change(RefreshTimerInterval, -1);
+            m_refreshTimer.Change(RefreshTimerInterval, Timeout.Infinite);
         }
 
         public event EventHandler<ServerLinkEventArgs> ServerLinkNotification;
@@ -459,7 +459,7 @@ namespace RALDERIO.LicenseManager
 
             // Re-armed even after a failure so polling keeps retrying every three seconds until
             // Close.
-            m_refreshTimer.Change(RefreshTimerInterval, -1);
+            m_refreshTimer.Change(RefreshTimerInterval, Timeout.Infinite);
         }
 
         private void CheckServiceHostName()
