@@ -943,13 +943,13 @@ namespace RALDERIO.LicenseServer
             // Set version to the default -> 1.0
             var version = PLSRequestVersion.Request_1_0;
             string header = context.Request.Headers.Get("RequestVersion");
-            int temp;
+            int versionNumber;
             
-            if (!string.IsNullOrEmpty(header) && Int32.TryParse(header, out temp))
+            if (!string.IsNullOrEmpty(header) && Int32.TryParse(header, out versionNumber))
             {
                 try
                 {
-                    version = (PLSRequestVersion) temp;
+                    version = (PLSRequestVersion) versionNumber;
                 }
                 catch(Exception ex)
                 {
