@@ -18,9 +18,9 @@ namespace RALDERIO.LicenseServer
         /// Base install must run first, since the service's registry key only exists once the
         /// service is registered.
         /// </summary>
-        public override void Install(IDictionary stateServer)
+        public override void Install(IDictionary stateSaver)
         {
-            base.Install(stateServer);
+            base.Install(stateSaver);
 
             // Throws if the key is missing; the path is built from ServiceName so it must match
             // the name set in InitializeComponent.
@@ -28,7 +28,7 @@ namespace RALDERIO.LicenseServer
             rk.SetValue("Description", "This service hosts the network license server.");
         }
 
-        public override void Uninstall(IDictionary stateServer)
+        public override void Uninstall(IDictionary savedState)
         {
             // The finally makes sure the service is still unregistered even when removing the
             // description fails.
@@ -40,7 +40,7 @@ namespace RALDERIO.LicenseServer
             }
             finally
             {
-                base.Uninstall(stateServer);
+                base.Uninstall(savedState);
             }
         }
 
