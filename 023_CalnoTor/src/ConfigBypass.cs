@@ -37,7 +37,7 @@ namespace CalnoTor
 
         private static System.Configuration.Configuration m_config;
 
-        private const double FEET_IN_METERS = 0.3048;
+        private const double METERS_IN_FEET = 0.3048;
 
         public ConfigBypass(ConfigBypassDlg form)
         {

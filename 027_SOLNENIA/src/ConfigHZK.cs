@@ -27,7 +27,7 @@ namespace SOLNENIA
         /// Revit stores lengths in feet internally, so Offset is in feet and is converted to and
         /// from the drawing's display unit.
         /// </summary>
-        private const double FEET_IN_METERS = 0.3048;
+        private const double METERS_IN_FEET = 0.3048;
 
         static System.Configuration.Configuration m_config;
 
@@ -115,11 +115,11 @@ namespace SOLNENIA
             {
                 case DisplayUnitType.DUT_METERS:
                 case DisplayUnitType.DUT_METERS_CENTIMETERS:
-                    TextBox_offset.Text = string.Format(format, NUMBER_FORMAT, Offset * FEET_IN_METERS); break;
+                    TextBox_offset.Text = string.Format(format, NUMBER_FORMAT, Offset * METERS_IN_FEET); break;
                 case DisplayUnitType.DUT_CENTIMETERS:
-                    TextBox_offset.Text = string.Format(format, NUMBER_FORMAT, Offset * FEET_IN_METERS * 100); break;
+                    TextBox_offset.Text = string.Format(format, NUMBER_FORMAT, Offset * METERS_IN_FEET * 100); break;
                 case DisplayUnitType.DUT_MILLIMETERS:
-                    TextBox_offset.Text = string.Format(format, NUMBER_FORMAT, Offset * FEET_IN_METERS * 1000); break;
+                    TextBox_offset.Text = string.Format(format, NUMBER_FORMAT, Offset * METERS_IN_FEET * 1000); break;
             }
         }
 
@@ -202,12 +202,12 @@ namespace SOLNENIA
             {
                 case DisplayUnitType.DUT_METERS:
                 case DisplayUnitType.DUT_METERS_CENTIMETERS:
-                    Offset = value / FEET_IN_METERS; break;
+                    Offset = value / METERS_IN_FEET; break;
                 case DisplayUnitType.DUT_CENTIMETERS:
                     // 30.48 cm / 0.3048 * 0.01 = 1 foot.
-                    Offset = value / FEET_IN_METERS * 0.01; break;
+                    Offset = value / METERS_IN_FEET * 0.01; break;
                 case DisplayUnitType.DUT_MILLIMETERS:
-                    Offset = value / FEET_IN_METERS * 0.001; break;
+                    Offset = value / METERS_IN_FEET * 0.001; break;
             }
             // ConfigDialog reports the command Succeeded only for a true dialog result.
             DialogResult = true;

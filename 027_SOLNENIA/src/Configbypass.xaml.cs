@@ -27,7 +27,7 @@ namespace SOLNENIA
         /// <summary>
         /// One foot is 0.3048 m; e.g. 10 ft = 3.048 m.
         /// </summary>
-        private const double FEET_IN_METERS = 0.3048;
+        private const double METERS_IN_FEET = 0.3048;
         #endregion
 
         public ConfigBypass(Document doc)
