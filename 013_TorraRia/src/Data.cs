@@ -112,7 +112,7 @@ namespace TorraRia
 
             if (statusbarWindow != IntPtr.Zero)
             {
-                int test = SetWindowText(statusbarWindow, text);
+                SetWindowText(statusbarWindow, text);
             }
         }
     }
