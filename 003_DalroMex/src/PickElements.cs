@@ -107,13 +107,13 @@ namespace DalroMex
                 {
                     line = (Line)line.CreateTransformed(transform);
                     IntersectionResult intersectionResult = line.Project(r.GlobalPoint);
-                    double num = line.ComputeNormalizedParameter(intersectionResult.Parameter);
+                    double normalizedParameter = line.ComputeNormalizedParameter(intersectionResult.Parameter);
 
                     // The pick must lie on the line within 1e-6 feet and strictly inside it.
                     // Normalized 0 or 1 means an exact endpoint, which is rejected. Example: a
-                    // line from (0,0,0) to (10,0,0) picked at (3,0,0) gives num 0.3 and distance
+                    // line from (0,0,0) to (10,0,0) picked at (3,0,0) gives normalizedParameter 0.3 and distance
                     // 0, so it is accepted.
-                    if (intersectionResult.Distance < 0.000001 && num > 0 && num < 1)
+                    if (intersectionResult.Distance < 0.000001 && normalizedParameter > 0 && normalizedParameter < 1)
                     {
                         XYZ start = line.GetEndPoint(0);
                         XYZ end = line.GetEndPoint(1);
@@ -152,37 +152,37 @@ namespace DalroMex
                     if (polyLine.GetOutline().Contains(r.GlobalPoint, 0.000001))
                     {
                         IList<XYZ> coordinates = polyLine.GetCoordinates();
-                        int num2 = 0;
-                        for (; num2 < coordinates.Count - 1; num2++)
+                        int segmentIndex = 0;
+                        for (; segmentIndex < coordinates.Count - 1; segmentIndex++)
                         {
-                            Line line2 = null;
+                            Line segmentLine = null;
                             // CreateBound throws for two coincident or nearly coincident vertices,
                             // so such segments are skipped instead of aborting the search.
                             try
                             {
-                                line2 = Line.CreateBound(coordinates[num2], coordinates[num2 + 1]);
+                                segmentLine = Line.CreateBound(coordinates[segmentIndex], coordinates[segmentIndex + 1]);
                             }
                             catch (Exception)
                             {
                                 continue;
                             }
-                            if (line2.Project(r.GlobalPoint).Distance < 0.000001)
+                            if (segmentLine.Project(r.GlobalPoint).Distance < 0.000001)
                             {
                                 // The first segment that holds the pick wins and is oriented
                                 // nearer-vertex first. m_dist is neither checked nor updated here.
-                                if (coordinates[num2].DistanceTo(r.GlobalPoint) < coordinates[num2 + 1].DistanceTo(r.GlobalPoint))
+                                if (coordinates[segmentIndex].DistanceTo(r.GlobalPoint) < coordinates[segmentIndex + 1].DistanceTo(r.GlobalPoint))
                                 {
-                                    rawElementCurve = Line.CreateBound(coordinates[num2], coordinates[num2 + 1]);
+                                    rawElementCurve = Line.CreateBound(coordinates[segmentIndex], coordinates[segmentIndex + 1]);
                                     break;
                                 }
-                                rawElementCurve = Line.CreateBound(coordinates[num2 + 1], coordinates[num2]);
+                                rawElementCurve = Line.CreateBound(coordinates[segmentIndex + 1], coordinates[segmentIndex]);
                                 break;
                             }
                         }
-                        // num2 stays below Count - 1 only after a break, so a hit ends the whole
+                        // segmentIndex stays below Count - 1 only after a break, so a hit ends the whole
                         // search of this instance at once. Polylines with fewer than two vertices
                         // never reach this.
-                        if (num2 < coordinates.Count - 1)
+                        if (segmentIndex < coordinates.Count - 1)
                         {
                             return;
                         }
@@ -192,17 +192,17 @@ namespace DalroMex
                 else if (geometryObject is Arc arc)
                 {
                     arc = (Arc)arc.CreateTransformed(transform);
-                    IntersectionResult intersectionResult3 = arc.Project(r.GlobalPoint);
-                    double num3 = Math.Abs(arc.Center.DistanceTo(r.GlobalPoint) - arc.Radius);
+                    IntersectionResult arcProjection = arc.Project(r.GlobalPoint);
+                    double radialDistance = Math.Abs(arc.Center.DistanceTo(r.GlobalPoint) - arc.Radius);
                     // Unbound arcs such as full circles are skipped. A bound arc is kept when its
                     // projection distance beats m_dist, with no 1e-6 on-curve test. It is returned
                     // in its transformed orientation, not re-oriented.
                     if (arc.IsBound)
                     {
-                        double num4 = arc.ComputeNormalizedParameter(intersectionResult3.Parameter);
-                        if (num4 > 0.0 && num4 < 1.0 && intersectionResult3.Distance < m_dist)
+                        double arcParameter = arc.ComputeNormalizedParameter(arcProjection.Parameter);
+                        if (arcParameter > 0.0 && arcParameter < 1.0 && arcProjection.Distance < m_dist)
                         {
-                            m_dist = intersectionResult3.Distance;
+                            m_dist = arcProjection.Distance;
                             rawElementCurve = arc;
                         }
                     }
@@ -348,38 +348,38 @@ namespace DalroMex
                         if (polyLine.GetOutline().Contains(r.GlobalPoint, 0.000001))
                         {
                             IList<XYZ> coordinates = polyLine.GetCoordinates();
-                            int num2 = 0;
+                            int segmentIndex = 0;
                             // A hit returns the nearer of the segment's two vertices. Example: a
                             // pick 2 feet from vertex 3 and 5 feet from vertex 4 returns vertex 3.
-                            while (num2 < coordinates.Count - 1)
+                            while (segmentIndex < coordinates.Count - 1)
                             {
-                                Line line2 = null;
+                                Line segmentLine = null;
                                 try
                                 {
-                                    line2 = Line.CreateBound(coordinates[num2], coordinates[num2 + 1]);
+                                    segmentLine = Line.CreateBound(coordinates[segmentIndex], coordinates[segmentIndex + 1]);
                                 }
                                 catch (Exception)
                                 {
-                                    num2++;
+                                    segmentIndex++;
                                     continue;
                                 }
-                                IntersectionResult intersectionResult2 = line2.Project(r.GlobalPoint);
-                                if (intersectionResult2.Distance < 0.000001)
+                                IntersectionResult segmentProjection = segmentLine.Project(r.GlobalPoint);
+                                if (segmentProjection.Distance < 0.000001)
                                 {
-                                    if (coordinates[num2].DistanceTo(r.GlobalPoint) < coordinates[num2 + 1].DistanceTo(r.GlobalPoint))
+                                    if (coordinates[segmentIndex].DistanceTo(r.GlobalPoint) < coordinates[segmentIndex + 1].DistanceTo(r.GlobalPoint))
                                     {
-                                        rawPoint = coordinates[num2];
+                                        rawPoint = coordinates[segmentIndex];
                                         break;
                                     }
-                                    rawPoint = coordinates[num2 + 1];
+                                    rawPoint = coordinates[segmentIndex + 1];
                                     break;
                                 }
                                 else
                                 {
-                                    num2++;
+                                    segmentIndex++;
                                 }
                             }
-                            if (num2 < coordinates.Count - 1)
+                            if (segmentIndex < coordinates.Count - 1)
                             {
                                 return;
                             }
@@ -393,11 +393,11 @@ namespace DalroMex
                         if (arc.IsBound)
                         {
                             arc = (Arc)arc.CreateTransformed(instanceTransform);
-                            IntersectionResult intersectionResult3 = arc.Project(r.GlobalPoint);
-                            double num3 = Math.Abs(arc.Center.DistanceTo(r.GlobalPoint) - arc.Radius);
-                            if (intersectionResult3.Distance < m_dist)
+                            IntersectionResult arcProjection = arc.Project(r.GlobalPoint);
+                            double radialDistance = Math.Abs(arc.Center.DistanceTo(r.GlobalPoint) - arc.Radius);
+                            if (arcProjection.Distance < m_dist)
                             {
-                                m_dist = intersectionResult3.Distance;
+                                m_dist = arcProjection.Distance;
 
                                 if (arc.GetEndPoint(0).DistanceTo(r.GlobalPoint) < arc.GetEndPoint(1).DistanceTo(r.GlobalPoint))
                                     rawPoint = arc.GetEndPoint(0);
