@@ -172,7 +172,7 @@ namespace SOLNENIA
             var c1s = connectors;
             var c2s = connectors;
 
-            bool flag = false;
+            bool pairFound = false;
             // Looks for the first two end connectors whose Z axes point in opposite directions,
             // which marks a straight pass from one end to the other. If no pair is found, the full
             // list is kept and takes the two-connector branch only when it has exactly two
@@ -184,11 +184,11 @@ namespace SOLNENIA
                     if (c1.CoordinateSystem.BasisZ.IsAlmostEqualTo(c2.CoordinateSystem.BasisZ.Negate()))
                     {
                         connectors = new List<Connector>() { c1, c2 };
-                        flag = true;
+                        pairFound = true;
                         break;
                     }
                 }
-                if (flag) { break; }
+                if (pairFound) { break; }
             }
 
             // Insulation thickness widens the opening on every side. For a round connector it is

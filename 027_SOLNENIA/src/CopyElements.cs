@@ -712,7 +712,7 @@ namespace SOLNENIA
 
     public static void FailuresProcessor(object sender, FailuresProcessingEventArgs e)
     {
-      var flag = false;
+      var warningDeleted = false;
       using (var uiApp = new UIApplication(sender as Application))
       {
         FailuresAccessor failuresAccessor = e.GetFailuresAccessor();
@@ -736,9 +736,9 @@ namespace SOLNENIA
                 overlappingElements.Add(ele[0], ele[1]);
               }
             }
-            // Every message is deleted regardless of its kind, and any deletion sets flag.
+            // Every message is deleted regardless of its kind, and any deletion sets warningDeleted.
             failuresAccessor.DeleteWarning(failureMessageAccessor);
-            flag = true;
+            warningDeleted = true;
           }
           catch (Exception ex)
           {
@@ -750,7 +750,7 @@ namespace SOLNENIA
           }
         }
 
-        if (flag)
+        if (warningDeleted)
         {
           e.SetProcessingResult(FailureProcessingResult.ProceedWithRollBack);
         }
