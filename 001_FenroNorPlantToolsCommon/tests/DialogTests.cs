@@ -81,14 +81,14 @@ namespace FenroNor.PlantToolsCommon.Tests
             OnDialog(f => ((IButtonControl)f.AcceptButton).PerformClick());
             Assert.Equal(DialogResult.No, UserMessage.ShowYNQuestion(null, "Title", "Delete?", true));
 
-            bool flag = false;
+            bool doNotShowAgainFlag = false;
             OnDialog(f =>
             {
                 AllControls(f).OfType<CheckBox>().Single().Checked = true;
                 Click(f, "CancelBtn");
             });
-            Assert.Equal(DialogResult.Cancel, UserMessage.ShowOkCancelInfo(null, "Title", "Go on?", out flag));
-            Assert.True(flag);
+            Assert.Equal(DialogResult.Cancel, UserMessage.ShowOkCancelInfo(null, "Title", "Go on?", out doNotShowAgainFlag));
+            Assert.True(doNotShowAgainFlag);
         }
 
         [Fact]
