@@ -116,20 +116,20 @@ namespace MivaRia
             HashSet<ElementId> r2 = new HashSet<ElementId>();
             // Builds a string-equality parameter filter for the parameter named pName on category
             // id -2001140 and runs it over element types.
-            ElementId elementId1 = new ElementId(-2001140);
+            ElementId categoryId = new ElementId(-2001140);
             // Only parameters filterable for that single category are considered. A non-negative
             // id is a shared or project parameter whose element carries a Name.
-            ICollection<ElementId> elementId2 = ParameterFilterUtilities.GetFilterableParametersInCommon(doc, new ElementId[] { elementId1 });
+            ICollection<ElementId> filterableParameterIds = ParameterFilterUtilities.GetFilterableParametersInCommon(doc, new ElementId[] { categoryId });
             ElementFilter elementFilter = null;
             try
             {
-                foreach (ElementId elementId3 in elementId2)
+                foreach (ElementId parameterId in filterableParameterIds)
                 {
                     // If several parameters share the name, the last match wins.
-                    if ((elementId3.IntegerValue >= 0 && doc.GetElement(elementId3).Name.Equals(pName)))
+                    if ((parameterId.IntegerValue >= 0 && doc.GetElement(parameterId).Name.Equals(pName)))
                     {
                         // The filter stays alive so that the collector below can use it.
-                        elementFilter = new ElementParameterFilter(new FilterStringRule(new ParameterValueProvider(elementId3), new FilterStringEquals(), pValue, false));
+                        elementFilter = new ElementParameterFilter(new FilterStringRule(new ParameterValueProvider(parameterId), new FilterStringEquals(), pValue, false));
                     }
                 }
                 using (FilteredElementCollector collector = new FilteredElementCollector(doc))
