@@ -216,7 +216,7 @@ namespace MivaRia
                     }
                 }
 
-                Element element1 = null;
+                Element createdOpening = null;
                 // The shared opening uses the box collected from all channels. If no channel hit
                 // the probe, no opening is created.
                 if (Data.OpeningCommonType == (int)ApplicationMode.Magic)
@@ -231,7 +231,7 @@ namespace MivaRia
                     double valOffsX = 0;
                     GetOpeningDimensions(doc, minX, maxX, minY, maxY,
                         Data.OpeningOffsetX_DD, Data.OpeningOffsetY_DD, out valOffsX, out valOffsY);
-                    element1 = CreateOpeningFamilyDD(uidoc, elIdList, trans, solidCropBox,
+                    createdOpening = CreateOpeningFamilyDD(uidoc, elIdList, trans, solidCropBox,
                         position, valOffsX, valOffsY);
                     // The family is placed unrotated at the box centre and then turned by -theta
                     // about the vertical axis through the global origin, undoing the rotation used
@@ -242,7 +242,7 @@ namespace MivaRia
                         {
                             t.Start("create opening");
 
-                            element1.Location.Rotate(
+                            createdOpening.Location.Rotate(
                                 Line.CreateBound(XYZ.Zero, XYZ.Zero + coordDir.ToXYZ()),
                                 -theta.Radians);
 
@@ -258,7 +258,7 @@ namespace MivaRia
                         double valOffsX = 0;
                         GetOpeningDimensions(doc, tupel.Item1[0], tupel.Item1[1], tupel.Item1[2], tupel.Item1[3],
                             Data.OpeningOffsetX_DD, Data.OpeningOffsetY_DD, out valOffsX, out valOffsY);
-                        element1 = CreateOpeningFamilyDD(uidoc, new List<ElementId> { tupel.Item3 }, trans, solidCropBox,
+                        createdOpening = CreateOpeningFamilyDD(uidoc, new List<ElementId> { tupel.Item3 }, trans, solidCropBox,
                             tupel.Item2, valOffsX, valOffsY);
                         if (App.CreateAlignedOpenings && !Util.IsZero(tupel.Item4))
                         {
@@ -268,7 +268,7 @@ namespace MivaRia
 
                                 // The rotation for each opening uses the angle stored with its
                                 // tuple. The check before it uses that stored angle too.
-                                element1.Location.Rotate(
+                                createdOpening.Location.Rotate(
                                     Line.CreateBound(XYZ.Zero, XYZ.Zero + coordDir.ToXYZ()),
                                     -tupel.Item4);
 
@@ -278,7 +278,7 @@ namespace MivaRia
                     }
                 }
 
-                return element1;
+                return createdOpening;
             }
             catch (Exception exc)
             {

@@ -211,7 +211,7 @@ namespace MivaRia
                             && faceReference.ElementId != ElementId.InvalidElementId)
                         {
                             // We search the element (wall)
-                            Element element1 = uiDoc.Document.GetElement(faceReference);
+                            Element hostElement = uiDoc.Document.GetElement(faceReference);
 
                             List<Intersection> intersections = null;
                             CheckCollisionSolid(solidElementSearch, faceReference, out intersections);
@@ -223,7 +223,7 @@ namespace MivaRia
                                 PlanarFace faceSide2Tmp = intersections[1].IntersectionFace as PlanarFace;
 
                                 xyzNormal = viewPlane.ComputeNormal(new UV(viewPlane.Origin.X, viewPlane.Origin.Y));
-                                List<Solid> solids = BrarinixSolidUtils.GetSolidIntersections(doc.Application, element1, solidElementSearch);
+                                List<Solid> solids = BrarinixSolidUtils.GetSolidIntersections(doc.Application, hostElement, solidElementSearch);
 
                                 List<Tuple<PlanarFace, PlanarFace>> solidFaceList = new List<Tuple<PlanarFace, PlanarFace>>();
                                 if (solids.Count > 0)
@@ -280,7 +280,7 @@ namespace MivaRia
                                     {
                                         // An element is kept only when at least one of its
                                         // intersected solids gave a face pair.
-                                        faceListElementList.Add(new Tuple<FaceListElement, ElementId>(new FaceListElement(0, solidFaceList), element1.Id));
+                                        faceListElementList.Add(new Tuple<FaceListElement, ElementId>(new FaceListElement(0, solidFaceList), hostElement.Id));
                                     }
                                 }
                             }
