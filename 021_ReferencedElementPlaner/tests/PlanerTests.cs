@@ -161,6 +161,17 @@ namespace Referenced_Element_Planer.Tests
         }
 
         [Fact]
+        public void The_error_form_shows_the_missing_level_message_not_the_placeholder()
+        {
+            Open();
+            Func<int, FamilyInstance> get = id => (FamilyInstance)doc.GetElement(new ElementId(id));
+            using (var form = new ErrorMessageForm(get(100), get(101), get(105)))
+            {
+                Assert.Equal(Resources.VelvaTro.TheAssociatedLevelConNotBeFound, Control<Label>(form, "lErrorMessage2").Text);
+            }
+        }
+
+        [Fact]
         public void Copy_places_a_copy_at_the_middle_of_the_picked_line_and_aligns_it()
         {
             Data.Align = true;

@@ -91,6 +91,7 @@ namespace Referenced_Element_Planer.Forms
             gbRef.Text = Resources.VelvaTro.TemplatesReference;
             gbDep.Text = Resources.VelvaTro.TemplateElement;
             gbTar.Text = Resources.VelvaTro.ReferencesOfNewCopy;
+            lErrorMessage2.Text = Resources.VelvaTro.TheAssociatedLevelConNotBeFound;
             // The hint text is fixed German and is not taken from the resources like the other
             // captions. String.Format with no arguments still parses braces, so a literal "{" or
             // "}" added here would throw a FormatException.
