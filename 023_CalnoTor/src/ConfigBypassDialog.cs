@@ -44,9 +44,7 @@ namespace CalnoTor
                     dlg.ShowDialog();
                     dlg.Dispose();
                 }
-                // Result.Failed is returned after every normal close of the dialog; Succeeded is
-                // reached only through the catch block.
-                return Result.Failed;
+                return Result.Succeeded;
             }
             catch (Exception ex)
             {
@@ -56,7 +54,7 @@ namespace CalnoTor
                 Trace.Unindent();
                 Trace.Flush();
             }
-            return Result.Succeeded;
+            return Result.Failed;
         }
     }
 }
