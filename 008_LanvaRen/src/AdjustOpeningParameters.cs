@@ -160,15 +160,16 @@ namespace LanvaRen
                             // value as false.
                             var dbValue = (int)rowAttributes[paraKeyValue.Value];
                             var prValue = (int)paraAttributes[paraKeyValue.Value];
-                            // An entry written before it was last read takes its value from the
-                            // database; otherwise the model value is copied into the row
-                            // dictionary.
-                            if (last_write < last_read)
+                            dataItemPasted.Basis_Bauteil_Tragend = (dbValue == 1 ? true : false);
+                            // Only a differing value marks the row. An entry written before it was
+                            // last read takes its value from the database; otherwise the model
+                            // value is copied into the row dictionary.
+                            if (dbValue != prValue && last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                                 dataItemPasted.Basis_Bauteil_Tragend = (dbValue == 1 ? true : false); // take value from DB
                             }
-                            else
+                            else if (dbValue != prValue)
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 dataItemPasted.Basis_Bauteil_Tragend = (prValue == 1 ? true : false); // make shure that the right DB value ist written
@@ -179,11 +180,11 @@ namespace LanvaRen
                         {
                             var dbValue = (int)rowAttributes[paraKeyValue.Value];
                             var prValue = (int)paraAttributes[paraKeyValue.Value];
-                            if (last_write < last_read)
+                            if (dbValue != prValue && last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                             }
-                            else
+                            else if (dbValue != prValue)
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 rowAttributes[paraKeyValue.Value] = prValue;
@@ -197,11 +198,11 @@ namespace LanvaRen
                         {
                             var dbValue = (double)rowAttributes[paraKeyValue.Value];
                             var prValue = (double)paraAttributes[paraKeyValue.Value];
-                            if (last_write < last_read)
+                            if (!VelvaTro_Utils.Util.IsEqual(dbValue, prValue) && last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                             }
-                            else
+                            else if (!VelvaTro_Utils.Util.IsEqual(dbValue, prValue))
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 rowAttributes[paraKeyValue.Value] = prValue;
@@ -211,19 +212,19 @@ namespace LanvaRen
                         {
                             var dbValue = rowAttributes[paraKeyValue.Value].ToString();
                             var prValue = paraAttributes[paraKeyValue.Value].ToString();
-                            if (last_write < last_read)
+                            if (!dbValue.Equals(prValue) && last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                             }
-                            else
+                            else if (!dbValue.Equals(prValue))
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 rowAttributes[paraKeyValue.Value] = prValue;
                             }
                         }
                     }
-                    // Each parameter overwrites RowType, so the last parameter handled decides
-                    // whether the row is listed.
+                    // Each differing parameter overwrites RowType, so the last differing
+                    // parameter decides whether the row is listed as Removed or New.
                     if (dataItemPasted.RowType == DataRowType.Removed || dataItemPasted.RowType == DataRowType.New)
                     {
                         // update dictionary: only the rows where DB-changes are recognized
