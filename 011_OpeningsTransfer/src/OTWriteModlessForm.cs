@@ -1044,8 +1044,8 @@ namespace OpeningsTransfer
             }
             // A database level that is unknown to the project listing is added to Levels and
             // selected, so its removed openings are displayed. m_projectLevels supplies its
-            // elevation. A name missing there throws KeyNotFoundException, which the outer catch
-            // only traces.
+            // elevation. A name missing there throws KeyNotFoundException; the outer catch then
+            // empties the grid and shows the message in the info text.
             if (!exist)
             {
               double height = m_projectLevels[dr["Par_Ebene_B"].ToString()];
@@ -1127,6 +1127,9 @@ namespace OpeningsTransfer
       }
       catch (Exception ex)
       {
+        DataGrid_Openings.Items.Clear();
+        App.OpeningsList.Clear();
+        SetInfoText(ex.Message);
         Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
         Trace.Indent();
         Trace.WriteLine(ex.StackTrace);
