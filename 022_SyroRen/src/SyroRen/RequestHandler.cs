@@ -177,10 +177,9 @@ namespace SyroRen
 															{
 																sQLiteCommand2.Transaction = transaction2;
 																sQLiteCommand2.CommandText = "UPDATE [CAx_Openings] SET ImportedUniqueId=@impUid WHERE ImportedUniqueId=@newUid";
-																// AddWithValue runs inside the loop without clearing
-																// Parameters, so the collection grows each time.
-																// With named parameters the first pair added is the
-																// one that gets bound.
+																// AddWithValue with a name already in Parameters
+																// replaces that parameter, so each execution binds
+																// the pair of its own turn.
 																sQLiteCommand2.Prepare();
 																foreach (KeyValuePair<ElementId, ElementId> overlappingElement in overlappingElements)
 																{
