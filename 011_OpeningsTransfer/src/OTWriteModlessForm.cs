@@ -902,10 +902,10 @@ namespace OpeningsTransfer
             continue;
           }
 					// The structural check boxes filter before any comparison. Filtered-out
-					// openings stay in openingsDict and are shown as removed when
-					// DbItemNotInProject is checked.
-					if (!ItemInStructural && item.Basis_Bauteil_Tragend) continue;
-					if (!ItemNotInStructural && !item.Basis_Bauteil_Tragend) continue;
+					// openings are removed from openingsDict as well, so they are not shown as
+					// removed when DbItemNotInProject is checked.
+					if (!ItemInStructural && item.Basis_Bauteil_Tragend) { openingsDict.Remove(item.ExportedUniqueId); continue; }
+					if (!ItemNotInStructural && !item.Basis_Bauteil_Tragend) { openingsDict.Remove(item.ExportedUniqueId); continue; }
 
           if (openingsDict.ContainsKey(item.ExportedUniqueId))
           {
