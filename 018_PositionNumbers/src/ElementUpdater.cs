@@ -160,10 +160,10 @@ namespace PositionNumbers
                             var systemAbbrev = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).AsString();
                             var systemName = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM).AsString();
                             var PosNumber = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM).AsString();
-                            // When the system name is empty, the split gives no parts and Last
-                            // throws before the empty-name branch below can be reached.
+                            // An empty system name has no last word: the new name is then the
+                            // abbreviation and the space.
                             var partsNameArr = PosNumber.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
-                            var systemPosNumber = systemAbbrev + " " + partsNameArr.Last();
+                            var systemPosNumber = systemAbbrev + " " + partsNameArr.LastOrDefault();
 
                             if (MEPElement is MEPCurve sysElem)
                             {

@@ -228,5 +228,35 @@ namespace PositionNumbers.Tests
             }
             Assert.Null(app.Updater_PosNumbers);
         }
+
+        [Fact]
+        public void Automatic_update_names_an_unnamed_system_and_goes_on_to_the_next_element()
+        {
+            Open();
+            // Duct 15 of system 31, which has no name yet: no dictionary knows it.
+            var model = System.Xml.Linq.XElement.Parse(File.ReadAllText(Path.Combine(Source, "positionnumbers.xml")));
+            model.Add(System.Xml.Linq.XElement.Parse("<Element id=\"31\" class=\"MechanicalSystem\" name=\"\"><Parameter bip=\"RBS_SYSTEM_NAME_PARAM\" type=\"String\" value=\"\" /></Element>"),
+                System.Xml.Linq.XElement.Parse("<Element id=\"15\" class=\"Duct\" name=\"Kanal\" type=\"6\" system=\"31\"><Parameter bip=\"RBS_SYSTEM_ABBREVIATION_PARAM\" type=\"String\" value=\"\" /></Element>"));
+            doc = Document.FromXml(model.ToString(), new Application());
+            uiapp = new UIApplication(doc.Application) { ActiveUIDocument = new UIDocument(doc) };
+            ManagePosNumbers.UpdateMainDict(uiapp);
+            Send(RequestId.EnableAutoUpdate);
+            try
+            {
+                using (var t = new Transaction(doc, "change"))
+                {
+                    t.Start();
+                    doc.GetElement(new ElementId(15)).get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).Set("ZUL");
+                    doc.GetElement(new ElementId(14)).get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).Set("ZUL");
+                    t.Commit();
+                }
+                Assert.StartsWith("ZUL", doc.GetElement(new ElementId(31)).get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM).AsString());
+                Assert.Equal("A1", Value(14, "PlantParamName"));
+            }
+            finally
+            {
+                Send(RequestId.DisableAutoUpdate);
+            }
+        }
     }
 }
