@@ -78,9 +78,9 @@ namespace PositionNumbers
         if (TextBox_newNumber.Text == string.Empty) return;
         var selPosEl = ComboBox_oldNumbers.SelectedItem as App.SelectedElement;
         if (selPosEl == null) return;
-        // Normalises input to the dictionary's key form: "3.5" gives "03.5", and "7.12345" rounds
-        // to "07.123". Non-numeric text throws and is only logged.
-        var formattedNr = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(TextBox_newNumber.Text, CultureInfo.InvariantCulture));
+        // Normalises input to the dictionary's key form: "3.5" and the German "3,5" give "03.5",
+        // and "7.12345" rounds to "07.123". Non-numeric text throws and is only logged.
+        var formattedNr = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(TextBox_newNumber.Text.Replace(',', '.'), CultureInfo.InvariantCulture));
         // Compares the formatted value, so "3" and "03" count as the same number.
         bool isRendundant = ManagePosNumbers.PosNumbersDict[Title].ContainsKey(formattedNr);
         if (isRendundant)
