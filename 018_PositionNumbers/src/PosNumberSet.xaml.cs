@@ -148,7 +148,7 @@ namespace PositionNumbers
                 {
                     // Startnummer darf nicht bereits existieren, in Anlage nicht und in Auswahl nicht
                     // Wenn in Auswahl, dann nur überschreiben, wenn explizit gewünscht
-                    var formattedStartNumber = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", Double.Parse(TextBox_startNummer.Text, CultureInfo.InvariantCulture));
+                    var formattedStartNumber = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", Double.Parse(TextBox_startNummer.Text.Replace(',', '.'), CultureInfo.InvariantCulture));
 
                     // Throws if no plant or abbreviation is selected on the main form. The catch
                     // block logs the error, and the dialog stays open.
@@ -234,7 +234,7 @@ namespace PositionNumbers
                 {
                     // Startnummer darf nicht bereits existieren, in Anlage nicht und in Auswahl nicht
                     // Wenn in Auswahl, dann nur überschreiben, wenn explizit gewünscht
-                    var formattedStartNumber = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", Double.Parse(TextBox_posNumber.Text, CultureInfo.InvariantCulture));
+                    var formattedStartNumber = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", Double.Parse(TextBox_posNumber.Text.Replace(',', '.'), CultureInfo.InvariantCulture));
                     var plant = PosNumbersForm.ComboBox_selectPlant.SelectedItem.ToString();
                     var abbreviation = PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString();
                     // Same number format and lookup as the automatic path. For a number that is
@@ -524,7 +524,7 @@ namespace PositionNumbers
                     // the lookup fails.
                     e.Handled = true;
                     // Startnummer darf nicht bereits offiziell existieren
-                    var formattedStartNumber = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", Double.Parse(TextBox_posNumber.Text, CultureInfo.InvariantCulture));
+                    var formattedStartNumber = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", Double.Parse(TextBox_posNumber.Text.Replace(',', '.'), CultureInfo.InvariantCulture));
                     var plant = PosNumbersForm.ComboBox_selectPlant.SelectedItem.ToString();
                     var abbreviation = PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString();
                     if (!ManagePosNumbers.PosNumbersDict[plant][abbreviation].ContainsKey(formattedStartNumber))
