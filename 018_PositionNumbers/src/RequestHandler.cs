@@ -920,10 +920,11 @@ namespace PositionNumbers
                                     
                                     var prevElmtId = startElmntId;
                                     var curElmtId = ElementId.InvalidElementId;
-                                    // double.Parse and int.Parse use the current culture and throw
-                                    // on bad input. The local catch then rolls back by disposing
-                                    // the transaction without commit.
-                                    var curPosValue = double.Parse(request.DnValue);
+                                    // The start number is read as the dialog checked it, a dot or a
+                                    // comma as decimal point; both parses throw on bad input. The
+                                    // local catch then rolls back by disposing the transaction
+                                    // without commit.
+                                    var curPosValue = double.Parse(request.DnValue.Replace(',', '.'), CultureInfo.InvariantCulture);
                                     var curPosIncr = int.Parse(request.EnValue);
                                     // "true" overwrites existing numbers. Anything else keeps
                                     // numbered elements and only fills empty ones.
