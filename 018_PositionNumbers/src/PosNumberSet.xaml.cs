@@ -245,7 +245,7 @@ namespace PositionNumbers
                         var exRequest = new ExchangeRequest
                         {
                             ReqId = RequestId.ManuSetPosNumber,
-                            DnValue = TextBox_posNumber.Text,
+                            DnValue = formattedStartNumber,
                             FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
@@ -268,7 +268,7 @@ namespace PositionNumbers
                         var exRequest = new ExchangeRequest
                         {
                             ReqId = RequestId.ManuSetPosNumber,
-                            DnValue = TextBox_posNumber.Text,
+                            DnValue = formattedStartNumber,
                             FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
@@ -532,7 +532,7 @@ namespace PositionNumbers
                         var exRequest = new ExchangeRequest
                         {
                             ReqId = RequestId.ManuSetPosNumber,
-                            DnValue = TextBox_posNumber.Text,
+                            DnValue = formattedStartNumber,
                             FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
@@ -555,7 +555,7 @@ namespace PositionNumbers
                         var exRequest = new ExchangeRequest
                         {
                             ReqId = RequestId.ManuSetPosNumber,
-                            DnValue = TextBox_posNumber.Text,
+                            DnValue = formattedStartNumber,
                             FnValue = CheckBox_overwriteByhand.IsChecked == true ? "true" : "false",
                             Refresh = incrementSelectionIndex
                         };
