@@ -83,11 +83,11 @@ namespace AlroZa
         {
           if (ComboBox_oldNumbers.SelectedItem is App.SelectedElement elm)
           {          
-            // Input is parsed with a '.' decimal point. Input such as "1,5" throws
-            // FormatException, which is caught and logged below. The format pads the integer part
-            // to two digits and keeps at most three decimals: "5" becomes "05", "3.14159" becomes
-            // "03.142".
-            var newPos = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(TextBox_newNumber.Text, CultureInfo.InvariantCulture));
+            // Input is parsed with a '.' or, as typed in German, a ',' decimal point; other text
+            // throws FormatException, which is caught and logged below. The format pads the integer
+            // part to two digits and keeps at most three decimals: "5" becomes "05", "3.14159"
+            // becomes "03.142".
+            var newPos = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(TextBox_newNumber.Text.Replace(',', '.'), CultureInfo.InvariantCulture));
 
             // The duplicate check uses the plant name held in the window title as the dictionary
             // key, so it looks only at numbers of that plant.
