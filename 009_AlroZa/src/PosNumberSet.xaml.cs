@@ -125,7 +125,7 @@ namespace AlroZa
         if (this.TextBox_startNummer.Text != String.Empty)
         {
           //for some reason the start number from startbutton has format: "xx,xxx" instead of: "xx.xxx"
-          string formattedStartNumber = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(this.TextBox_startNummer.Text, System.Globalization.CultureInfo.InvariantCulture));
+          string formattedStartNumber = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(this.TextBox_startNummer.Text.Replace(',', '.'), System.Globalization.CultureInfo.InvariantCulture));
           string kennzeichen = FormsWindow.PosNumbersForm.ComboBox_selectPlant.SelectedItem.ToString();
           string abbkz = FormsWindow.PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString();
           // The key is normalised to at least two integer digits and up to three decimals, e.g.
@@ -196,7 +196,7 @@ namespace AlroZa
       {
         if (this.TextBox_posNumber.Text != String.Empty)
         {
-          string formattedStartNumber = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(this.TextBox_posNumber.Text, System.Globalization.CultureInfo.InvariantCulture));
+          string formattedStartNumber = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(this.TextBox_posNumber.Text.Replace(',', '.'), System.Globalization.CultureInfo.InvariantCulture));
           string kennzeichen = FormsWindow.PosNumbersForm.ComboBox_selectPlant.SelectedItem.ToString();
           string abbkz = FormsWindow.PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString();
           // Unlike the automatic tab, a number already in use blocks the request here unless it
@@ -489,7 +489,7 @@ namespace AlroZa
                   // Marked handled before parsing, so the key counts as consumed even if parsing
                   // then throws.
                   e.Handled = true;
-                  string formattedStartNumber = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(this.TextBox_posNumber.Text, System.Globalization.CultureInfo.InvariantCulture));
+                  string formattedStartNumber = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(this.TextBox_posNumber.Text.Replace(',', '.'), System.Globalization.CultureInfo.InvariantCulture));
                   string kennzeichen = FormsWindow.PosNumbersForm.ComboBox_selectPlant.SelectedItem.ToString();
                   string abbkz = FormsWindow.PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString();
                   if (!ManagePosNumbers.PosNumbersDict[kennzeichen][abbkz].ContainsKey(formattedStartNumber))
