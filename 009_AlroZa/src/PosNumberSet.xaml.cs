@@ -205,7 +205,7 @@ namespace AlroZa
           {
             ExchangeRequest extRequest = new ExchangeRequest();
             extRequest.ReqId = RequestId.ManuSetPosNumber;
-            extRequest.DnValue = this.TextBox_posNumber.Text;
+            extRequest.DnValue = formattedStartNumber;
             // This reads the manual tab's own checkbox.
             extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
             extRequest.Refresh = incrementSelectionIndex;
@@ -233,7 +233,7 @@ namespace AlroZa
               {
                 ExchangeRequest extRequest = new ExchangeRequest();
                 extRequest.ReqId = RequestId.ManuSetPosNumber;
-                extRequest.DnValue = this.TextBox_posNumber.Text;
+                extRequest.DnValue = formattedStartNumber;
                 extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
                 extRequest.Refresh = incrementSelectionIndex;
 
@@ -496,7 +496,7 @@ namespace AlroZa
                   {
                     ExchangeRequest extRequest = new ExchangeRequest();
                     extRequest.ReqId = RequestId.ManuSetPosNumber;
-                    extRequest.DnValue = this.TextBox_posNumber.Text;
+                    extRequest.DnValue = formattedStartNumber;
                     extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
                     extRequest.Refresh = incrementSelectionIndex;
 
@@ -523,7 +523,7 @@ namespace AlroZa
                       {
                         ExchangeRequest extRequest = new ExchangeRequest();
                         extRequest.ReqId = RequestId.ManuSetPosNumber;
-                        extRequest.DnValue = this.TextBox_posNumber.Text;
+                        extRequest.DnValue = formattedStartNumber;
                         extRequest.FnValue = (bool)this.CheckBox_overwriteByhand.IsChecked ? "true" : "false";
                         extRequest.Refresh = incrementSelectionIndex;
 
