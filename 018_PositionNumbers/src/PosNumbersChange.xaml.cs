@@ -81,8 +81,9 @@ namespace PositionNumbers
         // Normalises input to the dictionary's key form: "3.5" and the German "3,5" give "03.5",
         // and "7.12345" rounds to "07.123". Non-numeric text throws and is only logged.
         var formattedNr = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(TextBox_newNumber.Text.Replace(',', '.'), CultureInfo.InvariantCulture));
-        // Compares the formatted value, so "3" and "03" count as the same number.
-        bool isRendundant = ManagePosNumbers.PosNumbersDict[Title].ContainsKey(formattedNr);
+        // Compares the formatted value, so "3" and "03" count as the same number, among the
+        // numbers of the plant and abbreviation chosen in the main window.
+        bool isRendundant = ManagePosNumbers.PosNumbersDict[Title][PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString()].ContainsKey(formattedNr);
         if (isRendundant)
         {
           Util.InfoMsg("Fehleingabe", "Die Positionsnummer existiert bereits", MessageBoxButtons.OK);
