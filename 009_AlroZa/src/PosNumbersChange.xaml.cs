@@ -89,9 +89,9 @@ namespace AlroZa
             // becomes "03.142".
             var newPos = string.Format(CultureInfo.InvariantCulture, "{0:00.###}", double.Parse(TextBox_newNumber.Text.Replace(',', '.'), CultureInfo.InvariantCulture));
 
-            // The duplicate check uses the plant name held in the window title as the dictionary
-            // key, so it looks only at numbers of that plant.
-            if (!ManagePosNumbers.PosNumbersDict[FormsWindow.Text].ContainsKey(newPos))
+            // The duplicate check uses the plant name held in the window title and the abbreviation
+            // chosen in the main window as the dictionary keys, so it looks only at their numbers.
+            if (!ManagePosNumbers.PosNumbersDict[FormsWindow.Text][FormsWindow.PosNumbersForm.ComboBox_selectAbbreviation.SelectedItem.ToString()].ContainsKey(newPos))
             {
               elm.NewPos = newPos;
               var transform = new ExchangeRequest.RefreshDialog(setItemsSource);
