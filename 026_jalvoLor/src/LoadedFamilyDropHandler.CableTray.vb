@@ -187,7 +187,7 @@ Partial Public Class LoadedFamilyDropHandler
                                 Exit For
                             End If
                         Next
-                        uidoc.PostRequestForElementTypePlacement(objMEIDELEITER)
+                        If objMEIDELEITER IsNot Nothing Then uidoc.PostRequestForElementTypePlacement(objMEIDELEITER)
 
                     End If
                     ' The company template is tried only if the definition project gave no
@@ -227,7 +227,7 @@ Partial Public Class LoadedFamilyDropHandler
                                     Exit For
                                 End If
                             Next
-                            uidoc.PostRequestForElementTypePlacement(objMEIDELEITER)
+                            If objMEIDELEITER IsNot Nothing Then uidoc.PostRequestForElementTypePlacement(objMEIDELEITER)
 
                         End If
                     End If
