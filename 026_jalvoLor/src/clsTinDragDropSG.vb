@@ -1349,19 +1349,13 @@ Public Class clsTinDragDropSG
 							strParamSet = -IntColumnTemp
 						Case "2DY_Offsetfaktor"
 							bolParamSet = True
-							' intSGRow is also the inner loop counter in funSGSystemInsert when
-							' this is called from there, so this assignment carries over into that
-							' loop.
-							intSGRow = intRow
-							strParamSet = intSGRow
+							strParamSet = intRow
 						Case "CAx_Z_Niveau_Offsetfaktor"
 							bolParamSet = True
-							intSGRow = intRow
-							strParamSet = -intSGRow
+							strParamSet = -intRow
 						Case "3DZ_Niveau_Offsetfaktor"
 							bolParamSet = True
-							intSGRow = intRow
-							strParamSet = -intSGRow
+							strParamSet = -intRow
 						Case "EckOffset"
 							'L-> strOffsetDoor plus 
 							'M-> 0

@@ -138,6 +138,34 @@ Public Class DropHandlerTests
         Assert.Equal({1, 0}, {anchor.LookupParameter("2DY_Versatzfaktor").AsInteger(), anchor.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
         Assert.Equal({2, -1}, {schalter.LookupParameter("2DY_Versatzfaktor").AsInteger(), schalter.LookupParameter("3DZ_Niveau_Versatzfaktor").AsInteger()})
     End Sub
+    ' With a frame, each cell row is placed once: rows 1 and 2 get the row offset factors 0 and 1.
+    <Fact>
+    Public Sub FramedSwitchGroupInsertPlacesEachRowOnce()
+        Dim sys = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jalvoLorSG" & Guid.NewGuid().ToString("N"), "Test")).FullName
+        File.Copy(Path.Combine(here, "SwitchGroup.Schalter.family.xml"), Path.Combine(sys, "Schalter.prb"))
+        Directory.CreateDirectory(Path.Combine(sys, "_Frame"))
+        File.WriteAllText(Path.Combine(sys, "_Frame", "Rahmen.prb"), "")
+        File.WriteAllText(Path.Combine(sys, "Last.xml"), File.ReadAllText(Path.Combine(here, "SwitchGroup.layout.xml")).Replace("<Frame>X</Frame>", "<Frame>Rahmen.prb</Frame>").Replace("Dose.prb", "Schalter.prb"))
+        Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
+        strSprache = "deutsch"
+        strSGSystemAktuellPath = sys
+        dirSGSystemFrame = New DirectoryInfo(Path.Combine(sys, "_Frame"))
+        filSGSystemLastInsertXML = New FileInfo(Path.Combine(sys, "Last.xml"))
+        Dim uidoc As New UIDocument(Document.FromXml(File.ReadAllText(Path.Combine(here, "SwitchGroup.model.xml"))))
+        Dim anchor = CType(uidoc.Document.GetElement(New ElementId(12)), FamilyInstance)
+
+        ' a row loop that never ends fails at the wait
+        Assert.True(Task.Run(Sub()
+                                 Using t As New Transaction(uidoc.Document, "Switch Group")
+                                     t.Start()
+                                     Call New clsTinDragDropSG().funSGSystemInsert(uidoc, anchor)
+                                     t.Commit()
+                                 End Using
+                             End Sub).Wait(20000))
+
+        Dim rows = New FilteredElementCollector(uidoc.Document).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance).Where(Function(i) i.Symbol.Family.Name = "Schalter").Select(Function(i) i.LookupParameter("2DY_Offsetfaktor").AsInteger())
+        Assert.Equal({0, 1}, rows.OrderBy(Function(r) r))
+    End Sub
     <Fact>
     Public Sub ScheduleDropCopiesTheMissingScheduleFromTheDefinitionAndOpensTheCopy()
         Dim uidoc As New UIDocument(Document.FromXml("<RevitModel title=""project""/>"))
