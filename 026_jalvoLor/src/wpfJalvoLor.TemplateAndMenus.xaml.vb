@@ -267,7 +267,7 @@ Partial Public Class wpfJalvoLor
                 intAntwort = MsgBox(cdlg, XlStyleMB, strPresent)
                 If intAntwort = vbYes Then
                     Dim MyCommands As New clsTinCommands
-                    strURLAppPath = "http://" & strURLAppPath
+                    strURLAppPath = "https://" & strURLAppPath
                     MyCommands.funWebFileDownload(strURLAppPath & strURLFileName7zr, Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & strTrennzeichen & strURLFileName7zr)
                     If MyCommands.funWebFileDownload(strURLAppPath & strURLFileName, Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & strTrennzeichen & strURLFileName) Then
                         MsgBox(strDialog14)
