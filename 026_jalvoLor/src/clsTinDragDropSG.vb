@@ -431,6 +431,9 @@ Public Class clsTinDragDropSG
 
 					For Each element As Autodesk.Revit.DB.Element In ElementsCollector
 						Dim locElement As Autodesk.Revit.DB.LocationPoint = TryCast(element.Location, Autodesk.Revit.DB.LocationPoint)
+						If locElement Is Nothing Then
+							Continue For
+						End If
 						If (locElement.Point.X = PointElement.Point.X) Then
 							If (locElement.Point.Y = PointElement.Point.Y) Then
 								' Only instances at exactly the picked height are recorded, so
@@ -563,6 +566,9 @@ Public Class clsTinDragDropSG
 					For Each element As Autodesk.Revit.DB.Element In ElementsCollector
 						Dim locElement As Autodesk.Revit.DB.LocationPoint = TryCast(element.Location, Autodesk.Revit.DB.LocationPoint)
 
+						If locElement Is Nothing Then
+							Continue For
+						End If
 						If (locElement.Point.X = PointElement.Point.X) Then
 							If (locElement.Point.Y = PointElement.Point.Y) Then
 								If TypeOf element Is Autodesk.Revit.DB.FamilyInstance Then
