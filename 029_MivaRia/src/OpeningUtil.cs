@@ -333,10 +333,28 @@ namespace MivaRia
                                 }
                             }
 
+                            // A channel counts only where both its front and its start face were
+                            // found.
+                            if (openingPlanarFaceXYZPoint != null && startPlanarFaceXYZPoint != null)
+                                faceListElmntList.Add(new FaceListElement(0.0, new List<Tuple<PlanarFace, PlanarFace>> { new Tuple<PlanarFace, PlanarFace>(openingPlanarFaceXYZPoint, startPlanarFaceXYZPoint) }));
                         }
 
+                        // The bounds take in the outline of both faces of each channel, in the UV
+                        // coordinates of the front face.
                         foreach (FaceListElement e in faceListElmntList)
                         {
+                            foreach (Tuple<PlanarFace, PlanarFace> facePair in e.faces)
+                                foreach (PlanarFace channelFace in new[] { facePair.Item1, facePair.Item2 })
+                                    foreach (EdgeArray edgeArray in channelFace.EdgeLoops)
+                                        foreach (Edge edge in edgeArray)
+                                            foreach (XYZ point in edge.Tessellate())
+                                            {
+                                                UV uv = openingPlanarFace.GetPlane().ProjectInto(point);
+                                                xMin = Math.Min(xMin, uv.U);
+                                                yMin = Math.Min(yMin, uv.V);
+                                                xMax = Math.Max(xMax, uv.U);
+                                                yMax = Math.Max(yMax, uv.V);
+                                            }
                         }
                         double height, width;
                         int significance;
@@ -364,8 +382,6 @@ namespace MivaRia
                         double offsetWidth = Math.Round(Data.OpeningOffsetX_WD * 304.8, significance) / 304.8;
                         double offsetHeight = Math.Round(Data.OpeningOffsetY_WD * 304.8, significance) / 304.8;                       
 
-                        // xMin..yMax are never updated from their sentinels, so these spans derive
-                        // from double.MaxValue and double.MinValue.
                         width = Math.Round(Math.Abs(xMax - xMin) * 304.8, significance) / 304.8;   //NACH mm
                         height = Math.Round(Math.Abs(yMax - yMin) * 304.8, significance) / 304.8;
 

@@ -242,6 +242,25 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void OpeningUtil_recalculation_sizes_and_places_the_opening_from_its_channel()
+        {
+            Open();
+            FamilyInstance opening = OpeningAroundDuct40();
+            using (Transaction t = new Transaction(doc, "recalc"))
+            {
+                t.Start();
+                opening.LookupParameter("Trassenbreite").Set(0.1);
+                OpeningUtil.recalcOpening(doc, null, new List<ElementId> { opening.Id });
+                t.Commit();
+            }
+            Assert.Equal(10, Point(opening).X, 6);
+            Assert.Equal(0, Point(opening).Y, 6);
+            // 1 ft wide: 400 mm; the 0.5 ft height is measured on the probe's polygonal front face here.
+            Assert.Equal(400, Mm(opening, "Trassenbreite"));
+            Assert.InRange(Mm(opening, "Trassenhöhe"), 150, 250);
+        }
+
+        [Fact]
         public void Updaters_follow_a_moved_duct_and_delete_the_opening_of_a_deleted_one()
         {
             Open();
