@@ -353,7 +353,30 @@ namespace Openings
                                                 }
                                             }
                                         }
+
+                                        // A service counts only where both its plumb and its
+                                        // insulation face were found.
+                                        if (bestMatchFacePlum != null && bestMatchFaceInsu != null)
+                                            minValuesListByPair.Add(new FaceListElement(0.0, new List<Tuple<PlanarFace, PlanarFace>> { new Tuple<PlanarFace, PlanarFace>(bestMatchFacePlum, bestMatchFaceInsu) }));
                                     }
+                                }
+
+                                // The bounds take in the outline of both faces of each service, in
+                                // the UV coordinates of the plumb reference face.
+                                foreach (var pairs in minValuesListByPair)
+                                {
+                                    foreach (var facePair in pairs.faces)
+                                        foreach (var pairFace in new[] { facePair.Item1, facePair.Item2 })
+                                            foreach (EdgeArray edgeArray in pairFace.EdgeLoops)
+                                                foreach (Edge edge in edgeArray)
+                                                    foreach (var point in edge.Tessellate())
+                                                    {
+                                                        var uv = referenceFacePlum.Project(point).UVPoint;
+                                                        minX = Math.Min(minX, uv.U);
+                                                        minZ = Math.Min(minZ, uv.V);
+                                                        maxX = Math.Max(maxX, uv.U);
+                                                        maxZ = Math.Max(maxZ, uv.V);
+                                                    }
                                 }
 
                                 var decimals = 0;
