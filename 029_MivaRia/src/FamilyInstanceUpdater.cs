@@ -333,8 +333,12 @@ namespace MivaRia
                                         {
                                             case "CAx_Trassenbezugsebene":
                                             {
+                                                // Skipped when the instance has no family level
+                                                // parameter.
                                                 Parameter currentLevelPara =
                                                     updatedElement.get_Parameter(BuiltInParameter.FAMILY_LEVEL_PARAM);
+                                                if (currentLevelPara == null)
+                                                    break;
                                                 Level level = document.GetElement(currentLevelPara.AsElementId()) as Level;
                                                 if (level != null
                                                     && level.LookupParameter("CAx_Bezugshöhenwert") !=

@@ -282,6 +282,23 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void Updater_fills_the_parameters_of_a_modified_duct_fitting_without_a_level()
+        {
+            Open();
+            Document opened = OpenFile("<Category id=\"-2008016\" name=\"Luftkanäle\" />" +
+                "<Element id=\"61\" class=\"FamilyInstance\" type=\"51\" category=\"-2008016\" point=\"0,20,0\">" +
+                "<Parameter name=\"CAx_Trassenbezugsebene\" type=\"String\" value=\"\" /><Parameter name=\"CAx_Gewerk\" type=\"String\" value=\"\" /></Element>");
+            Element fitting = opened.GetElement(new ElementId(61));
+            using (Transaction t = new Transaction(opened, "modify"))
+            {
+                t.Start();
+                ElementTransformUtils.MoveElement(opened, fitting.Id, new XYZ(1, 0, 0));
+                t.Commit();
+            }
+            Assert.Equal("HLS", fitting.LookupParameter("CAx_Gewerk").AsString());
+        }
+
+        [Fact]
         public void Aligned_opening_for_a_duct_that_crosses_the_wall_at_an_angle()
         {
             Open();
