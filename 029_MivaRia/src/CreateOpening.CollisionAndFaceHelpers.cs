@@ -411,8 +411,12 @@ namespace MivaRia
 							}
 
 							// A face counts as picked when the point's projection on it lies
-							// within PRECISION of the point.
-							XYZ pf = face.Project(pickPoint).XYZPoint;
+							// within PRECISION of the point; a face the point does not project
+							// onto gives null and is passed over.
+							IntersectionResult projection = face.Project(pickPoint);
+							if (projection == null)
+								continue;
+							XYZ pf = projection.XYZPoint;
 							double tolerance = pf.DistanceTo(pickPoint);
 
 							if (tolerance < PRECISION)
