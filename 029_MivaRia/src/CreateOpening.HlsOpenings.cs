@@ -145,10 +145,11 @@ namespace MivaRia
             // (lookups do not work, since this self-defined parameter is evaluated during value recalculation routines)
             ElementId typeId = wall.GetTypeId();
             Element elType = wall.Document.GetElement(typeId);
-            // "X" stays the fire rating when the type has no such parameter or its value is empty.
+            // "X" stays the fire rating when the type has no such parameter or its value is empty;
+            // it is read from the same type parameter as for straight walls and floors.
             string fireRating = "X";
             Parameter frp;
-            if ((frp = elType.get_Parameter(BuiltInParameter.SYMBOL_ANALYTICAL_MODEL_PARAM)) != null && frp.AsString() != string.Empty)
+            if ((frp = elType.get_Parameter(BuiltInParameter.ALL_MODEL_MANUFACTURER)) != null && !string.IsNullOrEmpty(frp.AsString()))
                 fireRating = frp.AsString();
 
             try
