@@ -417,7 +417,7 @@ namespace MivaRia
 
                         centerPoint = new XYZ(centerPoint.X, centerPoint.Y, centerPoint.Z - zCoordinate);
 
-                        XYZ location1 = centerPoint + 0.5 * (xyzPt.XYZPoint - centerPoint);
+                        XYZ location1 = centerPoint + 0.5 * (xyzPt.XYZPoint - zCoordinate * XYZ.BasisZ - centerPoint);
 
                         if (familyInstanceElmnt.LookupParameter("OKB_zu_Achse") != null)
                         {

@@ -250,11 +250,13 @@ namespace MivaRia.Tests
             {
                 t.Start();
                 opening.LookupParameter("Trassenbreite").Set(0.1);
+                // EG raised to 2 ft: the duct's axis (z = 5) is now 3 ft above the opening's level.
+                ((Level)doc.GetElement(new ElementId(1))).Elevation = 2;
                 OpeningUtil.recalcOpening(doc, null, new List<ElementId> { opening.Id });
                 t.Commit();
             }
-            Assert.Equal(10, Point(opening).X, 6);
-            Assert.Equal(0, Point(opening).Y, 6);
+            Assert.True(new XYZ(10, 0, 3).IsAlmostEqualTo(Point(opening), 1e-6), Point(opening).ToString());
+            Assert.Equal(3, opening.LookupParameter("OKB_zu_Achse").AsDouble(), 6);
             // 1 ft wide: 400 mm; the 0.5 ft height is measured on the probe's polygonal front face here.
             Assert.Equal(400, Mm(opening, "Trassenbreite"));
             Assert.InRange(Mm(opening, "Trassenhöhe"), 150, 250);
