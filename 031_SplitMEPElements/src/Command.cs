@@ -722,7 +722,8 @@ namespace SplitMEPElements
                                                 if (Math.Abs(tmpMaxDist - tmpMinDist) > rLen)
                                                 {
                                                     trans.Start("rollback connection");
-                                                    endConn.ConnectTo(curConn);
+                                                    if (null != curConn)
+                                                        endConn.ConnectTo(curConn);
                                                     doc.Delete(unionFitting.Id);
                                                     trans.Commit();
                                                     unsplitIds.Add(elem.Id);

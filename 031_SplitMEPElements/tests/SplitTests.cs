@@ -178,6 +178,13 @@ namespace SplitMEPElements.Tests
             Assert.Empty(Fittings(11));
             Assert.True(End(doc.GetElement(new ElementId(80)), 1).IsConnectedTo(End(doc.GetElement(new ElementId(83)), 0)));
             Assert.Equal(new[] { new ElementId(80) }, uiapp.ActiveUIDocument.Selection.GetElementIds());
+
+            // The same at an open end: the curve selected after it is still split.
+            uiapp = Open(true, 2000, 1000, 80, 50);
+            using (Transaction t = new Transaction(doc, "open end")) { t.Start(); doc.Delete(new ElementId(83)); t.Commit(); }
+            Command.SplitElements(uiapp);
+            Assert.Equal(new[] { 7000.0 }, Lengths<Duct>(TapRun));
+            Assert.Equal(new[] { 2000.0, 2000, 2000, 700 }, Lengths<Duct>(DuctRun));
         }
     }
 }
