@@ -194,13 +194,13 @@ namespace DalroMex
                     arc = (Arc)arc.CreateTransformed(transform);
                     IntersectionResult arcProjection = arc.Project(r.GlobalPoint);
                     double radialDistance = Math.Abs(arc.Center.DistanceTo(r.GlobalPoint) - arc.Radius);
-                    // Unbound arcs such as full circles are skipped. A bound arc is kept when its
-                    // projection distance beats m_dist, with no 1e-6 on-curve test. It is returned
-                    // in its transformed orientation, not re-oriented.
+                    // Unbound arcs such as full circles are skipped. A bound arc is kept when it
+                    // holds the pick within 1e-6 feet, as a line must, and its projection distance
+                    // beats m_dist. It is returned in its transformed orientation, not re-oriented.
                     if (arc.IsBound)
                     {
                         double arcParameter = arc.ComputeNormalizedParameter(arcProjection.Parameter);
-                        if (arcParameter > 0.0 && arcParameter < 1.0 && arcProjection.Distance < m_dist)
+                        if (arcParameter > 0.0 && arcParameter < 1.0 && arcProjection.Distance < 0.000001 && arcProjection.Distance < m_dist)
                         {
                             m_dist = arcProjection.Distance;
                             rawElementCurve = arc;

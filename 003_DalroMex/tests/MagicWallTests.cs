@@ -96,6 +96,7 @@ namespace DalroMex.Tests
         public void CreateWall_between_two_parallel_lines()
         {
             ExternalCommandData data = Open(Pick(60, 5, 20), Pick(60, 6, 20.5));
+            // The small arc 0.4 ft below the first pick does not hold it, so the line stays picked.
             Data.WallSelectionType = 0;
             Assert.Equal(Result.Succeeded, new CreateWall().Run(data, ref message));
 
