@@ -395,7 +395,7 @@ namespace DalroMex
                             arc = (Arc)arc.CreateTransformed(instanceTransform);
                             IntersectionResult arcProjection = arc.Project(r.GlobalPoint);
                             double radialDistance = Math.Abs(arc.Center.DistanceTo(r.GlobalPoint) - arc.Radius);
-                            if (arcProjection.Distance < m_dist)
+                            if (arcProjection.Distance < 0.000001 && arcProjection.Distance < m_dist)
                             {
                                 m_dist = arcProjection.Distance;
 

@@ -127,6 +127,10 @@ namespace DalroMex.Tests
             Assert.Equal(20.25, c.GetEndPoint(1).Y, 6);
             Assert.Equal("IW_Generisch - 152 mm", wall.WallType.Name);
             Assert.Equal(3, wall.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble(), 6);
+
+            // A line in a block keeps its end point: the arc after the block does not hold the pick.
+            data = Open(Pick(63, 31, 20));
+            Assert.True(new PickElements().PickOnePoint(data.Application.ActiveUIDocument, "").IsAlmostEqualTo(new XYZ(30, 20, 0)));
         }
 
         [Fact]
