@@ -52,9 +52,9 @@ namespace Transitions
 				LanguageType lt = application.ControlledApplication.Language;
 				try
 				{
-					// LanguageCode returns null for languages it does not list, so Data.Language
-					// can end up null without any exception being thrown.
-					Data.Language = LanguageCode(lt);
+					// LanguageCode returns null for languages it does not list: these get German,
+					// as when it throws.
+					Data.Language = LanguageCode(lt) ?? new CultureInfo("de-DE");
 				}
 				catch (Exception) { Data.Language = new CultureInfo("de-DE"); }
 				string path = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);

@@ -87,6 +87,27 @@ namespace Transitions.Tests
         }
 
         [Fact]
+        public void Startup_on_an_unlisted_language_falls_back_to_German_and_builds_the_updater_and_the_buttons()
+        {
+            UIControlledApplication uic = new UIControlledApplication(Open(LanguageType.Unknown).Application);
+            App app = new App();
+            try
+            {
+                Assert.Equal(Result.Succeeded, app.OnStartup(uic));
+                Assert.Equal("de-DE", Data.Language.Name);
+                Assert.True(UpdaterRegistry.IsUpdaterRegistered(new UpdaterId(uic.ActiveAddInId, new Guid("FA00A4EE-DB38-4816-8F1B-20DF24C5C928"))));
+                Assert.Single(uic.GetRibbonPanels("RALDERIO").Single(p => p.Name == "Transitions").GetItems());
+                using (RegistryKey rk = Registry.CurrentUser.OpenSubKey(Key + @"\Parameter"))
+                    Assert.EndsWith("REVIT_TOOOLBOX_Handbuch.exe", (string)rk.GetValue("HandbookPath"));
+            }
+            finally
+            {
+                app.OnShutdown(uic);
+                Registry.CurrentUser.DeleteSubKeyTree(Key, false);
+            }
+        }
+
+        [Fact]
         public void CreateTransitionPiece_joins_the_two_picked_ducts_with_the_transition_fitting()
         {
             Assert.Equal(Result.Succeeded, Run(new CreateTransitionPiece(), Open(LanguageType.English_USA, 10, 11)));
