@@ -38,9 +38,9 @@ namespace ValviLix
                 Autodesk.Revit.ApplicationServices.LanguageType lt = application.ControlledApplication.Language;
                 try
                 {
-                    // LanguageCode returns null for unlisted languages, so Data.Language can be
-                    // null and the later "Name" reads then throw into the outer catch.
-                    Data.Language = LanguageCode(lt);
+                    // LanguageCode returns null for unlisted languages: these get German, as
+                    // when it throws.
+                    Data.Language = LanguageCode(lt) ?? new System.Globalization.CultureInfo("de-DE");
                 }
                 catch (Exception)
                 {
