@@ -221,9 +221,9 @@ namespace FenroNor.PlantToolsCommon
                     }
                 }
 
-                // A file result must already exist unless it contains "\PN\" (case-sensitive) or
-                // ends with ".zip". This throws SystemException, not SyntaxException.
-                if (!File.Exists(solvedPath) && !solvedPath.Contains(@"\PN\") && !solvedPath.EndsWith(".zip"))
+                // A file result must already exist unless a counter named it, or it contains "\PN\"
+                // (case-sensitive) or ends with ".zip". This throws SystemException, not SyntaxException.
+                if (!hasCounterVariable && !File.Exists(solvedPath) && !solvedPath.Contains(@"\PN\") && !solvedPath.EndsWith(".zip"))
                 {
                     throw new SystemException(string.Format(FenroNor.PlantToolsCommon.Resources.PlantToolsCommon.Msg_PathNotFound, solvedPath));
                 }

@@ -94,6 +94,8 @@ namespace FenroNor.PlantToolsCommon.Tests
             Assert.Equal("R2", PathHelper.GetLastComponent(solved));
             string dated = variables.SolvePath(@"[Root]\[D:YYYY-MM]", false, null);
             Assert.Equal(DateTime.Now.ToString("yyyy-MM"), PathHelper.GetLastComponent(dated));
+            File.WriteAllText(Path.Combine(m_dir, "Reports", "R2.pdf"), "");
+            Assert.Equal("R3.pdf", Path.GetFileName(variables.SolvePath(@"[Root]\Reports\[Name][C]", true, "pdf")));
 
             Assert.Throws<SyntaxException>(() => variables.SolvePath(@"Reports\[Name]", false, null));
             Assert.Throws<SyntaxException>(() => variables.SolvePath(@"[Root]\[Unknown]", false, null));
