@@ -164,12 +164,13 @@ namespace LanvaRen
                             // Only a differing value marks the row. An entry written before it was
                             // last read takes its value from the database; otherwise the model
                             // value is copied into the row dictionary.
-                            if (dbValue != prValue && last_write < last_read)
+                            if (dbValue == prValue) continue;
+                            if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                                 dataItemPasted.Basis_Bauteil_Tragend = (dbValue == 1 ? true : false); // take value from DB
                             }
-                            else if (dbValue != prValue)
+                            else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 dataItemPasted.Basis_Bauteil_Tragend = (prValue == 1 ? true : false); // make shure that the right DB value ist written
@@ -180,11 +181,12 @@ namespace LanvaRen
                         {
                             var dbValue = (int)rowAttributes[paraKeyValue.Value];
                             var prValue = (int)paraAttributes[paraKeyValue.Value];
-                            if (dbValue != prValue && last_write < last_read)
+                            if (dbValue == prValue) continue;
+                            if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                             }
-                            else if (dbValue != prValue)
+                            else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 rowAttributes[paraKeyValue.Value] = prValue;
@@ -198,11 +200,12 @@ namespace LanvaRen
                         {
                             var dbValue = (double)rowAttributes[paraKeyValue.Value];
                             var prValue = (double)paraAttributes[paraKeyValue.Value];
-                            if (!VelvaTro_Utils.Util.IsEqual(dbValue, prValue) && last_write < last_read)
+                            if (VelvaTro_Utils.Util.IsEqual(dbValue, prValue)) continue;
+                            if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                             }
-                            else if (!VelvaTro_Utils.Util.IsEqual(dbValue, prValue))
+                            else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 rowAttributes[paraKeyValue.Value] = prValue;
@@ -212,11 +215,12 @@ namespace LanvaRen
                         {
                             var dbValue = rowAttributes[paraKeyValue.Value].ToString();
                             var prValue = paraAttributes[paraKeyValue.Value].ToString();
-                            if (!dbValue.Equals(prValue) && last_write < last_read)
+                            if (dbValue.Equals(prValue)) continue;
+                            if (last_write < last_read)
                             {
                                 dataItemPasted.RowType = DataRowType.Removed;
                             }
-                            else if (!dbValue.Equals(prValue))
+                            else
                             {
                                 dataItemPasted.RowType = DataRowType.New;
                                 rowAttributes[paraKeyValue.Value] = prValue;
