@@ -894,18 +894,16 @@ namespace OpeningsTransfer
       try
       {
 				foreach (DataItem item in OpeningsList) {
-					// Openings on levels that are not selected are also removed from openingsDict.
+					// Openings on levels that are not selected, and openings that the structural check
+					// boxes filter out before any comparison, are also removed from openingsDict.
 					// Otherwise they would be listed as removed from the project further down.
-					if (!SelectedLevels.Contains(item.LevelName_B))
+					if (!SelectedLevels.Contains(item.LevelName_B)
+					    || (!ItemInStructural && item.Basis_Bauteil_Tragend)
+					    || (!ItemNotInStructural && !item.Basis_Bauteil_Tragend))
           {
             openingsDict.Remove(item.ExportedUniqueId);
             continue;
           }
-					// The structural check boxes filter before any comparison. Filtered-out
-					// openings are removed from openingsDict as well, so they are not shown as
-					// removed when DbItemNotInProject is checked.
-					if (!ItemInStructural && item.Basis_Bauteil_Tragend) { openingsDict.Remove(item.ExportedUniqueId); continue; }
-					if (!ItemNotInStructural && !item.Basis_Bauteil_Tragend) { openingsDict.Remove(item.ExportedUniqueId); continue; }
 
           if (openingsDict.ContainsKey(item.ExportedUniqueId))
           {
