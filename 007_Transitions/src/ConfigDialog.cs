@@ -39,13 +39,13 @@ namespace Transitions
 			{
 				RegistryKey rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\RALDERIO\REVIT\2019\Transitions\Parameter");
 				// If the key is missing, rk is null and this line throws; the catch then logs the
-				// error and the command still returns Succeeded.
+				// error and the command fails.
 				log.DebugFormat("RegistryKey: {0}", rk.Name);
 				rk.Dispose();
-				// Only a false result from ObtainData makes the command report Failed.
+				// A false result from ObtainData makes the command report Failed too.
 				if (!Data.ObtainData(commandData)) { return Result.Failed; }
 			}
-			catch (Exception e) { log.Error("Error: ", e); }
+			catch (Exception e) { log.Error("Error: ", e); return Result.Failed; }
 			return Result.Succeeded;
 		}
 	}

@@ -78,6 +78,9 @@ namespace Transitions.Tests
                 Assert.True(UpdaterRegistry.IsUpdaterRegistered(new UpdaterId(uic.ActiveAddInId, new Guid("FA00A4EE-DB38-4816-8F1B-20DF24C5C928"))));
                 ClosingMessageBoxes(() => Assert.Equal(Result.Cancelled, Run(new ConfigDialog(), data)));
                 Assert.Equal(Result.Succeeded, new ConfigDialog().Run(data));
+                // Without the settings key the command fails, not succeeds.
+                Registry.CurrentUser.DeleteSubKeyTree(Key, false);
+                Assert.Equal(Result.Failed, new ConfigDialog().Run(data));
             }
             finally
             {
