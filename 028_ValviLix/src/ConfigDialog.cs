@@ -30,13 +30,13 @@ namespace ValviLix
                 Microsoft.Win32.RegistryKey regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(
                       "SOFTWARE\\RALDERIO\\REVIT\\2019\\Transitions\\Parameter");
                 // regKey is null when the settings key does not exist; the NullReferenceException
-                // is logged and the command still returns Succeeded.
+                // is logged and the command fails.
                 log.DebugFormat("RegistryKey: {0}", regKey.Name);
                 regKey.Dispose();
 
 
 
-                // Data.ObtainData failing is the only path that reports Failed to Revit.
+                // Data.ObtainData failing reports Failed to Revit too.
                 if (!Data.ObtainData(commandData))
                 {
                     return Result.Failed;
@@ -46,6 +46,7 @@ namespace ValviLix
             catch (Exception ex)
             {
                 log.Error("Error: ", ex);
+                return Result.Failed;
             }
 
             return Result.Succeeded;
