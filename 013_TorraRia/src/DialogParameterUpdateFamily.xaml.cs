@@ -59,11 +59,11 @@ namespace TorraRia
         {
             try
             {
-                Button_SelectDirectory.Content = Resources.VelvaTro.ReadParameter;
-                Button_SelectXmlFile.Content = Resources.VelvaTro.SelectXMLParameterFile;
+                Button_SelectDirectory.Content = TorraRia.Resources.VelvaTro.ReadParameter;
+                Button_SelectXmlFile.Content = TorraRia.Resources.VelvaTro.SelectXMLParameterFile;
                 TextBlock_SelectedDirectory.Text = @"path";
-                Button_Close.Content = Resources.VelvaTro.Close;
-                Button_Cancel.Content = Resources.VelvaTro.Cancel;
+                Button_Close.Content = TorraRia.Resources.VelvaTro.Close;
+                Button_Cancel.Content = TorraRia.Resources.VelvaTro.Cancel;
                 Button_Start.Content = @"Start";
             }
             catch (Exception exc)
