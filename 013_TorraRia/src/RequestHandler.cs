@@ -700,7 +700,7 @@ namespace TorraRia {
                                     } else {
                                         switch (param.StorageType) {
                                             case StorageType.Double:
-                                                familyManager.Set(param, double.Parse(paramData));
+                                                familyManager.Set(param, double.Parse(paramData, System.Globalization.CultureInfo.InvariantCulture));
                                                 break;
                                             case StorageType.Integer:
                                                 familyManager.Set(param, int.Parse(paramData));

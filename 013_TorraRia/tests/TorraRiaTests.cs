@@ -195,6 +195,27 @@ namespace TorraRia.Tests
         }
 
         [Fact]
+        public void Family_parameter_numbers_of_the_xml_file_read_the_same_under_a_comma_culture()
+        {
+            Open();
+            string dir = TempDir();
+            string xml = ParameterFile(dir, Path.Combine(dir, "shared.txt"));
+            Family(Path.Combine(dir, "Halter.rfa"), "Halter");
+            Document family = uiapp.Application.OpenDocumentFile(Path.Combine(dir, "Halter.rfa"));
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                Assert.True(FamilyLoader_Utils.Utils.UpdateParameters(uiapp, family, xml));      // a new parameter
+                Assert.Equal(0.5, family.FamilyManager.get_Parameter("CAx_Breite").Value);
+                File.WriteAllText(xml, File.ReadAllText(xml).Replace("value=\"0.5\"", "value=\"1.25\" overwriteValue=\"true\""));
+                Assert.True(FamilyLoader_Utils.Utils.UpdateParameters(uiapp, family, xml));      // overwriteValue
+                Assert.Equal(1.25, family.FamilyManager.get_Parameter("CAx_Breite").Value);
+            }
+            finally { CultureInfo.CurrentCulture = culture; }
+        }
+
+        [Fact]
         public void Change_family_parameter_name_replaces_CAx_testB_by_a_shared_CAx_testD()
         {
             Open();

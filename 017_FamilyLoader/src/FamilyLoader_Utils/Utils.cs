@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -141,11 +142,10 @@ namespace FamilyLoader_Utils
                                                 switch (fp.StorageType)
                                                 {
                                                     case StorageType.Double:
-                                                        // Parsed with the current culture and stored in
-                                                        // Revit internal units, so "0.5" under a
-                                                        // comma-decimal culture fails or misreads, and
-                                                        // length values are in feet, not millimetres.
-                                                        familyManagertmp.Set(fp, double.Parse(parValue));
+                                                        // Parsed with the invariant culture ("0.5") and
+                                                        // stored in Revit internal units, so length
+                                                        // values are in feet, not millimetres.
+                                                        familyManagertmp.Set(fp, double.Parse(parValue, CultureInfo.InvariantCulture));
                                                         break;
                                                     case StorageType.ElementId:
 
@@ -256,7 +256,7 @@ namespace FamilyLoader_Utils
                                             switch (fp.StorageType)
                                             {
                                                 case StorageType.Double:
-                                                    familyManagertmp.Set(fp, double.Parse(parValue));
+                                                    familyManagertmp.Set(fp, double.Parse(parValue, CultureInfo.InvariantCulture));
                                                     break;
                                                 case StorageType.ElementId:
 

@@ -261,10 +261,9 @@ namespace VelleBex
                           switch (fp.StorageType)
                           {
                             case StorageType.Double:
-                              // double.Parse and int.Parse use the current culture, so a decimal
-                              // separator in the file must match the user's Windows settings, or
-                              // the parse throws and stops the remaining elements.
-                              mgr.Set(fp, double.Parse(value));
+                              // Decimals are read with the invariant culture ("0.5"), whatever
+                              // the user's Windows settings.
+                              mgr.Set(fp, double.Parse(value, System.Globalization.CultureInfo.InvariantCulture));
                               break;
                             case StorageType.Integer:
                               mgr.Set(fp, int.Parse(value));
