@@ -352,7 +352,7 @@ namespace TorraRia {
                                                     {
 
                                                         var elementLevel = element.get_Parameter(BuiltInParameter.SCHEDULE_LEVEL_PARAM);
-                                                        var level = revit_doc.GetElement(elementLevel.AsElementId()) as Level;
+                                                        var level = elementLevel == null ? null : revit_doc.GetElement(elementLevel.AsElementId()) as Level;
                                                         if (level != null && level.LookupParameter("CAx_Bezugshöhenwert") != null) {
                                                             var value = level.LookupParameter("CAx_Bezugshöhenwert");
                                                             if (value.HasValue) {
@@ -360,7 +360,7 @@ namespace TorraRia {
                                                             } else {
                                                                 param.Set(elementLevel.AsValueString());
                                                             }
-                                                        } else {
+                                                        } else if (elementLevel != null) {
                                                             param.Set(elementLevel.AsValueString());
                                                         }
                                                     }

@@ -258,6 +258,15 @@ namespace TorraRia.Tests
             Assert.Equal("X", pipe.LookupParameter("CAx_Trasse_Medium").AsString());
             Assert.Equal("HLS", pipe.LookupParameter("CAx_Gewerk").AsString());
             Assert.Equal("UG", pipe.LookupParameter("CAx_Trassenbezugsebene").AsString());
+
+            // a pipe without a level keeps its reference unset and still gets its medium and trade
+            uiapp.ActiveUIDocument.Selection.SetElementIds(new List<ElementId> { new ElementId(31) });
+            Request(RequestId.UpdateElementParameters);
+            Request(RequestId.UpdateElementParameter);
+            Element loose = doc.GetElement(new ElementId(31));
+            Assert.Equal("X", loose.LookupParameter("CAx_Trasse_Medium").AsString());
+            Assert.Equal("HLS", loose.LookupParameter("CAx_Gewerk").AsString());
+            Assert.False(loose.LookupParameter("CAx_Trassenbezugsebene").HasValue);
         }
 
         [Fact]

@@ -460,11 +460,10 @@ namespace FamilyLoader
                                                             else
                                                                 ParamterToEdit.Set(l1.Name);
                                                         }
-                                                        else
+                                                        else if (l1 != null)
                                                         {
-                                                            // Here l1 can be null when the element has no level,
-                                                            // and the Name access then throws into the outer
-                                                            // catch, skipping the rest of the element.
+                                                            // An element without a level keeps its value, as
+                                                            // for CAx_Ebenenhöhenwert.
                                                             ParamterToEdit.Set(l1.Name);
                                                         }
 
