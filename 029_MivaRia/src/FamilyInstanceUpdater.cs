@@ -391,6 +391,10 @@ namespace MivaRia
                                             }
                                             default:
                                             {
+                                                // The configured value is a default: it fills only a
+                                                // parameter still empty, so a value the user set stays.
+                                                if (targetPara.HasValue && (targetPara.StorageType != StorageType.String || !string.IsNullOrEmpty(targetPara.AsString())))
+                                                    break;
                                                 if (targetPara.StorageType == StorageType.Double)
                                                     targetPara.Set(Double.Parse(itemPara.Item2));
                                                 else if (targetPara.StorageType == StorageType.Integer)

@@ -284,7 +284,7 @@ namespace MivaRia.Tests
         }
 
         [Fact]
-        public void Updater_fills_the_parameters_of_a_modified_duct_fitting_without_a_level()
+        public void Updater_fills_the_parameters_of_a_modified_duct_fitting_without_a_level_and_keeps_a_value_the_user_sets()
         {
             Open();
             Document opened = OpenFile("<Category id=\"-2008016\" name=\"Luftkanäle\" />" +
@@ -298,6 +298,13 @@ namespace MivaRia.Tests
                 t.Commit();
             }
             Assert.Equal("HLS", fitting.LookupParameter("CAx_Gewerk").AsString());
+            using (Transaction t = new Transaction(opened, "edit"))
+            {
+                t.Start();
+                fitting.LookupParameter("CAx_Gewerk").Set("Sanitär");
+                t.Commit();
+            }
+            Assert.Equal("Sanitär", fitting.LookupParameter("CAx_Gewerk").AsString());
         }
 
         [Fact]

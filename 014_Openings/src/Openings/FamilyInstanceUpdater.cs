@@ -457,6 +457,10 @@ namespace Openings
                                                 continue;
 
                                             default:
+                                                // The configured value is a default: it fills only a
+                                                // parameter still empty, so a value the user set stays.
+                                                if (targetParameter.HasValue && (targetParameter.StorageType != StorageType.String || !string.IsNullOrEmpty(targetParameter.AsString())))
+                                                    continue;
                                                 break;
                                         }
 
