@@ -45,8 +45,7 @@ namespace MivaRia
 		}
 
 		/// <summary>
-		/// Gives no real order: near-equal points compare as 0 and every other pair as 1, even both
-		/// ways round.
+		/// Near-equal points compare as 0; other points are ordered by X, then Y, then Z.
 		/// </summary>
 		public class XyzComparer : IComparer<XYZ>
 		{
@@ -54,7 +53,7 @@ namespace MivaRia
 			{
 				if (!p.IsAlmostEqualTo(q))
 				{
-					return 1;
+					return p.X != q.X ? p.X.CompareTo(q.X) : p.Y != q.Y ? p.Y.CompareTo(q.Y) : p.Z.CompareTo(q.Z);
 				}
 
 				return 0;

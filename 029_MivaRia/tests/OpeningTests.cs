@@ -308,6 +308,14 @@ namespace MivaRia.Tests
         }
 
         [Fact]
+        public void Points_sorted_with_the_point_comparer_come_in_order()
+        {
+            var points = new List<XYZ> { new XYZ(2, 0, 0), new XYZ(1, 5, 0), new XYZ(1, 0, 3), new XYZ(3, 0, 0) };
+            points.Sort(new CreateOpening.XyzComparer());
+            Assert.Equal(new[] { "1,0,3", "1,5,0", "2,0,0", "3,0,0" }, points.Select(p => p.X + "," + p.Y + "," + p.Z));
+        }
+
+        [Fact]
         public void Aligned_opening_for_a_duct_that_crosses_the_wall_at_an_angle()
         {
             Open();
