@@ -315,11 +315,12 @@ namespace MivaRia
                 FormatOptions formatOptions = Doc.GetUnits().GetFormatOptions(Autodesk.Revit.DB.UnitType.UT_Length);
 
                 // A freshly constructed NumberFormatInfo is culture invariant: "." is the decimal
-                // separator and "," the group separator. "{0:N}" gives two decimals with grouping,
-                // so 1234.5 shows as "1,234.50". button_OK_Click parses with the same provider, so
-                // the text round-trips. Precision beyond two display decimals is lost on OK.
+                // separator. "{0:F}" gives two decimals without grouping, so 1234.5 shows as
+                // "1234.50". button_OK_Click parses with the same provider, a comma counting as the
+                // decimal point, so the text round-trips. Precision beyond two display decimals is
+                // lost on OK.
                 System.Globalization.NumberFormatInfo info = new System.Globalization.NumberFormatInfo();
-                string info1 = "{0:N}";
+                string info1 = "{0:F}";
 
                 double value;
 
@@ -462,16 +463,17 @@ namespace MivaRia
 
                 FormatOptions formatOptions = Doc.GetUnits().GetFormatOptions(Autodesk.Revit.DB.UnitType.UT_Length);
 
-                // This must stay the same invariant provider used in Load. An empty box counts as
-                // 0. Other text that does not parse throws and aborts saving.
+                // This must stay the same invariant provider used in Load; a comma typed as the
+                // decimal separator counts as the decimal point. An empty box counts as 0. Other
+                // text that does not parse throws and aborts saving.
                 System.Globalization.NumberFormatInfo info = new System.Globalization.NumberFormatInfo();
-                Data.OpeningOffsetX_WD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetX_WD.Text != "") ? textBox_offsetX_WD.Text : "0", info), formatOptions.DisplayUnits);
-                Data.OpeningOffsetY_WD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetY_WD.Text != "") ? textBox_offsetY_WD.Text : "0", info), formatOptions.DisplayUnits);
+                Data.OpeningOffsetX_WD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetX_WD.Text != "") ? textBox_offsetX_WD.Text.Replace(',', '.') : "0", info), formatOptions.DisplayUnits);
+                Data.OpeningOffsetY_WD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetY_WD.Text != "") ? textBox_offsetY_WD.Text.Replace(',', '.') : "0", info), formatOptions.DisplayUnits);
 
-                Data.OpeningOffsetX_DD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetX_DD.Text != "") ? textBox_offsetX_DD.Text : "0", info), formatOptions.DisplayUnits);
+                Data.OpeningOffsetX_DD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetX_DD.Text != "") ? textBox_offsetX_DD.Text.Replace(',', '.') : "0", info), formatOptions.DisplayUnits);
                 // The textBox_offsetZ_DD value is stored as OpeningOffsetY_DD, matching Load.
-                Data.OpeningOffsetY_DD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetZ_DD.Text != "") ? textBox_offsetZ_DD.Text : "0", info), formatOptions.DisplayUnits);
-                Data.OpeningHeight = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_openingHeight_DD.Text != "") ? textBox_openingHeight_DD.Text : "0", info), formatOptions.DisplayUnits);
+                Data.OpeningOffsetY_DD = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_offsetZ_DD.Text != "") ? textBox_offsetZ_DD.Text.Replace(',', '.') : "0", info), formatOptions.DisplayUnits);
+                Data.OpeningHeight = UnitUtils.ConvertToInternalUnits(double.Parse((textBox_openingHeight_DD.Text != "") ? textBox_openingHeight_DD.Text.Replace(',', '.') : "0", info), formatOptions.DisplayUnits);
 
                 if (radioButton_revitOpening.IsChecked.Value)
                 { Data.OpeningSelectionType = Data.OpeningType.RevitOpening; }
