@@ -523,6 +523,10 @@ namespace MivaRia
                                                     }
                                                     break;
                                                 default:
+                                                    // The configured value is a default: it fills only a
+                                                    // parameter still empty, so a value the user set stays.
+                                                    if (p.HasValue && (p.StorageType != StorageType.String || !string.IsNullOrEmpty(p.AsString())))
+                                                        break;
                                                     if (p.StorageType == StorageType.Double)
                                                     {
                                                         p.Set(double.Parse(parameter.Item2));

@@ -289,8 +289,11 @@ namespace MivaRia.Tests
             Open();
             Document opened = OpenFile("<Category id=\"-2008016\" name=\"Luftkanäle\" />" +
                 "<Element id=\"61\" class=\"FamilyInstance\" type=\"51\" category=\"-2008016\" point=\"0,20,0\">" +
-                "<Parameter name=\"CAx_Trassenbezugsebene\" type=\"String\" value=\"\" /><Parameter name=\"CAx_Gewerk\" type=\"String\" value=\"\" /></Element>");
+                "<Parameter name=\"CAx_Trassenbezugsebene\" type=\"String\" value=\"\" /><Parameter name=\"CAx_Gewerk\" type=\"String\" value=\"\" /></Element>" +
+                "<Element id=\"62\" class=\"Duct\" category=\"-2008016\"><Location><Line p0=\"0,30,0\" p1=\"10,30,0\" /></Location>" +
+                "<Parameter name=\"CAx_Gewerk\" type=\"String\" value=\"Sanitär\" /></Element>");
             Element fitting = opened.GetElement(new ElementId(61));
+            Element duct = opened.GetElement(new ElementId(62));
             using (Transaction t = new Transaction(opened, "modify"))
             {
                 t.Start();
@@ -302,9 +305,11 @@ namespace MivaRia.Tests
             {
                 t.Start();
                 fitting.LookupParameter("CAx_Gewerk").Set("Sanitär");
+                ElementTransformUtils.MoveElement(opened, duct.Id, new XYZ(1, 0, 0));
                 t.Commit();
             }
             Assert.Equal("Sanitär", fitting.LookupParameter("CAx_Gewerk").AsString());
+            Assert.Equal("Sanitär", duct.LookupParameter("CAx_Gewerk").AsString());
         }
 
         [Fact]

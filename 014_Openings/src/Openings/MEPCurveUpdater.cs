@@ -562,6 +562,10 @@ namespace Openings
                       break;
                       #endregion
                     default:
+                      // The configured value is a default: it fills only a parameter still empty,
+                      // so a value the user set stays.
+                      if (param.HasValue && (param.StorageType != StorageType.String || !string.IsNullOrEmpty(param.AsString())))
+                        break;
                       if (param.StorageType == StorageType.Double)
                         param.Set(double.Parse(tup.Item2));
                       else if (param.StorageType == StorageType.Integer)
