@@ -189,14 +189,19 @@ Public Class clsTinDragDropSG
 				Dim objIni As New TinINI.clsINI
 				myclsTinCommands = New clsTinCommands
 
-				Dim objref As Autodesk.Revit.DB.Reference = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
+				Dim objref As Autodesk.Revit.DB.Reference = Nothing
 				Try
+					objref = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
 					If objref IsNot Nothing Then
 						objFamilyInst = uidoc.Document.GetElement(objref.ElementId)
 					End If
 					' Picking an element that is not a family instance fails the implicit
 					' conversion above; the message is shown and the command ends.
 					If objFamilyInst Is Nothing Then Exit Sub
+				Catch exp As Autodesk.Revit.Exceptions.OperationCanceledException
+					' Esc at the pick ends the drop; the shared transaction is committed below,
+					' with nothing in it.
+					Exit Select
 				Catch exp As Exception
 					MsgBox(exp.Message)
 					Exit Sub
@@ -400,12 +405,15 @@ Public Class clsTinDragDropSG
 				Dim objIni As New TinINI.clsINI
 				myclsTinCommands = New clsTinCommands
 
-				Dim objref As Autodesk.Revit.DB.Reference = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
+				Dim objref As Autodesk.Revit.DB.Reference = Nothing
 				Try
+					objref = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
 					If objref IsNot Nothing Then
 						objFamilyInst = uidoc.Document.GetElement(objref.ElementId)
 					End If
 					If objFamilyInst Is Nothing Then Exit Sub
+				Catch exp As Autodesk.Revit.Exceptions.OperationCanceledException
+					Exit Select
 				Catch exp As Exception
 					MsgBox(exp.Message)
 					Exit Sub
@@ -523,12 +531,15 @@ Public Class clsTinDragDropSG
 			Case "SGSystemReplace"
 				Dim objFamilyInst As Autodesk.Revit.DB.FamilyInstance = Nothing
 
-				Dim objref As Autodesk.Revit.DB.Reference = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
+				Dim objref As Autodesk.Revit.DB.Reference = Nothing
 				Try
+					objref = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element)
 					If objref IsNot Nothing Then
 						objFamilyInst = uidoc.Document.GetElement(objref.ElementId)
 					End If
 					If objFamilyInst Is Nothing Then Exit Sub
+				Catch exp As Autodesk.Revit.Exceptions.OperationCanceledException
+					Exit Select
 				Catch exp As Exception
 					MsgBox(exp.Message)
 					Exit Sub
