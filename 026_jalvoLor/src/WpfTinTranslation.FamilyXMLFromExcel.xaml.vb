@@ -188,6 +188,7 @@ Partial Public Class WpfTinTranslation
                                 If xmlList.Count <> 0 Then
                                     For i = 0 To xmlList.Count - 1
                                         If xlaryContent(xI, 2) Is Nothing Then xlaryContent(xI, 2) = ""
+                                        If xlaryContent(xI, 6) Is Nothing Then xlaryContent(xI, 6) = ""
                                         If xmlList.Item(i).Item("ID") Is Nothing Then
                                             ' A Typ without ID gets one copied from its Name so
                                             ' column 6 can match it from now on. The ID is
@@ -199,8 +200,8 @@ Partial Public Class WpfTinTranslation
                                         End If
 
                                         ' A row whose column 6 matches no ID is skipped; no Typ is
-                                        ' created on this path. An empty column 6 makes ToString
-                                        ' raise, which ends the whole import through the Catch.
+                                        ' created on this path. An empty column 6 reads as an empty
+                                        ' ID, as delete mode writes it.
                                         If xmlList.Item(i).Item("ID").InnerText = xlaryContent(xI, 6).ToString Then
                                             If xmlList.Item(i).Item("Name") Is Nothing Then xmlList.Item(i).AppendChild(xmlDocFamily.CreateElement("Name"))
                                             If chkImportExcelTypName.IsChecked Then
