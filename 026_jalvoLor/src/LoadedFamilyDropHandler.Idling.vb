@@ -223,6 +223,9 @@ Partial Public Class LoadedFamilyDropHandler
                                 bolElAnreihenPunktSelect = False
                                 dblELAnreihenAbstandX = 0
                                 dblELAnreihenAbstandY = 0
+                                ' The copies take the template's values, so the XML parameters
+                                ' held go on it before the first grid.
+                                If lstParametersNotFound IsNot Nothing Then clsTinCommands_.funSetParameters(uiDoc.Document, famElement, lstParametersNotFound)
 
                                 ' The arrange dialog reopens until the cancel flag is set,
                                 ' either from the dialog or by an exception. A point-select
@@ -371,7 +374,8 @@ Partial Public Class LoadedFamilyDropHandler
 
                                 ' The loop only ends on cancel. Pending work is committed
                                 ' first, then a separate transaction deletes the dropped
-                                ' template, so only the placed copies stay.
+                                ' template, so only the placed copies stay. The deleted
+                                ' template takes no parameters below.
                                 If bolElAnreihenCancel Then
                                     bolElAnreihenCancel = False
                                     Try
@@ -380,6 +384,7 @@ Partial Public Class LoadedFamilyDropHandler
                                         TransactionW.Start("Delete dropped family")
                                         _added_element_ids.RemoveAt(0)
                                         doc.Delete(famElement.Id)
+                                        Continue For
                                     Catch ex As Exception
                                         MsgBox(ex.Message)
                                     End Try
