@@ -61,9 +61,10 @@ Partial Public Class LoadedFamilyDropHandler
         Dim myclsINI As New clsINI
 
         Dim uiSel As Autodesk.Revit.UI.Selection.Selection = uidoc.Selection
-        Dim uiRef As Autodesk.Revit.DB.Reference = uiSel.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element, "Select a FamilyInstanz")
+        Dim uiRef As Autodesk.Revit.DB.Reference = Nothing
 
         Try
+            uiRef = uiSel.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element, "Select a FamilyInstanz")
             ' Get the element selected by the user
             If uiRef IsNot Nothing Then
                 ' Assigning the element to a FamilyInstance variable throws for any other element
@@ -73,6 +74,9 @@ Partial Public Class LoadedFamilyDropHandler
             If fI Is Nothing Then
                 Exit Sub
             End If
+        Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
+            ' Esc at the pick ends the command.
+            Exit Sub
         Catch ex As Exception
             MsgBox(ex.Message)
             Exit Sub
