@@ -142,11 +142,10 @@ namespace Type_Parameter_Overrider
 													switch (fm_param.StorageType)
 													{
 														case StorageType.Double:
-															// Parsing uses the current culture, so the decimal
-															// separator in the file must match the machine's
-															// settings. Doubles are passed to Revit in its
-															// internal units.
-															fm.Set(fm_param, Double.Parse(value));
+															// Parsed with the invariant culture ("0.5"), whatever
+															// the machine's settings. Doubles are passed to Revit
+															// in its internal units.
+															fm.Set(fm_param, Double.Parse(value, System.Globalization.CultureInfo.InvariantCulture));
 															break;
 														case StorageType.Integer:
 															fm.Set(fm_param, int.Parse(value));
@@ -244,7 +243,7 @@ namespace Type_Parameter_Overrider
 												switch (fm_param.StorageType)
 												{
 													case StorageType.Double:
-														fm.Set(fm_param, Double.Parse(value));
+														fm.Set(fm_param, Double.Parse(value, System.Globalization.CultureInfo.InvariantCulture));
 														break;
 													case StorageType.Integer:
 														fm.Set(fm_param, int.Parse(value));

@@ -184,7 +184,11 @@ namespace Type_Parameter_Overrider.Tests
             File.WriteAllText(file, xml.Replace("{shared}", shared));
             app = new RevitApplication { SharedParametersFilename = sessionHasFile ? shared : "" };
             doc = Document.FromXml(File.ReadAllText(Path.Combine(Source, "door-family.rfa")), app);
-            CmdImportFamilyParameters.Import(app, doc, file);
+            // The file's numbers read the same under a comma culture.
+            System.Globalization.CultureInfo culture = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try { CmdImportFamilyParameters.Import(app, doc, file); }
+            finally { System.Globalization.CultureInfo.CurrentCulture = culture; }
             return XElement.Parse(doc.ToXml());
         }
 
@@ -230,6 +234,7 @@ namespace Type_Parameter_Overrider.Tests
             Assert.Equal("\"M\"", (string)Row(family, "Mark").Attribute("formula"));
             // A row's group is found by its label; a label that is not known skips the row.
             Assert.Equal("PG_CONSTRUCTION", (string)Row(family, "Leaf Thickness").Attribute("group"));
+            Assert.Equal("0.2", (string)Row(family, "Leaf Thickness").Attribute("value"));
             Assert.Null(Row(family, "Depth"));
             // Only the exact "false" makes an instance parameter.
             Assert.Equal("false", (string)Row(family, "Count").Attribute("instance"));
