@@ -76,9 +76,7 @@ namespace PositionNumbers
             var doc = data.GetDocument();
             var addedElements = data.GetAddedElementIds();
             // For new elements, the plant name parameter is filled from the first plant recorded
-            // for the element's system name. If the system name parameter is missing, the null
-            // result is caught by the catch below and processing of the remaining added elements
-            // stops.
+            // for the element's system name. An element without a system name is passed over.
             if (addedElements.Any())
             {
                 try
@@ -86,10 +84,10 @@ namespace PositionNumbers
                     foreach (var elemId in addedElements)
                     {
                         var elem = doc.GetElement(elemId);
-                        var systemName = elem.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM).AsString();
+                        var systemName = elem.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM)?.AsString();
                         var plantNameParam = elem.LookupParameter(Resources.VelvaTro.PlantParamName);
                         if (ManagePosNumbers.ReverseSystemNameDict.Any()
-                            && plantNameParam != null
+                            && plantNameParam != null && systemName != null
                             && ManagePosNumbers.ReverseSystemNameDict.ContainsKey(systemName))
                         {
                             plantNameParam.Set(ManagePosNumbers.ReverseSystemNameDict[systemName].First());
@@ -158,12 +156,12 @@ namespace PositionNumbers
                             // abbreviation plus the last word of the system name. For example,
                             // abbreviation "HZ" with the name "Heizung 3" gives "HZ 3".
                             var systemAbbrev = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).AsString();
-                            var systemName = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM).AsString();
-                            var PosNumber = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM).AsString();
+                            var systemName = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM)?.AsString();
+                            var PosNumber = MEPElement.get_Parameter(BuiltInParameter.RBS_SYSTEM_NAME_PARAM)?.AsString();
                             // An empty system name has no last word: the new name is then the
-                            // abbreviation and the space.
-                            var partsNameArr = PosNumber.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
-                            var systemPosNumber = systemAbbrev + " " + partsNameArr.LastOrDefault();
+                            // abbreviation and the space. An element without a system name is passed over.
+                            var partsNameArr = PosNumber?.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+                            var systemPosNumber = systemAbbrev + " " + partsNameArr?.LastOrDefault();
 
                             if (MEPElement is MEPCurve sysElem)
                             {

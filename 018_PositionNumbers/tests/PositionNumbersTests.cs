@@ -230,6 +230,38 @@ namespace PositionNumbers.Tests
         }
 
         [Fact]
+        public void Automatic_update_goes_on_past_an_element_without_a_system()
+        {
+            Open();
+            Send(RequestId.EnableAutoUpdate);
+            try
+            {
+                ICollection<ElementId> copies;
+                using (var t = new Transaction(doc, "copy"))
+                {
+                    t.Start();
+                    // The elbow's copy is connected to nothing and so has no system name.
+                    copies = ElementTransformUtils.CopyElements(doc, new List<ElementId> { new ElementId(20), new ElementId(14) }, new XYZ(0, 50, 0));
+                    t.Commit();
+                }
+                Assert.Equal("A1", Value(copies.Last().IntegerValue, "PlantParamName"));
+                // A changed element without a system name comes before a changed duct of "Zuluft 1".
+                using (var t = new Transaction(doc, "change"))
+                {
+                    t.Start();
+                    doc.GetElement(copies.First()).get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).Set("ZUL");
+                    doc.GetElement(new ElementId(14)).get_Parameter(BuiltInParameter.RBS_SYSTEM_ABBREVIATION_PARAM).Set("ZUL");
+                    t.Commit();
+                }
+                Assert.Equal("A1", Value(14, "PlantParamName"));
+            }
+            finally
+            {
+                Send(RequestId.DisableAutoUpdate);
+            }
+        }
+
+        [Fact]
         public void Automatic_update_names_an_unnamed_system_and_goes_on_to_the_next_element()
         {
             Open();
