@@ -257,10 +257,10 @@ namespace LanvaRen
                                     if (hashSet != null) hashSet.UnionWith(element.Parameters.Cast<Parameter>().Select(p => p.Definition.Name));
                                     else                 hashSet = new HashSet<string>(element.Parameters.Cast<Parameter>().Select(p => p.Definition.Name));
 
-                                    // The lookup key is the column chosen by App.FieldIdx, so the
-                                    // element's UniqueId must appear in that column; otherwise the
-                                    // indexer throws and the outer catch ends the scan with the
-                                    // openings collected so far.
+                                    // The lookup key is the column chosen by App.FieldIdx; an
+                                    // element whose UniqueId is not in that column has nothing to
+                                    // compare and is passed over.
+                                    if (!row_Update_Data.ContainsKey(element.UniqueId)) continue;
                                     DataRow app = (row_Update_Data[element.UniqueId] as DataRow);
                                     if (app["ID_Number"] != DBNull.Value)
                                     {
@@ -396,11 +396,13 @@ namespace LanvaRen
          }
          catch (Exception ex)
          {
+            // Errors are traced and passed on, so no part of the list stands for the whole.
             Trace.WriteLine(string.Format("[{0}]:{1}", DateTime.Now, ex.Message));
             Trace.Indent();
             Trace.WriteLine(ex.StackTrace);
             Trace.Unindent();
             Trace.Flush();
+            throw;
          }
          return retList;
       }

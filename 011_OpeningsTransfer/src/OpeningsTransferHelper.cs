@@ -21,8 +21,8 @@ namespace OpeningsTransfer
         /// <summary>
         /// Builds one DataItem per "AUSSP" opening, pairing Revit values (ParaDict) with the stored
         /// database row (DataDict), and returns only items where some compared value set
-        /// otherWrote. Returns an empty map on cancel, on an empty model or on any caught
-        /// exception, and null when no stored row matches any element's id.
+        /// otherWrote. Returns an empty map on cancel or on an empty model, and null when no
+        /// stored row matches any element's id; an exception is traced and passed on.
         /// </summary>
         public static Dictionary<string, DataItem> ReadElementDBParameters(Autodesk.Revit.DB.Document doc, bool refreshOnly = false, bool elementsNeccessary = true)
         {
@@ -140,9 +140,9 @@ namespace OpeningsTransfer
                                 {
                                     item.RowType = DataRowType.Default;
                                     item.ParaDict["CAx_KZ"] = parameter.AsString();
-                                    // The indexer throws KeyNotFoundException for an element that
-                                    // has no stored row; the outer catch then ends the whole read
-                                    // with the items gathered so far.
+                                    // An element that has no stored row has nothing to compare
+                                    // and is passed over.
+                                    if (!values.ContainsKey(element.UniqueId)) continue;
                                     var dbRow = (values[element.UniqueId] as DataRow);
                                     if (dbRow["ID_Number"] != DBNull.Value)
                                     {
@@ -264,13 +264,13 @@ namespace OpeningsTransfer
             }
             catch (Exception exc)
             {
-                // Errors are only traced, and the caller receives whatever was collected before
-                // the exception.
+                // Errors are traced and passed on, so no part of the list stands for the whole.
                 Trace.WriteLine($"[{DateTime.Now}]:{exc.Message}");
                 Trace.Indent();
                 Trace.WriteLine(exc.StackTrace);
                 Trace.Unindent();
                 Trace.Flush();
+                throw;
             }
 
             return elements;

@@ -246,6 +246,35 @@ namespace OpeningsTransfer.Tests
         }
 
         [Fact]
+        public void Adjust_lists_the_differing_openings_past_one_without_a_stored_row()
+        {
+            string db = NewDb();
+            Document arch = ExportAndImport(db);
+            // the opening on OG, read first, has no row any more; the one on EG differs after it
+            Sql(db, "DELETE FROM CAx_Openings WHERE Par_Ebene_B = 'OG'");
+            FamilyInstance eg = Openings(arch).Single(f => arch.GetElement(f.LevelId).Name == "EG");
+            using (var t = new Transaction(arch, "comment"))
+            {
+                t.Start();
+                eg.LookupParameter("CAx_Architekt_Kommentar").Set("Brüstung prüfen");
+                t.Commit();
+            }
+
+            Assert.Equal(eg.UniqueId, OpeningsTransferHelper.ReadElementDBParameters(arch, true, true).Values.Single().ImportedUniqueId);
+        }
+
+        [Fact]
+        public void Adjust_fails_on_a_file_that_holds_no_openings_table()
+        {
+            Document arch = ExportAndImport(NewDb());
+            string other = Path.Combine(Path.GetTempPath(), "ot-" + Guid.NewGuid() + ".db3");
+            Sql(other, "CREATE TABLE Other (Id INTEGER)");
+            App.ThisApp.FileName = other;
+
+            Assert.ThrowsAny<SQLiteException>(() => OpeningsTransferHelper.ReadElementDBParameters(arch, true, true));
+        }
+
+        [Fact]
         public void Adjust_writes_the_model_comment_back_also_where_FromUser_is_null()
         {
             string db = NewDb();
