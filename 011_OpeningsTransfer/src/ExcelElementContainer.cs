@@ -1,5 +1,5 @@
 using System.Windows.Controls;
-using OpeningsTransfer.Config;
+using static OpeningsTransfer.Config;
 namespace OpeningsTransfer
 {
 	/// <summary>
