@@ -330,6 +330,7 @@ namespace SOLNENIA
             Pipe nearestPipe = null;
             FamilyInstance bp_finst = null;
             List<Pipe> linePipes = new List<Pipe>();
+            TeePlane = null;
 
             try
             {
@@ -460,9 +461,9 @@ namespace SOLNENIA
                             // opposite the branch.
                             XYZ newOrigin = ClosestPointOnLine(conConnectors.First().Origin, conConnectors.Last().Origin, conCor.Origin);
 
-                            // TeePlane is static and is overwritten for every tee handled. The
-                            // bypass rotation further down reads it, so that rotation uses the
-                            // plane of the most recently processed tee.
+                            // TeePlane is cleared for each run and overwritten for every tee
+                            // handled. The bypass rotation further down reads it, so that rotation
+                            // uses the plane of this run's most recently processed tee.
                             TeePlane = Plane.CreateByOriginAndBasis(newOrigin, conConnectors.First().CoordinateSystem.BasisX,
                                                             conConnectors.First().CoordinateSystem.BasisY);
                             // The copied elements are passed in so the search cannot pick one of
@@ -645,10 +646,11 @@ namespace SOLNENIA
                                                                     if (destConn.CoordinateSystem.BasisZ.IsAlmostEqualTo(XYZ.BasisZ))
                                                                     {
                                                                         // For an upward connector the fitting is turned in
-                                                                        // plan by the angle between the tee plane normal and
+                                                                        // plan by the angle between the tee plane normal (the
+                                                                        // crossed pipe's direction in a run without a tee) and
                                                                         // world Y. This angle is always between 0 and π, so
                                                                         // the direction of turn is not taken into account.
-                                                                        angle = TeePlane.Normal.AngleTo(XYZ.BasisY);
+                                                                        angle = (TeePlane?.Normal ?? pcLine.Direction).AngleTo(XYZ.BasisY);
                                                                         if (false == Data.BypassOnTop)
                                                                         {
                                                                             angle += Math.PI;

@@ -152,6 +152,24 @@ namespace SOLNENIA.Tests
         }
 
         [Fact]
+        public void CopyHeatingWithLink2Pipe_puts_a_bypass_into_an_upward_run_without_a_tee_where_it_crosses_a_pipe()
+        {
+            ExternalCommandData data = Open("heating-bypass.xml", 42, 43);
+            Data.ConnectMultiselect = false;
+            Data.AutoFindPipe = true;
+            Data.WithBypass = true;
+            Data.BypassOnTop = true;
+            Data.SelectedBypassFamilyName = "Überbogen";
+            Assert.Equal(Result.Succeeded, new CopyHeatingWithLink2Pipe().Run(data));
+
+            // The copied supply pipe is cut at the crossing with pipe 80 (z 4.5) and the bypass joins both halves.
+            FamilyInstance bypass = Added<FamilyInstance>().Single(f => f.Symbol.Id.IntegerValue == 91);
+            Assert.All(bypass.MEPModel.ConnectorManager.Connectors.Cast<Connector>(), c => Assert.True(c.IsConnected));
+            Assert.Equal(new[] { "3-4", "5-6" }, Added<Pipe>().Select(p => ((LocationCurve)p.Location).Curve).Where(c => System.Math.Abs(c.GetEndPoint(0).X - 10.5) < 1e-9)
+                .Select(c => System.Math.Round(c.GetEndPoint(0).Z, 9) + "-" + System.Math.Round(c.GetEndPoint(1).Z, 9)).OrderBy(z => z));
+        }
+
+        [Fact]
         public void A_pipe_through_a_wall_meets_it_in_a_disc_of_the_wall_thickness()
         {
             Open("rerouting.xml");
