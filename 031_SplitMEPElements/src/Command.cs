@@ -738,12 +738,14 @@ namespace SplitMEPElements
                                                     // the fitting ends just before the zone. The piece
                                                     // before it becomes shorter than standard. Only the
                                                     // first conflicting connector is handled per step.
+                                                    // A tap in the first piece stays on the original
+                                                    // element, which keeps that piece.
                                                     if (((accLength + connectorDistance) > tmpMinDist) && (accLength < tmpMaxDist))
                                                     {
                                                         accLength = tmpMinDist - connectorDistance;
                                                         break;
                                                     }
-                                                    else if (prvLength < ires.Parameter && accLength > ires.Parameter)
+                                                    else if (lenAndConn.Count > 0 && prvLength < ires.Parameter && accLength > ires.Parameter)
                                                     {
                                                         foreach (Connector refCont in cont.AllRefs)
                                                         {
@@ -767,12 +769,14 @@ namespace SplitMEPElements
                                                 {
                                                     // When splitting from the end, a conflicting joint
                                                     // is pushed toward the start, past the far edge of
-                                                    // the keep-out zone.
+                                                    // the keep-out zone. A piece reaching the start
+                                                    // becomes the first one once the zero remainder is
+                                                    // dropped, so its tap stays on the original element.
                                                     if (((accLength + connectorDistance) > tmpMinDist) && (accLength < tmpMaxDist))
                                                     {
                                                         accLength = tmpMaxDist;
                                                     }
-                                                    else if (prvLength > ires.Parameter && accLength < ires.Parameter)
+                                                    else if (false == Util.IsZero(accLength) && prvLength > ires.Parameter && accLength < ires.Parameter)
                                                     {
                                                         foreach (Connector refCont in cont.AllRefs)
                                                         {

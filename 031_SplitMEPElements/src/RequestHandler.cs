@@ -743,7 +743,9 @@ namespace SplitMEPElements
                                                         next = start - angleForNewBasepoint;
                                                         break;
                                                     }
-                                                    else if (prev < ires.Parameter && next > ires.Parameter)
+                                                    // A branch in the first piece stays on the original
+                                                    // element, which keeps that piece.
+                                                    else if (lengthArray.Count > 0 && prev < ires.Parameter && next > ires.Parameter)
                                                     {
                                                         foreach (Connector c in c1.AllRefs)
                                                         {

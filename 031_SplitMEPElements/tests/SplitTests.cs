@@ -170,6 +170,20 @@ namespace SplitMEPElements.Tests
         }
 
         [Fact]
+        public void A_takeoff_in_the_first_piece_stays_on_the_shortened_curve()
+        {
+            // From the start the first piece (0 to 3000 mm) holds the takeoff at 2050 mm.
+            Command.SplitElements(Open(true, 3000, 0, 80));
+            Assert.Equal(new[] { 3000.0, 3000, 800 }, Lengths<Duct>(TapRun));
+            Assert.Equal(new[] { 80, 82 }, ((FamilyInstance)doc.GetElement(new ElementId(81))).MEPModel.ConnectorManager.Connectors.Cast<Connector>().Select(c => c.AllRefs.Cast<Connector>().Single().Owner.Id.IntegerValue));
+
+            // From the end, 3400 mm and the union divide the run exactly: the piece reaching the start holds it.
+            Command.SplitElements(Open(false, 3400, 0, 80));
+            Assert.Equal(new[] { 3500.0, 3400 }, Lengths<Duct>(TapRun));
+            Assert.Equal(new[] { 80, 82 }, ((FamilyInstance)doc.GetElement(new ElementId(81))).MEPModel.ConnectorManager.Connectors.Cast<Connector>().Select(c => c.AllRefs.Cast<Connector>().Single().Owner.Id.IntegerValue));
+        }
+
+        [Fact]
         public void A_takeoff_clearance_longer_than_a_piece_leaves_the_curve_whole_and_selected()
         {
             var uiapp = Open(true, 2000, 1000, 80);
