@@ -329,6 +329,9 @@ namespace SplitMEPElements
                                 Autodesk.Revit.DB.Line orgLine = Autodesk.Revit.DB.Line.CreateBound(pt1, pt2);
                                 double orgLength = (pt2 - pt1).GetLength();
                                 double rLen = 0.0;
+                                // Ducts take the keep-out gap by the branch's shape; the other
+                                // kinds take their own configured gap.
+                                double? minGap = null;
 
                                 FamilyInstance unionFitting = null;
                                 Connector startConn = null;
@@ -435,16 +438,19 @@ namespace SplitMEPElements
                                     {
                                         if (false == Data.WasserRohrActive) continue;
                                         rLen = Data.WasserRohrSlaenge / FT2MM;
+                                        minGap = Data.WasserRohrSlaengeMin;
                                     }
                                     else if (elem is Autodesk.Revit.DB.Electrical.CableTray)
                                     {
                                         if (false == Data.KabelKanalActive) continue;
                                         rLen = Data.KabelKanalSlaenge / FT2MM;
+                                        minGap = Data.KabelKanalSlaengeMin;
                                     }
                                     else if (elem is Autodesk.Revit.DB.Electrical.Conduit)
                                     {
                                         if (false == Data.KabelDurchfActive) continue;
                                         rLen = Data.KabelDurchfSlaenge / FT2MM;
+                                        minGap = Data.KabelDurchfSlaengeMin;
                                     }
                                     else continue;
                                     #endregion
@@ -702,13 +708,13 @@ namespace SplitMEPElements
                                                         }
                                                         if (refCont.Shape == ConnectorProfileType.Rectangular)
                                                         {
-                                                            tmpMinDist = ires.Parameter - ((refCont.Width / 2.0) + tmpAddLen) - Data.LuftKanalSlaengeMin / FT2MM;
-                                                            tmpMaxDist = ires.Parameter + ((refCont.Width / 2.0) + tmpAddLen) + Data.LuftKanalSlaengeMin / FT2MM;
+                                                            tmpMinDist = ires.Parameter - ((refCont.Width / 2.0) + tmpAddLen) - (minGap ?? Data.LuftKanalSlaengeMin) / FT2MM;
+                                                            tmpMaxDist = ires.Parameter + ((refCont.Width / 2.0) + tmpAddLen) + (minGap ?? Data.LuftKanalSlaengeMin) / FT2MM;
                                                         }
                                                         else if (refCont.Shape == ConnectorProfileType.Round)
                                                         {
-                                                            tmpMinDist = ires.Parameter - (refCont.Radius + tmpAddLen) - Data.LuftRohrSlaengeMin / FT2MM;
-                                                            tmpMaxDist = ires.Parameter + (refCont.Radius + tmpAddLen) + Data.LuftRohrSlaengeMin / FT2MM;
+                                                            tmpMinDist = ires.Parameter - (refCont.Radius + tmpAddLen) - (minGap ?? Data.LuftRohrSlaengeMin) / FT2MM;
+                                                            tmpMaxDist = ires.Parameter + (refCont.Radius + tmpAddLen) + (minGap ?? Data.LuftRohrSlaengeMin) / FT2MM;
                                                         }
                                                         break;
                                                     }

@@ -263,6 +263,9 @@ namespace SplitMEPElements
                                 Line baseLine = Line.CreateBound(copyPointStart, copyPointEnd);
                                 double baseLength = (copyPointEnd - copyPointStart).GetLength();
                                 double shotLength = 0;
+                                // Ducts take the keep-out gap by the branch's shape; the other
+                                // kinds take their own configured gap.
+                                double? minGap = null;
                                 FamilyInstance fic = null;
                                 Connector cOrg = null;
                                 List<Connector> allCurveConnectors = new List<Connector>();
@@ -375,6 +378,7 @@ namespace SplitMEPElements
                                         if (Data.WasserRohrActive)
                                         {
                                             shotLength = Data.WasserRohrSlaenge / FT2MM;
+                                            minGap = Data.WasserRohrSlaengeMin;
                                         }
                                         else
                                         {
@@ -386,6 +390,7 @@ namespace SplitMEPElements
                                         if (Data.KabelKanalActive)
                                         {
                                             shotLength = Data.KabelKanalSlaenge / FT2MM;
+                                            minGap = Data.KabelKanalSlaengeMin;
                                         }
                                         else
                                         {
@@ -397,6 +402,7 @@ namespace SplitMEPElements
                                         if (Data.KabelDurchfActive)
                                         {
                                             shotLength = Data.KabelDurchfSlaenge / FT2MM;
+                                            minGap = Data.KabelDurchfSlaengeMin;
                                         }
                                         else
                                         {
@@ -705,14 +711,14 @@ namespace SplitMEPElements
                                                             // may fall inside it. For example, a 200 mm wide tap
                                                             // with no overhang and a 100 mm minimum blocks 200
                                                             // mm on each side of its centre.
-                                                            start = ires.Parameter - (c2.Width / 2 + overhead) - Data.LuftKanalSlaengeMin / FT2MM;
-                                                            end = ires.Parameter + (c2.Width / 2 + overhead) + Data.LuftKanalSlaengeMin / FT2MM;
+                                                            start = ires.Parameter - (c2.Width / 2 + overhead) - (minGap ?? Data.LuftKanalSlaengeMin) / FT2MM;
+                                                            end = ires.Parameter + (c2.Width / 2 + overhead) + (minGap ?? Data.LuftKanalSlaengeMin) / FT2MM;
                                                             break;
                                                         }
                                                         else if (c2.Shape == ConnectorProfileType.Round)
                                                         {
-                                                            start = ires.Parameter - (c2.Radius + overhead) - Data.LuftRohrSlaengeMin / FT2MM;
-                                                            end = ires.Parameter + (c2.Radius + overhead) + Data.LuftRohrSlaengeMin / FT2MM;
+                                                            start = ires.Parameter - (c2.Radius + overhead) - (minGap ?? Data.LuftRohrSlaengeMin) / FT2MM;
+                                                            end = ires.Parameter + (c2.Radius + overhead) + (minGap ?? Data.LuftRohrSlaengeMin) / FT2MM;
                                                             break;
                                                         }
                                                         else if (c2.Shape == ConnectorProfileType.Oval)

@@ -184,6 +184,16 @@ namespace SplitMEPElements.Tests
         }
 
         [Fact]
+        public void A_cut_keeps_the_cable_tray_clearance_from_a_tap()
+        {
+            // Tap 200 mm wide at 1550 mm, cable tray clearance 300 mm (ducts 0): no cut between 1150 and 1950 mm.
+            var uiapp = Open(true, 2000, 0, 100);
+            Data.KabelKanalSlaengeMin = 300;
+            Command.SplitElements(uiapp);
+            Assert.Equal(new[] { 1050.0, 1500, 1500, 650 }, Lengths<CableTray>(new XYZ(40, 10, 12), new XYZ(40, 26.404199475065617, 12)));
+        }
+
+        [Fact]
         public void A_takeoff_clearance_longer_than_a_piece_leaves_the_curve_whole_and_selected()
         {
             var uiapp = Open(true, 2000, 1000, 80);
