@@ -111,18 +111,22 @@ Public Class DropHandlerTests
         Assert.True(CType(placed.Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(1, 1, 0)))
         Assert.Empty(_added_element_ids)
     End Sub
+    ' Points the switch-group settings at the system folder sys and opens the switch-group model.
+    Private Shared Function OpenSwitchGroup(sys As String) As UIDocument
+        Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
+        strSprache = "deutsch"
+        strSGSystemAktuellPath = sys
+        dirSGSystemFrame = New DirectoryInfo(Path.Combine(sys, "_Frame"))
+        filSGSystemLastInsertXML = New FileInfo(Path.Combine(sys, "Last.xml"))
+        Return New UIDocument(Document.FromXml(File.ReadAllText(Path.Combine(here, "SwitchGroup.model.xml"))))
+    End Function
     <Fact>
     Public Sub SwitchGroupInsertPlacesTheLayoutsCellsAroundThePlacedSymbol()
         Dim sys = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jalvoLorSG" & Guid.NewGuid().ToString("N"), "Test")).FullName
         File.Copy(Path.Combine(here, "SwitchGroup.Schalter.family.xml"), Path.Combine(sys, "Schalter.prb"))
         File.WriteAllText(Path.Combine(sys, "Dose.prb"), "")
         File.Copy(Path.Combine(here, "SwitchGroup.layout.xml"), Path.Combine(sys, "Last.xml"))
-        Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
-        strSprache = "deutsch"
-        strSGSystemAktuellPath = sys
-        dirSGSystemFrame = New DirectoryInfo(Path.Combine(sys, "_Frame"))
-        filSGSystemLastInsertXML = New FileInfo(Path.Combine(sys, "Last.xml"))
-        Dim uidoc As New UIDocument(Document.FromXml(File.ReadAllText(Path.Combine(here, "SwitchGroup.model.xml"))))
+        Dim uidoc = OpenSwitchGroup(sys)
         Dim anchor = CType(uidoc.Document.GetElement(New ElementId(12)), FamilyInstance)
 
         Using t As New Transaction(uidoc.Document, "Switch Group")
@@ -146,12 +150,7 @@ Public Class DropHandlerTests
         Directory.CreateDirectory(Path.Combine(sys, "_Frame"))
         File.WriteAllText(Path.Combine(sys, "_Frame", "Rahmen.prb"), "")
         File.WriteAllText(Path.Combine(sys, "Last.xml"), File.ReadAllText(Path.Combine(here, "SwitchGroup.layout.xml")).Replace("<Frame>X</Frame>", "<Frame>Rahmen.prb</Frame>").Replace("Dose.prb", "Schalter.prb"))
-        Directory.CreateDirectory(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "PRB"))
-        strSprache = "deutsch"
-        strSGSystemAktuellPath = sys
-        dirSGSystemFrame = New DirectoryInfo(Path.Combine(sys, "_Frame"))
-        filSGSystemLastInsertXML = New FileInfo(Path.Combine(sys, "Last.xml"))
-        Dim uidoc As New UIDocument(Document.FromXml(File.ReadAllText(Path.Combine(here, "SwitchGroup.model.xml"))))
+        Dim uidoc = OpenSwitchGroup(sys)
         Dim anchor = CType(uidoc.Document.GetElement(New ElementId(12)), FamilyInstance)
 
         ' a row loop that never ends fails at the wait
